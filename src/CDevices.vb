@@ -35,7 +35,7 @@ Class CSceneDevice
     Public Therm_Fan_Mode As Byte
     Public Therm_Mode As Byte
     Public Therm_Size As Byte
-    Public Therm_Scale As ZWaveLibrary.ZW_ConstantsEnums.ZW_Therm_Scale
+    Public Therm_Scale As ZW_ConstantsEnums.ZW_Therm_Scale
     Public Therm_Precision As Byte
     Public Therm_Setpoint As Integer
 

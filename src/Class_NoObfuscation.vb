@@ -1143,7 +1143,7 @@ Public Module Class_NoObfuscation
             End If
         End Sub
 
-        Default Public Property AssGroup(ByVal Group As Byte) As clsAssDetailMultiV2
+        Default Public Property Item(ByVal Group As Byte) As clsAssDetailMultiV2
             Get
                 If Group < 1 Then Return Nothing
                 Dim AGI As clsAssDetailMultiV2 = Nothing

@@ -10,12 +10,6 @@ Partial Public Class ControllersWebPage
     Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 #Region "Enums"
 
-    Friend Shadows Enum SliderState
-        Whatever = 0
-        Open = 1
-        Closed = 2
-    End Enum
-
     Friend Enum eButton
         Nuttin = 0
         Add_ = 1
@@ -25,8 +19,6 @@ Partial Public Class ControllersWebPage
     End Enum
 
 #End Region
-
-    Private Property MyManageModeGo As Boolean
 
 
 #Region "Post Back Processing"
@@ -211,7 +203,7 @@ Partial Public Class ControllersWebPage
                                 Try
                                     Call SaveSettings()
                                     MyControllerFunc.APITarget.ShutDown_ZWaveAPI()
-                                    InitInterfaces()
+                                    InitInterfaces(False)
                                 Catch ex As Exception
 
                                 End Try

@@ -288,7 +288,7 @@ RestartLoop:
                           tb.Build & " End:" & tb2.Build)
                 sb.Append("<br>" & vbCrLf)
                 sb.Append(AddNBSP(3) & "Run time:" & HTML_StartFont("#008000") & _
-                          Util.FormatTimeSpan(div, False) & "</font>")
+                          Util.FormatTimeSpan(div, False, True, False) & "</font>")
 
                 sb.Append("<br>" & vbCrLf)
                 Dim cb2 As New clsJQuery.jqCheckBox("ZHealthQuiet_" & zNet.HomeID, _

@@ -73,11 +73,6 @@ Partial Public Class HSPI
         Public Version As String = ""
         Public List As ArrayList
     End Class
-    Private Class controller_data
-        Public num_nodes As Integer
-        Public controller_nodeid As Integer
-        Public is_primary As Boolean
-    End Class
 
     Private Class SetIOMultiExec
         Public col As List(Of HomeSeerAPI.CAPI.CAPIControl)

@@ -130,7 +130,6 @@ Partial Class FrmLicense
         'ButHelp
         '
         Me.ButHelp.Anchor = System.Windows.Forms.AnchorStyles.None
-        Me.ButHelp.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.ButHelp.Location = New System.Drawing.Point(169, 128)
         Me.ButHelp.Name = "ButHelp"
         Me.ButHelp.Size = New System.Drawing.Size(67, 23)

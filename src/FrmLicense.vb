@@ -65,6 +65,9 @@ Public Class FrmLicense
     End Sub
 
     Private Sub ButHelp_Click(sender As Object, e As EventArgs) Handles ButHelp.Click
-        Process.Start("http://help.homeseer.com/help/Z-Flash/static/default.htm")
+        Try
+            Process.Start("http://help.homeseer.com/help/Z-Flash/static/default.htm")
+        Catch ex As Exception
+        End Try
     End Sub
 End Class

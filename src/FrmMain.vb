@@ -82,7 +82,8 @@ Public Class FrmMain
     ' initialize interface
     plug = New HSPI
     hs = New hsapi
-    plug.InitIO("")
+    Dim InitIOResult As String = plug.InitIO("")
+    If InitIOResult <> "" Then UpdateLog("Error initializing: " & InitIOResult)
     hsutil.gRegister = New clsRegister
 
     ' get setting from the ini file
@@ -211,6 +212,7 @@ Public Class FrmMain
 
       ' disable to prevent being clicked again
       GroupBoxStep1.Enabled = False
+      selected_ip = TxtIP.Text
 
       Dim FuncThread As New Thread(AddressOf InitTH)
       FuncThread.Start()
@@ -355,7 +357,7 @@ Public Class FrmMain
 
     If initok Then
 
-      Dim InitResult As clsInitResult = InitSingleInterface(ISetActive.Unique, True)
+      Dim InitResult As InterfaceInitFailure = InitSingleInterface(ISetActive.Unique, True)
 
       ' An empty Result string means the interface started.
       If InitResult.Result = "" Then
@@ -369,7 +371,7 @@ Public Class FrmMain
           LogInfo("Getting manufacturer information for existing devices...")
           ' The local node list includes the controller itself, so devices are only queried when
           ' there is more than one entry.
-          ISetActive.API.gZWave.Devices_00_Start(True)
+          ISetActive.API.gZWave.Devices_00_Start(True, Nothing, ZW_ConstantsEnums.SyncType.Full)
         End If
 
         LogInfo("Init Done.")
@@ -426,7 +428,7 @@ Public Class FrmMain
     Try
       LogInfo("Updating version info...")
       For Each itm As fwitem In ItemsToProgram
-        ISetActive.API.gZWave.Devices_00_Start(True, , , , itm.nodeid)
+        ISetActive.API.gZWave.Devices_00_Start(True, Nothing, ZW_ConstantsEnums.SyncType.Full, , itm.nodeid)
         UpdateSingleItemInList(itm.nodeid)
       Next
       LogInfo("Version updates complete.")
@@ -601,7 +603,7 @@ Public Class FrmMain
       MyControllerFunction.APITarget = ISetActive.API
       MyControllerFunction.ZWave_ControllerFunctions_RemoveNode()
       ' update the devices
-      ISetActive.API.gZWave.Devices_00_Start(True)
+      ISetActive.API.gZWave.Devices_00_Start(True, Nothing, ZW_ConstantsEnums.SyncType.Full)
 
       RemoveDoneUpdateUI()
 
@@ -1382,7 +1384,11 @@ Public Class FrmMain
   End Sub
 
   Private Sub LaunchHelp()
-    Process.Start("https://docs.homeseer.com/display/HSPRODKB/Z-Flash")
+    ' Opening a browser can fail (e.g. under Mono); the program goes on without the help page.
+    Try
+      Process.Start("https://docs.homeseer.com/display/HSPRODKB/Z-Flash")
+    Catch ex As Exception
+    End Try
   End Sub
 
   Private Sub TmrStart_Tick(sender As Object, e As EventArgs) Handles TmrStart.Tick

@@ -65,6 +65,7 @@ Module Globals
     Friend gProgStartTime As Date
 
     Friend gExePath As String = ""
+    Friend gMultiConfigResult As String = ""
 
     Friend gConfigFilename As String = "Z-Wave2.db"
     Friend Const gDBFile As String = "Z-Wave2.db"

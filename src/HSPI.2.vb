@@ -311,9 +311,9 @@ Partial Public Class HSPI
 
         'note, only a few of these are set via INI, most are set via the config page
 
-        bUseLocation2 = Convert.ToBoolean(hs.GetINISetting("Settings", "bUseLocation2", "True", INIFILE).Trim)
-        bLocationFirst = Convert.ToBoolean(hs.GetINISetting("Settings", "bLocationFirst", "False", INIFILE).Trim)
-        gGlobalTempScaleF = Convert.ToBoolean(hs.GetINISetting("Settings", "gGlobalTempScaleF", "True", INIFILE).Trim)
+        bUseLocation2 = Convert.ToBoolean(hs.GetINISetting("Settings", "bUseLocation2", "True", INI_FILE).Trim)
+        bLocationFirst = Convert.ToBoolean(hs.GetINISetting("Settings", "bLocationFirst", "False", INI_FILE).Trim)
+        gGlobalTempScaleF = Convert.ToBoolean(hs.GetINISetting("Settings", "gGlobalTempScaleF", "True", INI_FILE).Trim)
 
     End Sub
 

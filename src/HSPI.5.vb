@@ -13,19 +13,19 @@ Partial Public Class HSPI
 
 #Region "Basic Pages"
 
-    Public Function GenPage(link As String) As String
+    Public Function GenPage(link As String) As String Implements IPlugInAPI.GenPage
 
         Return ""
 
     End Function
-    Public Function PagePut(data As String) As String
+    Public Function PagePut(data As String) As String Implements IPlugInAPI.PagePut
 
         Return ""
 
     End Function
 
 
-    Public Function GetPagePlugin(pageName As String, user As String, userRights As Integer, queryString As String) As String
+    Public Function GetPagePlugin(pageName As String, user As String, userRights As Integer, queryString As String) As String Implements IPlugInAPI.GetPagePlugin
 
         ' A page is matched only once its object exists. Any request arriving before
         ' initialization, or for an unknown name, gets the error text.
@@ -37,12 +37,16 @@ Partial Public Class HSPI
             Return ZWhoPage.GetPagePlugin(pageName, user, userRights, queryString)
         ElseIf Me.ScenesPage IsNot Nothing AndAlso pageName = ScenesPage.PageName Then
             Return ScenesPage.GetPagePlugin(pageName, user, userRights, queryString)
+        ElseIf Me.AssPage IsNot Nothing AndAlso pageName = AssPage.PageName Then
+            Return AssPage.GetPagePlugin(pageName, user, userRights, queryString)
+        ElseIf Me.SettingsPage IsNot Nothing AndAlso pageName = SettingsPage.PageName Then
+            Return SettingsPage.BuildPage()
         Else
             Return "Error, " & pageName & " (GET) is invalid for this plug-in, has not been initialized yet, or has terminated in an error."
         End If
 
     End Function
-    Public Function PostBackProc(pageName As String, data As String, user As String, userRights As Integer) As String
+    Public Function PostBackProc(pageName As String, data As String, user As String, userRights As Integer) As String Implements IPlugInAPI.PostBackProc
 
 
         ' Unlike GET, POST exceptions are caught and returned as text to the caller.
@@ -55,6 +59,10 @@ Partial Public Class HSPI
                 Return ZWhoPage.postBackProc(pageName, data, user, userRights)
             ElseIf Me.ScenesPage IsNot Nothing AndAlso pageName = ScenesPage.PageName Then
                 Return ScenesPage.postBackProc(pageName, data, user, userRights)
+            ElseIf Me.AssPage IsNot Nothing AndAlso pageName = AssPage.PageName Then
+                Return AssPage.postBackProc(pageName, data, user, userRights)
+            ElseIf Me.SettingsPage IsNot Nothing AndAlso pageName = SettingsPage.PageName Then
+                Return SettingsPage.postBackProc(pageName, data, user, userRights)
             Else
                 Return "Error, " & pageName & " (POST) is invalid for this plug-in, has not been initialized yet, or has terminated in an error."
             End If
@@ -126,7 +134,7 @@ Partial Public Class HSPI
                     End If
 
                     Try
-                        Dim zNetwork As clsZWNetwork_V3dot0 = DeviceToCheck.API()
+                        Dim zNetwork As ZWaveAPI = DeviceToCheck.API()
                         ' Check_Devices runs on a thread-pool thread, so HSEvent returns without
                         ' waiting on the network. The network object is also passed as the work
                         ' item's state.

@@ -8,7 +8,7 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.CommandClasses
 Partial Public Class HSPI
-    Inherits HomeSeerAPI.IPlugInAPI
+    Implements HomeSeerAPI.IPlugInAPI
 
     Friend ControllerPage As ControllersWebPage
     Friend ConfigPage As ConfigWebPage

@@ -4,6 +4,7 @@ Option Explicit On
 Imports System.Xml
 Imports HomeSeerAPI
 Imports Scheduler
+Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 Imports ZWave_Company.ZW_Company
 

@@ -544,7 +544,7 @@ Public Class ScenesWebPage
                                     For iy As Integer = 1 To 127
                                         Dim thistimespan As New System.TimeSpan(0, 0, iy)
 
-                                        ramp_list.AddItem(Util.FormatTimeSpan(thistimespan, True), iy.ToString, (thisscene.RampRate = iy))
+                                        ramp_list.AddItem(Util.FormatTimeSpan(thistimespan, True, True, False), iy.ToString, (thisscene.RampRate = iy))
 
                                     Next
                                     For iy As Integer = 128 To 254

@@ -269,8 +269,8 @@ Partial Module Util
             If Wrong_Associations.Count > 0 Then
                 If ZD_Parent.ZWRoot IsNot Nothing Then
                     Dim Valid_Ass_Node As Byte = 255
-                    If ValidNode(ZD_Parent.API.MyNetwork.Node(ZD_Parent.Node_ID)) Then
-                        Valid_Ass_Node = ZD_Parent.API.MyNetwork.Node(ZD_Parent.Node_ID)
+                    If ValidNode(ZD_Parent.API.MyNetwork.Remote_Interface_ID(ZD_Parent.Node_ID)) Then
+                        Valid_Ass_Node = ZD_Parent.API.MyNetwork.Remote_Interface_ID(ZD_Parent.Node_ID)
                     Else
                         Valid_Ass_Node = ZD_Parent.API.gZWave.ZWMain.CTRL_Node
                     End If
@@ -302,14 +302,14 @@ Partial Module Util
                                     ' multi-channel remove so the endpoint is sent. Everything
                                     ' else uses the plain remove with the node id only.
                                     If zd.ZWData.CommandClass_Instance > 0 AndAlso ZD_Parent.ZWRoot.CheckClass(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION_V2) Then
-                                        LogWarning("Removing Z-Wave controller node " & Grp_Node_End.Node.ToString & " from association group " & ZD_Ass_Grp.ToString & " for " & zd.DeviceName)
+                                        LogWarning("Removing Z-Wave controller node " & Grp_Node_End.Node.ToString & " from association group " & ZD_Ass_Grp.ToString & " for " & DeviceName(zd))
                                         Dim nodelist(0) As Class_NoObfuscation.AssNodeEnd
                                         nodelist(0).Node = Grp_Node_End.Node
                                         nodelist(0).Endpoint = zd.ZWData.CommandClass_Instance
                                         Dim err As String = ""
                                         ZD_Parent.API.App.MULTI_CHANNEL_ASSOCIATION_ASSOCIATION_REMOVE(ZD_Parent, ZD_Ass_Grp, nodelist, err)
                                     Else
-                                        LogWarning("Removing Z-Wave controller node " & Grp_Node_End.Node.ToString & " from association group " & ZD_Ass_Grp.ToString & " for " & zd.DeviceName)
+                                        LogWarning("Removing Z-Wave controller node " & Grp_Node_End.Node.ToString & " from association group " & ZD_Ass_Grp.ToString & " for " & DeviceName(zd))
                                         Dim nodelist(0) As Byte
                                         nodelist(0) = Grp_Node_End.Node
                                         Dim err As String = ""
@@ -388,20 +388,20 @@ Partial Module Util
 
         sb.Append("<br>" & vbCrLf)
         sb.Append(HTML_StartFont("#000080") & "<b>")
-        sb.Append("Auditing node " & zd.Node_ID.ToString & " (" & zd.DeviceName & ") ..." & "<br>" & vbCrLf)
+        sb.Append("Auditing node " & zd.Node_ID.ToString & " (" & DeviceName(zd) & ") ..." & "<br>" & vbCrLf)
         sb.Append("</b></font>")
         sb.Append("<br>" & vbCrLf)
 
         Try
             If InvalidNode(zd.Node_ID) Then
-                sb.Append(zd.DeviceName & " has an invalid Node ID so it cannot be audited." & "<br>" & vbCrLf)
+                sb.Append(DeviceName(zd) & " has an invalid Node ID so it cannot be audited." & "<br>" & vbCrLf)
                 Return sb.ToString
             End If
 
             If ValidHomeID(zd.HomeIDRaw) Then
                 'OK
             Else
-                sb.Append(zd.DeviceName & " has an invalid Home ID (network) so it cannot be audited." & "<br>" & vbCrLf)
+                sb.Append(DeviceName(zd) & " has an invalid Home ID (network) so it cannot be audited." & "<br>" & vbCrLf)
                 Return sb.ToString
             End If
 
@@ -412,7 +412,7 @@ Partial Module Util
             End Try
 
             If zNetwork Is Nothing Then
-                sb.Append(zd.DeviceName & " cannot be audited because its Z-Wave Network (" & zd.HomeID & ") could not be found." & "<br>" & vbCrLf)
+                sb.Append(DeviceName(zd) & " cannot be audited because its Z-Wave Network (" & zd.HomeID & ") could not be found." & "<br>" & vbCrLf)
                 Return sb.ToString
             End If
 
@@ -462,8 +462,8 @@ Partial Module Util
             ElseIf ZD_Parent.ZWRoot.CheckClass(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION_V2) Then
                 wayStr = "Association Information"
                 result = ZD_Parent.API.App.ASSOCIATION_ASSOCIATIONS_GET(ZD_Parent, 1, True).Success
-            ElseIf (zNetwork.gZWave.ZWMain IsNot Nothing) AndAlso (zNetwork.gZWave.ZWMain.LocalRoot.Node(zd.Node_ID) IsNot Nothing) AndAlso
-                (zNetwork.gZWave.ZWMain.LocalRoot.Node(zd.Node_ID).BasicType = 3S) Then
+            ElseIf (zNetwork.gZWave.ZWMain IsNot Nothing) AndAlso (zNetwork.gZWave.ZWMain.LocalRoot(zd.Node_ID) IsNot Nothing) AndAlso
+                (zNetwork.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType = 3S) Then
                 wayStr = "None - Device Node"
                 result = False
             Else
@@ -498,9 +498,9 @@ Partial Module Util
             Dim numNeighborsString As String = ""
             ' Controllers get no neighbour rating or list.
             If zNetwork.gZWave IsNot Nothing AndAlso zNetwork.gZWave.ZWMain IsNot Nothing AndAlso _
-            zNetwork.gZWave.ZWMain.LocalRoot.Node(zd.Node_ID) IsNot Nothing AndAlso _
-            (zNetwork.gZWave.ZWMain.LocalRoot.Node(zd.Node_ID).BasicType = eBasicNodeType.Controller OrElse _
-            zNetwork.gZWave.ZWMain.LocalRoot.Node(zd.Node_ID).BasicType = eBasicNodeType.ControllerStatic) Then
+            zNetwork.gZWave.ZWMain.LocalRoot(zd.Node_ID) IsNot Nothing AndAlso _
+            (zNetwork.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType = eBasicNodeType.Controller OrElse _
+            zNetwork.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType = eBasicNodeType.ControllerStatic) Then
                 numNeighborsString = "Neighbor Information is not Applicable for this node type."
                 WriteTerm("The node's neighbor rating is: " & numNeighborsString, sb)
             Else
@@ -550,7 +550,7 @@ Partial Module Util
                                     ' neighbour is found, so an empty or unreadable list
                                     ' prints nothing.
                                     If Not foundNeighbors Then
-                                        WriteTerm("Neighboring nodes to " & zd.DeviceName & ":", sb)
+                                        WriteTerm("Neighboring nodes to " & DeviceName(zd) & ":", sb)
                                         foundNeighbors = True
                                     End If
                                     ' Names reported as INVALID/MISSING are shown in red, all
@@ -629,8 +629,8 @@ Partial Module Util
                         Dim Valid_Ass_Node As Byte = 255
                         ' The expected interface is the network's entry for this node, falling
                         ' back to the controller node.
-                        If ValidNode(zNetwork.Node(zd.Node_ID)) Then
-                            Valid_Ass_Node = zNetwork.Node(zd.Node_ID)
+                        If ValidNode(zNetwork.Remote_Interface_ID(zd.Node_ID)) Then
+                            Valid_Ass_Node = zNetwork.Remote_Interface_ID(zd.Node_ID)
                         Else
                             Valid_Ass_Node = zNetwork.gZWave.ZWMain.CTRL_Node
                         End If
@@ -661,7 +661,7 @@ Partial Module Util
                     zNetwork.gZWave.LoadSceneControllerInfo_ForAudit(zd, sb, False)
                     WriteTerm(" ", sb)
                 Catch ex As Exception
-                    WriteTerm("Exception getting scene controller information for " & zd.DeviceName & ": " & ex.Message, sb, "#FF0000")
+                    WriteTerm("Exception getting scene controller information for " & DeviceName(zd) & ": " & ex.Message, sb, "#FF0000")
                 End Try
             End If
 

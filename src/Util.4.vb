@@ -715,10 +715,10 @@ Partial Module Util
         Dim s As String = ""
         Dim t As String = ""
 
-        s = dv.Location2
+        s = dv.Location2(Nothing)
         If s Is Nothing Then s = ""
 
-        t = dv.Location
+        t = dv.Location(Nothing)
         If t Is Nothing Then t = ""
 
         If Not String.IsNullOrEmpty(t.Trim) Then
@@ -729,7 +729,7 @@ Partial Module Util
             End If
         End If
 
-        t = dv.Name
+        t = dv.Name(Nothing)
         If t Is Nothing Then t = ""
         If Not String.IsNullOrEmpty(t.Trim) Then
             If Not String.IsNullOrEmpty(s.Trim) Then

@@ -638,7 +638,7 @@ Partial Module Util
                                         End If
                                     End If
 
-                                    If FirstIfaceStuff.gZWave Is Nothing Then FirstIfaceStuff.gZWave.Init_clsZWave()
+                                    If FirstIfaceStuff.gZWave IsNot Nothing Then FirstIfaceStuff.gZWave.Init_clsZWave()
                                 Else
                                     f.Result = "Internal error initializing Z-Wave class object and interface storage."
                                 End If

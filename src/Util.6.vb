@@ -252,7 +252,7 @@ Partial Module Util
 
                                 End If
 
-                                If ifStf.gZWave Is Nothing Then ifStf.gZWave.Init_clsZWave()
+                                If ifStf.gZWave IsNot Nothing Then ifStf.gZWave.Init_clsZWave()
 
                             Else
                                 ret.Result = "Internal error initializing Z-Wave class object and interface storage."

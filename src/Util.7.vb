@@ -243,7 +243,7 @@ GenNew:
     End Sub
     Friend Sub LogHealth(ByVal msg As String)
         If msg Is Nothing Then Exit Sub
-        Log_Real(msg, LogType.LOG_HEALTH, Nothing, "")
+        Log_Real(msg, LogType.LOG_DEBUG_HEALTH, Nothing, "")
     End Sub
     ''' <summary>
     ''' When OKInfo is False the message is demoted to debug level.

@@ -33,7 +33,7 @@ Partial Module Util
 
 #Region "Decode Extension"
 
-    Public Function DecodeHex2(ByRef txt As String, Optional culture As Globalization.CultureInfo = Nothing) As String
+    Public Function DecodeHex2(ByRef txt As String, Optional culture As System.Globalization.CultureInfo = Nothing) As String
         Dim ret As String = ""
         Try
             If String.IsNullOrEmpty(txt) Then Return ""
@@ -67,7 +67,7 @@ Partial Module Util
     ''' <summary>
     ''' Throws ArgumentException on bad input. Calls made through DecodeHex2 have it caught there.
     ''' </summary>
-    Private Function DecodeHexW(ByRef txt As String, Optional culture As Globalization.CultureInfo = Nothing) As String
+    Private Function DecodeHexW(ByRef txt As String, Optional culture As System.Globalization.CultureInfo = Nothing) As String
         Dim i As Integer, val As Integer
         Dim sb As New System.Text.StringBuilder
         Dim Save As System.Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
@@ -132,11 +132,6 @@ Partial Module Util
         DeleteZWNetwork = 5
         DeleteZWDevice = 6
     End Enum
-
-    Friend Structure InterfaceInitFailure
-        Dim ISet As Interface_INI_Data
-        Dim Result As String
-    End Structure
 
     Friend Structure strLogHold
         Dim sType As String

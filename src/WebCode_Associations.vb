@@ -263,7 +263,7 @@ Public Class WebCode_Associations
                     '=======================================================================================================================
 
                     With OneDevice
-                        zw = .API(zWaveNet:=Nothing)
+                        zw = .API(Net:=Nothing)
                         GotAllAssociations = False  'assume the worst
 
                         If OneDevice.ZWRoot.Got_Assoc_Group_Limits = False Or OneDevice.ZWRoot.Associations.Num_Ass_Groups_Reported = 0 Then
@@ -300,7 +300,7 @@ Public Class WebCode_Associations
 
                             ' If the device does not answer, the count drops to 0, AssGroup stays
                             ' at -3, and the no-response message follows.
-                            .ZWRoot.Associations.Num_Ass_Groups_Reported = .API(zWaveNet:=Nothing).App.XDS_Get_Assoc_Groups_Count(OneDevice, False)
+                            .ZWRoot.Associations.Num_Ass_Groups_Reported = .API(Net:=Nothing).App.XDS_Get_Assoc_Groups_Count(OneDevice, False)
                             If .ZWRoot.Associations.Num_Ass_Groups_Reported > 0 Then
                                 If .ZWRoot.Associations.AssGroupList IsNot Nothing Then
                                     For Each grp In .ZWRoot.Associations.AssGroupList
@@ -1033,9 +1033,9 @@ Finish_Page:
                 ' stale data.
                 dstDev.ZWRoot.Associations.ClearAll()
                 dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported = 0
-                dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported = dstDev.API(zWaveNet:=Nothing).App.XDS_Get_Assoc_Groups_Count(dstDev, False)
+                dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported = dstDev.API(Net:=Nothing).App.XDS_Get_Assoc_Groups_Count(dstDev, False)
                 If dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported > 0 Then
-                    If dstDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(dstDev, False) Then
+                    If dstDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(dstDev, False) Then
                         LogInfo("Retrieved association information for device " & DeviceName(dstDev) & " successfully.  It supports " & dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported.ToString & " association groups.", Nothing, "")
                     Else
                         LogWarning("Failed to get the Association information for " & DeviceName(dstDev), Nothing, "")
@@ -1107,7 +1107,7 @@ Finish_Page:
                                 Dim sb2 As String = ""
 
                                 If node = 0 Then 'remove, from homeseer (0)
-                                    DelResult = RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Remove_HomeSeer(srcDev, grp, endpt)
+                                    DelResult = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Remove_HomeSeer(srcDev, grp, endpt)
                                     sb2 = "Remove " & DeviceName(srcDev) & "<br>" & vbCrLf & " HomeSeer " & IIf(endpt > 0, "endpoint " & endpt.ToString, "") & " association " & "<br>" & vbCrLf & " from group " & grp.ToString & "<br>" & vbCrLf & "Result: " & DelResult
                                 Else
                                     'here we need to check if both the said devices support multi-channel associations
@@ -1122,10 +1122,10 @@ Finish_Page:
                                         If endpt = 0 Then
                                             Dim nodes(0) As Byte
                                             nodes(0) = node
-                                            If RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, sb2) Then
+                                            If RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, sb2) Then
                                             End If
                                         Else
-                                            If RootDev.API(zWaveNet:=Nothing).App.MULTI_CHANNEL_ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, ANE, sb2) Then
+                                            If RootDev.API(Net:=Nothing).App.MULTI_CHANNEL_ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, ANE, sb2) Then
                                             End If
                                         End If
                                     Else
@@ -1133,7 +1133,7 @@ Finish_Page:
                                         ' and only the node is removed.
                                         Dim nodes(0) As Byte
                                         nodes(0) = node
-                                        If RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, sb2) Then
+                                        If RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, sb2) Then
                                         End If
                                     End If
                                 End If
@@ -1141,8 +1141,8 @@ Finish_Page:
                                 Try
                                     ' Associations are re-read at once only for always-listening,
                                     ' non-FLiRS devices. Other devices are not queried here.
-                                    If RootDev.API(zWaveNet:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(zWaveNet:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
-                                        RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
+                                    If RootDev.API(Net:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(Net:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
+                                        RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
                                     End If
                                 Catch ex As Exception
                                 End Try
@@ -1240,12 +1240,12 @@ Finish_Page:
                     If thisDestEndPt > 0 Then
                         destANE.Endpoint = thisDestEndPt
                     End If
-                    AssGroupstr = RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_SET(srcDev, destANE, thisGroup, False)
+                    AssGroupstr = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET(srcDev, destANE, thisGroup, False)
 
                     DestNodeStr = "Associate " & DeviceName(srcDev) & "<br>" & vbCrLf & " with " & DeviceName(DestDev) & IIf(thisDestEndPt > 0, " at Endpoint " & thisDestEndPt.ToString, "") & "<br>" & vbCrLf & " at group " & thisGroup.ToString & "<br>" & vbCrLf & "Result: " & AssGroupstr
                     Try
-                        If RootDev.API(zWaveNet:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(zWaveNet:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
-                            RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
+                        If RootDev.API(Net:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(Net:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
+                            RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
                         End If
                     Catch ex As Exception
                     End Try
@@ -1265,11 +1265,11 @@ Finish_Page:
 
                     Return DestNodeStr
                 ElseIf DestNode = 0 Then
-                    AssGroupstr = RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(srcDev, thisGroup, False, thisDestEndPt)
+                    AssGroupstr = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(srcDev, thisGroup, False, thisDestEndPt)
                     DestNodeStr = "Associate " & DeviceName(srcDev) & "<br>" & vbCrLf & " with HomeSeer " & IIf(thisDestEndPt > 0, "at Endpoint " & thisDestEndPt.ToString, "") & "<br>" & vbCrLf & " at group " & thisGroup.ToString & "<br>" & vbCrLf & "Result: " & AssGroupstr
                     Try
-                        If RootDev.API(zWaveNet:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(zWaveNet:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
-                            RootDev.API(zWaveNet:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
+                        If RootDev.API(Net:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(Net:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
+                            RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
                         End If
                     Catch ex As Exception
                     End Try

@@ -6,6 +6,7 @@ Imports System.Web
 Imports Scheduler
 Imports HomeSeerAPI
 Imports Zensys.ZWave
+Imports NodeClass = Zensys.ZWave.CommandClasses.Types
 Imports Zensys.ZWave.Xml
 Imports Zensys.ZWave.FirmwareUpdate
 

@@ -411,8 +411,8 @@ Partial Friend Class ZWApplication
                                 Dim se1 As String = ""
                                 ' The reply is corrected before parsing, so the parser sees the
                                 ' adjusted frame.
-                                If clsZwave.IsHSM100(zd) Then Phoenix_Tools.ZWave_Utils.Fix_Bad_3_dot_5_HSM100(sensor_readings)
-                                If Phoenix_Tools.ZWave_Utils.Handle_Sensor_Multilevel_Report(sensor_readings, poll_level, sens_scale, se1, sens_type) Then
+                                If clsZwave.IsHSM100(zd) Then ZWave_Utils.Fix_Bad_3_dot_5_HSM100(sensor_readings)
+                                If ZWave_Utils.Handle_Sensor_Multilevel_Report(sensor_readings, poll_level, sens_scale, se1, sens_type) Then
                                     ' The first successful report fixes the scale. The device's
                                     ' value/status pairs are cleared and rebuilt once, and
                                     ' ScaleSet keeps this from happening again. Errors in either
@@ -642,7 +642,7 @@ Partial Friend Class ZWApplication
                                         End If
                                         If Not (framedata Is Nothing) Then
                                             If framedata.Length > 2 Then
-                                                If Phoenix_Tools.ZWave_Utils.Handle_Thermostat_Setback_Report(framedata, n, setback_type, Setback_state, temp) Then
+                                                If ZWave_Utils.Handle_Thermostat_Setback_Report(framedata, n, setback_type, Setback_state, temp) Then
                                                     ' Type and state are packed into one number as type
                                                     ' × 1000 + state. For example, type 2 and state 5
                                                     ' give 2005.
@@ -684,7 +684,7 @@ Partial Friend Class ZWApplication
                                             ' it is parsed.
                                             If framedata.Length > 4 Then
                                                 Dim se1 As String = ""
-                                                If Phoenix_Tools.ZWave_Utils.Handle_Thermostat_Setpoint_Report(framedata, poll_level, prec, se1, setpoint_type) Then
+                                                If ZWave_Utils.Handle_Thermostat_Setpoint_Report(framedata, poll_level, prec, se1, setpoint_type) Then
                                                     Request_Node_Level_Real = poll_level
                                                     Exit Try
                                                 Else

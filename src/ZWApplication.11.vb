@@ -613,10 +613,10 @@ DoneError:
             ' Otherwise the requested sensor type is added to the expected report bytes.
             If Frame.Length < 3 Then
                 ReDim expectFrame(0)
-                expectFrame(0) = ZW_ConstantsEnums.SENSOR_MULTILEVEL_REPORT
+                expectFrame(0) = ZW_ConstantsEnums.ZW_SENSOR_MULTILEVEL.SENSOR_MULTILEVEL_REPORT
             Else
                 ReDim expectFrame(1)
-                expectFrame(0) = ZW_ConstantsEnums.SENSOR_MULTILEVEL_REPORT
+                expectFrame(0) = ZW_ConstantsEnums.ZW_SENSOR_MULTILEVEL.SENSOR_MULTILEVEL_REPORT
                 expectFrame(1) = Frame(2)
             End If
 

@@ -61,7 +61,7 @@ Partial Friend Class ZWApplication
     ''' Sends without waiting for a reply. On a failed send the device is marked invalid whatever
     ''' UpdateOnError says.
     ''' </summary>
-    Friend Function THERMOSTAT_THERMOSTAT_MODE_SET(Mode As ZW_ConstantsEnums.ZW_Thermostat_Mode_Type, ByRef zd As Classes.clsZWaveDevice, noqueue As Boolean, Optional UpdateOnError As Boolean = False) As Boolean
+    Friend Function THERMOSTAT_THERMOSTAT_MODE_SET(Mode As ZW_ConstantsEnums.ZW_Thermostat_Mode_Type, ByRef zd As clsZWaveDevice, noqueue As Boolean, Optional UpdateOnError As Boolean = False) As Boolean
         If zd Is Nothing Then
             Return False
         End If
@@ -170,7 +170,7 @@ Partial Friend Class ZWApplication
         Return rByte
 
     End Function
-    Friend Function THERMOSTAT_THERMOSTAT_SETPOINT_SET(ToValue As Double, Scale As Byte, zd As Classes.clsZWaveDevice, noqueue As Boolean, Optional UpdateOnError As Boolean = False) As Boolean
+    Friend Function THERMOSTAT_THERMOSTAT_SETPOINT_SET(ToValue As Double, Scale As Byte, zd As clsZWaveDevice, noqueue As Boolean, Optional UpdateOnError As Boolean = False) As Boolean
         If zd Is Nothing Then
             Return False
         End If
@@ -448,7 +448,7 @@ Partial Friend Class ZWApplication
     ''' <param name="Capabilities">COLOR_CONTROL_CAPABILITY_PAIR() the capability-state array of color</param>
     ''' <param name="zd">clsZWaveDevice the device</param>
     ''' <returns>Returns True if successful</returns>
-    Friend Function COLOR_CONTROL_COLOR_CONTROL_STATE_SET_WakeUp(Capabilities As Class_NoObfuscation.COLOR_CONTROL_CAPABILITY_PAIR(), ByRef zd As Classes.clsZWaveDevice) As Boolean
+    Friend Function COLOR_CONTROL_COLOR_CONTROL_STATE_SET_WakeUp(Capabilities As Class_NoObfuscation.COLOR_CONTROL_CAPABILITY_PAIR(), ByRef zd As clsZWaveDevice) As Boolean
         If zd Is Nothing Then
             Return False
         End If

@@ -547,7 +547,7 @@ Partial Friend Class ZWApplication
         ' exists. The device is saved to the database either way, and save errors are ignored.
         If MainDeviceReq IsNot Nothing Then
             Try
-                Dim x As clsAssDetailMultiV2 = Nothing
+                Dim x As Class_NoObfuscation.clsAssInformationV3.clsAssDetailMultiV2 = Nothing
                 x = MainDeviceReq.ZWRoot.Associations(group)
                 If x IsNot Nothing Then
                     x.ClearAssNodes()

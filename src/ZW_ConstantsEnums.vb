@@ -706,6 +706,7 @@ Public Module ZW_ConstantsEnums
         Friday = &H5
         Saturday = &H6
         Sunday = &H7
+        Clock_Error = &HFF
     End Enum
 
     ' Color Control Command Class
@@ -729,6 +730,7 @@ Public Module ZW_ConstantsEnums
         Cyan = 6
         Purple = 7
         Indexed = 8
+        White_1 = &HFF
     End Enum
 
     ' Configuration Command Class
@@ -929,6 +931,8 @@ Public Module ZW_ConstantsEnums
         Image_stored_ok_device_restarting = 255
         DoneUpdatingVersion = 253
         Uninitialized = &HBB '187
+        Unable_to_receive_checksum_error = Unable_to_recieve_no_checksum
+        Unable_to_receive = Unable_to_recieve
     End Enum
 
     ' HRV Status Command Class
@@ -1022,6 +1026,9 @@ Public Module ZW_ConstantsEnums
         Electric_meter = 1
         Gas_meter = 2
         Water_meter = 3
+        Meter_Type_Electric = Electric_meter
+        Meter_Type_Gas = Gas_meter
+        Meter_Type_Water = Water_meter
     End Enum
 
     ''' <summary>
@@ -1220,6 +1227,7 @@ Public Module ZW_ConstantsEnums
         Unknown = 0
         Channel
         Instance
+        None = Unknown
     End Enum
 
     <Serializable()> Friend Enum NODE_LIST_REPORT_STATUS As Byte
@@ -1289,6 +1297,8 @@ Public Module ZW_ConstantsEnums
         ''' type.
         ''' </summary>
         First = &HFF
+        NOTIFICATION_TYPE_ACCESS_CONTROL = Access_Control
+        NOTIFICATION_TYPE_HOME_SECURITY = Home_Security
     End Enum
 
     <Serializable()> Friend Enum NOTIFICATION_EVENT_SMOKE_ALARM As Byte
@@ -1344,8 +1354,8 @@ Public Module ZW_ConstantsEnums
 
     <Serializable()> Friend Enum NOTIFICATION_EVENT_ACCESS_CONTROL As Byte
         No_Event = &H0
-        Manual_Lock_Operation = &H1
-        Manual_Unlock_Operation = &H2
+        Manual_Lock_Operation_by_Key_Cylinder_or_Thumb_turn = &H1
+        Manual_Unlock_Operation_by_Key_Cylinder_or_Thumb_turn = &H2
         RF_Lock_Operation = &H3
         RF_Unlock_Operation = &H4
         Keypad_Lock_Operation_DATA = &H5
@@ -1429,6 +1439,8 @@ Public Module ZW_ConstantsEnums
         Heartbeat = &H5
         Product_Cover_Removed_Tampering = &H6
         Unknown = &HFE
+        Hardware_Failure_DATA = System_Hardware_Failure_OEM_Failure_Code_DATA
+        Software_Failure_DATA = System_Software_Failure_OEM_Failure_Code_DATA
     End Enum
 
     <Serializable()> Friend Enum NOTIFICATION_EVENT_EMERGENCY_ALARM As Byte
@@ -1492,12 +1504,12 @@ Public Module ZW_ConstantsEnums
 
     Friend Enum NOTIFICATION_EVENT_WATER_VALVE As Byte
         No_Event = &H0
-        Valve_Operation = &H1
-        Master_Valve_Operation = &H2
+        Valve_Operation_DATA = &H1
+        Master_Valve_Valve_Operation_DATA = &H2
         Valve_Short_Circuit = &H3
         Master_Valve_Short_Circuit = &H4
-        Valve_Current_Alarm = &H5
-        Master_Valve_Current_Alarm = &H6
+        Valve_Current_Alarm_DATA = &H5
+        Master_Valve_Current_Alarm_DATA = &H6
         Unknown = &HFE
     End Enum
 
@@ -1516,6 +1528,10 @@ Public Module ZW_ConstantsEnums
         Valve_Table_Run_Finished = &H4
         Device_Is_Not_Configured = &H5
         Unknown = &HFE
+        Last_Use_Schedule_Start_Time_DATA = &H6
+        System_Input_Low_Threshold_DATA = &H7
+        System_Input_High_Threshold_DATA = &H8
+        Valve_Low_Flow_DATA = &H9
     End Enum
 
     Friend Enum NOTIFICATION_EVENT_GAS_ALARM As Byte
@@ -1926,6 +1942,7 @@ Public Module ZW_ConstantsEnums
         Acceleration_Y_Axis = &H35
         Acceleration_Z_Axis = &H36
         Smoke_Density = &H37
+        Unknown_Type = &H0
     End Enum
 
     ' Sensor Configuration Command Class
@@ -1959,10 +1976,10 @@ Public Module ZW_ConstantsEnums
     End Enum
 
     <Serializable()> Friend Enum ZW_SIMPLE_AV_CONTROL_Key As Byte
-        AV_KEY_DOWN = 0
-        AV_KEY_UP = 1
-        AV_KEEP_ALIVE = 2
-        HomeSeer_Toggle = &HAA
+        ZW_SIMPLE_AV_CONTROL_DOWN_OP = 0
+        ZW_SIMPLE_AV_CONTROL_UP_OP = 1
+        ZW_SIMPLE_AV_CONTROL_KEEP_ALIVE_OP = 2
+        ZW_SIMPLE_AV_CONTROL_BUTTON_DOWN_QUICK_INFRA_RED = &HAA
     End Enum
 
     ' Switch All Command Class
@@ -2281,6 +2298,7 @@ Public Module ZW_ConstantsEnums
         EnergySaveHeat
         EnergySaveCool
         Away
+        Unused = 15
     End Enum
 
     ''' <summary>
@@ -2306,6 +2324,7 @@ Public Module ZW_ConstantsEnums
         AutoHigh
         OnHigh
         Not_Selected = 15
+        Unused = Not_Selected
     End Enum
 
     <Serializable()> Friend Enum ZW_Therm_Fan_Operating
@@ -2510,6 +2529,8 @@ Public Module ZW_ConstantsEnums
         From_Import '= 1
         Light '= 2
         Full '= 3
+        RECALL_NODE = 4
+        RefreshPollStatus = 5
     End Enum
 
     <Serializable()> Friend Enum transfer_modes
@@ -2884,6 +2905,8 @@ Public Module ZW_ConstantsEnums
         ZW_LED_Off = 101
         ZW_Panic_Mode_On = 102
         ZW_Panic_Mode_Off = 103
+        ZW_Turn_On = 16
+        ZW_Turn_Off = 17
     End Enum
 
     ''' <summary>
@@ -2995,6 +3018,8 @@ Public Module ZW_ConstantsEnums
     <Serializable()> Friend Enum eWaitOrNot
         Wait = 1
         DoNotWait  'Returns with empty string value
+        NoWait = DoNotWait
+        InitialWaitOnly = 3
     End Enum
 
     ''' <summary>
@@ -3040,6 +3065,9 @@ Public Module ZW_ConstantsEnums
         SavedHSDevice
         Aspire
         Standalone
+        ZWave_Unknown_Scene = NotAScene
+        ZWave_Controller_Scene = Manual
+        ZWave_Aspire_Scene = Aspire
     End Enum
 
     ''' <summary>
@@ -3071,6 +3099,9 @@ Public Module ZW_ConstantsEnums
 
         c_COMPORT = 32
         d_ETHERNET = 35
+        UZB1_Aeotec = 36
+        HS_100 = 37
+        Z_STICK_Aeotec = 38
     End Enum
 
     <Serializable()> Friend Structure ZWVersionInfo
@@ -3498,6 +3529,96 @@ Public Module ZW_ConstantsEnums
         In_Progress_248
         In_Progress_249
         In_Progress_250
+        InProgress10000 = In_Progress_000
+        InProgress11000 = 11000
+    End Enum
+
+    ''' <summary>
+    ''' Serial API function ids used as Response keys by the controller handlers (ZWaveAPI.6.vb).
+    ''' IDENTIFY_NODE is the older name of GET_NODE_PROTOCOL_INFO.
+    ''' </summary>
+    <Serializable()> Friend Enum ZW_Functions As Byte
+        GET_CONTROLLER_CAPABILITIES = &H5
+        ZW_RF_POWER_LEVEL_SET = &H17
+        IDENTIFY_NODE = &H41
+        ZW_ADD_NODE_TO_NETWORK = &H4A
+        ZW_REMOVE_NODE_FROM_NETWORK = &H4B
+        ZW_IS_NODE_WITHIN_DIRECT_RANGE = &H5D
+        ZW_IS_FAILED_NODE = &H62
+        ZW_GET_LAST_WORKING_ROUTE = &H92
+        ZW_SET_LAST_WORKING_ROUTE = &H93
+        ZW_RF_POWER_LEVEL_GET = &HBA
+        ZW_GET_NEIGHBOR_COUNT = &HBB
+        ZW_ARE_NODES_NEIGHBORS = &HBC
+        ZW_SEND_TEST_FRAME = &HBE
+    End Enum
+
+    ''' <summary>
+    ''' Receive status byte of APPLICATION_COMMAND_HANDLER frames that are not passed on.
+    ''' </summary>
+    <Serializable()> Friend Enum ZW_Not_Listening_Message As Byte
+        BASIC_NOT_LISTENING = &HFF
+    End Enum
+
+    <Serializable()> Friend Enum BasicType As Byte
+        Controller = &H1
+        Static_Controller = &H2
+        Slave = &H3
+        Routing_Slave = &H4
+    End Enum
+
+    <Serializable()> Friend Enum Manufacturer_ID As Integer
+        HomeSeer_Technologies = &HC
+        Express_Controls = &H1E
+        FortrezZ = &H84
+        Aeotec = &H86
+    End Enum
+
+    ''' <summary>
+    ''' Meter scale numbers; each meter type numbers its scales from 0.
+    ''' </summary>
+    <Serializable()> Friend Enum SUPPORTED_METER_TYPE_SCALE_NUMBERS As Byte
+        Electric_meter_kWh = 0
+        Electric_meter_kVAh = 1
+        Electric_meter_W = 2
+        Electric_meter_pulse_count = 3
+        Electric_meter_Volt = 4
+        Electric_meter_Ampere = 5
+        Electric_meter_Power_Factor = 6
+        Gas_meter_cubic_meters = 0
+        Gas_meter_cubic_feet = 1
+        Gas_meter_pulse_count = 3
+        Water_meter_cubic_meters = 0
+        Water_meter_cubic_feet = 1
+        Water_meter_Gallons = 2
+        Water_meter_pulse_count = 3
+    End Enum
+
+    <Serializable()> Friend Enum ZW_Thermostat_Fan_State_Type As Byte
+        Idle_off = 0
+        Running = 1
+        Running_High = 2
+        Running_Medium = 3
+        Circulation_mode = 4
+        Humidity_Circulation_mode = 5
+        Right_Left_Circulation_mode = 6
+        Up_Down_Circulation_mode = 7
+        Quiet_Circulation_mode = 8
+    End Enum
+
+    <Serializable()> Friend Enum ZW_Thermostat_Operating_State_Type As Byte
+        Idle = 0
+        Heating = 1
+        Cooling = 2
+        Fan_only = 3
+        Pending_heat = 4
+        Pending_cool = 5
+        Vent_economizer = 6
+    End Enum
+
+    <Serializable()> Friend Enum ZW_Thermostat_Setback_Type As Byte
+        Frost_Protection_Setback_Temp = THERMOSTAT_SETBACK_REPORT_SETBACK_STATE.Frost_Protection
+        Energy_Saving_Setback_Temp = THERMOSTAT_SETBACK_REPORT_SETBACK_STATE.Energy_Saving_Mode
     End Enum
 
 End Module

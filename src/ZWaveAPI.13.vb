@@ -337,9 +337,9 @@ Partial Friend Class ZWaveAPI
                                      ByVal Frame() As Byte, _
                                      ByVal WaitForResponse As Boolean, _
                                      ByVal Resp_CC As Zensys.ZWave.CommandClasses.Types, _
-                                     ByVal MoreMatch() As Byte, _
-                                     ByRef RespFrame() As Byte, _
-                                     ByVal META As Boolean, _
+                                     Optional ByVal MoreMatch() As Byte = Nothing, _
+                                     Optional ByRef RespFrame() As Byte = Nothing, _
+                                     Optional ByVal META As Boolean = False, _
                                      Optional ByVal Secure As ZW_ConstantsEnums.ZWSecureTrans = ZW_ConstantsEnums.ZWSecureTrans.Undefined, _
                                      Optional ByVal CRC16 As ZW_ConstantsEnums.ZWCRC16Trans = ZW_ConstantsEnums.ZWCRC16Trans.Undefined, _
                                      Optional ByVal SendHow As ZW_ControllerConst.transmit_options_values = _

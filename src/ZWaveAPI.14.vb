@@ -446,7 +446,7 @@ Partial Class ZWaveAPI
 		Return True
     End Function
 
-    Friend Function IsBravoBexBrandedController() As Boolean
+    Friend Function IsHomeSeerBrandedController() As Boolean
 
 		' Exact matches on manufacturer, product ID and product type; any other combination
 		' returns False.

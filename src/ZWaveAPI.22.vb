@@ -140,7 +140,7 @@ Partial Friend Class ZWaveAPI
                     ' such status, or DONE or PENDING, leaves the loop.
                     If ((gStatus = ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_FAILED) Or _
                     ((gStatus <> ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_DONE) And _
-                    (gStatus <> ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_PENDING))) And _
+                    (gStatus <> ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_STARTED))) And _
                     (cnt < 1) Then
                         System.Threading.Thread.Sleep(250)
 

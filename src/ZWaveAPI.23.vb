@@ -319,7 +319,7 @@ ExitTrue:
         Return Keys.FuncID.ToString & "-" & Hex(Keys.SendID)
     End Function
 
-    Friend Shared Function ResponseKey(ByVal FID As FUNC, ByVal SendID As Byte) As ZW_Response_Frame_Keys
+    Friend Shared Function ResponseKey(ByVal FID As FUNC, Optional ByVal SendID As Byte = 0) As ZW_Response_Frame_Keys
         'Populates Response key from a function ID and send ID.
 
         Dim tmp = New ZW_Response_Frame_Keys()

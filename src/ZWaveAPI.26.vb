@@ -183,7 +183,7 @@ Partial Friend Class ZWaveAPI
                         If gDebugLog Then
                             Dim scmdtype As String = ""
                             Try
-                                scmdtype = System.Enum.GetName(GetType(Global.ZW_ConstantsEnums.command_type_values), zq.command_type)
+                                scmdtype = System.Enum.GetName(GetType(ZW_ConstantsEnums.command_type_values), zq.command_type)
                             Catch ex As Exception
                                 scmdtype = "Unknown"
                             End Try
@@ -711,7 +711,7 @@ Partial Friend Class ZWaveAPI
         If String.IsNullOrEmpty(sType) Then sType = "(Unknown)"
         Dim scmdtype As String = ""
         Try
-            scmdtype = System.Enum.GetName(GetType(Global.ZW_ConstantsEnums.command_type_values), zq.command_type)
+            scmdtype = System.Enum.GetName(GetType(ZW_ConstantsEnums.command_type_values), zq.command_type)
         Catch ex As Exception
             scmdtype = "Unknown"
         End Try

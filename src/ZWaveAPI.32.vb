@@ -338,6 +338,40 @@ Partial Friend Class ZWaveAPI
         InitProcDone.[Set]()
     End Sub
 
+    ''' <summary>
+    ''' Checks the plug-in's device records of this interface's network for invalid entries: a
+    ''' record without a node id, or whose host device no longer exists, is deleted from the data
+    ''' manager and the database. A host that cannot answer leaves the record in place. Only one
+    ''' check runs at a time.
+    ''' </summary>
+    Friend Sub Check_Devices()
+        If inCheck_Devices Then Exit Sub
+        inCheck_Devices = True
+        Try
+            Dim Net As clsZWNetwork_V3dot0 = MyNetwork()
+            Dim Devs() As clsZWaveDevice = DM.Device_Get_All()
+            If Net Is Nothing OrElse Devs Is Nothing Then Exit Try
+            For Each zd As clsZWaveDevice In Devs
+                If HSPI.mvarShutDown Then Exit For
+                If zd Is Nothing OrElse zd.HomeID <> Net.HomeID OrElse zd.dvRef < 1 Then Continue For
+                Dim Exists As Boolean = True
+                Try
+                    Exists = zd.Node_ID > 0 AndAlso hs.DeviceExistsRef(zd.dvRef)
+                Catch ex As Exception
+                    Exists = True
+                End Try
+                If Not Exists Then
+                    Util.LogWarning("Removing the invalid Z-Wave device record Ref=" & zd.dvRef.ToString & ", Node=" & zd.Node_ID.ToString & " of network " & Net.HomeID & ".", Nothing, "")
+                    DM.Device_Delete(zd)
+                End If
+            Next
+        Catch ex As Exception
+            Util.LogError(": Exception in Check_Devices: " & ex.Message, Nothing, "")
+        Finally
+            inCheck_Devices = False
+        End Try
+    End Sub
+
     Friend Function GetNodeFromEEPROM(ByVal node As Integer, ByVal bytes() As Byte) As Boolean
         ' MemID is bumped before each request so that RR_MEMORY_GET_BUFFER looks up the response
         ' under the same key as this request.

@@ -266,7 +266,7 @@ Partial Class ZWaveAPI
                 If Not r Is Nothing Then
 
                     ' UpdateState – 0x84 Update state - A Node info frame has been received
-                    If Frame(3) = ZW_ControllerConst.ApplicationControllerUpdateState.NodeInfo Then
+                    If Frame(3) = ZW_ControllerConst.CONTROLLER_UPDATE_Status.NODE_INFO_RECEIVED Then
 
                         ' type must be OK
                         If r.FuncID = ZW_ConstantsEnums.ZW_Functions.IDENTIFY_NODE Or r.FuncID = ZW_ConstantsEnums.ZW_Functions.GET_CONTROLLER_CAPABILITIES Then
@@ -338,7 +338,7 @@ Partial Class ZWaveAPI
                         End If
 
                         '0x81 = transmissions failed
-                    ElseIf Frame(3) = ZW_ControllerConst.ApplicationControllerUpdateState.Node_Removed_Updated Then
+                    ElseIf Frame(3) = ZW_ControllerConst.CONTROLLER_UPDATE_Status.NODE_INFO_REQ_FAILED Then
                         ' Only requests registered under the two expected functions are aborted by
                         ' this state.
                         If r.FuncID = ZW_ConstantsEnums.ZW_Functions.IDENTIFY_NODE Or r.FuncID = ZW_ConstantsEnums.ZW_Functions.GET_CONTROLLER_CAPABILITIES Then
@@ -377,7 +377,7 @@ Partial Class ZWaveAPI
                 If gDebugLog Then LogDebug(": REQUEST: ZW_APPLICATION_CONTROLLER_UPDATE, Frame=" & Debug_Frame(Frame))
 
                 ' UpdateState – 0x84 Update state - A Node info frame has been received
-                If Frame(3) = ZW_ControllerConst.ApplicationControllerUpdateState.NodeInfo Then
+                If Frame(3) = ZW_ControllerConst.CONTROLLER_UPDATE_Status.NODE_INFO_RECEIVED Then
 
                     ' type must be OK
                     If Frame(2) = ZW_ConstantsEnums.ZW_Functions.IDENTIFY_NODE Or Frame(2) = ZW_ConstantsEnums.ZW_Functions.GET_CONTROLLER_CAPABILITIES Then
@@ -432,7 +432,7 @@ Partial Class ZWaveAPI
                         Return False
                     End If
                     '0x81 = transmissions failed
-                ElseIf Frame(3) = ZW_ControllerConst.ApplicationControllerUpdateState.Node_Removed_Updated Then
+                ElseIf Frame(3) = ZW_ControllerConst.CONTROLLER_UPDATE_Status.NODE_INFO_REQ_FAILED Then
                     ' A removed-or-updated state ends processing with False.
                     Return False
                 End If

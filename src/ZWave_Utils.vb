@@ -1710,7 +1710,7 @@ Module ZWave_Utils
         ' TextFieldParser reads from a stream, so the text is wrapped as UTF-8 bytes, the parser's
         ' default encoding.
         Dim arr As System.IO.MemoryStream = New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(txt))
-        Dim parser As FileIO.TextFieldParser = New FileIO.TextFieldParser(arr)
+        Dim parser As Microsoft.VisualBasic.FileIO.TextFieldParser = New Microsoft.VisualBasic.FileIO.TextFieldParser(arr)
         parser.TextFieldType = FileIO.FieldType.Delimited
         parser.Delimiters = New String() {","}
         ' Quoted fields may contain commas.
@@ -1749,7 +1749,7 @@ Module ZWave_Utils
                 Else
                     Continue While  'Do not add to the collection
                 End If
-            Catch ex As FileIO.MalformedLineException
+            Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
                 LogDebug("Simple AV Command Data File Line " & ex.Message & "is not valid and will be skipped.", Nothing, "")
             End Try
         End While 'Read Entire File

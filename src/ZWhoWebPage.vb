@@ -330,6 +330,104 @@ Partial Public Class ZWhoWebPage
         End Try
     End Sub
 
+    ''' <summary>
+    ''' One NodeDetails per parent device of the network, in node order. The last working route
+    ''' is asked of the controller.
+    ''' </summary>
+    Private Function GetNodeDetails(ByRef zd As clsZWaveDevice) As NodeDetails
+        Dim nd As New NodeDetails
+        Dim R As clsZWaveRoot_3dot0 = zd.ZWRoot
+        nd.NodeID = zd.Node_ID
+        nd.Name = DeviceName(zd)
+        nd.Manufacturer = ZWave_Company.ZW_Company.NameLong(CType(R.Manufacturer_ID, ZWave_Company.ZW_Company.MFG), R.Manufacturer_Prod_Type, R.Manufacturer_Prod_ID)
+        nd.ProductType = "0x" & Hex(R.Manufacturer_Prod_Type)
+        nd.ProductID = "0x" & Hex(R.Manufacturer_Prod_ID)
+        nd.Listener = ZWave_Utils.IsListener(zd)
+        nd.Library = ZWave_Utils.LibraryFriendly(R.Node_Version_Info._LibType)
+        nd.Firmware = R.Node_Version_Info._AppString
+        nd.Hardware = R.Node_Version_Info._Hardware.ToString
+        Neighbor_Count_Rating(zd, nd.NeighborCount)
+        nd.Speed = clsZwave.NodeSpeed(R.Capability, R.Reserved).ToString.Replace("Speed_", "")
+        Dim nbrs As New List(Of String)
+        If R.Neighbor_Info IsNot Nothing Then
+            For i As Integer = 0 To Math.Min(R.Neighbor_Info.Length, 29) * 8 - 1
+                If (R.Neighbor_Info(i \ 8) And (1 << (i Mod 8))) <> 0 AndAlso i + 1 <> zd.Node_ID Then nbrs.Add((i + 1).ToString)
+            Next
+        End If
+        nd.Neighbors = String.Join(", ", nbrs)
+        Dim LWR As clsLast_Working_Route = Nothing
+        Try
+            LWR = zd.API(Nothing).Friend_FUNC_ID_ZW_GetLastWorkingRoute(zd.Node_ID)
+        Catch ex As Exception
+        End Try
+        If LWR IsNot Nothing Then nd.LastWorkingRoute = If(LWR.Direct, "Direct", String.Join(" > ", LWR.RouteList)) & " (" & LWR.RouteSpeed.ToString.Replace("LWR_SPEED_", "") & ")"
+        nd.BasicType = ZWave_Utils.BasicTypeName(R.BasicType)
+        nd.GenericType = ZWave_Utils.GenericTypeName(R.GenericType)
+        nd.SpecificType = ZWave_Utils.SpecificTypeName(R.GenericType, R.SpecificType)
+        Dim CCs() As String = WhoCC(R, False)
+        nd.CCSupported = CCs(0)
+        nd.CCControlled = CCs(1)
+        nd.CCSupportedSecure = CCs(2)
+        nd.CCControlledSecure = CCs(3)
+        Return nd
+    End Function
+
+    ''' <summary>
+    ''' The details of every node of a network as data (the JSON form of the page's node rows).
+    ''' </summary>
+    Friend Function GetPagePlugin_NetDetails_Raw(ByRef Net As clsZWNetwork_V3dot0) As NetworkDetails
+        Dim Details As New NetworkDetails
+        If Net Is Nothing Then Return Details
+        Details.HomeID = Net.HomeID
+        Details.NetworkFriendlyName = DM.GetFriendly(Net.HomeID)
+        For Each zd As clsZWaveDevice In Net.MyDevicesSortedNode(True)
+            If zd Is Nothing OrElse zd.ZWData Is Nothing Then Continue For
+            Try
+                Details.Nodes.Add(GetNodeDetails(zd))
+            Catch ex As Exception
+                Util.LogError("Error getting Z-Wave Who Am I details for node " & zd.Node_ID.ToString & ":=" & ex.Message, Nothing, "")
+            End Try
+        Next
+        Return Details
+    End Function
+
+    ''' <summary>
+    ''' One table row per node of the network over the page's 15 columns; a column header row is
+    ''' written first when NeedsRow is set.
+    ''' </summary>
+    Private Sub GetPagePlugin_NetDetails(ByRef stb As StringBuilder, ByRef Net As clsZWNetwork_V3dot0, ByRef NeedsRow As Boolean)
+        Try
+            If NeedsRow Then
+                stb.Append(HTML_StartRow & vbCrLf)
+                For Each h As String In {"Node", "Name / Manufacturer", "Device Type", "Version", "Neighbors / Route", "Polling / Command Classes"}
+                    stb.Append(HTML_StartCell("tablecolumn", If(h = "Node", 1, If(h.StartsWith("Neighbors"), 2, 3))) & h & "</td>" & vbCrLf)
+                Next
+                stb.Append("</tr>" & vbCrLf)
+                NeedsRow = False
+            End If
+            For Each zd As clsZWaveDevice In Net.MyDevicesSortedNode(True)
+                If zd Is Nothing OrElse zd.ZWData Is Nothing Then Continue For
+                Dim nd As NodeDetails = GetNodeDetails(zd)
+                stb.Append(HTML_StartRow & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT) & nd.NodeID.ToString & "</td>" & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & NavyWrap("Name: ") & nd.Name & "<br>" & NavyWrap("Manufacturer: ") & nd.Manufacturer & "<br>" &
+                           NavyWrap("Type/ID: ") & nd.ProductType & "/" & nd.ProductID & "</td>" & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & NavyWrap("Basic: ") & nd.BasicType & "<br>" & NavyWrap("Generic: ") & nd.GenericType & "<br>" &
+                           NavyWrap("Specific: ") & nd.SpecificType & "<br>" & NavyWrap("Listener: ") & If(nd.Listener, "Yes", "No") & "</td>" & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & NavyWrap("Library: ") & nd.Library & "<br>" & NavyWrap("Firmware: ") & nd.Firmware & "<br>" &
+                           NavyWrap("Hardware: ") & nd.Hardware & "<br>" & NavyWrap("Speed: ") & nd.Speed & "</td>" & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 2, HTML_Align.LEFT) & NavyWrap("Count: ") & nd.NeighborCount.ToString & "<br>" & nd.Neighbors & "<br>" &
+                           NavyWrap("Last Route: ") & nd.LastWorkingRoute & "</td>" & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & GetPagePlugin_NetDetails_Polling(zd) & "<br>" & NavyWrap("Supported: ") & nd.CCSupported & "<br>" &
+                           NavyWrap("Controlled: ") & nd.CCControlled & "<br>" & NavyWrap("Secure: ") & nd.CCSupportedSecure & "<br>" &
+                           NavyWrap("Secure Controlled: ") & nd.CCControlledSecure & "</td>" & vbCrLf)
+                stb.Append("</tr>" & vbCrLf)
+            Next
+        Catch ex As Exception
+            Util.LogError("Error building Z-Wave Who Am I Node Details Page:=" & ex.Message, Nothing, "")
+        End Try
+    End Sub
+
     Private Function GetPagePlugin_NetDetails_Polling(ByRef zd As clsZWaveDevice) As String
         Dim result As String = ""
 

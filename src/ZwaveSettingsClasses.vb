@@ -18,13 +18,13 @@ End Class
 
 Public Class ZwaveSettingItem
 	Public description As String
-	Public control_type As ZWDeviceInterface.control_type_value
+	Public control_type As control_type_value
 	Public control_label As String = ""
 	Public textbox_size As Integer = 6
 	Public parameter_number As Integer
 
 	Public number_of_bytes As Integer = 1
-	Public droplist_range_type As ZWDeviceInterface.droplist_range_options
+	Public droplist_range_type As droplist_range_options
 	Public options As New List(Of KeyValuePair(Of Integer, String))
 
 	Public range_start As Integer
@@ -35,7 +35,7 @@ Public Class ZwaveSettingItem
 	''' Options, range bounds and droplist range type keep their defaults until the caller fills
 	''' them.
 	''' </summary>
-	Public Sub New(_description As String, _control_type As ZWDeviceInterface.control_type_value, _control_label As String, _parameter_number As Integer, _number_of_bytes As Integer)
+	Public Sub New(_description As String, _control_type As control_type_value, _control_label As String, _parameter_number As Integer, _number_of_bytes As Integer)
 		description = _description
 		control_type = _control_type
 		control_label = _control_label

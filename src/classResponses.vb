@@ -513,7 +513,7 @@ End Class
 Class Response_Manager ' Response collection.
     Private col As ConcurrentDictionary(Of String, Response_Frame_Object) = Nothing
 
-    Default Public Property Response(Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys) As Response_Frame_Object
+    Default Public Property Item(Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys) As Response_Frame_Object
         Get
             Try
                 ' If another thread removes the key between ContainsKey and the indexer, the

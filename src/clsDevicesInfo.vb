@@ -228,7 +228,7 @@ Class clsDevicesInfo
     ''' appended and returned. In the getter, Instance 0 or less, or -1 for type, subtype or scale,
     ''' matches anything, and the first match wins.
     ''' </summary>
-    Default Public Property ChildClass(CC As Types, Instance As Integer, ccType As Integer, ccSubType As Integer, xScale As Integer) As clsZWaveDataV3dot0
+    Default Public Property ChildClass(CC As Types, Instance As Integer, Optional ccType As Integer = -1, Optional ccSubType As Integer = -1, Optional xScale As Integer = -1) As clsZWaveDataV3dot0
         Get
             If mvarCC Is Nothing Then mvarCC = New List(Of clsZWaveDataV3dot0)
             For Each child As clsZWaveDataV3dot0 In mvarCC

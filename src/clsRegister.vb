@@ -168,7 +168,7 @@ Public Class clsRegister
             Dim fs As String = ""
             Dim o As String = ""
             Dim args As String = "ZFlashver=0.0.0.0&LicenseID=" & klic & "&CustomerPW=" & kpw & "&Version=" & plugver & "&HS3ID=" & licName
-            Dim s As String = hswan.URLAction("https://register.vendor.example/reg/checklicense.asp", "POST", args, "", True)
+            Dim s As String = hswan.URLAction(GetINISetting("Settings", "LicenseServerURL", "https://register.vendor.example/reg/checklicense.asp"), "POST", args, "", True)
             Dim resultCode As Integer
             If s Is Nothing Then
                 LastErrorString = "Server returned nothing"

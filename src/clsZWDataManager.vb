@@ -1207,14 +1207,14 @@ nextnetwork:
             Dim EOFound As Boolean = False
             Dim ResDate As String = ""
             Dim B1 As MemoryStream = Nothing
-            Dim parser As FileIO.TextFieldParser = Nothing
+            Dim parser As Microsoft.VisualBasic.FileIO.TextFieldParser = Nothing
             Do While True
                 Try
                     ' TextFieldParser needs a stream, so the string is wrapped as UTF-8 bytes.
                     ' Quoted fields are honoured, so a comma inside quotes stays part of the
                     ' field.
                     B1 = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(sCSV))
-                    parser = New FileIO.TextFieldParser(B1)
+                    parser = New Microsoft.VisualBasic.FileIO.TextFieldParser(B1)
                     parser.SetDelimiters(",")
                     parser.HasFieldsEnclosedInQuotes = True
 

@@ -355,7 +355,7 @@ Partial Friend Class clsZwave
 
                 If zd.ZWRoot.Associations IsNot Nothing Then
                     If zd.ZWRoot.Associations.AssGroupList IsNot Nothing Then
-                        If zd.ZWRoot.Associations.AssGroupList.Contains(Of Byte)(1) Then
+                        If zd.ZWRoot.Associations.AssGroupList.Contains(CByte(1)) Then
                             'this device wants status updates with multi-channel, check if it supports it or if I want to change to a different group number.
 
                             If (zd.ZWRoot.Manufacturer_ID = 26) Or

@@ -325,6 +325,69 @@ Continue_Data:
 #Region "Save HS Device Data 'rcvHeal'"
 
     ''' <summary>
+    ''' Stores the device's Z-Wave data in the extra data of its HomeSeer device, under the names
+    ''' CreateZWDeviceFromHSInfo reads back. Objects are stored serialized.
+    ''' </summary>
+    Friend Sub Devices_98_SaveHSDeviceData(ByRef zd As clsZWaveDevice)
+        If zd Is Nothing OrElse zd.ZWData Is Nothing OrElse zd.ZWRoot Is Nothing Then Exit Sub
+        If zd.HSDV() Is Nothing Then Exit Sub
+        Try
+            Dim PD As HomeSeerAPI.PlugExtraData.clsPlugExtraData = zd.PlugExtraData_Get
+            If PD Is Nothing Then PD = New HomeSeerAPI.PlugExtraData.clsPlugExtraData
+            Dim R As clsZWaveRoot_3dot0 = zd.ZWRoot
+            Dim D As clsZWaveDataV3dot0 = zd.ZWData
+            SPD("Node_ID", zd.Node_ID, PD)
+            SPD("HomeID", zd.HomeID, PD)
+            SPD("Relationship", CInt(D.mvRelate), PD)
+            SPD("BasicType", R.BasicType, PD)
+            SPD("Capability", R.Capability, PD)
+            SPD("GenericType", CByte(R.GenericType), PD)
+            SPD("Security", R.Security, PD)
+            SPD("SpecificType", R.SpecificType, PD)
+            If MyNetwork IsNot Nothing Then
+                SPD("Classes_Controlled", ZWCConvert(MyNetwork.Classes_Controlled(zd.Node_ID)), PD)
+                SPD("Classes_Controlled_Secure", ZWCConvert(MyNetwork.Classes_Controlled_Secure(zd.Node_ID)), PD)
+                SPD("Classes_Supported", ZWCConvert(MyNetwork.Classes_Supported(zd.Node_ID)), PD)
+                SPD("Classes_Supported_Secure", ZWCConvert(MyNetwork.Classes_Supported_Secure(zd.Node_ID)), PD)
+            End If
+            SPD("CCBasic", D.CCBasic, PD)
+            SPD("ccs_Scale", D.ccs_Scale, PD)
+            SPD("ccs_SubType", D.ccs_SubType, PD)
+            SPD("ccs_Type", D.ccs_Type, PD)
+            SPD("CommandClass", D.CommandClass, PD)
+            SPD("CommandClass_Instance", D.CommandClass_Instance, PD)
+            SPD("CommandClass_Version", D.CommandClass_Version, PD)
+            SPD("GotCCVersion", D.GotCCVersion, PD)
+            SPD("Manufacturer_ID", R.Manufacturer_ID, PD)
+            SPD("Manufacturer_Prod_ID", R.Manufacturer_Prod_ID, PD)
+            SPD("Manufacturer_Prod_Type", R.Manufacturer_Prod_Type, PD)
+            SPD("Node_Version_App", R.Node_Version_Info._App, PD)
+            SPD("Node_Version_AppString", R.Node_Version_Info._AppString, PD)
+            SPD("Node_Version_LibType", R.Node_Version_Info._LibType, PD)
+            SPD("Node_Version_ZWave", R.Node_Version_Info._ZWave, PD)
+            SPD("Node_Version_Hardware", R.Node_Version_Info._Hardware, PD)
+            SPD("Node_Version_Firm_Sub_0", R.Node_Version_Info._Firm_Sub_0, PD)
+            SPD("Node_Version_Firm_Sub_1", R.Node_Version_Info._Firm_Sub_1, PD)
+            SPD("Node_Version_Firm_Sub_2", R.Node_Version_Info._Firm_Sub_2, PD)
+            SPD("PollRate", D.PollRate, PD)
+            SPD("Scene_Button", D.Scene_Button, PD)
+            SPD("Support_Byte", D.Support_Byte, PD)
+            SPD("Support_UShort", D.Support_UShort, PD)
+            SPD("ZWPlusInfo", R.ZWPlusInfo, PD)
+            Dim Blobs As Object(,) = {{"Multi_Channel_Endpoint_Caps", R.Multi_Channel_Endpoint_Caps}, {"Multi_Instance_Info", R.Multi_Instance_Info},
+                                      {"PollChanges", D.PollChanges}, {"Scene", D.Scene}, {"WakeUp_Support", R.WakeUp_Support}}
+            For i As Integer = 0 To Blobs.GetUpperBound(0)
+                Dim bData() As Byte = Nothing
+                If SerializeObject(Blobs(i, 1), bData) Then SPD(CStr(Blobs(i, 0)), bData, PD)
+            Next
+            zd.PlugExtraData_Set = PD
+        Catch ex As Exception
+            LogError("Error, exception saving the Z-Wave data of " & DeviceName(zd) & " to its HomeSeer device: " & ex.Message)
+        End Try
+    End Sub
+
+
+    ''' <summary>
     ''' Removing before adding makes sure the name is replaced, not duplicated. A blank name or
     ''' missing PD is ignored, and failures are swallowed.
     ''' </summary>

@@ -3,6 +3,8 @@ Option Explicit On
 
 Imports System.Threading
 Imports HomeSeerAPI
+Imports HomeSeerAPI.Enums
+Imports HomeSeerAPI.VSVGPairs
 Imports Scheduler
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
@@ -128,8 +130,8 @@ Partial Friend Class clsZwave
 
                 If d.HSDV Is Nothing Then Continue For
 
-                devL1 = d.HSDV.get_Location(hs)
-                devL2 = d.HSDV.get_Location2(hs)
+                devL1 = d.HSDV.Location(hs)
+                devL2 = d.HSDV.Location2(hs)
                 ' A location may be Nothing; blanking it keeps Trim and ToLower from throwing.
                 If devL1 Is Nothing Then devL1 = ""
                 If devL2 Is Nothing Then devL2 = ""

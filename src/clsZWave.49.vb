@@ -599,7 +599,7 @@ Partial Friend Class clsZwave
                 End If
 
 
-                If ZWApplication.Handle_Meter_Report(ccver, Frame, meterValue, previousMeterValue, deltaTime, errorStr, meterDataScale, meterType, meterRates) Then
+                If ZWApplication.Handle_Meter_Report(ccver, Frame, meterValue, previousMeterValue, deltaTime, errorStr, meterDataScale, meterType, meterRates, Nothing) Then
 
                     Try
                         adev = Find_Associated_Device_by_ccType_Type_Scale(NodeID, Frame(0), Instance, meterType, meterDataScale)
@@ -753,7 +753,7 @@ Partial Friend Class clsZwave
                 Return Nothing
             End If
 
-            Dim DevList As List(Of Devices.clsZWaveDevice) = MyNetwork().MyDevices()
+            Dim DevList As List(Of clsZWaveDevice) = MyNetwork().MyDevices()
             If DevList Is Nothing Then
                 Return Nothing
             End If
@@ -779,14 +779,14 @@ Partial Friend Class clsZwave
     ''' Returns an empty array when no device matches, but Nothing if the lookup throws. Callers
     ''' must handle both.
     ''' </summary>
-    Friend Function Find_Devices_Using_ZWave_NodeID(ByVal nodeid As Byte) As Devices.clsZWaveDevice()
+    Friend Function Find_Devices_Using_ZWave_NodeID(ByVal nodeid As Byte) As clsZWaveDevice()
 
         Try
             Dim DevicesList As New List(Of clsZWaveDevice)
 
             Dim dev As clsZWaveDevice = Nothing
 
-            Dim alldevices As List(Of Devices.clsZWaveDevice) = MyNetwork().MyDevices()
+            Dim alldevices As List(Of clsZWaveDevice) = MyNetwork().MyDevices()
             For Each dev In alldevices
                 If dev Is Nothing Then
                     Continue For
@@ -820,7 +820,7 @@ Partial Friend Class clsZwave
         Try
             'Find the 'root' (PARENT =True) device with the parent node id
 
-            Dim alldevices As List(Of Devices.clsZWaveDevice) = MyNetwork().MyDevices()
+            Dim alldevices As List(Of clsZWaveDevice) = MyNetwork().MyDevices()
             For Each dev In alldevices
                 If dev Is Nothing Then
                     Continue For

@@ -498,11 +498,11 @@ Partial Class clsZwave
                             If IsAeonPanicButton(zd) Then
                                 'This is an Aeon Emergency Panic button.
                                 'We will set the level of this device to 255.
-                                If NewSceneNumber > 0 Then Util.UpdateValueMarkChange(zd, 255)
+                                If NewSceneNumber > 0 Then Util.UpdateValueMarkChange(zd, 255, "")
 
                             ElseIf IsAeonKeyFob(zd) Then
 
-                                If NewSceneNumber > 0 Then Util.UpdateValueMarkChange(zd, NewSceneNumber)
+                                If NewSceneNumber > 0 Then Util.UpdateValueMarkChange(zd, NewSceneNumber, "")
 
                             ElseIf IsAeonMinimote(zd) Then
                                 'This device is a minimote

@@ -477,6 +477,33 @@ Imports Scheduler
         End Get
     End Property
 
+    ''' <summary>
+    ''' True while the device has no Z-Wave root node data yet.
+    ''' </summary>
+    Friend ReadOnly Property Not_Initialized As Boolean
+        Get
+            Return ZWRoot Is Nothing
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Node ID of the interface (controller) this device is reached through, or 0 without one.
+    ''' </summary>
+    Friend ReadOnly Property NodeRoot As Byte
+        Get
+            Dim iface As ZWaveAPI = API()
+            If iface Is Nothing Then Return 0
+            Return iface.CTRL_Node
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True when this device belongs to the given node.
+    ''' </summary>
+    Friend Function Is_Device(ByVal NodeID As Byte) As Boolean
+        Return NodeID <> 0 AndAlso Node_ID = NodeID
+    End Function
+
     Public ReadOnly Property HomeIDRaw As Byte()
         Get
             Try

@@ -85,7 +85,7 @@ Friend Class clsZWaveRoot
 
             ' The flag is stored before the lookup, so it holds even when no network matches.
             mvarExists = value
-            Dim MyNetwork As clsZWNetwork = Globals.DM.Network_Get(Me.HomeID)
+            Dim MyNetwork As clsZWNetwork_V3dot0 = Globals.DM.Network_Get(Me.HomeIDRaw)
             If MyNetwork Is Nothing Then Exit Property
 
             'Make sure the node list is clean

@@ -17,7 +17,7 @@ Partial Class clsZwave
     ''' Returns Nothing when CD or the network is missing, or on an exception. Returns an empty
     ''' array when the node reports no classes.
     ''' </summary>
-    Private Function Devices_06_NodeClassFeatures_GetClasses(ByRef CD As ZUpdate.clsDevicesInfo, ByRef Res As ZWave.ControllerFunction) As Zensys.ZWave.CommandClasses.Types()
+    Private Function Devices_06_NodeClassFeatures_GetClasses(ByRef CD As ZUpdate.clsDevicesInfo, ByRef Res As ControllerFunction) As Zensys.ZWave.CommandClasses.Types()
         If CD Is Nothing Then Return Nothing
 
         ' Used to collect Command classes
@@ -86,7 +86,7 @@ Partial Class clsZwave
     ' This routine does some initial work on certain classes for ALL nodes.  
     ' We get some general information and create class devices if necessary
     ' after that
-    Private Sub Devices_06_XDS_NodeClassFeatures_Util_NonMulti(ByVal CDIndex As Integer, ByRef Classes() As Zensys.ZWave.CommandClasses.Types, ByRef MICheck As SortedList, ByRef NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ZWave.ControllerFunction)
+    Private Sub Devices_06_XDS_NodeClassFeatures_Util_NonMulti(ByVal CDIndex As Integer, ByRef Classes() As Zensys.ZWave.CommandClasses.Types, ByRef MICheck As SortedList, ByRef NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ControllerFunction)
         ' Creates children with index -1 for the node's root-level classes. METER goes to its own
         ' handler, and the others go to the main handler unless a device-specific rule skips them.
         Const FuncRef = "Devices_06_NodeClassFeatures_Util_NonMulti"
@@ -175,7 +175,7 @@ Partial Class clsZwave
     End Sub
 
     ' This routine processes Multi-CHANNEL class devices
-    Private Function Devices_06_XDS_NodeClassFeatures_Multi_CHANNEL(ByVal CDIndex As Integer, ByRef Classes() As Zensys.ZWave.CommandClasses.Types, ByRef DidMulti As Boolean, ByRef NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ZWave.ControllerFunction) As Boolean
+    Private Function Devices_06_XDS_NodeClassFeatures_Multi_CHANNEL(ByVal CDIndex As Integer, ByRef Classes() As Zensys.ZWave.CommandClasses.Types, ByRef DidMulti As Boolean, ByRef NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ControllerFunction) As Boolean
         ' A missing or non-clsDevicesInfo entry at CDIndex makes the cast fail, and the function
         ' then returns False.
         Dim CD As ZUpdate.clsDevicesInfo = Nothing
@@ -421,7 +421,7 @@ Partial Class clsZwave
     End Function
 
     ' This routine processes Multi-Instance class devices
-    Private Function Devices_06_XDS_NodeClassFeatures_Multi_INSTANCE(ByVal CDIndex As Integer, ByRef Classes() As Zensys.ZWave.CommandClasses.Types, ByRef DidMulti As Boolean, ByRef NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ZWave.ControllerFunction) As Boolean
+    Private Function Devices_06_XDS_NodeClassFeatures_Multi_INSTANCE(ByVal CDIndex As Integer, ByRef Classes() As Zensys.ZWave.CommandClasses.Types, ByRef DidMulti As Boolean, ByRef NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ControllerFunction) As Boolean
         Dim CD As ZUpdate.clsDevicesInfo = Nothing
         Try
             CD = DirectCast(colDevicesCreate.Item(CDIndex), ZUpdate.clsDevicesInfo)

@@ -275,7 +275,7 @@ Partial Friend Class clsZwave
                                                     ' type, all sharing the same Support_Byte.
                                                     If (cnt > 0) Then
 
-                                                        CI = dvParent.GetCI(ccType, Instance, CByte(sType), 0, 0)
+                                                        CI = dvParent.ChildClass(ccType, Instance, CByte(sType), 0, 0)
 
                                                         CI.Support_Byte = SupportsByte
                                                         CI.ccs_Type = CByte(sType)
@@ -283,7 +283,7 @@ Partial Friend Class clsZwave
                                                         CI.CommandClass_Instance = Instance
                                                         CI.CommandClass = ccType
 
-                                                        dvParent.GetCI(ccType, Instance, CByte(sType), 0, 0) = CI
+                                                        dvParent.ChildClass(ccType, Instance, CByte(sType), 0, 0) = CI
 
                                                     Else
 
@@ -316,7 +316,7 @@ Partial Friend Class clsZwave
 
                         Else
                             'set anyway...
-                            dvParent.GetCI(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
+                            dvParent.ChildClass(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
                         End If
                     End If
 
@@ -363,7 +363,7 @@ Partial Friend Class clsZwave
                             End If
 
                             'set anyway...
-                            dvParent.GetCI(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
+                            dvParent.ChildClass(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
                         End If
 
                     End If
@@ -376,7 +376,7 @@ Partial Friend Class clsZwave
                             vByte = 1
                         Else
                             Util.LogWarning("Node " & dvParent.Node_ID.ToString & " Multilevel Sensor Command Class Version was not received - the child device MAY NOT be configured properly.", Res)
-                            dvParent.GetCI(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+                            dvParent.ChildClass(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
                             Exit Select
                         End If
                     End If
@@ -402,7 +402,7 @@ Partial Friend Class clsZwave
                                     ' text.
                                     If System.Text.ASCIIEncoding.ASCII.GetString(cmdOut) = "ERROR" Then
                                         Util.LogWarning("Node " & dvParent.Node_ID.ToString & ", EndPoint=" & Instance.ToString & " Multilevel Sensor Report was not received (B) - the child device will NOT be configured properly.", Res)
-                                        dvParent.GetCI(ccType, Instance, -1, -1, -1) = Nothing
+                                        dvParent.ChildClass(ccType, Instance, -1, -1, -1) = Nothing
                                         CI.ccs_Type = 0
                                         Exit Select
                                     End If
@@ -426,8 +426,8 @@ Partial Friend Class clsZwave
                             'valid return, so at least one sensor is supported
 
                             'fix the CI..
-                            dvParent.GetCI(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
-                            CI = dvParent.GetCI(ccType, Instance, CType(SType, Integer), CI.ccs_SubType, CType(SScale, Integer))
+                            dvParent.ChildClass(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+                            CI = dvParent.ChildClass(ccType, Instance, CType(SType, Integer), CI.ccs_SubType, CType(SScale, Integer))
                             CI.CommandClass = ccType
                             CI.CommandClass_Version = vByte
                             CI.CommandClass_Instance = Instance
@@ -437,13 +437,13 @@ Partial Friend Class clsZwave
                             CI.ScaleText = SScaleTXT
 
                             'set anyway...
-                            dvParent.GetCI(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
+                            dvParent.ChildClass(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
 
                         Else
                             Util.LogWarning("Node " & dvParent.Node_ID.ToString & ", EndPoint=" & Instance.ToString & " Multilevel Sensor Report was not formatted properly (C) - the child device will NOT be configured properly.", Res)
                             ' On a bad report the placeholder entry is removed and ccs_Type is
                             ' zeroed so the CI is not taken as a configured sensor.
-                            dvParent.GetCI(ccType, Instance, -1, -1, -1) = Nothing
+                            dvParent.ChildClass(ccType, Instance, -1, -1, -1) = Nothing
                             CI.ccs_Type = 0
 
                         End If
@@ -473,7 +473,7 @@ Partial Friend Class clsZwave
                                 cmdOut = myNodeIF.App.SENSOR_MULTILEVEL_SENSOR_MULTILEVEL_SUPPORTED_GET_SENSOR(dvParent.Node_ID, Instance)
                             Catch Exception As Exception
                                 Util.LogError("Exception creating Sensor Multilevel child device of node " & dvParent.Node_ID.ToString & ", GET for supported sensor types failed: " & Exception.Message, Res)
-                                dvParent.GetCI(ccType, Instance, -1, -1, -1) = Nothing
+                                dvParent.ChildClass(ccType, Instance, -1, -1, -1) = Nothing
                                 Try
                                     colDevicesCreate.Item(CDIndex) = dvParent
                                 Catch EX As Exception
@@ -489,7 +489,7 @@ Partial Friend Class clsZwave
                                 If (cmdOut.Length = 5) Then
                                     If System.Text.Encoding.Default.GetString(cmdOut) = "ERROR" Then
                                         Util.LogError("Exception creating Sensor Multilevel child device of node " & dvParent.Node_ID.ToString & ", GET for supported sensor types indicated failure.", Res)
-                                        dvParent.GetCI(ccType, Instance, -1, -1, -1) = Nothing
+                                        dvParent.ChildClass(ccType, Instance, -1, -1, -1) = Nothing
                                         Try
                                             colDevicesCreate.Item(CDIndex) = dvParent
                                         Catch EX As Exception
@@ -504,7 +504,7 @@ Partial Friend Class clsZwave
 
                             If SensorTypes Is Nothing Then
                                 Util.LogError("Exception creating Sensor Multilevel child device of node " & dvParent.Node_ID.ToString & ", GET for supported sensor types failed (NOTHING)", Res)
-                                dvParent.GetCI(ccType, Instance, -1, -1, -1) = Nothing
+                                dvParent.ChildClass(ccType, Instance, -1, -1, -1) = Nothing
                                 Try
                                     colDevicesCreate.Item(CDIndex) = dvParent
                                 Catch EX As Exception
@@ -515,7 +515,7 @@ Partial Friend Class clsZwave
 
                             If SensorTypes.Length < 1 Then
                                 Util.LogError("Exception creating Sensor Multilevel child device of of node " & dvParent.Node_ID.ToString & ", GET for supported sensor types failed (LENGTH)", Res)
-                                dvParent.GetCI(ccType, Instance, -1, -1, -1) = Nothing
+                                dvParent.ChildClass(ccType, Instance, -1, -1, -1) = Nothing
                                 Try
                                     colDevicesCreate.Item(CDIndex) = dvParent
                                 Catch EX As Exception
@@ -596,7 +596,7 @@ SkipToNextSensor:
                                     End Try
 
                                     If aDev Is Nothing Then
-                                        CI = dvParent.GetCI(ccType, Instance, CType(SensorAlarmTypes(i), Byte), -1, -1)
+                                        CI = dvParent.ChildClass(ccType, Instance, CType(SensorAlarmTypes(i), Byte), -1, -1)
 
                                         If Not vByte = 255 Then CI.CommandClass_Version = vByte
                                     Else
@@ -606,7 +606,7 @@ SkipToNextSensor:
 
                                     ' The CI is stored under its own keys, so an existing child's
                                     ' data goes back where it came from.
-                                    dvParent.GetCI(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
+                                    dvParent.ChildClass(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI
 
                                 Catch EX As Exception
                                     DebugStr = "Exception creating Sensor Alarm device for sensor type " & SensorAlarmTypes(i).ToString & ": " & EX.Message
@@ -711,8 +711,8 @@ SkipToNextSensor:
             If dev IsNot Nothing AndAlso dev.ZWData IsNot Nothing Then
 
                 CI = dev.ZWData
-                dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, -1, -1, -1) = Nothing
-                dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, CInt(CI.ccs_Scale)) = CI
+                dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, -1, -1, -1) = Nothing
+                dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, CInt(CI.ccs_Scale)) = CI
 
                 ' The version is only filled in when the existing child has none, and 255 never
                 ' overwrites it.
@@ -733,9 +733,9 @@ SkipToNextSensor:
             Else
                 ' With no existing child, the placeholder entry and any entry at this type and
                 ' scale are cleared before CI is taken again at the same keys.
-                dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, -1, -1, -1) = Nothing
-                dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, CInt(CI.ccs_Scale)) = Nothing
-                CI = dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, CInt(CI.ccs_Scale))
+                dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, -1, -1, -1) = Nothing
+                dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, CInt(CI.ccs_Scale)) = Nothing
+                CI = dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, CInt(CI.ccs_Scale))
 
             End If
 
@@ -760,7 +760,7 @@ SkipToNextSensor:
                 Util.LogError("Failed to get the supported scale for sensor type " & SensorType.ToString & _
                               " of new child device for node " & dvParent.Node_ID.ToString & _
                               ". Error A", Res)
-                dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+                dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
                 Try
                     colDevicesCreate.Item(CDIndex) = dvParent
                 Catch EX As Exception
@@ -771,7 +771,7 @@ SkipToNextSensor:
                 Util.LogError("Failed to get the supported scale for sensor type " & SensorType.ToString & _
                               " of new child device for node " & dvParent.Node_ID.ToString & _
                               ". Error B", Res)
-                dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+                dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
                 Try
                     colDevicesCreate.Item(CDIndex) = dvParent
                 Catch EX As Exception
@@ -783,7 +783,7 @@ SkipToNextSensor:
                     Util.LogError("Failed to get the supported scale for sensor type " & SensorType.ToString & _
                                   " of new child device for node " & dvParent.Node_ID.ToString & _
                                   ". Error C", Res)
-                    dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+                    dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
                     Try
                         colDevicesCreate.Item(CDIndex) = dvParent
                     Catch EX As Exception
@@ -798,7 +798,7 @@ SkipToNextSensor:
                         Util.LogError("Failed to get the supported scale for sensor type " & SensorType.ToString & _
                                       " of new child device for node " & dvParent.Node_ID.ToString & _
                                       ". Error D", Res)
-                        dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+                        dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
                         Try
                             colDevicesCreate.Item(CDIndex) = dvParent
                         Catch EX As Exception
@@ -812,12 +812,12 @@ SkipToNextSensor:
             'so OK now have cmdout(3) as the bitmask...
             'Stuff it into the current ZDD data....
             'for the current ZDD data...
-            dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
-            dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), CI.ccs_SubType, CI.ccs_Scale) = Nothing
-            dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(CI.ccs_Type), -1, -1) = Nothing
-            dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, -1) = Nothing
+            dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
+            dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), CI.ccs_SubType, CI.ccs_Scale) = Nothing
+            dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(CI.ccs_Type), -1, -1) = Nothing
+            dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, -1) = Nothing
 
-            CI = dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, -1)
+            CI = dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CInt(SensorType), -1, -1)
 
             CI.CommandClass = CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL
             CI.CommandClass_Instance = Instance
@@ -833,7 +833,7 @@ SkipToNextSensor:
             CI.ccs_Scale = 0
             CI.ScaleSet = False
 
-            dvParent.GetCI(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, -1, -1) = CI
+            dvParent.ChildClass(CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Instance, CI.ccs_Type, -1, -1) = CI
             Try
                 colDevicesCreate.Item(CDIndex) = dvParent
             Catch EX As Exception

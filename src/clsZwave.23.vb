@@ -146,4 +146,77 @@ Partial Friend Class clsZwave
             Util.LogError("Exception Creating Root Devices: " & ex.Message, Res, "")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Makes sure node entry CDIndex of colDevicesCreate has its root (parent) device: a stored
+    ''' root found by Devices_01 is reused (DidRunAlready True), otherwise a new one is created and
+    ''' added to the data manager. The node data gathered by the scan is copied onto the root, and
+    ''' then the child devices are created. Returns False when the root cannot be had.
+    ''' </summary>
+    Friend Function Devices_10_CreateRootDevice_Util(ByVal CDIndex As Integer, ByVal NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ControllerFunction, ByRef DidRunAlready As Boolean) As Boolean
+        Dim CD As clsDevicesInfo = Nothing
+        Try
+            CD = CType(colDevicesCreate.Item(CDIndex), clsDevicesInfo)
+        Catch ex As Exception
+            CD = Nothing
+        End Try
+        If CD Is Nothing OrElse CD.StopCreate Then Return False
+
+        Dim zd As clsZWaveDevice = CD.FoundDevice
+        DidRunAlready = CD.Found AndAlso zd IsNot Nothing
+        If Not DidRunAlready Then
+            If CD.Node_Name_Retrieved Is Nothing Then CD.Node_Name_Retrieved = ""
+            Dim RootName As String = CD.Node_Name_Retrieved.Trim
+            If RootName = "" Then RootName = "Node " & CD.Node_ID.ToString
+            Dim DeviceReal As Integer = Util.CreateHomeSeerDevice(RootName)
+            If DeviceReal < 1 Then Return False
+            zd = New clsZWaveDevice(MyNetwork.HomeIDRaw, CD.Node_ID, DeviceReal)
+            Util.DeviceParentDataSet(zd)
+            If Not DM.Device_Add(zd) Then
+                Try
+                    hs.DeleteDevice(DeviceReal)
+                Catch ex As Exception
+                End Try
+                Return False
+            End If
+            CD.FoundDevice = zd
+            CD.Found = True
+            LastCreatedRootDeviceRef = DeviceReal
+            Util.LogInfo("Created the root device for node " & CD.Node_ID.ToString & " (" & RootName & ").", Res, "")
+        End If
+        If zd.ZWRoot Is Nothing Then Return False
+
+        ' Node data the scan keeps on the entry is copied where the root has none.
+        If zd.ZWRoot.Manufacturer_ID = 0 AndAlso CD.Manufacturer_ID > 0 Then
+            zd.ZWRoot.Manufacturer_ID = CD.Manufacturer_ID
+            zd.ZWRoot.Manufacturer_Prod_ID = CD.Manufacturer_Prod_ID
+            zd.ZWRoot.Manufacturer_Prod_Type = CD.Manufacturer_Prod_Type
+        End If
+        If zd.ZWRoot.Node_Version_Info._ZWave = 0 And CD.Node_Version_Info._ZWave <> 0 Then
+            zd.ZWRoot.Node_Version_Info.CopyFrom(CD.Node_Version_Info)
+        End If
+        If CD.Got_Assoc_Group_Limits Then zd.ZWRoot.Associations = CD.Associations
+        If CD.ZWPlusInfo.Populated_Valid Then zd.ZWRoot.ZWPlusInfo = CD.ZWPlusInfo
+        If CD.WakeUp_Support.ValidData Then zd.ZWRoot.WakeUp_Support = CD.WakeUp_Support
+        If CD.SecuritySchemeDone Then zd.ZWRoot.SecuritySchemeDone = True
+        If Not String.IsNullOrEmpty(CD.Node_Name_Retrieved) Then zd.ZWRoot.Node_Name_Retrieved = CD.Node_Name_Retrieved
+        If Not String.IsNullOrEmpty(CD.Node_Location_Retrieved) Then zd.ZWRoot.Node_Location_Retrieved = CD.Node_Location_Retrieved
+
+        Devices_96_SetPolling_and_Images(zd, DidRunAlready)
+        Devices_98_SaveHSDeviceData(zd)
+        Try
+            DoDBConfigItem(Util.DBDoWhat.SaveZWDevice, zd, zd.dvRef)
+        Catch ex As Exception
+            Util.LogError("Error, Exception saving root device " & Util.DeviceName(zd.dvRef) & ": " & ex.Message, Res, "")
+        End Try
+
+        Dim Successful As Integer = 0
+        Dim Total As Integer = 0
+        Devices_20_CreateChildDevices_Util(CD, NoQueue, SyncScanType, Res, Successful, Total)
+        Try
+            colDevicesCreate.Item(CDIndex) = CD
+        Catch ex As Exception
+        End Try
+        Return True
+    End Function
 End Class 'clsZwave

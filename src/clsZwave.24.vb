@@ -188,7 +188,7 @@ Partial Friend Class clsZwave
                         If Data.Notification_Event_Types.Count > 0 Then
                             ' The key is the device's ccs_Type after the copy above. Only that
                             ' type's entry is replaced; entries for other types stay.
-                            CDevice.ZWData.Notification_Event_Types((CType(CDevice.ZWData.ccs_Type, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE))) = Data.Notification_Event_Types.ToArray()
+                            CDevice.ZWData.Set_Notification_Event_Types((CType(CDevice.ZWData.ccs_Type, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE))) = Data.Notification_Event_Types.ToArray()
                         End If
                     End If
 
@@ -647,7 +647,7 @@ Partial Friend Class clsZwave
                     If Data.ccs_Type > 0 Then
                         If Not Data.Notification_Event_Types Is Nothing Then
                             If Data.Notification_Event_Types.Count > 0 Then
-                                CDevice.ZWData.Notification_Event_Types((CType(CDevice.ZWData.ccs_Type, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE))) = Data.Notification_Event_Types.ToArray()
+                                CDevice.ZWData.Set_Notification_Event_Types((CType(CDevice.ZWData.ccs_Type, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE))) = Data.Notification_Event_Types.ToArray()
                             End If
                         End If
                     End If

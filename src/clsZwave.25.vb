@@ -58,7 +58,7 @@ Partial Class clsZwave
         ' Devices without ZWData and child devices never get a wake-up sync queued.
         If zd.ZWData Is Nothing Then Exit Sub
         If zd.CHILD Then Exit Sub
-        Dim hsdv As Scheduler.DeviceClass = zd.HSDV()
+        Dim hsdv As Scheduler.Classes.DeviceClass = zd.HSDV()
         Dim newCQ As clsWakeUp_Queue_Item = Nothing
         If hsdv IsNot Nothing Then
             Dim vAssocdevs As Integer() = hsdv.AssociatedDevices(Globals.hs)
@@ -433,7 +433,7 @@ Partial Class clsZwave
 
             Dim ImageSet = False
 
-            Dim hsdv As DeviceClass = zd.HSDV()
+            Dim hsdv As Scheduler.Classes.DeviceClass = zd.HSDV()
 
             If hsdv Is Nothing Then Return False 'no device structure to update
 
@@ -476,9 +476,81 @@ Partial Class clsZwave
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Marks the device as the one that takes the node's Basic frames when it is a switch or binary
+    ''' sensor on the root endpoint and no other device of the node is marked yet.
+    ''' </summary>
+    Friend Sub Devices_90_CheckBasic(ByRef zd As clsZWaveDevice)
+        If zd Is Nothing OrElse zd.ZWData Is Nothing Then Exit Sub
+        If zd.ZWData.CCBasic OrElse zd.ZWData.CommandClass_Instance > 1 Then Exit Sub
+        Select Case zd.ZWData.CommandClass
+            Case Types.SWITCH_BINARY, Types.SWITCH_MULTILEVEL, Types.SENSOR_BINARY
+            Case Else
+                Exit Sub
+        End Select
+        Dim devs() As clsZWaveDevice = Find_Devices_Using_ZWave_NodeID(zd.Node_ID)
+        If devs IsNot Nothing Then
+            For Each d As clsZWaveDevice In devs
+                If d IsNot Nothing AndAlso d.ZWData IsNot Nothing AndAlso d.ZWData.CCBasic Then Exit Sub
+            Next
+        End If
+        zd.ZWData.CCBasic = True
+    End Sub
+
+    ''' <summary>
+    ''' Default polling for a newly created device (Existed False) and the product images, both from
+    ''' the product information of its manufacturer, product type and product ID.
+    ''' </summary>
+    Friend Sub Devices_96_SetPolling_and_Images(ByRef zd As clsZWaveDevice, ByVal Existed As Boolean)
+        If zd Is Nothing OrElse zd.ZWRoot Is Nothing Then Exit Sub
+        Dim PI As strDeviceData = DM.ProdInfo(zd.ZWRoot.Manufacturer_ID, zd.ZWRoot.Manufacturer_Prod_Type, zd.ZWRoot.Manufacturer_Prod_ID)
+        If Not Existed Then
+            Devices_96_SetPolling_Util(zd, PI)
+            Devices_96_SetPolling_Thermostat_Util(zd)
+        End If
+        If Not Devices_97_SetImages_Util(zd, PI) Then Devices_97_SetImages_DefaultImage_Util(zd)
+    End Sub
 #End Region
 
 #Region "Device - 94's - Various Device Notifications"
+    ''' <summary>
+    ''' Sets up the status reports (associations, wake-up) of a device through the routine for its
+    ''' manufacturer. Manufacturers without a routine need nothing.
+    ''' </summary>
+    Friend Sub Devices_94_EnableNotifications(ByRef zd As clsZWaveDevice, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByVal NoQueue As Boolean, Optional ByRef Res As ControllerFunction = Nothing)
+        If zd Is Nothing OrElse zd.ZWRoot Is Nothing Then Exit Sub
+        Select Case zd.ZWRoot.Manufacturer_ID
+            Case 1 : Devices_94_EnableNotifications_ACT(zd, NoQueue, SyncScanType, Res)
+            Case 2 : Devices_94_EnableNotifications_Danfoss(zd, NoQueue, SyncScanType, Res)
+            Case 5 : Devices_94_EnableNotifications_Intermatic(zd, NoQueue, SyncScanType, Res)
+            Case 12, 30 : Devices_94_EnableNotifications_Express_Controls(zd, NoQueue, SyncScanType, Res)
+            Case 16 : Devices_94_EnableNotifications_RCS(zd, NoQueue, SyncScanType, Res)
+            Case 26 : Devices_94_EnableNotifications_Cooper_Wiring(zd, NoQueue, SyncScanType, Res)
+            Case 29 : Devices_94_EnableNotifications_Leviton(zd, NoQueue, SyncScanType, Res)
+            Case 57 : Devices_94_EnableNotifications_Honeywell(zd, NoQueue, SyncScanType, Res)
+            Case 59, 287 : Devices_94_EnableNotifications_IR_Safe_Secure_Schlage(zd, NoQueue, SyncScanType, Res)
+            Case 96 : Devices_94_EnableNotifications_EverSpring(zd, NoQueue, SyncScanType, Res)
+            Case 112 : Devices_94_EnableNotifications_Home_Manageables(zd, NoQueue, SyncScanType, Res)
+            Case 113 : Devices_94_EnableNotifications_LS_Control(zd, NoQueue, SyncScanType, Res)
+            Case 122 : Devices_94_EnableNotifications_Merten(zd, NoQueue, SyncScanType, Res)
+            Case 132 : Devices_94_EnableNotifications_FortrezZ(zd, NoQueue, SyncScanType, Res)
+            Case 134 : Devices_94_EnableNotifications_AeonLabs_Aeotec(zd, NoQueue, SyncScanType, Res)
+            Case 139 : Devices_94_EnableNotifications_Trane(zd, NoQueue, SyncScanType, Res)
+            Case 144 : Devices_94_EnableNotifications_Black_n_Decker_Kwikset(zd, NoQueue, SyncScanType, Res)
+            Case 152 : Devices_94_EnableNotifications_2GIG(zd, NoQueue, SyncScanType, Res)
+            Case 265 : Devices_94_EnableNotifications_Vision(zd, NoQueue, SyncScanType, Res)
+            Case 271 : Devices_94_EnableNotifications_Fibaro(zd, NoQueue, SyncScanType, Res)
+            Case 275 : Devices_94_EnableNotifications_Evolve(zd, NoQueue, SyncScanType, Res)
+            Case 278 : Devices_94_EnableNotifications_Chromagic(zd, NoQueue, SyncScanType, Res)
+            Case 297 : Devices_94_EnableNotifications_Assa_Abloy_Yale(zd, NoQueue, SyncScanType, Res)
+            Case 312 : Devices_94_EnableNotifications_FirstAlert(zd, NoQueue, SyncScanType, Res)
+            Case 330 : Devices_94_EnableNotifications_Ecolink(zd, NoQueue, SyncScanType, Res)
+            Case 335 : Devices_94_EnableNotifications_Linear(zd, NoQueue, SyncScanType, Res)
+            Case 345 : Devices_94_EnableNotifications_Goap(zd, NoQueue, SyncScanType, Res)
+            Case 21076 : Devices_94_EnableNotifications_Remotec(zd, NoQueue, SyncScanType, Res)
+        End Select
+    End Sub
     Friend Sub Devices_94_EnableNotifications_COMPANY_TEMPLATE(ByRef zd As clsZWaveDevice, ByVal NoQueue As Boolean, ByVal SyncScanType As SyncType, Optional ByRef Res As ControllerFunction = Nothing)
         If zd Is Nothing Then
             Util.LogDebug("EnableNotifications_COMPANY called and passed a device that is NOTHING")

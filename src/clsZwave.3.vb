@@ -158,7 +158,7 @@ Partial Friend Class clsZwave
                         If PollChanges_GetCurrent(sp.zd.ZWData.PollChanges, sp.zd.ZWData.PollRate) > 0 Then
                             sp.zd.ZWData.PollCounter = PollChanges_GetCurrent(sp.zd.ZWData.PollChanges, sp.zd.ZWData.PollRate)
                         End If
-                        UpdateValueMarkChange(sp.zd, sp.SetValueIfSuccess)
+                        UpdateValueMarkChange(sp.zd, sp.SetValueIfSuccess, "")
                     Else
                         ' One failed instance send makes the result -1, and later successes do
                         ' not reset it.
@@ -303,7 +303,7 @@ Partial Friend Class clsZwave
                         If PollChanges_GetCurrent(sp.zd.ZWData.PollChanges, sp.zd.ZWData.PollRate) > 0 Then
                             sp.zd.ZWData.PollCounter = PollChanges_GetCurrent(sp.zd.ZWData.PollChanges, sp.zd.ZWData.PollRate)
                         End If
-                        UpdateValueMarkChange(sp.zd, sp.SetValueSuccess)
+                        UpdateValueMarkChange(sp.zd, sp.SetValueSuccess, "")
                     Else
                         FinalResult = -1
 

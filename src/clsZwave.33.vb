@@ -419,7 +419,7 @@ Partial Friend Class clsZwave
                                     If anhsdev.ZWData.Notification_Event_Types IsNot Nothing AndAlso anhsdev.ZWData.Notification_Event_Types.Count > 0 Then
                                         ' Notification event types are stored under the child's
                                         ' ccs_Type, for example index 6 when ccs_Type is 6.
-                                        ADEV3.Notification_Types(ADEV3.ccs_Type) = anhsdev.ZWData.Notification_Event_Types.ToArray
+                                        ADEV3.Set_Notification_Event_Types(ADEV3.ccs_Type) = anhsdev.ZWData.Notification_Event_Types.ToArray
                                     End If
                                     ADEV3.ccs_SubType = anhsdev.ZWData.ccs_SubType
                                     ADEV3.ccs_Scale = anhsdev.ZWData.ccs_Scale

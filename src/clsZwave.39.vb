@@ -346,7 +346,7 @@ Partial Friend Class clsZwave
                     ' left without entries.
                     If sl.Length > 1 Then
                         Dim useExtendedControlColors As Boolean = False
-                        If dv.ZWRoot.Manufacturer_ID = ZW_Manufacturer_ID_Type.Ecobee_Inc_139 Then
+                        If dv.ZWRoot.Manufacturer_ID = ZWave_Company.ZW_Company.MFG.Ecobee_Inc_139 Then
                             useExtendedControlColors = True
                         End If
                         For Each tMode In sl

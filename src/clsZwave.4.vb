@@ -306,7 +306,7 @@ Set_New_Level_Real_Zensys_Notification_Finishing:
                             If gDebugLog Or gDeviceDebug Then
                                 Call LogDebugSNL("GETTING ALL LEVELS for parent/siblings of " & DeviceName(If(dvParent IsNot Nothing, dvParent, dvChild)))
                             End If
-                            dvParent.API.App.GetAllLevels(If(dvParent IsNot Nothing, dvParent, dvChild))
+                            dvParent.API.App.GetAllLevels(If(dvParent IsNot Nothing, dvParent, dvChild), ZW_ConstantsEnums.eWaitOrNot.Wait)
                         Else
                             If gDebugLog Or gDeviceDebug Then
                                 Call LogDebugSNL("BYPASSING 'GET ALL LEVELS' for parent/siblings of " & DeviceName(If(dvParent IsNot Nothing, dvParent, dvChild)) & " due to frequency.")
@@ -391,7 +391,7 @@ Set_New_Level_Real_Zensys_Notification_Finishing:
                         ' query, which also waits for its answer.
                         Thread.Sleep(1000)
                         ' Cooper keeps track of buttons with LEDs.
-                        Dim iled As Integer = dvParent.API.App.INDICATOR_INDICATOR_GET_queued(dvParent.Node_ID, ZW_ConstantsEnums.eWaitOrNot.Wait)
+                        Dim iled As Integer = dvParent.API.App.INDICATOR_INDICATOR_GET_queued(dvParent.Node_ID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
                         ' -1 means the indicator state could not be read. The query is queued for
                         ' retry with the parent and its children, and the buttons fall back to the
                         ' raw level.
@@ -471,7 +471,7 @@ Set_New_Level_Real_Zensys_Notification_Finishing:
                                                                 ' their LEDs cleared.
                                                                 If SwHome <> 0 AndAlso dv.ZWData.Scene.HomeScene = SwHome Then
                                                                     If Not dv.dvRef = Buttons.dvRef Then  ' No need to trigger deactivation events, because we came from there, and they already did that.
-                                                                        Call Set_Cooper_LEDs(dv, False)
+                                                                        Call Set_Cooper_LEDs(dv, False, False, False)
                                                                     End If
                                                                 End If
                                                             End If

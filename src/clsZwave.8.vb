@@ -253,12 +253,12 @@ Partial Class clsZwave
         return_route_msg = ""
 
         ' The interface index before processing is kept so a change can be reported afterwards.
-        oldLI = MyNetwork.NodeLastUsedLibrary(zd.Node_ID)
+        oldLI = MyNetwork.Remote_Interface_ID(zd.Node_ID)
 
         Dim skipARR_for_this_node As Integer = SkipARR
 
         ' Static and portable controllers always use 1 here; other nodes use the caller's value.
-        If zd.API.LocalRoot(zd.Node_ID).GenericType = Generic_Device_Class.Static_Controller Or zd.API.LocalRoot(zd.Node_ID).GenericType = Generic_Device_Class.Portable_Remote_Controller Then
+        If zd.API.LocalRoot(zd.Node_ID).GenericType = Zensys.ZWave.GenericDevices.Types.STATIC_CONTROLLER Or zd.API.LocalRoot(zd.Node_ID).GenericType = Zensys.ZWave.GenericDevices.Types.GENERIC_CONTROLLER Then
           skipARR_for_this_node = 1
         End If
 
@@ -319,9 +319,9 @@ Partial Class clsZwave
         If RemoteConBeam Then
           ' The change is reported only with more than one interface, a library value that is 254
           ' or at least zero, and a value that differs from the one before.
-          If MyNetwork.NodeLastUsedLibrary(zd.Node_ID) >= 0 Or MyNetwork.NodeLastUsedLibrary(zd.Node_ID) = 254 Then
+          If MyNetwork.Remote_Interface_ID(zd.Node_ID) >= 0 Or MyNetwork.Remote_Interface_ID(zd.Node_ID) = 254 Then
             If IFace_Count() > 1 Then
-              If Not oldLI = MyNetwork.NodeLastUsedLibrary(zd.Node_ID) Then
+              If Not oldLI = MyNetwork.Remote_Interface_ID(zd.Node_ID) Then
                 MESSAGE &= "The remote ZW interface to use was updated.  "
               End If
             End If

@@ -162,10 +162,6 @@ Partial Friend Class clsZwave
     'report stuff
 
     Private AREV_NodeChangeEvent As New AutoResetEvent(False)
-    Structure strNodeChangeEvent
-        Dim NodeID As Integer
-        Dim Note As String
-    End Structure
     Private NodeChangeEvent_Queue As New ConcurrentQueue(Of strNodeChangeEvent)
     Private NodeChangeEvent_Thread As Thread
 

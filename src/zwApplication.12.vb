@@ -401,7 +401,7 @@ Partial Friend Class ZWApplication
             ' Frame layout: class, command, offset hours, offset minutes, DST delta in minutes,
             ' then DST start month/day/hour and end month/day/hour.
             sendcmd(0) = CommandClasses.Types.Time
-            sendcmd(1) = ZW_ConstantsEnums.ZW_Time_Set_Type.TIME_OFFSET_SET
+            sendcmd(1) = ZW_ConstantsEnums.ZW_TIME_V2.TIME_OFFSET_SET
             ' Each signed field is sent as a magnitude in bits 0-6 with bit 7 set when negative.
             ' Example: UTC-5 gives &H85.
             If offset.Hours < 0 Then
@@ -504,12 +504,12 @@ Partial Friend Class ZWApplication
         Dim mData() As Byte = Nothing
 
         sendcmd(0) = CommandClasses.Types.Central_Scene
-        sendcmd(1) = ZW_ConstantsEnums.ZW_Central_Scene_Command_Class.CENTRAL_SCENE_SUPPORTED_GET
+        sendcmd(1) = ZW_ConstantsEnums.ZW_CENTRAL_SCENE.CENTRAL_SCENE_SUPPORTED_GET
 
         Try
 
             'setup listenerref
-            If Not (mvarAPI.MASTER_Send_Data(NodeID, Instance, sendcmd, True, CommandClasses.Types.Central_Scene, New Byte() {ZW_ConstantsEnums.ZW_Central_Scene_Command_Class.CENTRAL_SCENE_SUPPORTED_REPORT}, mData, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
+            If Not (mvarAPI.MASTER_Send_Data(NodeID, Instance, sendcmd, True, CommandClasses.Types.Central_Scene, New Byte() {ZW_ConstantsEnums.ZW_CENTRAL_SCENE.CENTRAL_SCENE_SUPPORTED_REPORT}, mData, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
                 mData = Nothing
             End If
         Catch ex As Exception
@@ -527,7 +527,7 @@ Partial Friend Class ZWApplication
             Return False
         End If
 
-        If Not (mData(0) = CommandClasses.Types.Central_Scene) Or Not (mData(1) = ZW_ConstantsEnums.ZW_Central_Scene_Command_Class.CENTRAL_SCENE_SUPPORTED_REPORT) Then
+        If Not (mData(0) = CommandClasses.Types.Central_Scene) Or Not (mData(1) = ZW_ConstantsEnums.ZW_CENTRAL_SCENE.CENTRAL_SCENE_SUPPORTED_REPORT) Then
             LogDebug("CENTRAL_SCENE_CENTRAL_SCENE_SUPPORTED_GET ERROR: Data from GET is not SCENE_SUPPORTED_REPORT.")
             Return False
         End If
@@ -677,12 +677,12 @@ Partial Friend Class ZWApplication
         Dim mData() As Byte = Nothing
 
         sendcmd(0) = CommandClasses.Types.Irrigation
-        sendcmd(1) = ZW_ConstantsEnums.ZW_Irrigation_Command_Class.IRRIGATION_INFO_GET
+        sendcmd(1) = ZW_ConstantsEnums.ZW_IRRIGATION.IRRIGATION_SYSTEM_INFO_GET
 
         Try
 
             'Setup listener ref
-            If Not (mvarAPI.MASTER_Send_Data(NodeID, Instance, sendcmd, True, CommandClasses.Types.Irrigation, New Byte() {ZW_ConstantsEnums.ZW_Irrigation_Command_Class.IRRIGATION_INFO_REPORT}, mData, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
+            If Not (mvarAPI.MASTER_Send_Data(NodeID, Instance, sendcmd, True, CommandClasses.Types.Irrigation, New Byte() {ZW_ConstantsEnums.ZW_IRRIGATION.IRRIGATION_SYSTEM_INFO_REPORT}, mData, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
                 mData = Nothing
             End If
         Catch ex As Exception
@@ -759,7 +759,7 @@ Partial Friend Class ZWApplication
         Try
 
             'set listener ref
-            If Not (mvarAPI.MASTER_Send_Data(NodeID, -1, SendCommand, True, CommandClasses.Types.Irrigation, New Byte() {ZW_ConstantsEnums.ZW_Irrigation_Command_Class.IRRIGATION_VALVE_INFO_REPORT}, Data, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
+            If Not (mvarAPI.MASTER_Send_Data(NodeID, -1, SendCommand, True, CommandClasses.Types.Irrigation, New Byte() {ZW_ConstantsEnums.ZW_IRRIGATION.IRRIGATION_VALVE_INFO_REPORT}, Data, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
                 Data = Nothing
                 Return False
             End If
@@ -782,7 +782,7 @@ Partial Friend Class ZWApplication
 
         Try
 
-            If Not (mvarAPI.MASTER_Send_Data(NodeID, -1, SendCommand, True, CommandClasses.Types.Irrigation, New Byte() {ZW_ConstantsEnums.ZW_Irrigation_Command_Class.IRRIGATION_SYSTEM_STATUS_REPORT}, Data, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
+            If Not (mvarAPI.MASTER_Send_Data(NodeID, -1, SendCommand, True, CommandClasses.Types.Irrigation, New Byte() {ZW_ConstantsEnums.ZW_IRRIGATION.IRRIGATION_SYSTEM_STATUS_REPORT}, Data, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
                 Data = Nothing
                 Return False
             End If
