@@ -2556,7 +2556,7 @@ StepB1:
                                             ' the node data is read back: a simple update of
                                             ' that node for Add Node, a full controller read for
                                             ' replication.
-                                            APITarget.MyNetwork.Association_Event_Group_Info(nid) = APITarget.CTRL_Node
+                                            APITarget.MyNetwork.Remote_Interface_ID(nid) = APITarget.CTRL_Node
 
                                             DoWait(200)
                                             ' ** get the node details from the target network

@@ -803,7 +803,7 @@ Friend Class EvACT_ZWAVE
                         ' numbered LED.
                         If (ZA_int = 0) Then
 
-                            If (_network.NodeSupportsClass(th, ZW_ConstantsEnums.COMMAND_CLASS_TYPE.INDICATOR) = True) Then
+                            If (_network.NodeSupportsClass(th, Zensys.ZWave.CommandClasses.Types.Indicator) = True) Then
 
                                 'Get the current state so that we can use it to determine how to set and mark the device.
                                 If (clsZwave.IsSceneControllerButton(th) = True) Then
@@ -944,7 +944,7 @@ Friend Class EvACT_ZWAVE
                         Else
                             'LED numbered as specified
 
-                            If (_network.NodeSupportsClass(th, ZW_ConstantsEnums.COMMAND_CLASS_TYPE.INDICATOR) = True) Then
+                            If (_network.NodeSupportsClass(th, Zensys.ZWave.CommandClasses.Types.Indicator) = True) Then
 
                                 If (clsZwave.IsSceneControllerButton(th) = True) Then
                                     Dim currentState As Integer = th.API.App.INDICATOR_INDICATOR_GET_queued(th.ZWRoot.NodeID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)

@@ -660,8 +660,8 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                     Dim node As Byte = Convert.ToByte(value.Trim)
 
                                     If Not network Is Nothing Then
-                                        If node <> network.Node_Table(zwDevice.Node_ID) Then
-                                            network.Node_Table(zwDevice.Node_ID) = node
+                                        If node <> network.Remote_Interface_ID(zwDevice.Node_ID) Then
+                                            network.Remote_Interface_ID(zwDevice.Node_ID) = node
                                             zwDevice.API()
                                             OptionsSpinnerSpinning = True
                                             SPIF = New clsSmallProcInterfaceReassign(zwDevice, network.gZWave)

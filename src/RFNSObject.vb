@@ -189,7 +189,7 @@ Class RFNSObject
 
                 ' Before the request, the network's entry for this node is made to reference the
                 ' controller node.
-                If zIf.MyNetwork()(mvarNodeID) IsNot zIf.CTRL_Node Then
+                If zIf.MyNetwork()(mvarNodeID) <> zIf.CTRL_Node Then
                     'this would likely cause problems if pointing to wrong network...
                     zIf.MyNetwork()(mvarNodeID) = zIf.CTRL_Node
                 End If

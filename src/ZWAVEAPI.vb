@@ -180,6 +180,9 @@ Partial Friend Class ZWaveAPI
     Private ExitReceiveThread As Boolean
     Public PortInitStatus As String = ""
     Private inCheck_Devices As Boolean = False
+    ' Controller and command frame of the controller-information send in progress (ApplicationNodeInformation).
+    Private gControllerBeingSent As String = ""
+    Private gControllerCommandBeingSent As Byte()
     Private mvarZWLib As String = ""
     Private mvarZDK As Single = 0
 

@@ -84,7 +84,7 @@ Partial Friend Class ZWApplication
         Dim rdata() As Byte = Nothing
 
         If (mvarAPI.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, Frame, False, 0, Nothing, rdata, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)) Then
-            UpdateValueMarkChange(zd, Mode)
+            UpdateValueMarkChange(zd, Mode, "")
 
             Return True
         Else

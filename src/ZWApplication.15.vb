@@ -327,7 +327,7 @@ Partial Friend Class ZWApplication
     ''' Returns 0 only for an invalid node ID and 0xFF when no matching report arrives. Otherwise it
     ''' returns the version byte from the cache or the device.
     ''' </summary>
-    Friend Function VERSION_VERSION_COMMAND_CLASS_GET(ByVal NodeID As Byte, ByVal CC2Get As CommandClasses.Types, ByVal SendSecure As Boolean) As Byte
+    Friend Function VERSION_VERSION_COMMAND_CLASS_GET(ByVal NodeID As Byte, ByVal CC2Get As CommandClasses.Types, Optional ByVal SendSecure As Boolean = False) As Byte
         If ZWave_Utils.InvalidNode(NodeID) Then Return 0
 
         Dim myBytes(2) As Byte

@@ -385,7 +385,7 @@ Partial Friend Class ZWApplication
             bteMsg(2) = &H40
         End If
 
-        Return mvarAPI.gZWave.Send_To_Collection(NodeList, bteMsg)
+        Return mvarAPI.gZWave.Send_To_Collection(NodeList, bteMsg, False)
 
     End Function
 
@@ -398,7 +398,7 @@ Partial Friend Class ZWApplication
         'CMD_STOP_LEVEL_CHANGE
         bteMsg(1) = &H2
 
-        Return mvarAPI.gZWave.Send_To_Collection(NodeList, bteMsg)
+        Return mvarAPI.gZWave.Send_To_Collection(NodeList, bteMsg, False)
 
     End Function
 #End Region
@@ -563,7 +563,7 @@ Partial Friend Class ZWApplication
             If zdRoot IsNot Nothing Then
                 Try
                     ' The target device is only looked up when the root device is known.
-                    Target = mvarAPI.gZWave.Find_Associated_Device_by_ccType(NodeID, Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE)
+                    Target = mvarAPI.gZWave.Find_Associated_Device_by_ccType(NodeID, Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE, 0)
                 Catch ex4 As Exception
                     Target = Nothing
                 End Try

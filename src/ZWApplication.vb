@@ -25,6 +25,10 @@ Partial Friend Class ZWApplication
 	
 	Private mvarAPI As ZWaveAPI
 
+	Friend Sub New(ByVal API As ZWaveAPI)
+		mvarAPI = API
+	End Sub
+
 	
 #Region "COMMAND_CLASS_ASSOCIATION_GRP_INFO"
 
@@ -605,6 +609,202 @@ Partial Friend Class ZWApplication
 
 		Catch
 		End Try
+	End Function
+
+	''' <summary>
+	''' Sends a reply frame to a node that asked the controller something, with the same
+	''' encapsulation (security, CRC16) as the request.
+	''' </summary>
+	Private Function ReplyToNode(ByVal ToNode As Byte, ByRef ReceiveFlags As ReceiveFlags, ByVal bteOUT() As Byte) As Boolean
+		Dim CRC16 As ZWCRC16Trans = ZWCRC16Trans.Undefined
+		Dim Secure As ZWSecureTrans = ZWSecureTrans.Undefined
+		If ReceiveFlags IsNot Nothing Then
+			If ReceiveFlags.IsCRC16 Then CRC16 = ZWCRC16Trans.CRC16
+			If ReceiveFlags.IsSecurity Then Secure = ZWSecureTrans.Secure
+		End If
+		If InvalidNode(ToNode) Then Return False
+		Dim rXData() As Byte = Nothing
+		Return mvarAPI.MASTER_Send_Data(ToNode, -1, bteOUT, False, bteOUT(0), Nothing, rXData, False, Secure, CRC16, transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)
+	End Function
+
+	''' <summary>
+	''' Node ids carried by an incoming association command: from frame(9) up to the end of the
+	''' command (frame(5) is the command length, the class is at frame(6)), stopping at the
+	''' multi channel marker 0.
+	''' </summary>
+	Private Shared Function AssociationFrameNodes(ByVal frame() As Byte, ByRef MarkerAt As Integer) As List(Of Byte)
+		Dim Nodes As New List(Of Byte)
+		Dim LastIx As Integer = Math.Min(frame.Length - 1, 5 + frame(5))
+		MarkerAt = -1
+		For i As Integer = 9 To LastIx
+			If frame(i) = 0 Then MarkerAt = i : Exit For
+			Nodes.Add(frame(i))
+		Next
+		Return Nodes
+	End Function
+
+	''' <summary>
+	''' A node adds nodes to the controller's association group (the controller has one group,
+	''' its lifeline). The list is kept in AssociatedNodes (node id to group) and saved.
+	''' </summary>
+	Friend Sub ASSOCIATION_SET(ByVal frame() As Byte, ByVal FromNode As Byte)
+		Try
+			If frame.Length < 10 Then Exit Sub
+			For Each N As Byte In AssociationFrameNodes(frame, -1)
+				mvarAPI.AssociatedNodes(N) = frame(8)
+			Next
+			mvarAPI.SaveAssociations()
+		Catch ex As Exception
+			LogWarning(mvarAPI.gFriendlyName & ": Exception handling ASSOCIATION SET from node " & FromNode.ToString & ": " & ex.Message)
+		End Try
+	End Sub
+
+	''' <summary>
+	''' Removes the given nodes from the controller's group; an empty list removes them all.
+	''' </summary>
+	Friend Sub ASSOCIATION_REMOVE(ByVal frame() As Byte, ByVal FromNode As Byte)
+		Try
+			Dim Nodes As List(Of Byte) = If(frame.Length > 9, AssociationFrameNodes(frame, -1), New List(Of Byte))
+			If Nodes.Count = 0 Then
+				mvarAPI.AssociatedNodes.Clear()
+			Else
+				For Each N As Byte In Nodes
+					If mvarAPI.AssociatedNodes.ContainsKey(N) Then mvarAPI.AssociatedNodes.Remove(N)
+				Next
+			End If
+			mvarAPI.SaveAssociations()
+		Catch ex As Exception
+			LogWarning(mvarAPI.gFriendlyName & ": Exception handling ASSOCIATION REMOVE from node " & FromNode.ToString & ": " & ex.Message)
+		End Try
+	End Sub
+
+	''' <summary>
+	''' Answers an ASSOCIATION GET with the controller's group 1 report.
+	''' </summary>
+	Friend Function ASSOCIATION_GET_REPORT(ByVal ToNode As Byte, ByRef ReceiveFlags As ReceiveFlags) As Boolean
+		Try
+			Dim bteOUT As New List(Of Byte) From {CommandClasses.ASSOCIATION, ZW_ASSOCIATION.ASSOCIATION_REPORT, 1, MAX_NODES_IN_GROUP, 0}
+			For Each N As Byte In mvarAPI.AssociatedNodes.Keys
+				bteOUT.Add(N)
+			Next
+			Return ReplyToNode(ToNode, ReceiveFlags, bteOUT.ToArray)
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
+	''' <summary>
+	''' Answers an ASSOCIATION GROUPINGS GET: the controller has one group.
+	''' </summary>
+	Friend Function ASSOCIATION_GROUPINGS_REPORT(ByVal ToNode As Byte, ByRef ReceiveFlags As ReceiveFlags) As Boolean
+		Return ReplyToNode(ToNode, ReceiveFlags, New Byte() {CommandClasses.ASSOCIATION, ZW_ASSOCIATION.ASSOCIATION_GROUPINGS_REPORT, 1})
+	End Function
+
+	''' <summary>
+	''' Multi channel SET: plain node ids go to AssociatedNodes, the node/end point pairs after the
+	''' marker to MCAssociatedNodesEndPoints (node id to end point).
+	''' </summary>
+	Friend Sub MULTI_CHANNEL_ASSOCIATION_SET(ByVal frame() As Byte, ByVal FromNode As Byte)
+		Try
+			If frame.Length < 10 Then Exit Sub
+			Dim MarkerAt As Integer
+			For Each N As Byte In AssociationFrameNodes(frame, MarkerAt)
+				mvarAPI.AssociatedNodes(N) = frame(8)
+			Next
+			If MarkerAt > 0 Then
+				For i As Integer = MarkerAt + 1 To Math.Min(frame.Length - 1, 5 + frame(5)) - 1 Step 2
+					mvarAPI.MCAssociatedNodesEndPoints(frame(i)) = frame(i + 1)
+				Next
+			End If
+			mvarAPI.SaveAssociations()
+		Catch ex As Exception
+			LogWarning(mvarAPI.gFriendlyName & ": Exception handling MULTI CHANNEL ASSOCIATION SET from node " & FromNode.ToString & ": " & ex.Message)
+		End Try
+	End Sub
+
+	Friend Sub MULTICHANNEL_ASSOCIATION_REMOVE(ByVal frame() As Byte, ByVal FromNode As Byte)
+		Try
+			Dim MarkerAt As Integer = -1
+			Dim Nodes As List(Of Byte) = If(frame.Length > 9, AssociationFrameNodes(frame, MarkerAt), New List(Of Byte))
+			If Nodes.Count = 0 AndAlso MarkerAt < 0 Then
+				mvarAPI.ResetAssociations()
+			Else
+				For Each N As Byte In Nodes
+					If mvarAPI.AssociatedNodes.ContainsKey(N) Then mvarAPI.AssociatedNodes.Remove(N)
+				Next
+				If MarkerAt > 0 Then
+					For i As Integer = MarkerAt + 1 To Math.Min(frame.Length - 1, 5 + frame(5)) - 1 Step 2
+						If mvarAPI.MCAssociatedNodesEndPoints.ContainsKey(frame(i)) Then mvarAPI.MCAssociatedNodesEndPoints.Remove(frame(i))
+					Next
+				End If
+			End If
+			mvarAPI.SaveAssociations()
+		Catch ex As Exception
+			LogWarning(mvarAPI.gFriendlyName & ": Exception handling MULTI CHANNEL ASSOCIATION REMOVE from node " & FromNode.ToString & ": " & ex.Message)
+		End Try
+	End Sub
+
+	''' <summary>
+	''' Answers a MULTI CHANNEL ASSOCIATION GET with group 1: node ids, the marker, then the
+	''' node/end point pairs.
+	''' </summary>
+	Friend Function MULTI_CHANNEL_ASSOCIATION_GET_REPORT(ByVal ToNode As Byte, ByRef ReceiveFlags As ReceiveFlags) As Boolean
+		Try
+			Dim bteOUT As New List(Of Byte) From {CommandClasses.MULTI_CHANNEL_ASSOCIATION, ZW_MULTI_CHANNEL_ASSOCIATION.MULTI_CHANNEL_ASSOCIATION_REPORT, 1, MAX_NODES_IN_GROUP, 0}
+			For Each N As Byte In mvarAPI.AssociatedNodes.Keys
+				bteOUT.Add(N)
+			Next
+			If mvarAPI.MCAssociatedNodesEndPoints.Count > 0 Then
+				bteOUT.Add(0)
+				For Each N As Byte In mvarAPI.MCAssociatedNodesEndPoints.Keys
+					bteOUT.Add(N)
+					bteOUT.Add(CByte(mvarAPI.MCAssociatedNodesEndPoints(N)))
+				Next
+			End If
+			Return ReplyToNode(ToNode, ReceiveFlags, bteOUT.ToArray)
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
+	''' <summary>
+	''' Answers a MULTI CHANNEL ASSOCIATION GROUPINGS GET: the controller has one group.
+	''' </summary>
+	Friend Function MULTI_CHANNEL_ASSOCIATION_REPORT(ByVal ToNode As Byte, ByRef ReceiveFlags As ReceiveFlags) As Boolean
+		Return ReplyToNode(ToNode, ReceiveFlags, New Byte() {CommandClasses.MULTI_CHANNEL_ASSOCIATION, ZW_MULTI_CHANNEL_ASSOCIATION.MULTI_CHANNEL_ASSOCIATION_GROUPINGS_REPORT, 1})
+	End Function
+
+	''' <summary>
+	''' Tells the nodes in the controller's group that the controller is being reset.
+	''' </summary>
+	Friend Sub DEVICE_RESET_LOCALLY_DEVICE_RESET_LOCALLY_NOTIFICATION()
+		Try
+			For Each N As Byte In mvarAPI.AssociatedNodes.Keys
+				ReplyToNode(N, Nothing, New Byte() {&H5A, ZW_DEVICE_RESET_LOCALLY.DEVICE_RESET_LOCALLY_NOTIFICATION}) ' &H5A = Device Reset Locally class
+			Next
+		Catch ex As Exception
+			LogWarning(mvarAPI.gFriendlyName & ": Exception sending DEVICE RESET LOCALLY NOTIFICATION: " & ex.Message)
+		End Try
+	End Sub
+
+	''' <summary>
+	''' Queues an assign-return-route from the device's node to DestNode on the interface's
+	''' command queue; False when it cannot be queued.
+	''' </summary>
+	Friend Function AssignReturnRoutes_Queued(ByRef zd As clsZWaveDevice, ByVal DestNode As Byte) As Boolean
+		If zd Is Nothing OrElse mvarAPI.zwCmdQ Is Nothing Then Return False
+		Dim e As New zwque_entry With {.command_type = ZW_ConstantsEnums.command_type_values.ADD_RETURN_ROUTES, .zd = zd, .NodeID = zd.Node_ID, .dest_nodeid = DestNode, .Func_ID = Zensys.ZWave.Enums.FUNC.ASSIGN_RETURN_ROUTE}
+		mvarAPI.zwCmdQ.Enqueue(e)
+		mvarAPI.ARE.Set()
+		Return True
+	End Function
+
+	Friend Function AssignSUCReturnRoutes_Queued(ByRef zd As clsZWaveDevice) As Boolean
+		If zd Is Nothing OrElse mvarAPI.zwCmdQ Is Nothing Then Return False
+		Dim e As New zwque_entry With {.command_type = ZW_ConstantsEnums.command_type_values.ADD_SUC_RETURN_ROUTES, .zd = zd, .NodeID = zd.Node_ID, .Func_ID = Zensys.ZWave.Enums.FUNC.FUNC_ID_ZW_ASSIGN_SUC_RETURN_ROUTE}
+		mvarAPI.zwCmdQ.Enqueue(e)
+		mvarAPI.ARE.Set()
+		Return True
 	End Function
 
 	''' <summary>

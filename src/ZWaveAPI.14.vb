@@ -239,7 +239,7 @@ Partial Class ZWaveAPI
 				' Caught here so a bad plain list still lets the multi-channel list be restored.
 				Try
 
-					Util.DeSerializeObject(NK, AssociatedNodes)
+					Util.DeSerializeObject(NK, AssociatedNodes, "ControllerAssociations")
 				Catch ex As Exception
 				End Try
 			End If
@@ -247,7 +247,7 @@ Partial Class ZWaveAPI
 			If NNS <> "" Then
 				NK = Util.DecodeHex(NNS)
 				Try
-					Util.DeSerializeObject(NK, MCAssociatedNodesEndPoints)
+					Util.DeSerializeObject(NK, MCAssociatedNodesEndPoints, "ControllerMCAssociations")
 				Catch ex As Exception
 				End Try
 			End If

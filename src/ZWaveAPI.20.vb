@@ -273,6 +273,14 @@ Partial Friend Class ZWaveAPI
         End Try
     End Function
 
+    ''' <summary>
+    ''' Ends the device actions still queued on this interface for the network it was moved from:
+    ''' queued commands are completed as failed and dropped.
+    ''' </summary>
+    Private Sub StopParentDeviceActions()
+        ClearZWQueues()
+    End Sub
+
     Private Sub GetControllerInfo_CheckNodeInMain()
     End Sub
 

@@ -290,10 +290,10 @@ Partial Friend Class ZWaveAPI
             ' With several, a new interface is chosen only when Set_Remote_Interface is set or
             ' the mapping is 254.
             If gZWave.IFace_Count < 2 Then
-                MyNetwork.Get_Local_Node(zd.Node_ID) = 0
+                MyNetwork.Remote_Interface_ID(zd.Node_ID) = 0
             ElseIf gZWave.IFace_Count > 1 Then
 
-                If zd.ZWRoot.Set_Remote_Interface Or MyNetwork.Get_Local_Node(zd.Node_ID) = 254 Then
+                If zd.ZWRoot.Set_Remote_Interface Or MyNetwork.Remote_Interface_ID(zd.Node_ID) = 254 Then
                     gZWave.Find_Best_Interface(zd, RemoteIFUpdated, True)
                 End If
             Else

@@ -215,7 +215,7 @@ Partial Friend Class ZWaveAPI
                                 If Not InitFull Then
                                     RequeueCommand(zq, sType)
                                 Else
-                                    zq.Result = EraseController(False, False, False)
+                                    zq.Result = EraseController(False, False, False, Nothing)
                                     zq.response_boolean = zq.Result
                                     zq.completed = True
                                 End If

@@ -25,7 +25,7 @@ Partial Friend Class ZWaveAPI
         ' one of the failure returns below is taken.
         InitProcDone.Reset()
         ShutDown_ZWaveAPI()
-        If HSPI.mvarShutDown = True Then Return "Shutting Down"
+        If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Return "Shutting Down"
         inCGI = False
         ' Only these two models change SOFT_RESET_TIME. Every other model keeps whatever value was
         ' already there.
@@ -91,7 +91,7 @@ Partial Friend Class ZWaveAPI
         Dim CurNetwork As clsZWNetwork_V3dot0 = Nothing
         InitFull = False
         inCGI = False
-        If HSPI.mvarShutDown = True Then Exit Sub
+        If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Exit Sub
         ZWaveAPIThread_Start_Check()
         Util.LogInfo("Getting node information from controller...", Nothing, "")
         Util.LogDebug("PROCEDURE: InitProc - GETCONTROLLERINFO (1)", Nothing, "")
@@ -114,12 +114,13 @@ Partial Friend Class ZWaveAPI
         End If
         Util.LogInfo(": Z-Wave Serial API version: " + CTRL_SerialAPIVersion.ToString(), Nothing, "")
         Util.LogInfo(": Z-Wave interface node ID: " & CTRL_Node.ToString & ", Home ID: " & CTRL_HomeID, Nothing, "")
-        If HSPI.mvarShutDown = True Then Exit Sub
+        If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Exit Sub
         'Find out what network
         If ValidHomeID() Then
             CurNetwork = MyNetwork()
             If CurNetwork Is Nothing Then
                 If Not DM.Network_Add_New(CTRL_HomeIDRaw) Then
+                    InitProcDone.[Set]()
                     Exit Sub
                 Else
                     CurNetwork = MyNetwork()
@@ -149,12 +150,12 @@ Partial Friend Class ZWaveAPI
                 Util.LogError("Serial API version is " + CTRL_SerialAPIVersion.ToString() + ", which is unsupported. Node ID " + CTRL_Node.ToString(), Nothing, "")
             End If
         End If
-        If HSPI.mvarShutDown = True Then Exit Sub
+        If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Exit Sub
         '
         ' Determine the version of the API.
         '
         Dim FuncRet As ZW_ConstantsEnums.ZW_Response_Frame_Keys
-        If HSPI.mvarShutDown = True Then Exit Sub
+        If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Exit Sub
         Util.LogDebug("PROCEDURE: InitProc - FUNC_ID_ZW_GET_VERSION", Nothing, "")
         FuncRet = FUNC_ID_ZW_GET_VERSION(False)
         WaitForFinish(FuncRet, gFriendlyName & " InitProc", True, False)
@@ -314,7 +315,7 @@ Partial Friend Class ZWaveAPI
                 Util.LogDebug("Exception restoring associations to " + gFriendlyName + ": " + ex.Message, Nothing, "")
             End If
         End Try
-        If HSPI.mvarShutDown = True Then Exit Sub
+        If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Exit Sub
         ' InitFull is set before PortInitStatus becomes "ok", because Init_ZWaveAPI stops waiting
         ' as soon as PortInitStatus is non-empty.
         InitFull = True
@@ -327,7 +328,7 @@ Partial Friend Class ZWaveAPI
         ' Check devices (check for invalid/corrupt entries in the database).
         '
         Try
-            If HSPI.mvarShutDown = True Then Exit Sub
+            If HSPI.mvarShutDown = True Then InitProcDone.[Set]() : Exit Sub
             ' Check_Devices runs on the thread pool so that InitProcDone is set without waiting
             ' for the device check.
             ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf Check_Devices), Me)

@@ -52,7 +52,7 @@ Partial Class ZWaveAPI
                                 bCommandCompleted = True
                                 sCommandCompleted_Result = ""
                             Else
-                                tDev.API.App.GetAllLevels(tDev)
+                                tDev.API.App.GetAllLevels(tDev, eWaitOrNot.DoNotWait)
                                 bCommandCompleted = True
                                 sCommandCompleted_Result = ""
                             End If
@@ -93,7 +93,7 @@ Partial Class ZWaveAPI
                     End If
                 Case enumWakeUp_Queue_Item_Types.FULL_SYNC
                     Try
-                        gZWave.Devices_00_Start(True, , SyncType.RefreshPollStatus, (zd.GetParent))
+                        gZWave.Devices_00_Start(True, Nothing, SyncType.RefreshPollStatus, (zd.GetParent))
                         sCommandCompleted_Result = ""
                         bCommandCompleted = True
                     Catch ex2 As Exception

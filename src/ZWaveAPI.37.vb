@@ -412,7 +412,7 @@ Partial Friend Class ZWaveAPI
             Else
                 mvarAPI = API
                 OpResponse = Nothing
-                OpRet = 0
+                OpRet = Nothing
             End If
         End Sub
 

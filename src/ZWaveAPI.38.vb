@@ -51,6 +51,26 @@ Partial Class ZWaveAPI
 #Region "Main Process"
 
         ''' <summary>
+        ''' Stores the node information carried by an add/learn callback (node id, then basic, generic
+        ''' and specific type and the classes) as a node information frame is stored, and keeps the
+        ''' node's root in NewRoot.
+        ''' </summary>
+        Private Sub SaveNewRoot(ByVal Resp As Response_Frame_Object)
+            Dim Node As Byte = Resp.StatusReturn.ADD_NODE_NETWORK_NodeID
+            Dim Info() As Byte = Resp.StatusBytes
+            If Info Is Nothing OrElse Info.Length < 3 OrElse ZWave_Utils.InvalidNode(Node) Then Exit Sub
+            ' Same layout as an APPLICATION_CONTROLLER_UPDATE frame: 49, state 84, node, length, info.
+            Dim Frame(5 + Info.Length) As Byte
+            Frame(0) = CByte(Frame.Length)
+            Frame(2) = &H49
+            Frame(3) = &H84
+            Frame(4) = Node
+            Frame(5) = CByte(Info.Length)
+            Array.Copy(Info, 0, Frame, 6, Info.Length)
+            If mvarAPI.ProcessControllerUpdate(Frame) Then NewRoot = mvarAPI.LocalRoot(Node)
+        End Sub
+
+        ''' <summary>
         ''' Validates before acting. _Unset_, an undefined Operation, or an undefined mode for the
         ''' chosen operation sets ProcError and returns without sending anything. The ABORT
         ''' operations have no mode to check.

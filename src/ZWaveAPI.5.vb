@@ -88,7 +88,7 @@ Partial Friend Class ZWaveAPI
 
                         Dim validNode As Byte = Node
                         Try
-                            If Me.ValidNode(validNode) Then
+                            If ZWave_Utils.ValidNode(validNode) Then
                                 If LocalRoot(validNode) Is Nothing Then
                                     LocalRoot(validNode) = New clsZWaveRoot_3dot0(validNode, mvarCTRL_HomeID)
                                 End If

@@ -397,7 +397,7 @@ UsePreloadedButtonDevices:
                 ' used unless an update is needed.
                 If Associations_Need_Updating(ControllerDev, ThisBtnDev.ZWData.Scene_Button) Then
                     LogInfo("Getting scene associations for device " & DeviceName(ControllerDev) & ", button " & ThisBtnDev.ZWData.Scene_Button.ToString)
-                    AssocReturn = ZWay.App.ASSOCIATION_ASSOCIATIONS_GET(ControllerDev, ThisBtnDev.ZWData.Scene_Button, ControllerDev.ZWRoot.CheckClass(ZW_ConstantsEnums.CommandClasses.MULTI_CHANNEL_ASSOCIATION_VERSION_2))
+                    AssocReturn = ZWay.App.ASSOCIATION_ASSOCIATIONS_GET(ControllerDev, ThisBtnDev.ZWData.Scene_Button, ControllerDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.MULTI_CHANNEL_ASSOCIATION))
                 Else
                     AssocReturn.Success = True
                     AssocReturn.GroupID = ThisBtnDev.ZWData.Scene_Button
@@ -443,7 +443,7 @@ UsePreloadedButtonDevices:
                     Else
                         LogInfo("Getting scene setting for " & LogName)
 
-                        If Not dvIntegrated Is Nothing AndAlso Not dvIntegrated.ZWData Is Nothing AndAlso dvIntegrated.ZWRoot.CheckClass(ZW_ConstantsEnums.CommandClasses.SCENE_ACTUATOR_CONF) Then
+                        If Not dvIntegrated Is Nothing AndAlso Not dvIntegrated.ZWData Is Nothing AndAlso dvIntegrated.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SCENE_ACTUATOR_CONF) Then
                             ZWay = Globals.DM.GetNodeIF(ThisNode, MyNetwork.HomeID)
                             ' The actuator is asked for the scene the controller reported in byte
                             ' 3, and the level comes from byte 3 of its reply.

@@ -523,7 +523,7 @@ Friend Class clsZWaveRoot_3dot0
 
                 ClearedList = New List(Of Byte)
                 For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> ZW_ConstantsEnums.CommandClasses.Types.Security Then
+                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
                         ClearedList.Add(SecurityCCs(idx))
                     End If
                 Next idx
@@ -535,7 +535,7 @@ Friend Class clsZWaveRoot_3dot0
 
                 ClearedList = New List(Of Byte)
                 For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> ZW_ConstantsEnums.CommandClasses.Types.Security Then
+                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
                         ClearedList.Add(SecurityCCs(idx))
                     End If
                 Next idx
@@ -548,7 +548,7 @@ Friend Class clsZWaveRoot_3dot0
 
                 ClearedList = New List(Of Byte)
                 For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> ZW_ConstantsEnums.CommandClasses.Types.Security Then
+                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
                         ClearedList.Add(SecurityCCs(idx))
                     End If
                 Next idx
@@ -560,7 +560,7 @@ Friend Class clsZWaveRoot_3dot0
 
                 ClearedList = New List(Of Byte)
                 For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> ZW_ConstantsEnums.CommandClasses.Types.Security Then
+                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
                         ClearedList.Add(SecurityCCs(idx))
                     End If
                 Next idx

@@ -2,6 +2,7 @@
 Imports System
 Imports System.Text
 Imports Scheduler
+Imports HomeSeerAPI
 Imports System.Collections.Concurrent
 Imports System.Threading
 

@@ -262,7 +262,7 @@ Partial Friend Class ZWApplication
                     '07/24/15 per product listing, 275 (ZWN-RTM Evolve) would control a GeoTherm radiator. 
                     'Did not require use of a heater heating code. Was hot/cold only system. SetPoint Precision 1.
                 Case 275
-                    If IsEvolveThermostat(zd) Then bPrec0 = True
+                    If clsZwave.IsEvolveThermostat(zd) Then bPrec0 = True
                     '   GeoTherm Heater does require heater heating code.
 
             End Select
@@ -281,7 +281,7 @@ Partial Friend Class ZWApplication
             End If
 
             'Update for new model 05/06/10
-            If IsHorstmann_HRT4ZW_Transmitter(zd) Then
+            If clsZwave.IsHorstmann_HRT4ZW_Transmitter(zd) Then
                 ArgOnly = Convert.ToInt32(Math.Round(ToValue, 1) * 10)
                 SSS.Precision = 1
                 SSS.Size = 2
