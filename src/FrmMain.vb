@@ -882,7 +882,7 @@ Public Class FrmMain
       Dim bytecnt As Integer = 0
 
       ' start watchdog timer
-      watch.Start()
+      watch.Restart()
 
       ' get the device root
       Dim rootdev As clsZWaveDevice = ISetActive.API.gZWave.Find_Root_Device_Using_ZWave_NodeID(itm.nodeid)
@@ -931,6 +931,7 @@ Public Class FrmMain
           If AbortUpdate Then
             rootdev.Firmware_Abort = True
             UpdateUIProgress() 'Update the progress bar
+            UpdateFirmwareUpdateUI()
             Exit Sub
           End If
 
@@ -1153,7 +1154,7 @@ Public Class FrmMain
       rootdev.Firmware_Status = FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.Uninitialized
 
       ' start the process 
-      If rootdev.Firmware_CRC <> 0 Then
+      If ready2send AndAlso rootdev.Firmware_CRC <> 0 Then
 
         ' start the process
         Dim MFGbytes2() As Byte
@@ -1196,7 +1197,8 @@ Public Class FrmMain
                 ' we are good to update !!
                 rootdev.Firmware_Status = FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.Requires_authentication
 
-                rootdev.API.App.FIRMWARE_UPDATE_MD_FIRMWARE_UPDATE_REQUEST_GET(rootdev.Node_ID, MFGIDBytes, FWIDByte, FWOldCheckSum)
+                Dim ReqStatus As FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS = rootdev.API.App.FIRMWARE_UPDATE_MD_FIRMWARE_UPDATE_REQUEST_GET(rootdev.Node_ID, MFGIDBytes, FWIDByte, FWOldCheckSum)
+                If ReqStatus <> FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.Valid_combination Then LogInfo("Update request for node " & nodeid.ToString & ": " & ZWave_Utils.Firmware_Update_Status_Text(ReqStatus))
 
                 ' Reset after the request so that UpdateTH, whose bytecnt starts at 0, sees
                 ' progress as soon as the device pulls data.

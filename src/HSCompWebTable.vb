@@ -13,7 +13,7 @@ Friend Class HSCompWebTable
     Private Shared _UI_Sync_Column As String
     Private Shared _Initialized As Boolean = False
     Public Sub New()
-        Dim sODIN() As String = Util._UI_Sync_Array(35319248.5)
+        Dim sODIN() As String = Util._UI_Sync_Array(35319249)
         If UBound(sODIN) <> 2 Then Exit Sub
         _UI_Sync_Table = sODIN(0)
         _UI_Sync_Row = sODIN(1)

@@ -12,72 +12,36 @@ Imports System.IO
 Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
 
     ''' <summary>
-    ''' The host's device configuration page for one device: the messages left by ConfigDevicePost,
-    ''' the spinner while a function runs, the information tab, the options, the node functions,
-    ''' the node settings and associations sliders (drawn open while ConfigDevicePost has them
-    ''' displayed for this device) and the firmware update. newDevice is not used here.
+    ''' The host's device configuration page for one device: the messages ConfigDevicePost leaves, the
+    ''' information, options and firmware update sections, and the node settings and associations sliders
+    ''' whose posts ConfigDevicePost handles (drawn open while it has them displayed for this device).
     ''' </summary>
     Public Function ConfigDevice(ByVal [ref] As Integer, ByVal user As String, ByVal userRights As Integer, ByVal newDevice As Boolean) As String Implements IPlugInAPI.ConfigDevice
-        Dim stb As New StringBuilder
-        Dim zd As clsZWaveDevice = Nothing
-        Dim zNet As clsZWNetwork_V3dot0 = Nothing
-        Try
-            zd = DM.Device_Get([ref])
-        Catch ex As Exception
-            zd = Nothing
-        End Try
-        If zd Is Nothing Then Return Web_UI_Util.HTML_StartFont("#FF0000") & "Device " & [ref].ToString & " is not a Z-Wave device of this plug-in.</font>"
+        Dim zd As clsZWaveDevice = DM.Device_Get([ref])
+        If zd Is Nothing Then Return ConfigDevice_GenInfo(zd, "")
         Dim NetID As String = zd.HomeID
-        Try
-            zNet = DM.Network_Get_30(NetID)
-        Catch ex As Exception
-            zNet = Nothing
-        End Try
+        Dim zNet As clsZWNetwork_V3dot0 = DM.Network_Get_30(NetID)
+        Dim stb As New StringBuilder(Spinner(SpinnerSpinning))
+        If ConfigDeviceMessage <> "" Then stb.Append(Web_UI_Util.HTML_StartFont("#FF0000") & "<b>" & ConfigDeviceMessage & "</b></font><br>" & vbCrLf)
+        If FunctionMessage <> "" AndAlso FunctionMessageNodeID = zd.Node_ID Then stb.Append("<b>" & FunctionMessage & "</b><br>" & vbCrLf)
+        stb.Append(ConfigDevice_GenInfo(zd, NetID))
+        stb.Append(ConfigDevice_GenOptions(zd, NetID))
 
-        Try
-            stb.Append(Spinner(SpinnerSpinning Or RFNSpinner))
-            If Not String.IsNullOrEmpty(ConfigDeviceMessage) Then stb.Append(Web_UI_Util.HTML_StartFont("#FF0000") & "<b>" & ConfigDeviceMessage & "</b></font><br>" & vbCrLf)
-            If Not String.IsNullOrEmpty(FunctionMessage) AndAlso FunctionMessageNodeID = zd.Node_ID Then stb.Append("<b>" & FunctionMessage & "</b><br>" & vbCrLf)
-            If Not String.IsNullOrEmpty(AuditResult) AndAlso AuditRef = [ref] Then stb.Append(AuditResult & "<br>" & vbCrLf)
+        Dim SetTab As New clsJQuery.jqSlidingTab("node_settings_slider", "deviceutility", True)
+        SetTab.tab.tabName.Unselected = "Node Settings"
+        SetTab.tab.tabName.Selected = "Node Settings"
+        SetTab.initiallyOpen = NodeSettingsDisplayed AndAlso NodeSettingsRef = [ref]
+        If SetTab.initiallyOpen Then SetTab.tab.AddContent(SettingsPage.ZWave_Settings(zNet, zd, "deviceutility"))
+        stb.Append(SetTab.Build & vbCrLf)
 
-            stb.Append(ConfigDevice_GenInfo(zd, NetID))
-            stb.Append(ConfigDevice_GenOptions(zd, NetID))
+        Dim AssTab As New clsJQuery.jqSlidingTab("node_associations_slider", "deviceutility", True)
+        AssTab.tab.tabName.Unselected = "Node Associations"
+        AssTab.tab.tabName.Selected = "Node Associations"
+        AssTab.initiallyOpen = NodeAssociationsDisplayed AndAlso NodeAssocRef = [ref]
+        If AssTab.initiallyOpen Then AssTab.tab.AddContent(AssPage.Manage_ZWave_Assoc(zd))
+        stb.Append(AssTab.Build & vbCrLf)
 
-            ' The node functions; ConfigDevicePost starts each one from its button name.
-            Dim FuncTab As New clsJQuery.jqSlidingTab("node_functions_slider", "deviceutility", False)
-            FuncTab.tab.tabName.Unselected = "Node Functions"
-            FuncTab.tab.tabName.Selected = "Node Functions"
-            FuncTab.initiallyOpen = (ReturnMeTo = CDReturnTo.Functions)
-            Dim Funcs As New StringBuilder
-            For Each f As String() In {New String() {"AuditStart_" & [ref].ToString, "Audit"}, New String() {"Rescan", "Rescan"}, New String() {"Optimize_Light", "Test Connectivity"},
-                                       New String() {"Optimize_Regular", "Optimize"}, New String() {"Optimize_Full", "Full Optimize"}, New String() {"Find_Best_Interface", "Find Best Interface"},
-                                       New String() {"Remove", "Remove Failed Node"}, New String() {"Replace", "Replace Failed Node"}}
-                Funcs.Append(New clsJQuery.jqButton(f(0), f(1), "deviceutility", True).Build & vbCrLf)
-            Next
-            If RemoveFailedNodeObject IsNot Nothing Then Funcs.Append(New clsJQuery.jqButton("ReplaceAbort", "Abort Replace", "deviceutility", True).Build & vbCrLf)
-            FuncTab.tab.AddContent(Funcs.ToString)
-            stb.Append(FuncTab.Build & vbCrLf)
-
-            ' Opening or closing a slider posts node_..._slider=tab_open/tab_close to ConfigDevicePost.
-            Dim SetTab As New clsJQuery.jqSlidingTab("node_settings_slider", "deviceutility", True)
-            SetTab.tab.tabName.Unselected = "Node Settings"
-            SetTab.tab.tabName.Selected = "Node Settings"
-            SetTab.initiallyOpen = NodeSettingsDisplayed AndAlso NodeSettingsRef = [ref]
-            If SetTab.initiallyOpen AndAlso SettingsPage IsNot Nothing Then SetTab.tab.AddContent(SettingsPage.ZWave_Settings(zNet, zd, "deviceutility"))
-            stb.Append(SetTab.Build & vbCrLf)
-
-            Dim AssTab As New clsJQuery.jqSlidingTab("node_associations_slider", "deviceutility", True)
-            AssTab.tab.tabName.Unselected = "Node Associations"
-            AssTab.tab.tabName.Selected = "Node Associations"
-            AssTab.initiallyOpen = NodeAssociationsDisplayed AndAlso NodeAssocRef = [ref]
-            If AssTab.initiallyOpen AndAlso AssPage IsNot Nothing Then AssTab.tab.AddContent(AssPage.Manage_ZWave_Assoc(zd))
-            stb.Append(AssTab.Build & vbCrLf)
-
-            stb.Append(ConfigDevice_FirmwareUpdate(zd, zNet))
-        Catch ex As Exception
-            Util.LogError("Exception in Z-Wave ConfigDevice: " & ex.Message)
-            stb.Append(Web_UI_Util.HTML_StartFont("#FF0000") & "Exception in Z-Wave ConfigDevice: " & ex.Message & "</font>")
-        End Try
+        stb.Append(ConfigDevice_FirmwareUpdate(zd, zNet))
         Return stb.ToString
     End Function
 

@@ -1,6 +1,7 @@
 ' Stands in for the host library Scheduler (an outside library that can't be had): clsJQuery, the page controls
 ' (buttons, check boxes, drop lists, text boxes, pickers, tabs, overlays ...). Each control's Build gives its HTML;
-' a control that posts sends "id=<name>&<name>=<value>" to its page.
+' a control that posts sends "id=<name>&<name>=<value>" to its page (a form-submitting one with its form's fields first,
+' a sliding tab tab_open/tab_close when toggled) and applies the page's answer.
 Imports System.Collections.Generic
 Imports System.Text
 Imports System.Web
@@ -17,9 +18,22 @@ Namespace Scheduler
             Return HttpUtility.JavaScriptStringEncode(If(s, ""))
         End Function
 
+        ''' <summary>The script that posts data (a script expression) to a page and applies the page's answer: the
+        ''' divs' contents and the commands popmessage, opendialog, newpage and REFRESH.</summary>
+        Private Shared Function PostData(ByVal pageName As String, ByVal dataExpr As String) As String
+            Return "$.post('" & Js(pageName) & "', " & dataExpr & ", function(r) { if (!r) return; for (var k in r.divs) $('#' + k).html(r.divs[k]); var c = r.commands || {};" &
+                   " if (c.popmessage) alert(c.popmessage); if (c.opendialog) $('#' + c.opendialog).dialog('open'); if (c.newpage) window.location.href = c.newpage; else if (c.REFRESH) window.location.reload(); }, 'json');"
+        End Function
+
         ''' <summary>The script that posts a control's value to its page.</summary>
         Private Shared Function PostScript(ByVal pageName As String, ByVal name As String, ByVal valueExpr As String) As String
-            Return "$.post('" & Js(pageName) & "', 'id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & "));"
+            Return PostData(pageName, "'id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
+        End Function
+
+        ''' <summary>As PostScript, with the fields of the control's form before it (check boxes as checked/unchecked).</summary>
+        Private Shared Function FormPostScript(ByVal pageName As String, ByVal name As String, ByVal valueExpr As String) As String
+            Return PostData(pageName, "$(this).closest('form').find(':input').not(':checkbox,button').serialize() + $(this).closest('form').find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
+                            " + '&id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
         Private Shared Function TitleAttr(ByVal toolTip As String) As String
@@ -67,7 +81,7 @@ Namespace Scheduler
                     If Not String.IsNullOrEmpty(url) Then
                         click = If(hyperlink, "window.open('" & Js(url) & "');", "window.location.href='" & Js(url) & "';")
                     ElseIf submitForm Then
-                        click = "$(this).closest('form').submit();"
+                        click = FormPostScript(pageName, name, "'Submit'")
                     Else
                         click = PostScript(pageName, name, "'" & Js(label) & "'")
                     End If
@@ -112,7 +126,7 @@ Namespace Scheduler
                 If checked Then s &= " checked"
                 If Not enabled Then s &= " disabled"
                 If submitForm Then
-                    s &= " onchange=""$(this).closest('form').submit();"""
+                    s &= " onchange=""" & Enc(FormPostScript(pageName, name, "this.checked ? 'checked' : 'unchecked'")) & """"
                 ElseIf autoPostBack Then
                     s &= " onchange=""" & Enc(PostScript(pageName, name, "this.checked ? 'checked' : 'unchecked'")) & """"
                 End If
@@ -303,7 +317,7 @@ Namespace Scheduler
 
             Public Function Build() As String
                 Dim head As String = If(initiallyOpen, tab.tabName.Selected, tab.tabName.Unselected)
-                Dim toggle As String = "var c=$('#" & Js(name) & "_content'); c.toggle(); $('#" & Js(name) & "_sel').toggle(); $('#" & Js(name) & "_unsel').toggle();"
+                Dim toggle As String = "var c=$('#" & Js(name) & "_content'); c.toggle(); $('#" & Js(name) & "_sel').toggle(); $('#" & Js(name) & "_unsel').toggle(); " & PostScript(pageName, name, "c.is(':visible') ? 'tab_open' : 'tab_close'")
                 Dim sb As New StringBuilder
                 sb.Append("<div id=""" & Enc(name) & """ class=""slidingtab"">")
                 sb.Append("<div class=""slidingtab_title""" & If(enabled, " onclick=""" & Enc(toggle) & """", "") & ">")

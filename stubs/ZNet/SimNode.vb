@@ -14,6 +14,8 @@ Friend Class SimNode
     Public AppMajor As Integer
     Public AppMinor As Integer
     Public FwId As Integer
+    ''' <summary>Firmware id an update request must name (FwId unless the spec gives "reported/accepted").</summary>
+    Public FwIdAccepted As Integer
     Public FwUpdate As Boolean
     Public IsController As Boolean
     ''' <summary>CRC-16 of the firmware the node runs (the image received last, else of nothing).</summary>
@@ -28,7 +30,10 @@ Friend Class SimNode
     Private fwAwait As Integer
     Private fwImage As MemoryStream
 
-    ''' <summary>Parses "id,mfg,type,prodid,major.minor,fwid,fw[,controller]"; mfg/type/prodid/fwid in hex.</summary>
+    ''' <summary>
+    ''' Parses "id,mfg,type,prodid,major.minor,fwid,fw[,controller]"; mfg/type/prodid/fwid in hex. fwid may be
+    ''' "reported/accepted": the MD report names the first, update requests must name the second (else refused).
+    ''' </summary>
     Public Shared Function Parse(spec As String) As SimNode
         Dim p = spec.Split(","c)
         If p.Length < 7 Then Throw New ArgumentException("node spec needs 7 fields: id,mfg,type,prodid,major.minor,fwid,fw[,controller]: " & spec)
@@ -37,7 +42,8 @@ Friend Class SimNode
         n.Mfg = Hx(p(1)) : n.ProdType = Hx(p(2)) : n.ProdId = Hx(p(3))
         Dim v = p(4).Trim.Split("."c)
         n.AppMajor = Integer.Parse(v(0)) : n.AppMinor = If(v.Length > 1, Integer.Parse(v(1)), 0)
-        n.FwId = Hx(p(5))
+        Dim fw = p(5).Split("/"c)
+        n.FwId = Hx(fw(0)) : n.FwIdAccepted = Hx(fw(fw.Length - 1))
         n.FwUpdate = (p(6).Trim = "1" OrElse p(6).Trim.ToLower = "true")
         n.IsController = (p.Length > 7 AndAlso p(7).Trim.ToLower.StartsWith("c"))
         Return n
@@ -119,8 +125,8 @@ Friend Class SimNode
                 If cmd.Length < 8 Then Return
                 Dim m = cmd(2) * 256 + cmd(3), f = cmd(4) * 256 + cmd(5)
                 fwSession += 1
-                If m <> Mfg OrElse f <> FwId Then
-                    Program.Log(String.Format("node {0}: update request refused (mfg {1:X4} fwid {2:X4}, mine {3:X4} {4:X4})", Id, m, f, Mfg, FwId))
+                If m <> Mfg OrElse f <> FwIdAccepted Then
+                    Program.Log(String.Format("node {0}: update request refused (mfg {1:X4} fwid {2:X4}, mine {3:X4} {4:X4})", Id, m, f, Mfg, FwIdAccepted))
                     fwActive = False
                     Reply(&H7A, 4, 0)
                     Return

@@ -1,0 +1,238 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Text
+Imports System.Threading
+
+''' <summary>
+''' Step 1 and Step 2 of FrmMain: Enable the Z-NET interface against the Z-NET stand-in on 127.0.0.1,
+''' the nodes that support firmware update listed, Disable, and sorting the list.
+''' </summary>
+Public Class EnableTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
+    Private Shared ReadOnly ExeDir As String = Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location)
+
+    ''' <summary>A running Z-NET stand-in and what it printed.</summary>
+    Private Class StandIn
+        Public Port As Integer
+        Public Proc As Process
+        Public Output As New StringBuilder
+
+        Public Function Log() As String
+            SyncLock Output
+                Return Output.ToString
+            End SyncLock
+        End Function
+    End Class
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>Starts stubs/ZNet on a free port with the given node specs and waits until it listens.</summary>
+    Private Shared Function StartStandIn(ParamArray nodes() As String) As StandIn
+        Dim z As New StandIn With {.Port = FreePort()}
+        Dim exe As String = Path.GetFullPath(Path.Combine(ExeDir, "..", "..", "..", "..", "stubs", "ZNet", "bin", "Debug", "net48", "ZNet.exe"))
+        Dim args As New StringBuilder(String.Format("""{0}"" --port {1} --state ""{2}""", exe, z.Port, Path.Combine(Path.GetTempPath, "znet-enable-" & z.Port & ".state")))
+        For Each n As String In nodes
+            args.Append(" --node " & n)
+        Next
+        Dim psi As New ProcessStartInfo("mono", args.ToString) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        z.Proc = Process.Start(psi)
+        AddHandler z.Proc.OutputDataReceived, Sub(s, e)
+                                                  SyncLock z.Output
+                                                      z.Output.AppendLine(e.Data)
+                                                  End SyncLock
+                                              End Sub
+        z.Proc.BeginOutputReadLine()
+        Dim t As DateTime = DateTime.Now
+        Do Until z.Log.Contains("listening on") OrElse DateTime.Now.Subtract(t).TotalSeconds > 20
+            Thread.Sleep(50)
+        Loop
+        Assert.Contains("listening on", z.Log)
+        Return z
+    End Function
+
+    Private Shared Sub StopStandIn(z As StandIn)
+        If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill()
+    End Sub
+
+    ''' <summary>
+    ''' Z-Wave.ini with one Z-NET entry at 127.0.0.1 and the given port (a new entry from FrmMain
+    ''' always gets port 2001, which another run may be using).
+    ''' </summary>
+    Private Shared Sub WriteIni(port As Integer)
+        Dim dir As String = Path.Combine(ExeDir, "Config")
+        Directory.CreateDirectory(dir)
+        Dim f As String = Path.Combine(dir, "Z-Wave.ini")
+        If File.Exists(f & ".bak") Then File.Delete(f & ".bak")
+        File.WriteAllText(f, "[Interfaces]" & vbCrLf &
+                          "IFace_0_Model=35" & vbCrLf &
+                          "IFace_0_Unique=" & Guid.NewGuid.ToString & vbCrLf &
+                          "IFace_0_IsMain=True" & vbCrLf &
+                          "IFace_0_EthernetIP=127.0.0.1" & vbCrLf &
+                          "IFace_0_EthernetPort=" & port & vbCrLf)
+        File.SetLastWriteTime(f, DateTime.Now.AddSeconds(1))
+    End Sub
+
+    ''' <summary>FrmMain loaded and shown (for Invoke), Z-NET chosen, 127.0.0.1 typed into the IP box.</summary>
+    Private Shared Function LoadForm(port As Integer) As Form
+        WriteIni(port)
+        Dim frm As Form = StartTests.LoadMainForm()
+        frm.Show()
+        Ctl(Of ComboBox)(frm, "CmbInterfaces").SelectedItem = "HomeSeer Z-NET Ethernet"
+        Ctl(Of TextBox)(frm, "TxtIP").Text = "127.0.0.1"
+        Return frm
+    End Function
+
+    Private Shared Function Ctl(Of T)(frm As Form, name As String) As T
+        Return CType(StartTests.Member(frm, name), T)
+    End Function
+
+    Private Shared Function WaitFor(cond As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim t As DateTime = DateTime.Now
+        Do Until cond()
+            If DateTime.Now.Subtract(t).TotalSeconds > seconds Then Return False
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>Clicks Enable/Disable; the Z-NET warning box is answered OK. Waits until Step 1 is enabled again.</summary>
+    Private Shared Function ClickEnable(frm As Form, seconds As Integer) As Boolean
+        Dim tmr As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler tmr.Tick, Sub()
+                                 For Each f As Form In Application.OpenForms
+                                     If f IsNot frm AndAlso f.Modal Then
+                                         f.DialogResult = DialogResult.OK
+                                         Exit For
+                                     End If
+                                 Next
+                             End Sub
+        tmr.Start()
+        GetType(ZUpdate.FrmMain).GetMethod("ButEnableInterface_Click", Flags).Invoke(frm, New Object() {frm, EventArgs.Empty})
+        tmr.Stop()
+        Return WaitFor(Function() Ctl(Of GroupBox)(frm, "GroupBoxStep1").Enabled, seconds)
+    End Function
+
+    Private Shared Function Rows(frm As Form) As List(Of String)
+        Dim l As New List(Of String)
+        For Each itm As ListViewItem In Ctl(Of ListView)(frm, "LstDevices").Items
+            Dim s As New List(Of String)
+            For Each si As ListViewItem.ListViewSubItem In itm.SubItems
+                s.Add(si.Text)
+            Next
+            l.Add(String.Join("|", s))
+        Next
+        Return l
+    End Function
+
+    ''' <summary>Leaves the program disabled and the stand-in stopped.</summary>
+    Private Shared Sub Finish(frm As Form, z As StandIn)
+        Try
+            If frm IsNot Nothing AndAlso Ctl(Of Button)(frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(frm, 30)
+        Finally
+            StopStandIn(z)
+            If frm IsNot Nothing Then frm.Hide()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Enable_ListsNodesThatSupportFirmwareUpdate()
+        Dim z As StandIn = StartStandIn("2,0086,0003,0062,1.2,0001,1", "3,010F,0600,1000,3.25,0002,1")
+        Dim frm As Form = Nothing
+        Try
+            frm = LoadForm(z.Port)
+            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+
+            Assert.Equal("Disable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
+            Assert.True(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
+            ' node, manufacturer short name, product id, product type, application version
+            Dim r As List(Of String) = Rows(frm)
+            Assert.Equal(2, r.Count)
+            Assert.Matches("^2\|[^|]+\|98\|3\|1\.2$", r(0))
+            Assert.Matches("^3\|[^|]+\|4096\|1536\|3\.25$", r(1))
+            Assert.NotEqual(r(0).Split("|"c)(1), r(1).Split("|"c)(1))
+        Finally
+            Finish(frm, z)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Disable_ClosesConnectionAndReturnsToStep1()
+        Dim z As StandIn = StartStandIn()
+        Dim frm As Form = Nothing
+        Try
+            frm = LoadForm(z.Port)
+            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+            Assert.Equal("Disable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
+
+            Assert.True(ClickEnable(frm, 30), "Disable did not finish")
+            Assert.Equal("Enable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
+            Assert.False(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
+            Assert.True(WaitFor(Function() z.Log.Contains("connection closed"), 10), "the connection stayed open")
+        Finally
+            Finish(frm, z)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Enable_RefusedConnection_ReturnsToStep1()
+        Dim frm As Form = LoadForm(FreePort())   ' nothing listens there
+        Try
+            Assert.True(ClickEnable(frm, 60), "Enable hung on a refused connection")
+            Assert.Equal("Enable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
+            Assert.True(Ctl(Of Button)(frm, "ButEnableInterface").Enabled)
+            Assert.False(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
+        Finally
+            Finish(frm, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub List_OnlyNodesWithFirmwareClassAndManufacturerId()
+        ' node 3 lacks class 7A, node 4 reports manufacturer id 0
+        Dim z As StandIn = StartStandIn("2,0086,0003,0062,1.2,0001,1", "3,0086,0003,0062,1.2,0001,0", "4,0000,0003,0062,1.2,0001,1")
+        Dim frm As Form = Nothing
+        Try
+            frm = LoadForm(z.Port)
+            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+            Dim r As List(Of String) = Rows(frm)
+            Assert.Equal(1, r.Count)
+            Assert.StartsWith("2|", r(0))
+        Finally
+            Finish(frm, z)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ColumnClick_SortsByTheColumnText()
+        Dim frm As Form = StartTests.LoadMainForm()
+        Try
+            Dim lst As ListView = Ctl(Of ListView)(frm, "LstDevices")
+            lst.Items.Clear()
+            For Each n As String() In {New String() {"9", "b", "2.0"}, New String() {"10", "c", "1.5"}, New String() {"2", "a", "3.1"}}
+                lst.Items.Add(New ListViewItem(n))
+            Next
+            Dim click As MethodInfo = GetType(ZUpdate.FrmMain).GetMethod("LstDevices_ColumnClick", Flags)
+
+            click.Invoke(frm, New Object() {lst, New ColumnClickEventArgs(2)})
+            Assert.Equal({"10", "9", "2"}, From i As ListViewItem In lst.Items Select i.Text)
+
+            ' text order, so node "10" comes before "2"
+            click.Invoke(frm, New Object() {lst, New ColumnClickEventArgs(0)})
+            Assert.Equal({"10", "2", "9"}, From i As ListViewItem In lst.Items Select i.Text)
+        Finally
+            CType(StartTests.Member(frm, "LstDevices"), ListView).Items.Clear()
+        End Try
+    End Sub
+
+End Class
