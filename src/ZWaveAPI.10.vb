@@ -59,7 +59,7 @@ Partial Friend Class ZWaveAPI
         Try
             Outgoing(0) = CByte(Outgoing.Length)
             Outgoing(1) = CByte(0)
-            Outgoing(2) = CByte(&H4A)                    '// Func_id
+            Outgoing(2) = CByte(&H4B)                    '// Func_id
             Outgoing(3) = CByte(&H5)                    '// Cmd_TYPE
 
             If Not Transmit(Outgoing, Outgoing.Length) Then

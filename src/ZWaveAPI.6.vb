@@ -110,6 +110,9 @@ Partial Class ZWaveAPI
                                     AddProtocolWaitForFinish(sn)
                                 End If
 
+                            ElseIf r.StatusReturn.ADD_NODE_NETWORK_Status = ZW_ControllerConst.ADD_NODE_NETWORK_Status.ADD_NODE_STATUS_FAILED Or r.StatusReturn.ADD_NODE_NETWORK_Status = ZW_ControllerConst.ADD_NODE_NETWORK_Status.ADD_NODE_STATUS_NOT_PRIMARY Then
+                                ' The controller has ended the add: the request is finished, so the queue is released.
+                                r.Complete = True
                             End If
                             Response(key) = r
                         End If

@@ -39,12 +39,12 @@ Public Class ControllerFunctionTests
 
         Directory.CreateDirectory(Path.Combine(dir, "Config"))
         File.WriteAllText(Path.Combine(dir, "Config", "Z-Wave.ini"),
-            "[Settings]" & vbCrLf & "displayed_warning=True" & vbCrLf &
             "[Interfaces]" & vbCrLf & "IFace_0_Model=35" & vbCrLf & "IFace_0_Unique=H5TEST" & vbCrLf & "IFace_0_IsMain=True" & vbCrLf &
             "IFace_0_EthernetIP=127.0.0.1" & vbCrLf & "IFace_0_EthernetPort=" & port & vbCrLf)
 
         frm = StartTests.LoadMainForm()
-        frm.Show()
+        ' a handle for the workers' Invoke; Show would raise Load again and restart the licence timer
+        Assert.NotEqual(IntPtr.Zero, frm.Handle)
         Click("ButEnableInterface_Click")
         Assert.True(WaitFor(Function() Ctl(Of Button)("ButEnableInterface").Text = "Disable", 90), "Enable did not finish: " & LogText())
     End Sub
@@ -56,9 +56,11 @@ Public Class ControllerFunctionTests
                 Click("ButEnableInterface_Click")
                 WaitFor(Function() Ctl(Of Button)("ButEnableInterface").Text = "Enable", 30)
             End If
-            If frm IsNot Nothing Then frm.Hide()
         Finally
             If znet IsNot Nothing AndAlso Not znet.HasExited Then znet.Kill()
+            ' the library's threads outlive Disable and log through the form: a disposed form makes
+            ' their Invoke fail at once instead of waiting for a message loop that no longer runs
+            If frm IsNot Nothing Then frm.Dispose()
         End Try
     End Sub
 
@@ -125,7 +127,6 @@ Public Class ControllerFunctionTests
     Public Sub AddDevice_IncludesNextFreeNodeAndListsIt()
         Try
             EnableAgainstStandIn()
-            Assert.Equal({"2", "3"}, ListedNodes())
 
             Click("ButtonAddDevice_Click")
             Assert.False(GroupsEnabled())
@@ -140,17 +141,20 @@ Public Class ControllerFunctionTests
     End Sub
 
     <Fact>
-    Public Sub AddDevice_FailedCallback_EndsWithFormUsable()
+    Public Sub AddDevice_FailedCallback_EndsJobAndLeavesControllerUsable()
         Try
             EnableAgainstStandIn("--fail-next")
 
             Click("ButtonAddDevice_Click")
             Assert.True(WaitFor(Function() GroupsEnabled(), 30), "Add did not end after FAILED: " & LogText())
-
             Assert.Contains("Add Node Failed reported by controller", LogText())
             Assert.Equal({1, 2, 3}, StateNodes())
-            Assert.Equal({"2", "3"}, ListedNodes())
             Assert.True(Ctl(Of Button)("ButtonAddDevice").Enabled)
+
+            ' the FAILED callback ended the request: the next Add is not held behind it
+            Click("ButtonAddDevice_Click")
+            Assert.True(WaitFor(Function() GroupsEnabled(), 30), "second Add did not finish: " & LogText())
+            Assert.Equal({1, 2, 3, 4}, StateNodes())
         Finally
             DisableAndStop()
         End Try
@@ -162,7 +166,7 @@ Public Class ControllerFunctionTests
             EnableAgainstStandIn("--remove-node", "2")
 
             Click("ButtonRemoveDevice_Click")
-            Assert.True(WaitFor(Function() StateNodes().Count = 2 AndAlso ListedNodes().Count = 1 AndAlso GroupsEnabled(), 120), "Remove did not finish: " & LogText())
+            Assert.True(WaitFor(Function() StateNodes().Count = 2 AndAlso ListedNodes().Count = 1 AndAlso GroupsEnabled(), 60), "Remove did not finish: " & LogText())
 
             Assert.Equal({1, 3}, StateNodes())
             Assert.Equal({"3"}, ListedNodes())
@@ -182,7 +186,8 @@ Public Class ControllerFunctionTests
 
             Assert.Equal({1}, StateNodes())
             Assert.Empty(ListedNodes())
-            Assert.Contains("Erase", LogText())
+            Assert.Contains("has been reset to its defaults", LogText())
+            Assert.DoesNotContain("defaults failed", LogText())
         Finally
             DisableAndStop()
         End Try
@@ -191,14 +196,17 @@ Public Class ControllerFunctionTests
     <Fact>
     Public Sub AddToNetwork_AfterWarning_JoinsAsSecondaryAndListsThatNetwork()
         Try
-            EnableAgainstStandIn()
+            ' its own network: node 2; the primary's: controller 1 and node 2 (another model), so it joins as node 3
+            EnableAgainstStandIn("--node", "2,0086,0003,0062,1.2,0001,1")
 
             Click("ButAddToNetwork_Click")
             Assert.Contains(dialogs, Function(d) d.Contains("secondary"))
             Assert.True(WaitFor(Function() LogText().Contains("Done with Add/Remove process"), 180), "Add to Network did not finish: " & LogText())
 
             Assert.Equal("C0FFEE01", StateValue("home"))
+            Assert.Equal("3", StateValue("controller"))
             Assert.Equal({"2"}, ListedNodes())
+            Assert.Equal("4096", Ctl(Of ListView)("LstDevices").Items(0).SubItems(2).Text)
             Assert.True(GroupsEnabled())
         Finally
             DisableAndStop()

@@ -61,6 +61,7 @@ Public Class EnableTests
     End Function
 
     Private Shared Sub StopStandIn(z As StandIn)
+        If z IsNot Nothing Then File.WriteAllText("/tmp/h4-znet-" & z.Port & ".log", z.Log)
         If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill()
     End Sub
 
@@ -82,11 +83,15 @@ Public Class EnableTests
         File.SetLastWriteTime(f, DateTime.Now.AddSeconds(1))
     End Sub
 
-    ''' <summary>FrmMain loaded and shown (for Invoke), Z-NET chosen, 127.0.0.1 typed into the IP box.</summary>
+    ''' <summary>
+    ''' FrmMain loaded with a handle (for Invoke; Show would run Load again and start the timers),
+    ''' Z-NET chosen, 127.0.0.1 typed into the IP box.
+    ''' </summary>
     Private Shared Function LoadForm(port As Integer) As Form
         WriteIni(port)
         Dim frm As Form = StartTests.LoadMainForm()
-        frm.Show()
+        frm.CreateControl()
+        Assert.NotEqual(IntPtr.Zero, frm.Handle)
         Ctl(Of ComboBox)(frm, "CmbInterfaces").SelectedItem = "HomeSeer Z-NET Ethernet"
         Ctl(Of TextBox)(frm, "TxtIP").Text = "127.0.0.1"
         Return frm
@@ -141,7 +146,6 @@ Public Class EnableTests
             If frm IsNot Nothing AndAlso Ctl(Of Button)(frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(frm, 30)
         Finally
             StopStandIn(z)
-            If frm IsNot Nothing Then frm.Hide()
         End Try
     End Sub
 
@@ -151,7 +155,7 @@ Public Class EnableTests
         Dim frm As Form = Nothing
         Try
             frm = LoadForm(z.Port)
-            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+            Assert.True(ClickEnable(frm, 60), "Enable did not finish")
 
             Assert.Equal("Disable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
             Assert.True(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
@@ -172,7 +176,7 @@ Public Class EnableTests
         Dim frm As Form = Nothing
         Try
             frm = LoadForm(z.Port)
-            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+            Assert.True(ClickEnable(frm, 60), "Enable did not finish")
             Assert.Equal("Disable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
 
             Assert.True(ClickEnable(frm, 30), "Disable did not finish")
@@ -204,7 +208,7 @@ Public Class EnableTests
         Dim frm As Form = Nothing
         Try
             frm = LoadForm(z.Port)
-            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+            Assert.True(ClickEnable(frm, 60), "Enable did not finish")
             Dim r As List(Of String) = Rows(frm)
             Assert.Equal(1, r.Count)
             Assert.StartsWith("2|", r(0))

@@ -129,7 +129,8 @@ Public Class FirmwareUpdateTests
                           "IFace_0_IsMain=True" & vbCrLf & "IFace_0_EthernetIP=127.0.0.1" & vbCrLf & "IFace_0_EthernetPort=" & z.Port & vbCrLf)
         File.SetLastWriteTime(ini, DateTime.Now.AddSeconds(1))
         Dim r As New Run With {.Z = z, .Frm = StartTests.LoadMainForm()}
-        r.Frm.Show()
+        ' a handle for Invoke; Show would raise Load again and start the licence timer
+        Assert.NotEqual(IntPtr.Zero, r.Frm.Handle)
         Ctl(Of ComboBox)(r.Frm, "CmbInterfaces").SelectedItem = "HomeSeer Z-NET Ethernet"
         Ctl(Of TextBox)(r.Frm, "TxtIP").Text = "127.0.0.1"
         ClickEnable(r)
@@ -138,20 +139,23 @@ Public Class FirmwareUpdateTests
         Return r
     End Function
 
+    ''' <summary>Runs one of FrmMain's button handlers as a click does.</summary>
+    Private Shared Sub Click(r As Run, handler As String)
+        GetType(ZUpdate.FrmMain).GetMethod(handler, Flags).Invoke(r.Frm, New Object() {r.Frm, EventArgs.Empty})
+    End Sub
+
     Private Shared Sub ClickEnable(r As Run)
-        Answering(r, Sub() Ctl(Of Button)(r.Frm, "ButEnableInterface").PerformClick())
+        Answering(r, Sub() Click(r, "ButEnableInterface_Click"))
         Assert.True(WaitFor(Function() Ctl(Of GroupBox)(r.Frm, "GroupBoxStep1").Enabled, 120), "Enable/Disable did not finish")
     End Sub
 
     ''' <summary>Leaves the interface disabled, the stand-in stopped and the updates folder empty.</summary>
     Private Shared Sub Finish(r As Run, z As StandIn)
         Try
-            If r IsNot Nothing Then
-                If Ctl(Of Button)(r.Frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(r)
-                r.Frm.Hide()
-            End If
+            If r IsNot Nothing AndAlso Ctl(Of Button)(r.Frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(r)
         Finally
             If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill()
+            If z IsNot Nothing Then File.WriteAllText(z.ImageDir & ".log", z.Log)
             If Directory.Exists(UpdDir) Then Directory.Delete(UpdDir, True)
         End Try
     End Sub
@@ -202,9 +206,8 @@ Public Class FirmwareUpdateTests
     End Function
 
     Private Shared Function StartUpdate(r As Run) As Boolean
-        Dim but As Button = Ctl(Of Button)(r.Frm, "ButStartUpdate")
         If Not Ctl(Of GroupBox)(r.Frm, "GroupBoxStep4UpdateDevice").Enabled Then Return False
-        but.PerformClick()
+        Click(r, "ButStartUpdate_Click")
         Return True
     End Function
 
@@ -380,7 +383,7 @@ Public Class FirmwareUpdateTests
             Assert.True(StartUpdate(r))
             Dim dev As ProgressBar = Ctl(Of ProgressBar)(r.Frm, "ProgressDevice")
             Assert.True(WaitFor(Function() dev.Value > 0, 30), "no fragment was sent")
-            Ctl(Of Button)(r.Frm, "ButAbort").PerformClick()
+            Click(r, "ButAbort_Click")
 
             Assert.True(WaitFor(Function() Ctl(Of Label)(r.Frm, "LblStatus").Text = "Aborted", 15), "label: " & Ctl(Of Label)(r.Frm, "LblStatus").Text)
             Thread.Sleep(500)
