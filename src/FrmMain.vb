@@ -212,7 +212,6 @@ Public Class FrmMain
 
       ' disable to prevent being clicked again
       GroupBoxStep1.Enabled = False
-      selected_ip = TxtIP.Text
 
       Dim FuncThread As New Thread(AddressOf InitTH)
       FuncThread.Start()
@@ -496,7 +495,7 @@ Public Class FrmMain
         Dim zwdev As clsZWaveDevice = zwnet.gZWave.Find_First_Device_Using_ZWave_NodeID(rootdev.NodeID)
 
         ' skip the controller nodes
-        If zwdev.ZWRoot.Manufacturer_ID <> 0 Then
+        If zwdev IsNot Nothing AndAlso zwdev.ZWRoot.Manufacturer_ID <> 0 Then
 
           ' only get devices that have the PIC_DLoad class
           If zwdev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.PIC_DLoad) Then
@@ -551,6 +550,10 @@ Public Class FrmMain
 
   Private Sub CmbComPort_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbComPort.SelectedIndexChanged
     selected_comport = CmbComPort.SelectedItem
+  End Sub
+
+  Private Sub TxtIP_TextChanged(sender As Object, e As EventArgs) Handles TxtIP.TextChanged
+    selected_ip = TxtIP.Text
   End Sub
 
   Private Sub ButtonAddDevice_Click(sender As Object, e As EventArgs) Handles ButtonAddDevice.Click

@@ -38,12 +38,17 @@ Public Class EnableTests
 
     ''' <summary>Starts stubs/ZNet on a free port with the given node specs and waits until it listens.</summary>
     Private Shared Function StartStandIn(ParamArray nodes() As String) As StandIn
+        Return StartStandIn(0, nodes)
+    End Function
+
+    Private Shared Function StartStandIn(nifDelay As Integer, ParamArray nodes() As String) As StandIn
         Dim z As New StandIn With {.Port = FreePort()}
         Dim exe As String = Path.GetFullPath(Path.Combine(ExeDir, "..", "..", "..", "..", "stubs", "ZNet", "bin", "Debug", "net48", "ZNet.exe"))
         Dim args As New StringBuilder(String.Format("""{0}"" --port {1} --state ""{2}""", exe, z.Port, Path.Combine(Path.GetTempPath, "znet-enable-" & z.Port & ".state")))
         For Each n As String In nodes
             args.Append(" --node " & n)
         Next
+        If nifDelay > 0 Then args.Append(" --nif-delay " & nifDelay)
         Dim psi As New ProcessStartInfo("mono", args.ToString) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         z.Proc = Process.Start(psi)
         AddHandler z.Proc.OutputDataReceived, Sub(s, e)
@@ -218,10 +223,28 @@ Public Class EnableTests
     End Sub
 
     <Fact>
+    Public Sub List_NodeInfoArrivingAfterTheRequestResponse_NodeStillListed()
+        ' a real controller answers REQUEST_NODE_INFO at once; the node's information frame follows later
+        Dim z As StandIn = StartStandIn(1500, "2,0086,0003,0062,1.2,0001,1")
+        Dim frm As Form = Nothing
+        Try
+            frm = LoadForm(z.Port)
+            Assert.True(ClickEnable(frm, 120), "Enable did not finish")
+            Dim r As List(Of String) = Rows(frm)
+            Assert.Equal(1, r.Count)
+            Assert.StartsWith("2|", r(0))
+        Finally
+            Finish(frm, z)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ColumnClick_SortsByTheColumnText()
         Dim frm As Form = StartTests.LoadMainForm()
+        frm.CreateControl()
         Try
             Dim lst As ListView = Ctl(Of ListView)(frm, "LstDevices")
+            Assert.NotEqual(IntPtr.Zero, lst.Handle)
             lst.Items.Clear()
             For Each n As String() In {New String() {"9", "b", "2.0"}, New String() {"10", "c", "1.5"}, New String() {"2", "a", "3.1"}}
                 lst.Items.Add(New ListViewItem(n))

@@ -95,21 +95,23 @@ Public Class FirmwareUpdateTests
     Private Shared Sub Answering(r As Run, act As Action)
         Dim tmr As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler tmr.Tick, Sub()
+                                 Dim dlg As OpenFileDialog = Ctl(Of OpenFileDialog)(r.Frm, "DlgSelectHexFile")
+                                 Dim df As Form = CType(StartTests.Member(dlg, "form", GetType(FileDialog)), Form)
+                                 If df IsNot Nothing AndAlso df.Visible Then
+                                     If r.DialogFile Is Nothing Then
+                                         df.DialogResult = DialogResult.Cancel
+                                     Else
+                                         CType(StartTests.Member(dlg, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = r.DialogFile
+                                         CType(StartTests.Member(dlg, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
+                                     End If
+                                     Return
+                                 End If
                                  For Each f As Form In Application.OpenForms
-                                     If f Is r.Frm OrElse Not f.Visible OrElse f.DialogResult <> DialogResult.None Then Continue For
-                                     If f.GetType.Name = "MessageBoxForm" Then
+                                     If f.GetType.Name = "MessageBoxForm" AndAlso f.Visible AndAlso f.DialogResult = DialogResult.None Then
                                          r.Messages.Add(CStr(StartTests.Member(f, "msgbox_text")))
                                          f.DialogResult = DialogResult.OK
-                                     ElseIf f.Modal Then
-                                         Dim dlg As OpenFileDialog = Ctl(Of OpenFileDialog)(r.Frm, "DlgSelectHexFile")
-                                         If r.DialogFile Is Nothing Then
-                                             f.DialogResult = DialogResult.Cancel
-                                         Else
-                                             CType(StartTests.Member(dlg, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = r.DialogFile
-                                             CType(StartTests.Member(dlg, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
-                                         End If
+                                         Exit For
                                      End If
-                                     Exit For
                                  Next
                              End Sub
         tmr.Start()
@@ -120,7 +122,7 @@ Public Class FirmwareUpdateTests
         End Try
     End Sub
 
-    ''' <summary>Z-Wave.ini naming the stand-in, FrmMain loaded and shown, Enable clicked and finished.</summary>
+    ''' <summary>Z-Wave.ini naming the stand-in, FrmMain loaded, Enable clicked and finished.</summary>
     Private Shared Function Enable(z As StandIn) As Run
         Dim ini As String = Path.Combine(ExeDir, "Config", "Z-Wave.ini")
         Directory.CreateDirectory(Path.GetDirectoryName(ini))
@@ -154,8 +156,9 @@ Public Class FirmwareUpdateTests
         Try
             If r IsNot Nothing AndAlso Ctl(Of Button)(r.Frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(r)
         Finally
-            If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill()
-            If z IsNot Nothing Then File.WriteAllText(z.ImageDir & ".log", z.Log)
+            If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill() : z.Proc.WaitForExit(5000)
+            If z IsNot Nothing AndAlso Directory.Exists(z.ImageDir) Then Directory.Delete(z.ImageDir, True)
+            If z IsNot Nothing AndAlso File.Exists(z.StateFile) Then File.Delete(z.StateFile)
             If Directory.Exists(UpdDir) Then Directory.Delete(UpdDir, True)
         End Try
     End Sub
@@ -233,7 +236,7 @@ Public Class FirmwareUpdateTests
             PickFile(r, "fw.hex")
             Assert.True(StartUpdate(r), "Step 4 not enabled after picking a file")
 
-            Assert.True(WaitDone(r, 200), "the update did not finish: " & LogText(r))
+            Assert.True(WaitDone(r, 200), "the update did not finish: " & LogText(r) & z.Log)
             Assert.Equal(img, z.Image(2))
             Assert.Equal(img, z.Image(3))
             Dim log As String = LogText(r)
