@@ -265,7 +265,7 @@ Partial Module Util
                         ' above use. A failed Remove is only logged, so the Add is still
                         ' attempted.
                         Try
-                            HSPI.gInterfaceSettings.Remove(iSet.Unique)
+                            HSPI.gInterfaceSettings.Remove(iSet.Unique.Trim.ToUpper)
                         Catch ex As Exception
                             If iSet Is Nothing Then
 

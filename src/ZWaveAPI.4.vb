@@ -457,9 +457,9 @@ Partial Friend Class ZWaveAPI
 
 #Region "FUNC_ID_ZW_REQUEST_NODE_INFO 0x60"
     ''' <summary>
-    ''' This entry completes on the immediate Response alone when the controller accepts the
-    ''' command. Request frames for it are only logged, so any later node information is not handled
-    ''' here.
+    ''' The immediate Response only says whether the controller accepted the command. The entry
+    ''' completes when the node information arrives (ZW_APPLICATION_CONTROLLER_UPDATE), so callers
+    ''' read the node's classes after they are stored.
     ''' </summary>
     Private Sub RR_ZW_REQUEST_NODE_INFO(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)
         Try
@@ -480,7 +480,6 @@ Partial Friend Class ZWaveAPI
                         stat.StatusReturn.Retrn = Frame(3)
                         If stat.StatusReturn.REQUEST_NODE_INFO_Return Then
                             stat.Received = True
-                            stat.Complete = True
                         Else
                             ' Command not accepted - abort
                             stat.Error_Abort = True

@@ -338,6 +338,8 @@ Partial Class ZWaveAPI
                             ' repeat, or held an out-of-range id. Only a ProcessControllerUpdate
                             ' failure ends in Error_Abort instead.
                             Response(ResponseKey(sn, 0)) = r
+                            ' The node information answers a pending ZW_REQUEST_NODE_INFO.
+                            If Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0)) IsNot Nothing Then Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0)).Complete = True
                         End If
 
                         '0x81 = transmissions failed
@@ -350,6 +352,7 @@ Partial Class ZWaveAPI
                             r.Error_Abort = True
                             Response(ResponseKey(sn, 0)) = r
                         End If
+                        If Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0)) IsNot Nothing Then Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0)).Error_Abort = True
                     End If
                 End If
             ElseIf RR = ZW_ControllerConst.RR.Response Then  ' Response

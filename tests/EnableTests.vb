@@ -18,6 +18,7 @@ Public Class EnableTests
     ''' <summary>A running Z-NET stand-in and what it printed.</summary>
     Private Class StandIn
         Public Port As Integer
+        Public StateFile As String
         Public Proc As Process
         Public Output As New StringBuilder
 
@@ -43,8 +44,9 @@ Public Class EnableTests
 
     Private Shared Function StartStandIn(nifDelay As Integer, ParamArray nodes() As String) As StandIn
         Dim z As New StandIn With {.Port = FreePort()}
+        z.StateFile = Path.Combine(Path.GetTempPath, "znet-enable-" & z.Port & ".state")
         Dim exe As String = Path.GetFullPath(Path.Combine(ExeDir, "..", "..", "..", "..", "stubs", "ZNet", "bin", "Debug", "net48", "ZNet.exe"))
-        Dim args As New StringBuilder(String.Format("""{0}"" --port {1} --state ""{2}""", exe, z.Port, Path.Combine(Path.GetTempPath, "znet-enable-" & z.Port & ".state")))
+        Dim args As New StringBuilder(String.Format("""{0}"" --port {1} --state ""{2}""", exe, z.Port, z.StateFile))
         For Each n As String In nodes
             args.Append(" --node " & n)
         Next
@@ -66,8 +68,9 @@ Public Class EnableTests
     End Function
 
     Private Shared Sub StopStandIn(z As StandIn)
-        If z IsNot Nothing Then File.WriteAllText("/tmp/h4-znet-" & z.Port & ".log", z.Log)
-        If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill()
+        If z Is Nothing Then Return
+        If Not z.Proc.HasExited Then z.Proc.Kill()
+        File.Delete(z.StateFile)
     End Sub
 
     ''' <summary>
@@ -145,12 +148,17 @@ Public Class EnableTests
         Return l
     End Function
 
-    ''' <summary>Leaves the program disabled and the stand-in stopped.</summary>
+    ''' <summary>
+    ''' Leaves the program disabled and the stand-in stopped. The form is disposed (not closed: its
+    ''' FormClosed ends the process) so that the library's threads, which outlive Disable, cannot
+    ''' block on Invoke into a form whose thread no longer pumps messages.
+    ''' </summary>
     Private Shared Sub Finish(frm As Form, z As StandIn)
         Try
             If frm IsNot Nothing AndAlso Ctl(Of Button)(frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(frm, 30)
         Finally
             StopStandIn(z)
+            If frm IsNot Nothing Then frm.Dispose()
         End Try
     End Sub
 
@@ -166,17 +174,14 @@ Public Class EnableTests
             Assert.True(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
             ' node, manufacturer short name, product id, product type, application version
             Dim r As List(Of String) = Rows(frm)
-            Assert.Equal(2, r.Count)
-            Assert.Matches("^2\|[^|]+\|98\|3\|1\.2$", r(0))
-            Assert.Matches("^3\|[^|]+\|4096\|1536\|3\.25$", r(1))
-            Assert.NotEqual(r(0).Split("|"c)(1), r(1).Split("|"c)(1))
+            Assert.Equal({"2|AEON Labs|98|3|1.2", "3|Fibaro|4096|1536|3.25"}, r)
         Finally
             Finish(frm, z)
         End Try
     End Sub
 
     <Fact>
-    Public Sub Disable_ClosesConnectionAndReturnsToStep1()
+    Public Sub Disable_ClosesConnectionAndReturnsToStep1_EnableAgainWorks()
         Dim z As StandIn = StartStandIn()
         Dim frm As Form = Nothing
         Try
@@ -188,6 +193,11 @@ Public Class EnableTests
             Assert.Equal("Enable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
             Assert.False(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
             Assert.True(WaitFor(Function() z.Log.Contains("connection closed"), 10), "the connection stayed open")
+
+            ' and Enable works again on the same form
+            Assert.True(ClickEnable(frm, 60), "Enable again did not finish")
+            Assert.Equal("Disable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
+            Assert.Equal(2, Rows(frm).Count)
         Finally
             Finish(frm, z)
         End Try
@@ -258,7 +268,7 @@ Public Class EnableTests
             click.Invoke(frm, New Object() {lst, New ColumnClickEventArgs(0)})
             Assert.Equal({"10", "2", "9"}, From i As ListViewItem In lst.Items Select i.Text)
         Finally
-            CType(StartTests.Member(frm, "LstDevices"), ListView).Items.Clear()
+            Finish(frm, Nothing)
         End Try
     End Sub
 

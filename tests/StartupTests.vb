@@ -86,6 +86,7 @@ Public Class StartupTests
         Finally
             frm.Dispose()
             ClearIni()
+            CType(StartTests.Member(Nothing, "gInterfaceSettings", Asm.GetType("ZUpdate.HSPI")), SortedList).Clear()  ' no restored entry for later tests
         End Try
     End Sub
 
