@@ -149,16 +149,17 @@ Public Class EnableTests
     End Function
 
     ''' <summary>
-    ''' Leaves the program disabled and the stand-in stopped. The form is disposed (not closed: its
-    ''' FormClosed ends the process) so that the library's threads, which outlive Disable, cannot
-    ''' block on Invoke into a form whose thread no longer pumps messages.
+    ''' Leaves the program disabled and the stand-in stopped. The library's threads outlive Disable
+    ''' and log through FrmMain.gFrmMain: it is cleared so that they cannot block on Invoke into a
+    ''' form whose thread no longer pumps messages (the run would never end). The form is not
+    ''' closed: its FormClosed ends the process.
     ''' </summary>
     Private Shared Sub Finish(frm As Form, z As StandIn)
         Try
             If frm IsNot Nothing AndAlso Ctl(Of Button)(frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(frm, 30)
         Finally
             StopStandIn(z)
-            If frm IsNot Nothing Then frm.Dispose()
+            ZUpdate.FrmMain.gFrmMain = Nothing
         End Try
     End Sub
 

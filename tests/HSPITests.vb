@@ -10,8 +10,11 @@ Public Class HSPITests
 
     Private Shared ReadOnly GlobalsType As Type = GetType(ZUpdate.FrmMain).Assembly.GetType("ZUpdate.Globals")
 
-    ''' <summary>The plug-in object of a freshly loaded FrmMain.</summary>
+    ''' <summary>The plug-in object of a freshly loaded FrmMain, first started with no Z-Wave.ini (no network).</summary>
     Private Shared Function Plugin() As IPlugInAPI
+        Dim ini As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location), "Config", "Z-Wave.ini")
+        IO.File.Delete(ini)
+        IO.File.Delete(ini & ".bak")
         Return CType(StartTests.Member(StartTests.LoadMainForm(), "plug"), IPlugInAPI)
     End Function
 
