@@ -4,6 +4,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Threading
+Imports ZUpdate.Tests.StartTests
 
 ''' <summary>
 ''' The controller functions of FrmMain (Add Device, Remove Device, Erase, Add to Network as
@@ -93,17 +94,6 @@ Public Class ControllerFunctionTests
 
     Private Function LogText() As String
         Return Ctl(Of TextBox)("TxtLog").Text
-    End Function
-
-    ''' <summary>Pumps the form's messages until cond holds or the time runs out.</summary>
-    Private Shared Function WaitFor(cond As Func(Of Boolean), seconds As Integer) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        Do
-            Application.DoEvents()
-            If cond() Then Return True
-            If sw.Elapsed.TotalSeconds > seconds Then Return False
-            Thread.Sleep(50)
-        Loop
     End Function
 
     ''' <summary>Node ids in the stand-in's state file.</summary>

@@ -5,6 +5,7 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports System.Threading
+Imports ZUpdate.Tests.StartTests
 
 ''' <summary>
 ''' Step 1 and Step 2 of FrmMain: Enable the Z-NET interface against the Z-NET stand-in on 127.0.0.1,
@@ -103,20 +104,6 @@ Public Class EnableTests
         Ctl(Of ComboBox)(frm, "CmbInterfaces").SelectedItem = "HomeSeer Z-NET Ethernet"
         Ctl(Of TextBox)(frm, "TxtIP").Text = "127.0.0.1"
         Return frm
-    End Function
-
-    Private Shared Function Ctl(Of T)(frm As Form, name As String) As T
-        Return CType(StartTests.Member(frm, name), T)
-    End Function
-
-    Private Shared Function WaitFor(cond As Func(Of Boolean), seconds As Integer) As Boolean
-        Dim t As DateTime = DateTime.Now
-        Do Until cond()
-            If DateTime.Now.Subtract(t).TotalSeconds > seconds Then Return False
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-        Return True
     End Function
 
     ''' <summary>Clicks Enable/Disable; the Z-NET warning box is answered OK. Waits until Step 1 is enabled again.</summary>

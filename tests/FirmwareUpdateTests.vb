@@ -5,6 +5,7 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports System.Threading
+Imports ZUpdate.Tests.StartTests
 
 ''' <summary>
 ''' Step 2 to Step 4 of FrmMain: check devices, pick a firmware file, Start Update against the Z-NET
@@ -67,20 +68,6 @@ Public Class FirmwareUpdateTests
         z.Proc.BeginOutputReadLine()
         Assert.True(WaitFor(Function() z.Log.Contains("listening on"), 20), "stand-in did not start")
         Return z
-    End Function
-
-    Private Shared Function Ctl(Of T)(frm As Form, name As String) As T
-        Return CType(StartTests.Member(frm, name), T)
-    End Function
-
-    Private Shared Function WaitFor(cond As Func(Of Boolean), seconds As Integer) As Boolean
-        Dim t As DateTime = DateTime.Now
-        Do Until cond()
-            If DateTime.Now.Subtract(t).TotalSeconds > seconds Then Return False
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop
-        Return True
     End Function
 
     Private Shared Function LogText(r As Run) As String

@@ -28,6 +28,22 @@ Public Class StartTests
         Return frm
     End Function
 
+    ''' <summary>A control of the form by its field name.</summary>
+    Friend Shared Function Ctl(Of T)(frm As Form, name As String) As T
+        Return CType(Member(frm, name), T)
+    End Function
+
+    ''' <summary>Pumps the form's messages until cond holds or the seconds run out.</summary>
+    Friend Shared Function WaitFor(cond As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim t As DateTime = DateTime.Now
+        Do Until cond()
+            If DateTime.Now.Subtract(t).TotalSeconds > seconds Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
     <Fact>
     Public Sub FrmMain_Load_StartsPluginAndFillsInterfaceChoices()
         Dim frm As Form = LoadMainForm()

@@ -5,6 +5,7 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports System.Threading
+Imports ZUpdate.Tests.StartTests
 
 ''' <summary>
 ''' Issue 3, the start-up: the saved interface restored into FrmMain, the warning dialog's flag,
@@ -26,10 +27,6 @@ Public Class StartupTests
     ''' <summary>The host object Load created (Globals.hs), used late-bound as the program uses it.</summary>
     Private Shared Function Host() As HomeSeerAPI.IHSApplication
         Return CType(StartTests.Member(Nothing, "hs", Asm.GetType("ZUpdate.Globals")), HomeSeerAPI.IHSApplication)
-    End Function
-
-    Private Shared Function Ctl(Of T)(frm As Form, name As String) As T
-        Return CType(StartTests.Member(frm, name), T)
     End Function
 
     Private Shared Function CallShared(typeName As String, name As String, ParamArray args() As Object) As Object
