@@ -260,4 +260,18 @@ Public Class EnableTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub List_ManufacturerColumn_NamesListedMaker_UnknownIdGivesUnknown()
+        ' 0x0159 is in the manufacturer list but not among the program's own 20; 0xFFF0 is in no list
+        Dim z As StandIn = StartStandIn("10,0159,0003,0062,1.2,0001,1", "11,FFF0,0003,0062,1.2,0001,1")
+        Dim frm As Form = Nothing
+        Try
+            frm = LoadForm(z.Port)
+            Assert.True(ClickEnable(frm, 60), "Enable did not finish")
+            Assert.Equal({"10|Goap|98|3|1.2", "11|Unknown|98|3|1.2"}, Rows(frm))
+        Finally
+            Finish(frm, z)
+        End Try
+    End Sub
+
 End Class
