@@ -435,6 +435,8 @@ Partial Class ZWaveAPI
                         Else
                             If (LibraryFriendly.ToLower.Contains("unknown")) Then
                                 LogWarning("Z-Wave PC Controller Library Version: " & LibraryText & " (" & LibraryFriendly & ")")
+                            Else
+                                LogInfo("Z-Wave PC Controller Library Version: " & LibraryText & " (" & LibraryFriendly & ")")
                             End If
                         End If
                     End If

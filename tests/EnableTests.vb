@@ -260,4 +260,21 @@ Public Class EnableTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Enable_LogsControllerLibraryWithItsSdkVersion()
+        ' the stand-in reports library "Z-Wave 4.54"; ZW_Versions.dat gives its SDK
+        Dim z As StandIn = StartStandIn()
+        Dim frm As Form = Nothing
+        Try
+            frm = LoadForm(z.Port)
+            Assert.True(ClickEnable(frm, 60), "Enable did not finish")
+            Dim log As String = Ctl(Of TextBox)(frm, "TxtLog").Text
+            Assert.Contains("Z-Wave PC Controller Library Version: Z-Wave 4.54 (ZDK 6.51.10)", log)
+            Assert.DoesNotContain("ZW_Versions.dat", log)
+            Assert.DoesNotContain("Version Information file", log)
+        Finally
+            Finish(frm, z)
+        End Try
+    End Sub
+
 End Class
