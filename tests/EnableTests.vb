@@ -261,7 +261,7 @@ Public Class EnableTests
     End Sub
 
     <Fact>
-    Public Sub List_ManufacturerColumn_NamesListedMaker_UnknownIdGivesUnknown()
+    Public Sub Enable_NamesListedMakersAndControllerLibrarySdk()
         ' 0x0159 is in the manufacturer list but not among the program's own 20; 0xFFF0 is in no list
         Dim z As StandIn = StartStandIn("10,0159,0003,0062,1.2,0001,1", "11,FFF0,0003,0062,1.2,0001,1")
         Dim frm As Form = Nothing
@@ -269,6 +269,11 @@ Public Class EnableTests
             frm = LoadForm(z.Port)
             Assert.True(ClickEnable(frm, 60), "Enable did not finish")
             Assert.Equal({"10|Goap|98|3|1.2", "11|Unknown|98|3|1.2"}, Rows(frm))
+            ' the stand-in reports library "Z-Wave 4.54"; ZW_Versions.dat gives its SDK
+            Dim log As String = Ctl(Of TextBox)(frm, "TxtLog").Text
+            Assert.Contains("Z-Wave PC Controller Library Version: Z-Wave 4.54 (ZDK 6.51.10)", log)
+            Assert.DoesNotContain("ZW_Versions.dat", log)
+            Assert.DoesNotContain("Version Information file", log)
         Finally
             Finish(frm, z)
         End Try
