@@ -485,7 +485,7 @@ Partial Friend Class ZWaveAPI
 		Try
 
 
-			Do While True
+			Do Until HSPI.mvarShutDown
 				If ACH_Queue IsNot Nothing Then
 					If ACH_Queue.Count > 0 Then
 						Try

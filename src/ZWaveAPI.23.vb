@@ -423,7 +423,7 @@ ExitTrue:
 
             Dim RetryCount As Int32 = 0
 
-            Do
+            Do Until HSPI.mvarShutDown
                 If ZWaveAPIThread_Queue Is Nothing Then ZWaveAPIThread_Queue = New Queue()
                 If ZWaveAPIThread_Priority Is Nothing Then ZWaveAPIThread_Priority = New Queue()
 

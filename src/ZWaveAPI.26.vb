@@ -39,7 +39,8 @@ Partial Friend Class ZWaveAPI
 
     ''' <summary>
     ''' Single consumer loop for the command, indicator and poll queues. It runs until the
-    ''' thread is aborted. Each pass handles at most one entry, then restarts.
+    ''' plug-in shuts down (ShutdownIO) or the thread is aborted. Each pass handles at most one
+    ''' entry, then restarts.
     ''' </summary>
     Friend Sub ExecThread_Proc()
         Dim sType As String = ""    'this is merely descriptive information for messaging and diagnostics use
@@ -52,7 +53,7 @@ Partial Friend Class ZWaveAPI
         Dim zq As zwque_entry
         Dim BadQ As clsZWCI_Data = Nothing
 
-        Do
+        Do Until HSPI.mvarShutDown
             Try
                 If gZWave IsNot Nothing AndAlso MyNetwork() IsNot Nothing Then
 

@@ -542,13 +542,14 @@ USBInitFailure:
     End Sub
 
     ''' <summary>
-    ''' Runs until aborted or until an exception escapes the inner handlers. In that case the
-    ''' next ProcessFrame call finds the thread dead and starts a new one.
+    ''' Runs until the plug-in shuts down (ShutdownIO), until aborted or until an exception
+    ''' escapes the inner handlers. In that case the next ProcessFrame call finds the thread dead
+    ''' and starts a new one.
     ''' </summary>
     Private Sub ProcessFrame_Proc()
         Dim frame() As Byte
         Try
-            Do
+            Do Until HSPI.mvarShutDown
 
 
                 If FramesQ.Count >= 1 Then

@@ -258,7 +258,7 @@ Partial Friend Class clsZwave
     Private Sub WakeUpProcessing_Proc()
         If WakeUpProcessingARE Is Nothing Then WakeUpProcessingARE = New AutoResetEvent(True)
         Try
-            Do While True
+            Do Until HSPI.mvarShutDown
                 If zwWakeUpQ Is Nothing Then zwWakeUpQ = New System.Collections.Concurrent.ConcurrentQueue(Of ZW_ConstantsEnums.WakeUp_Object)
                 If zwWakeUpQ.Count > 0 Then
                     HandleWakeUpQ()
