@@ -50,7 +50,7 @@ Public Class ControllerFunctionTests
         Assert.True(WaitFor(Function() Ctl(Of Button)("ButEnableInterface").Text = "Disable", 90), "Enable did not finish: " & LogText())
     End Sub
 
-    ''' <summary>Disables the interface through the form and stops the stand-in.</summary>
+    ''' <summary>Disables the interface through the form, ends the plug-in and the form, stops the stand-in.</summary>
     Private Sub DisableAndStop()
         Try
             If frm IsNot Nothing AndAlso Ctl(Of Button)("ButEnableInterface").Text = "Disable" Then
@@ -59,9 +59,8 @@ Public Class ControllerFunctionTests
             End If
         Finally
             If znet IsNot Nothing AndAlso Not znet.HasExited Then znet.Kill()
-            ' the library's threads outlive Disable and log through the form: a disposed form makes
-            ' their Invoke fail at once instead of waiting for a message loop that no longer runs
-            If frm IsNot Nothing Then frm.Dispose()
+            ' the library's threads outlive Disable: the plug-in is shut down with them
+            EndMainForm(frm)
         End Try
     End Sub
 

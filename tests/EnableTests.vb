@@ -136,17 +136,15 @@ Public Class EnableTests
     End Function
 
     ''' <summary>
-    ''' Leaves the program disabled and the stand-in stopped. The library's threads outlive Disable
-    ''' and log through FrmMain.gFrmMain: it is cleared so that they cannot block on Invoke into a
-    ''' form whose thread no longer pumps messages (the run would never end). The form is not
-    ''' closed: its FormClosed ends the process.
+    ''' Leaves the program disabled, the plug-in shut down with the library's threads (they outlive
+    ''' Disable), the form disposed and the stand-in stopped.
     ''' </summary>
     Private Shared Sub Finish(frm As Form, z As StandIn)
         Try
             If frm IsNot Nothing AndAlso Ctl(Of Button)(frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(frm, 30)
         Finally
             StopStandIn(z)
-            ZUpdate.FrmMain.gFrmMain = Nothing
+            EndMainForm(frm)
         End Try
     End Sub
 

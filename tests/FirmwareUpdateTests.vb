@@ -122,8 +122,13 @@ Public Class FirmwareUpdateTests
         Assert.NotEqual(IntPtr.Zero, r.Frm.Handle)
         Ctl(Of ComboBox)(r.Frm, "CmbInterfaces").SelectedItem = "HomeSeer Z-NET Ethernet"
         Ctl(Of TextBox)(r.Frm, "TxtIP").Text = "127.0.0.1"
-        ClickEnable(r)
-        Assert.Equal("Disable", Ctl(Of Button)(r.Frm, "ButEnableInterface").Text)
+        Try
+            ClickEnable(r)
+            Assert.Equal("Disable", Ctl(Of Button)(r.Frm, "ButEnableInterface").Text)
+        Catch
+            Finish(r, Nothing)   ' the test gets no Run to finish
+            Throw
+        End Try
         r.Messages.Clear()  ' the Z-NET warning
         Return r
     End Function
@@ -138,11 +143,12 @@ Public Class FirmwareUpdateTests
         Assert.True(WaitFor(Function() Ctl(Of GroupBox)(r.Frm, "GroupBoxStep1").Enabled, 120), "Enable/Disable did not finish")
     End Sub
 
-    ''' <summary>Leaves the interface disabled, the stand-in stopped and the updates folder empty.</summary>
+    ''' <summary>Leaves the interface disabled, the plug-in shut down, the stand-in stopped and the updates folder empty.</summary>
     Private Shared Sub Finish(r As Run, z As StandIn)
         Try
             If r IsNot Nothing AndAlso Ctl(Of Button)(r.Frm, "ButEnableInterface").Text = "Disable" Then ClickEnable(r)
         Finally
+            If r IsNot Nothing Then EndMainForm(r.Frm)
             If z IsNot Nothing AndAlso Not z.Proc.HasExited Then z.Proc.Kill() : z.Proc.WaitForExit(5000)
             If z IsNot Nothing AndAlso Directory.Exists(z.ImageDir) Then Directory.Delete(z.ImageDir, True)
             If z IsNot Nothing AndAlso File.Exists(z.StateFile) Then File.Delete(z.StateFile)

@@ -7,16 +7,24 @@ Imports HomeSeerAPI
 ''' plug-in functions, triggers and actions. No interface is enabled, so there is no device.
 ''' </summary>
 Public Class HSPITests
+    Implements IDisposable
 
     Private Shared ReadOnly GlobalsType As Type = GetType(ZUpdate.FrmMain).Assembly.GetType("ZUpdate.Globals")
+    Private frm As Form
 
     ''' <summary>The plug-in object of a freshly loaded FrmMain, first started with no Z-Wave.ini (no network).</summary>
-    Private Shared Function Plugin() As IPlugInAPI
+    Private Function Plugin() As IPlugInAPI
         Dim ini As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location), "Config", "Z-Wave.ini")
         IO.File.Delete(ini)
         IO.File.Delete(ini & ".bak")
-        Return CType(StartTests.Member(StartTests.LoadMainForm(), "plug"), IPlugInAPI)
+        frm = StartTests.LoadMainForm()
+        Return CType(StartTests.Member(frm, "plug"), IPlugInAPI)
     End Function
+
+    ''' <summary>xunit calls it after each test: the plug-in and the form the test loaded are ended.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StartTests.EndMainForm(frm)
+    End Sub
 
     <Fact>
     Public Sub GetPagePlugin_AnswersEachPageByName()

@@ -44,30 +44,65 @@ Public Class StartTests
         Return True
     End Function
 
+    ''' <summary>
+    ''' Ends what LoadMainForm and the test started, as a host ends the plug-in: HSPI.ShutdownIO,
+    ''' called from another thread as a host calls it, sets the shutdown flag at which the library's
+    ''' threads end. The form's messages are pumped meanwhile (those threads log into it) until
+    ''' ShutdownIO and the threads of each interface and of each network's Z-Wave object have ended
+    ''' (the next test's InitIO clears the flag). Then the form is disposed: closing it would run
+    ''' FrmMain_FormClosed's End, which ends the test run.
+    ''' </summary>
+    Friend Shared Sub EndMainForm(frm As Form)
+        If frm Is Nothing Then Return
+        Dim owners As New List(Of Object)
+        For Each iset As Object In CType(Member(Nothing, "gInterfaceSettings", GetType(ZUpdate.HSPI)), SortedList).Values
+            owners.Add(Member(iset, "API"))
+        Next
+        Dim dm As Object = Member(Nothing, "DM", GetType(ZUpdate.HSPI).Assembly.GetType("ZUpdate.Globals"))
+        If dm IsNot Nothing Then owners.AddRange(From st In CType(Member(dm, "gIFStuff"), IDictionary).Values Select Member(st, "mvargZWave"))
+        Dim threads As List(Of Threading.Thread) = (From o In owners Where o IsNot Nothing From f In o.GetType.GetFields(Flags)
+                                                    Where f.FieldType Is GetType(Threading.Thread) AndAlso f.GetValue(o) IsNot Nothing
+                                                    Select CType(f.GetValue(o), Threading.Thread)).ToList
+        Dim plug As HomeSeerAPI.IPlugInAPI = CType(Member(frm, "plug"), HomeSeerAPI.IPlugInAPI)
+        Dim shutdown As New Threading.Thread(AddressOf plug.ShutdownIO) With {.Name = "ShutdownIO"}
+        shutdown.Start()
+        threads.Add(shutdown)
+        Dim alive As Func(Of String) = Function() String.Join(", ", threads.Where(Function(t) t.IsAlive).Select(Function(t) t.Name))
+        Try
+            Assert.True(WaitFor(Function() alive() = "", 30), "still running after ShutdownIO: " & alive())
+        Finally
+            frm.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub FrmMain_Load_StartsPluginAndFillsInterfaceChoices()
         Dim frm As Form = LoadMainForm()
-        Dim asm As Assembly = frm.GetType.Assembly
+        Try
+            Dim asm As Assembly = frm.GetType.Assembly
 
-        ' New HSPI and New hsapi as Load does them
-        Assert.Equal("HSPI", Member(frm, "plug").GetType.Name)
-        Assert.Equal("hsapi", Member(Nothing, "hs", asm.GetType("ZUpdate.Globals")).GetType.Name)
+            ' New HSPI and New hsapi as Load does them
+            Assert.Equal("HSPI", Member(frm, "plug").GetType.Name)
+            Assert.Equal("hsapi", Member(Nothing, "hs", asm.GetType("ZUpdate.Globals")).GetType.Name)
 
-        ' InitIO("") returned "": Load logs any other answer
-        Dim log As String = CType(Member(frm, "TxtLog"), TextBox).Text
-        Assert.DoesNotContain("Error initializing", log)
+            ' InitIO("") returned "": Load logs any other answer
+            Dim log As String = CType(Member(frm, "TxtLog"), TextBox).Text
+            Assert.DoesNotContain("Error initializing", log)
 
-        ' the two interface choices
-        Dim cmb As ComboBox = CType(Member(frm, "CmbInterfaces"), ComboBox)
-        Assert.Equal(2, cmb.Items.Count)
-        Assert.Equal("USB Z-Wave Interface", cmb.Items(0).ToString)
-        Assert.Equal("HomeSeer Z-NET Ethernet", cmb.Items(1).ToString)
+            ' the two interface choices
+            Dim cmb As ComboBox = CType(Member(frm, "CmbInterfaces"), ComboBox)
+            Assert.Equal(2, cmb.Items.Count)
+            Assert.Equal("USB Z-Wave Interface", cmb.Items(0).ToString)
+            Assert.Equal("HomeSeer Z-NET Ethernet", cmb.Items(1).ToString)
 
-        ' the licence timer never ran: no licence dialog was opened
-        Assert.False(CType(Member(frm, "TmrStart"), Timer).Enabled)
-        For Each f As Form In Application.OpenForms
-            Assert.NotEqual("FrmLicense", f.GetType.Name)
-        Next
+            ' the licence timer never ran: no licence dialog was opened
+            Assert.False(CType(Member(frm, "TmrStart"), Timer).Enabled)
+            For Each f As Form In Application.OpenForms
+                Assert.NotEqual("FrmLicense", f.GetType.Name)
+            Next
+        Finally
+            EndMainForm(frm)
+        End Try
     End Sub
 
 End Class

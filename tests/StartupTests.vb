@@ -69,7 +69,7 @@ Public Class StartupTests
             settings.Add(unique.Trim.ToUpper, iset)
             CallShared("ZUpdate.Util", "SaveSettings", False)
         Finally
-            frm.Dispose()
+            EndMainForm(frm)
         End Try
         Assert.Contains("IFace_0_Model=35", File.ReadAllText(IniPath))
 
@@ -81,7 +81,7 @@ Public Class StartupTests
             Assert.Equal("127.0.0.1", StartTests.Member(frm, "selected_ip"))
             Assert.NotNull(StartTests.Member(frm, "ISetActive"))
         Finally
-            frm.Dispose()
+            EndMainForm(frm)
             ClearIni()
             CType(StartTests.Member(Nothing, "gInterfaceSettings", Asm.GetType("ZUpdate.HSPI")), SortedList).Clear()  ' no restored entry for later tests
         End Try
@@ -111,7 +111,7 @@ Public Class StartupTests
             Assert.Null(shown)
         Finally
             tmr.Dispose()
-            frm.Dispose()
+            EndMainForm(frm)
             ClearIni()
         End Try
     End Sub
@@ -168,7 +168,7 @@ Public Class StartupTests
         Finally
             If tmr IsNot Nothing Then tmr.Dispose()
             If lic IsNot Nothing Then lic.Dispose()
-            frm.Dispose()
+            EndMainForm(frm)
             If Not srv.HasExited Then srv.Kill()
             ClearIni()
         End Try
@@ -190,7 +190,7 @@ Public Class StartupTests
             Assert.Contains("[Z-Wave]", lines)
             Assert.Contains("Response_Wait=7", lines)
         Finally
-            frm.Dispose()
+            EndMainForm(frm)
             ClearIni()
         End Try
     End Sub
