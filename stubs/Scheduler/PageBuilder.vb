@@ -49,6 +49,13 @@ Namespace Scheduler.PageBuilderAndMenu
             End Get
         End Property
 
+        ''' <summary>Clears the header, body and footer, so that a page built again does not repeat the last one.</summary>
+        Public Sub reset()
+            mHeader.Clear()
+            mBody.Clear()
+            mFooter.Clear()
+        End Sub
+
         Public Sub AddHeader(ByVal html As String)
             mHeader.Append(html)
         End Sub
