@@ -263,15 +263,29 @@ Friend Module Program
             Case &H60 : RequestNodeInfo(p)
             Case &H61 : RemoveFailed(p)
             Case &H62 : Res(&H62, 0)
+            Case &H80 : Neighbours(p)
+            Case &H92, &H93 : LastRoute(func, p)
             Case Else : Log(String.Format("function {0:X2} not supported, ignored", func))
         End Select
     End Sub
 
-    Private Sub InitData()
+    ''' <summary>A 29-byte node mask (bit n-1 for node n).</summary>
+    Private Function NodeMask(ids As IEnumerable(Of Integer)) As Byte()
         Dim mask(28) As Byte
-        For Each id In Nodes.Keys
+        For Each id In ids
             mask((id - 1) \ 8) = mask((id - 1) \ 8) Or CByte(1 << ((id - 1) Mod 8))
         Next
+        Return mask
+    End Function
+
+    ''' <summary>GET ROUTING INFO (80): the neighbours of a node; every simulated node is in range of every other.</summary>
+    Private Sub Neighbours(p As Byte())
+        Dim known = p.Length > 0 AndAlso Nodes.ContainsKey(p(0))
+        Res(&H80, NodeMask(If(known, Nodes.Keys.Where(Function(id) id <> p(0)), Enumerable.Empty(Of Integer))))
+    End Sub
+
+    Private Sub InitData()
+        Dim mask = NodeMask(Nodes.Keys)
         Dim cap = If((Caps And 1) <> 0, 4, 0) Or If((Caps And &H10) <> 0, 8, 0)
         Dim p As New List(Of Byte) From {5, CByte(cap), 29}
         p.AddRange(mask)
@@ -282,7 +296,7 @@ Friend Module Program
     ''' <summary>The functions this stand-in implements, as the 32-byte bitmap of SERIAL_API_GET_CAPABILITIES.</summary>
     Private Sub Capabilities()
         Dim bm(31) As Byte
-        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &HBA}
+        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
             bm((f - 1) \ 8) = bm((f - 1) \ 8) Or CByte(1 << ((f - 1) Mod 8))
         Next
         Res(7, B(1, 0, 0, 0, 0, 1, 0, 1).Concat(bm).ToArray)
@@ -323,6 +337,21 @@ Friend Module Program
         ' ASSIGN/DELETE (SUC) RETURN ROUTE: RES accepted, callback with the last byte as its id.
         Res(func, 1)
         If p.Length > 0 AndAlso p(p.Length - 1) <> 0 Then Req(func, p(p.Length - 1), 0)
+    End Sub
+
+    ''' <summary>GET (92) / SET (93) LAST WORKING ROUTE of a node: node, result, four repeaters, speed.</summary>
+    Private Sub LastRoute(func As Byte, p As Byte())
+        Dim n As SimNode = Nothing
+        Dim known = p.Length > 0 AndAlso Nodes.TryGetValue(p(0), n)
+        Dim id = If(p.Length > 0, p(0), CByte(0))
+        If func = &H93 Then
+            If known AndAlso p.Length >= 6 Then n.LastRoute = p.Skip(1).Take(5).ToArray
+            Res(func, id, CByte(If(known AndAlso p.Length >= 6, 1, 0)))
+        ElseIf known Then
+            Res(func, {id, CByte(1)}.Concat(n.LastRoute).ToArray)
+        Else
+            Res(func, id, 0, 0, 0, 0, 0, 0)
+        End If
     End Sub
 
     Private Sub RemoveFailed(p As Byte())

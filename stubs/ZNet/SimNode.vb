@@ -20,6 +20,8 @@ Friend Class SimNode
     Public IsController As Boolean
     ''' <summary>CRC-16 of the firmware the node runs (the image received last, else of nothing).</summary>
     Public FwChecksum As Integer = &H1D0F
+    ''' <summary>Last working route: four repeaters (0 = none, so direct) and the speed (3 = 100 kbit/s).</summary>
+    Public LastRoute As Byte() = {0, 0, 0, 0, 3}
 
     ' Firmware update session (one at a time; a new request starts a new one).
     Private fwSession As Integer
