@@ -1,0 +1,140 @@
+' Stands in for the controller that hosts the plug-in (a home-automation server that can't be had here): it
+' creates the plug-in HSPI, hands it its host object and calls InitIO as the controller does, frames the plug-in's
+' pages (GetPageHeader / GetPageFooter) and serves them on http://127.0.0.1:PORT/<page>.
+
+Imports System.IO
+Imports System.Net
+Imports System.Reflection
+Imports System.Text
+Imports System.Web
+Imports HomeSeerAPI
+
+''' <summary>
+''' The program's own host object (src/hsapi.vb) with the controller's page part added: the frame of a full page.
+''' Every other member is hsapi's.
+''' </summary>
+Public Class PageHost
+    Inherits ZUpdate.hsapi
+    Implements IHSApplication
+
+    ''' <summary>The pages InitIO registers, linked from each page's head.</summary>
+    Public Shared ReadOnly Pages As String() = {"ZWaveControllers", "ZWaveWho", "ZWaveConfig", "ZWaveScenes"}
+
+    ''' <summary>
+    ''' The page's head (title, jQuery for the page controls' scripts, extra_meta) and the opening body tag with
+    ''' HSOnload, then the links to the plug-in's pages (unless ExcludeNavLinks) and the title (unless NoHeader).
+    ''' HeadContentOnly, BodyContentOnly and BodyOnLoadOnly give just that part.
+    ''' </summary>
+    Public Shadows Function GetPageHeader(pageName As String, title As String, extra_meta As String, HSOnload As String, ExcludeNavLinks As Boolean, NoHeader As Boolean, Optional HeadContentOnly As Boolean = False, Optional BodyContentOnly As Boolean = False, Optional BodyOnLoadOnly As Boolean = False) As String Implements IHSApplication.GetPageHeader
+        Dim head As String = "<title>" & HttpUtility.HtmlEncode(title) & "</title>" & vbCrLf &
+                             "<script type=""text/javascript"" src=""/js/jquery.js""></script>" & vbCrLf & extra_meta & vbCrLf
+        Dim body As New StringBuilder
+        If Not ExcludeNavLinks Then
+            For Each p As String In Pages
+                body.Append("<a href=""/" & p & """>" & p & "</a> ")
+            Next
+            body.Append("<hr>" & vbCrLf)
+        End If
+        If Not NoHeader Then body.Append("<h2>" & HttpUtility.HtmlEncode(title) & "</h2>" & vbCrLf)
+        If HeadContentOnly Then Return head
+        If BodyContentOnly Then Return body.ToString
+        If BodyOnLoadOnly Then Return HSOnload
+        Return "<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf & "<head>" & vbCrLf & head & "</head>" & vbCrLf &
+               "<body onload=""" & HttpUtility.HtmlAttributeEncode(HSOnload) & """>" & vbCrLf & body.ToString
+    End Function
+
+    ''' <summary>The end of a page: the closing body and html tags, unless NoEndTags.</summary>
+    Public Shadows Function GetPageFooter(Optional NoEndTags As Boolean = False) As String Implements IHSApplication.GetPageFooter
+        Return If(NoEndTags, "", vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf)
+    End Function
+End Class
+
+Public Module Program
+    Public Const User As String = "admin"
+    Public Const Rights As Integer = 2
+
+    ''' <summary>
+    ''' Starts the plug-in as the controller does: New HSPI, its host object in place (the plug-in's hs, with its
+    ''' settings folder this program's folder: Config/Z-Wave.ini beside it), InitIO. Both are fields of the
+    ''' program's Friend module Globals, which its own start (FrmMain_Load) sets; they are set here the same way
+    ''' by name. Returns the plug-in, or throws with InitIO's error.
+    ''' </summary>
+    Public Function StartPlugin() As IPlugInAPI
+        Dim plug As New ZUpdate.HSPI
+        Dim g As Type = GetType(ZUpdate.HSPI).Assembly.GetType("ZUpdate.Globals")
+        Dim flags As BindingFlags = BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
+        g.GetField("gExePath", flags).SetValue(Nothing, Path.GetDirectoryName(GetType(PageHost).Assembly.Location))
+        g.GetField("hs", flags).SetValue(Nothing, New PageHost)
+        Dim err As String = plug.InitIO("")
+        If err <> "" Then Throw New Exception(err)
+        Return plug
+    End Function
+
+    ''' <summary>Answers one request: GET gives the page, POST its post-back; /js/ files come from jsDir.</summary>
+    Public Sub Answer(ctx As HttpListenerContext, plug As IPlugInAPI, jsDir As String)
+        Dim page As String = ctx.Request.Url.AbsolutePath.TrimStart("/"c)
+        Dim data As Byte()
+        If page.StartsWith("js/") AndAlso File.Exists(Path.Combine(jsDir, Path.GetFileName(page))) Then
+            ctx.Response.ContentType = "application/javascript"
+            data = File.ReadAllBytes(Path.Combine(jsDir, Path.GetFileName(page)))
+        Else
+            Dim s As String
+            If ctx.Request.HttpMethod = "POST" Then
+                Using r As New StreamReader(ctx.Request.InputStream, ctx.Request.ContentEncoding)
+                    s = plug.PostBackProc(page, r.ReadToEnd, User, Rights)
+                End Using
+            Else
+                s = plug.GetPagePlugin(page, User, Rights, ctx.Request.Url.Query.TrimStart("?"c))
+            End If
+            ctx.Response.ContentType = "text/html; charset=utf-8"
+            data = Encoding.UTF8.GetBytes(If(s, ""))
+        End If
+        ctx.Response.ContentLength64 = data.Length
+        ctx.Response.OutputStream.Write(data, 0, data.Length)
+        ctx.Response.Close()
+    End Sub
+
+    Public Function Main(args As String()) As Integer
+        Dim port As Integer = 8088
+        Dim jsDir As String = "/usr/share/javascript/jquery"
+        For i As Integer = 0 To args.Length - 2 Step 2
+            Select Case args(i)
+                Case "--port" : port = CInt(args(i + 1))
+                Case "--js" : jsDir = args(i + 1)
+            End Select
+        Next
+        If args.Length Mod 2 <> 0 Then
+            Console.Error.WriteLine("usage: PluginHost.exe [--port N (8088)] [--js DIR (jquery.js, " & jsDir & ")]")
+            Return 2
+        End If
+
+        Dim plug As IPlugInAPI = StartPlugin()
+        Dim listener As New HttpListener
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Dim server As New Threading.Thread(Sub()
+                                               Try
+                                                   Do
+                                                       Dim ctx As HttpListenerContext = listener.GetContext
+                                                       Try
+                                                           Answer(ctx, plug, jsDir)
+                                                       Catch ex As Exception
+                                                           Console.WriteLine("request " & ctx.Request.Url.ToString & ": " & ex.Message)
+                                                           ctx.Response.Abort()
+                                                       End Try
+                                                   Loop
+                                               Catch ex As Exception
+                                                   ' the listener was stopped
+                                               End Try
+                                           End Sub) With {.IsBackground = True}
+        server.Start()
+        For Each p As String In PageHost.Pages
+            Console.WriteLine("http://127.0.0.1:" & port & "/" & p)
+        Next
+        Console.WriteLine("Press Enter to stop.")
+        If Console.ReadLine() Is Nothing Then Threading.Thread.Sleep(Threading.Timeout.Infinite) ' no console: serve until killed
+        listener.Stop()
+        plug.ShutdownIO()
+        End ' as the program's own FrmMain ends: the library's threads with it
+    End Function
+End Module
