@@ -17,7 +17,7 @@ Public Class EnableTests
     Private Shared ReadOnly ExeDir As String = Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location)
 
     ''' <summary>A running Z-NET stand-in and what it printed.</summary>
-    Private Class StandIn
+    Friend Class StandIn
         Public Port As Integer
         Public StateFile As String
         Public Proc As Process
@@ -39,7 +39,7 @@ Public Class EnableTests
     End Function
 
     ''' <summary>Starts stubs/ZNet on a free port with the given node specs and waits until it listens.</summary>
-    Private Shared Function StartStandIn(ParamArray nodes() As String) As StandIn
+    Friend Shared Function StartStandIn(ParamArray nodes() As String) As StandIn
         Return StartStandIn(0, nodes)
     End Function
 
@@ -68,7 +68,7 @@ Public Class EnableTests
         Return z
     End Function
 
-    Private Shared Sub StopStandIn(z As StandIn)
+    Friend Shared Sub StopStandIn(z As StandIn)
         If z Is Nothing Then Return
         If Not z.Proc.HasExited Then z.Proc.Kill()
         File.Delete(z.StateFile)
@@ -78,14 +78,14 @@ Public Class EnableTests
     ''' Z-Wave.ini with one Z-NET entry at 127.0.0.1 and the given port (a new entry from FrmMain
     ''' always gets port 2001, which another run may be using).
     ''' </summary>
-    Private Shared Sub WriteIni(port As Integer)
+    Friend Shared Sub WriteIni(port As Integer)
         Dim dir As String = Path.Combine(ExeDir, "Config")
         Directory.CreateDirectory(dir)
         Dim f As String = Path.Combine(dir, "Z-Wave.ini")
         If File.Exists(f & ".bak") Then File.Delete(f & ".bak")
         File.WriteAllText(f, "[Interfaces]" & vbCrLf &
                           "IFace_0_Model=35" & vbCrLf &
-                          "IFace_0_Unique=" & Guid.NewGuid.ToString & vbCrLf &
+                          "IFace_0_Unique=" & Guid.NewGuid.ToString("N").Substring(0, 12).ToUpper & vbCrLf &
                           "IFace_0_IsMain=True" & vbCrLf &
                           "IFace_0_EthernetIP=127.0.0.1" & vbCrLf &
                           "IFace_0_EthernetPort=" & port & vbCrLf)

@@ -1,0 +1,145 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports HomeSeerAPI
+Imports ZUpdate.Tests.EnableTests
+
+''' <summary>
+''' The plug-in's pages under the controller stand-in (stubs/PluginHost): the plug-in started as the controller
+''' starts it (New HSPI, its host object PageHost, InitIO), a saved Z-NET interface pointing at the Z-NET stand-in.
+''' </summary>
+Public Class PluginHostTests
+
+    Private Shared ReadOnly GlobalsType As Type = GetType(ZUpdate.FrmMain).Assembly.GetType("ZUpdate.Globals")
+    Private Shared ReadOnly Ini As String = Path.Combine(Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location), "Config", "Z-Wave.ini")
+
+    Private Z As StandIn
+    Private P As IPlugInAPI
+
+    ''' <summary>
+    ''' The Z-NET stand-in with nodes 2 and 3, its interface saved (with the network it was last enabled on, when
+    ''' savedNetwork), the plug-in started by the stand-in and past the controllers page's wait for its start-up.
+    ''' No form is loaded, as under the controller (FrmMain.gFrmMain is Nothing).
+    ''' </summary>
+    Private Sub Start(Optional savedNetwork As Boolean = False)
+        ZUpdate.FrmMain.gFrmMain = Nothing
+        Z = StartStandIn("2,0086,0003,0062,1.2,0001,1", "3,010F,0600,1000,3.25,0002,1")
+        WriteIni(Z.Port)
+        If savedNetwork Then
+            File.AppendAllText(Ini, "IFace_0_HomeID=DE-AD-BE-EF" & vbCrLf & "IFace_0_Node=1" & vbCrLf)
+            File.SetLastWriteTime(Ini, DateTime.Now.AddSeconds(2))
+        End If
+        P = PluginHost.Program.StartPlugin()
+        Dim f As FieldInfo = GlobalsType.GetField("gProgStartTime", BindingFlags.Static Or BindingFlags.NonPublic)
+        f.SetValue(Nothing, CDate(f.GetValue(Nothing)).AddSeconds(-60))
+    End Sub
+
+    ''' <summary>The plug-in shut down as the controller does it (its interfaces with it), the Z-NET stand-in stopped.</summary>
+    Private Sub Finish()
+        If P IsNot Nothing Then P.ShutdownIO()
+        StopStandIn(Z)
+    End Sub
+
+    Private Function Page(name As String) As String
+        Return P.GetPagePlugin(name, PluginHost.Program.User, PluginHost.Program.Rights, "")
+    End Function
+
+    Private Function Post(name As String, data As String) As String
+        Return P.PostBackProc(name, data, PluginHost.Program.User, PluginHost.Program.Rights)
+    End Function
+
+    ''' <summary>
+    ''' Enables the saved interface from the controllers page as a browser does: its Enable button (posting its
+    ''' form's fields first), the reload the answer asks for, then the page's refresh post, which starts it.
+    ''' Returns the interface's id.
+    ''' </summary>
+    Private Function EnableFromControllersPage() As String
+        Dim u As String = Regex.Match(Page("ZWaveControllers"), "id=""INIT_(\w+)""").Groups(1).Value
+        Assert.Contains("""REFRESH"":""TRUE""", Post("ZWaveControllers", String.Format("NewName_{0}=&IFModel_{0}=35&IPAddress_{0}=127.0.0.1&IPPort_{0}={1}&id=INIT_{0}&INIT_{0}=Submit", u, Z.Port)))
+        Page("ZWaveControllers")
+        Post("ZWaveControllers", "action=updatetime")
+        Return u
+    End Function
+
+    ''' <summary>Runs the controllers page's action 2, "Import Node Info from Controller and Scan Devices", to its end.</summary>
+    Private Sub ImportAndScan(u As String)
+        Post("ZWaveControllers", "id=OpSelect_" & u & "&OpSelect_" & u & "=2")
+        Post("ZWaveControllers", String.Format("OpSelect_{0}=2&id=GO_{0}-2&GO_{0}-2=Submit", u))
+        Assert.True(StartTests.WaitFor(Function() Post("ZWaveControllers", "action=updatetime").Contains("networks_div"), 60), "the scan did not end")
+    End Sub
+
+    <Fact>
+    Public Sub Controllers_SavedInterfaceEnabledFromThePage_ConnectsToZNet()
+        Start()
+        Try
+            Dim pg As String = Page("ZWaveControllers")
+            Assert.StartsWith("<!DOCTYPE html>", pg)
+            Assert.Contains("<title>Z-Wave Controller Configuration</title>", pg)
+            Assert.Contains("value=""127.0.0.1""", pg)
+            Assert.Contains("value=""" & Z.Port & """", pg)
+            Assert.EndsWith("</html>" & vbCrLf, pg)
+
+            EnableFromControllersPage()
+            Assert.Contains("connection from", Z.Log)
+            Assert.Contains("DEADBEEF", Page("ZWaveControllers"))
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Who_SavedNetwork_ListedWithItsNodesOnceEnabledAndScanned()
+        Start(savedNetwork:=True)
+        Try
+            ' the network is known from the settings, its interface not yet enabled in this plug-in
+            Assert.Contains("There are no interfaces initialized for this network.", Page("ZWaveWho"))
+
+            ImportAndScan(EnableFromControllersPage())
+            Dim who As String = Page("ZWaveWho")
+            Assert.DoesNotContain("no interfaces initialized", who)
+            Assert.Contains("Node Information for Network DEADBEEF", who)
+            Assert.Contains("AEON Labs", who)
+            Assert.Contains("Fibargroup", who)
+            Assert.Contains("Direct (100K)", who)
+            Assert.Equal(1, Regex.Matches(who, "<title>").Count)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Config_ShowsSettings_PostBackSavesThemToTheIni()
+        Start()
+        Try
+            Dim pg As String = Page("ZWaveConfig")
+            Assert.Contains("<title>Z-Wave Plug-In Configuration</title>", pg)
+            Assert.Contains("Send Timeout (seconds): ", pg)
+            Assert.Contains("id=""chkPoll""", pg)
+
+            ' a check box posts its form: the time-out box and the other check boxes with it
+            Dim form As String = "txtsendtimeout=12&chkDebugDevice=unchecked&chkDebug=unchecked&id=chkPoll&chkPoll="
+            Assert.Contains("""REFRESH"":""TRUE""", Post("ZWaveConfig", form & "unchecked"))
+            Dim saved As String = File.ReadAllText(Ini)
+            Assert.Contains("gSendTimeout=12000", saved)
+            Assert.Contains("gEnablePolling=False", saved)
+            Post("ZWaveConfig", form & "checked")
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Scenes_OpensAndAnswersItsPostBack()
+        Start()
+        Try
+            Dim pg As String = Page("ZWaveScenes")
+            Assert.Contains("<title>Z-Wave Scene Configuration</title>", pg)
+            Assert.Contains("no Z-Wave scenes may be created", pg)
+            Assert.EndsWith("</html>" & vbCrLf, pg)
+            Assert.StartsWith("{""divs"":", Post("ZWaveScenes", "id=x&x=1"))
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+End Class
