@@ -79,10 +79,16 @@ Public Module Program
             data = File.ReadAllBytes(Path.Combine(jsDir, Path.GetFileName(page)))
         Else
             Dim s As String
+            Dim post As String = Nothing
             If ctx.Request.HttpMethod = "POST" Then
                 Using r As New StreamReader(ctx.Request.InputStream, ctx.Request.ContentEncoding)
-                    s = plug.PostBackProc(page, r.ReadToEnd, User, Rights)
+                    post = r.ReadToEnd
                 End Using
+            End If
+            If page = "deviceutility" Then
+                s = DevicePage(ctx, plug, post)
+            ElseIf post IsNot Nothing Then
+                s = plug.PostBackProc(page, post, User, Rights)
             Else
                 s = plug.GetPagePlugin(page, User, Rights, ctx.Request.Url.Query.TrimStart("?"c))
             End If
@@ -93,6 +99,23 @@ Public Module Program
         ctx.Response.OutputStream.Write(data, 0, data.Length)
         ctx.Response.Close()
     End Sub
+
+    ''' <summary>The device whose page was opened last: the page's controls post to deviceutility without it.</summary>
+    Private DeviceRef As Integer
+
+    ''' <summary>
+    ''' The controller's device page, where the plug-in configures a device (ConfigDevice): GET deviceutility?ref=N
+    ''' frames ConfigDevice(N); a post goes to ConfigDevicePost and the page is built again.
+    ''' </summary>
+    Private Function DevicePage(ctx As HttpListenerContext, plug As IPlugInAPI, post As String) As String
+        If post IsNot Nothing Then
+            plug.ConfigDevicePost(DeviceRef, post, User, Rights)
+            Return "{""divs"":{},""commands"":{""REFRESH"":""TRUE""},""properties"":{}}"
+        End If
+        DeviceRef = CInt(Val(HttpUtility.ParseQueryString(ctx.Request.Url.Query)("ref")))
+        Dim host As IHSApplication = New PageHost
+        Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & plug.ConfigDevice(DeviceRef, User, Rights, False) & host.GetPageFooter()
+    End Function
 
     Public Function Main(args As String()) As Integer
         Dim port As Integer = 8088
