@@ -142,4 +142,25 @@ Public Class PluginHostTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Associations_OpenForANodeOfTheEnabledNetwork()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            ' the reference of node 2's device, which the scan made (Util.CreateHomeSeerDevice counts them)
+            Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
+            Dim ref As Integer = (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
+                                  Where CInt(StartTests.Member(zd, "Node_ID")) = 2 Select CInt(StartTests.Member(zd, "dvRef"))).First
+
+            ' its tab opened on the device page (the stand-in's deviceutility), then the page built again
+            Assert.Equal(Enums.ConfigDevicePostReturn.CallbackTimer, P.ConfigDevicePost(ref, "id=node_associations_slider&node_associations_slider=tab_open", PluginHost.Program.User, PluginHost.Program.Rights))
+            Dim pg As String = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+            Assert.Contains("Information About Node 2", pg)
+            Assert.Contains("id=""GetAssoc_" & ref & """", pg)
+            Assert.Contains("There is no association information for this device.", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
 End Class
