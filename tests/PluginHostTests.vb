@@ -34,10 +34,13 @@ Public Class PluginHostTests
         f.SetValue(Nothing, CDate(f.GetValue(Nothing)).AddSeconds(-60))
     End Sub
 
-    ''' <summary>The plug-in shut down as the controller does it (its interfaces with it), the Z-NET stand-in stopped.</summary>
+    ''' <summary>The plug-in shut down as the controller does it (its interfaces and their threads with it), the Z-NET stand-in stopped.</summary>
     Private Sub Finish()
-        If P IsNot Nothing Then P.ShutdownIO()
-        StopStandIn(Z)
+        Try
+            If P IsNot Nothing Then StartTests.EndPlugin(P)
+        Finally
+            StopStandIn(Z)
+        End Try
     End Sub
 
     Private Function Page(name As String) As String

@@ -45,15 +45,25 @@ Public Class StartTests
     End Function
 
     ''' <summary>
-    ''' Ends what LoadMainForm and the test started, as a host ends the plug-in: HSPI.ShutdownIO,
-    ''' called from another thread as a host calls it, sets the shutdown flag at which the library's
-    ''' threads end. The form's messages are pumped meanwhile (those threads log into it) until
-    ''' ShutdownIO and the threads of each interface and of each network's Z-Wave object have ended
-    ''' (the next test's InitIO clears the flag). Then the form is disposed: closing it would run
-    ''' FrmMain_FormClosed's End, which ends the test run.
+    ''' Ends what LoadMainForm and the test started, as a host ends the plug-in (EndPlugin), then disposes
+    ''' the form: closing it would run FrmMain_FormClosed's End, which ends the test run.
     ''' </summary>
     Friend Shared Sub EndMainForm(frm As Form)
         If frm Is Nothing Then Return
+        Try
+            EndPlugin(CType(Member(frm, "plug"), HomeSeerAPI.IPlugInAPI))
+        Finally
+            frm.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Ends the plug-in as a host does: HSPI.ShutdownIO, called from another thread as a host calls it,
+    ''' sets the shutdown flag at which the library's threads end. Messages are pumped meanwhile (those
+    ''' threads log into the form, if any) until ShutdownIO and the threads of each interface and of each
+    ''' network's Z-Wave object have ended (the next test's InitIO clears the flag).
+    ''' </summary>
+    Friend Shared Sub EndPlugin(plug As HomeSeerAPI.IPlugInAPI)
         Dim owners As New List(Of Object)
         For Each iset As Object In CType(Member(Nothing, "gInterfaceSettings", GetType(ZUpdate.HSPI)), SortedList).Values
             owners.Add(Member(iset, "API"))
@@ -63,16 +73,11 @@ Public Class StartTests
         Dim threads As List(Of Threading.Thread) = (From o In owners Where o IsNot Nothing From f In o.GetType.GetFields(Flags)
                                                     Where f.FieldType Is GetType(Threading.Thread) AndAlso f.GetValue(o) IsNot Nothing
                                                     Select CType(f.GetValue(o), Threading.Thread)).ToList
-        Dim plug As HomeSeerAPI.IPlugInAPI = CType(Member(frm, "plug"), HomeSeerAPI.IPlugInAPI)
         Dim shutdown As New Threading.Thread(AddressOf plug.ShutdownIO) With {.Name = "ShutdownIO"}
         shutdown.Start()
         threads.Add(shutdown)
         Dim alive As Func(Of String) = Function() String.Join(", ", threads.Where(Function(t) t.IsAlive).Select(Function(t) t.Name))
-        Try
-            Assert.True(WaitFor(Function() alive() = "", 30), "still running after ShutdownIO: " & alive())
-        Finally
-            frm.Dispose()
-        End Try
+        Assert.True(WaitFor(Function() alive() = "", 30), "still running after ShutdownIO: " & alive())
     End Sub
 
     <Fact>
