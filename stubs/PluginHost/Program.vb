@@ -104,12 +104,26 @@ Public Module Program
     Private DeviceRef As Integer
 
     ''' <summary>
+    ''' A post of the device page handed to ConfigDevicePost. While the plug-in answers CallbackTimer (a job of its
+    ''' own, such as reading the node's associations, is running) the controller calls it again, with no data, every
+    ''' half second; the last answer is returned.
+    ''' </summary>
+    Public Function PostDevice(plug As IPlugInAPI, ref As Integer, post As String) As Enums.ConfigDevicePostReturn
+        Dim r As Enums.ConfigDevicePostReturn = plug.ConfigDevicePost(ref, post, User, Rights)
+        Do While r = Enums.ConfigDevicePostReturn.CallbackTimer
+            Threading.Thread.Sleep(500)
+            r = plug.ConfigDevicePost(ref, "", User, Rights)
+        Loop
+        Return r
+    End Function
+
+    ''' <summary>
     ''' The controller's device page, where the plug-in configures a device (ConfigDevice): GET deviceutility?ref=N
     ''' frames ConfigDevice(N); a post goes to ConfigDevicePost and the page is built again.
     ''' </summary>
     Private Function DevicePage(ctx As HttpListenerContext, plug As IPlugInAPI, post As String) As String
         If post IsNot Nothing Then
-            plug.ConfigDevicePost(DeviceRef, post, User, Rights)
+            PostDevice(plug, DeviceRef, post)
             Return "{""divs"":{},""commands"":{""REFRESH"":""TRUE""},""properties"":{}}"
         End If
         DeviceRef = CInt(Val(HttpUtility.ParseQueryString(ctx.Request.Url.Query)("ref")))
