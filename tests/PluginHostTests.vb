@@ -68,7 +68,7 @@ Public Class PluginHostTests
     Private Sub ImportAndScan(u As String)
         Post("ZWaveControllers", "id=OpSelect_" & u & "&OpSelect_" & u & "=2")
         Post("ZWaveControllers", String.Format("OpSelect_{0}=2&id=GO_{0}-2&GO_{0}-2=Submit", u))
-        Assert.True(StartTests.WaitFor(Function() Post("ZWaveControllers", "action=updatetime").Contains("networks_div"), 60), "the scan did not end")
+        Assert.True(StartTests.WaitFor(Function() Post("ZWaveControllers", "action=updatetime").Contains("networks_div"), 60), "the scan did not end; the Z-NET stand-in's log:" & vbCrLf & Z.Log)
     End Sub
 
     <Fact>
