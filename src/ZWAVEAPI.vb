@@ -278,8 +278,10 @@ Partial Friend Class ZWaveAPI
 
     Private ZWaveAPIThread As System.Threading.Thread
     Private ZWaveAPIThread_MRE As System.Threading.ManualResetEvent = Nothing
-    Private ZWaveAPIThread_Queue As New Queue
-    Private ZWaveAPIThread_Priority As New Queue
+    ' Commands are queued from several threads (scans, InitProc, the keep-alive, frame handlers) and taken by the
+    ' API command thread, so both queues are synchronized, as FramesQ is.
+    Private ZWaveAPIThread_Queue As Queue = Queue.Synchronized(New Queue)
+    Private ZWaveAPIThread_Priority As Queue = Queue.Synchronized(New Queue)
     Friend APIQueueCount As Integer
     Private TransmitInterval As Integer
 
