@@ -78,14 +78,14 @@ Public Class StartTests
         threads.Add(shutdown)
         Dim alive As Func(Of String) = Function() String.Join(", ", threads.Where(Function(t) t.IsAlive).Select(Function(t) t.Name))
         Assert.True(WaitFor(Function() alive() = "", 30), "still running after ShutdownIO: " & alive())
-        ' each interface's response sweep, a timer that starts itself again at each tick, is stopped after its tick
+        ' each interface's response sweep, a timer that starts itself again at the end of each tick, is stopped
+        ' again once a tick under way has ended
         Dim sweeps As List(Of Timers.Timer) = (From o In owners Where o IsNot Nothing AndAlso o.GetType.GetField("Response", Flags) IsNot Nothing
                                                Let r = Member(o, "Response") Where r IsNot Nothing
                                                Select CType(Member(r, "colTimer"), Timers.Timer)).ToList
-        For i As Integer = 1 To 2
-            sweeps.ForEach(Sub(t) t.Stop())
-            Threading.Thread.Sleep(100)
-        Next
+        sweeps.ForEach(Sub(t) t.Stop())
+        Threading.Thread.Sleep(100)
+        sweeps.ForEach(Sub(t) t.Stop())
     End Sub
 
     <Fact>
