@@ -40,10 +40,11 @@ Public Class EnableTests
 
     ''' <summary>Starts stubs/ZNet on a free port with the given node specs and waits until it listens.</summary>
     Friend Shared Function StartStandIn(ParamArray nodes() As String) As StandIn
-        Return StartStandIn(0, nodes)
+        Return StartStandInWith("", nodes)
     End Function
 
-    Private Shared Function StartStandIn(nifDelay As Integer, ParamArray nodes() As String) As StandIn
+    ''' <summary>The same with more options of the stand-in (e.g. "--nif-delay 1500").</summary>
+    Friend Shared Function StartStandInWith(extra As String, ParamArray nodes() As String) As StandIn
         Dim z As New StandIn With {.Port = FreePort()}
         z.StateFile = Path.Combine(Path.GetTempPath, "znet-enable-" & z.Port & ".state")
         Dim exe As String = Path.GetFullPath(Path.Combine(ExeDir, "..", "..", "..", "..", "stubs", "ZNet", "bin", "Debug", "net48", "ZNet.exe"))
@@ -51,7 +52,7 @@ Public Class EnableTests
         For Each n As String In nodes
             args.Append(" --node " & n)
         Next
-        If nifDelay > 0 Then args.Append(" --nif-delay " & nifDelay)
+        args.Append(" " & extra)
         Dim psi As New ProcessStartInfo("mono", args.ToString) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         z.Proc = Process.Start(psi)
         AddHandler z.Proc.OutputDataReceived, Sub(s, e)
@@ -221,7 +222,7 @@ Public Class EnableTests
     <Fact>
     Public Sub List_NodeInfoArrivingAfterTheRequestResponse_NodeStillListed()
         ' a real controller answers REQUEST_NODE_INFO at once; the node's information frame follows later
-        Dim z As StandIn = StartStandIn(1500, "2,0086,0003,0062,1.2,0001,1")
+        Dim z As StandIn = StartStandInWith("--nif-delay 1500", "2,0086,0003,0062,1.2,0001,1")
         Dim frm As Form = Nothing
         Try
             frm = LoadForm(z.Port)

@@ -8,7 +8,7 @@ Imports ZUpdate.Tests.EnableTests
 ''' The plug-in's pages under the controller stand-in (stubs/PluginHost): the plug-in started as the controller
 ''' starts it (New HSPI, its host object PageHost, InitIO), a saved Z-NET interface pointing at the Z-NET stand-in.
 ''' </summary>
-Public Class PluginHostTests
+Partial Public Class PluginHostTests
 
     Private Shared ReadOnly GlobalsType As Type = GetType(ZUpdate.FrmMain).Assembly.GetType("ZUpdate.Globals")
     Private Shared ReadOnly Ini As String = Path.Combine(Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location), "Config", "Z-Wave.ini")
@@ -19,11 +19,12 @@ Public Class PluginHostTests
     ''' <summary>
     ''' The Z-NET stand-in with nodes 2 and 3, its interface saved (with the network it was last enabled on, when
     ''' savedNetwork), the plug-in started by the stand-in and past the controllers page's wait for its start-up.
-    ''' No form is loaded, as under the controller (FrmMain.gFrmMain is Nothing).
+    ''' No form is loaded, as under the controller (FrmMain.gFrmMain is Nothing). Other nodes and options of the
+    ''' stand-in may be given.
     ''' </summary>
-    Private Sub Start(Optional savedNetwork As Boolean = False)
+    Private Sub Start(Optional savedNetwork As Boolean = False, Optional extra As String = "", Optional nodes As String() = Nothing)
         ZUpdate.FrmMain.gFrmMain = Nothing
-        Z = StartStandIn("2,0086,0003,0062,1.2,0001,1", "3,010F,0600,1000,3.25,0002,1")
+        Z = StartStandInWith(extra, If(nodes, {"2,0086,0003,0062,1.2,0001,1", "3,010F,0600,1000,3.25,0002,1"}))
         WriteIni(Z.Port)
         If savedNetwork Then
             File.AppendAllText(Ini, "IFace_0_HomeID=DE-AD-BE-EF" & vbCrLf & "IFace_0_Node=1" & vbCrLf)

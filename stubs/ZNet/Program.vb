@@ -21,21 +21,21 @@ Friend Module Program
 
     ' Settings from the command line.
     Private Port As Integer = 2001
-    Private AddKind As SimNode
-    Private RemoveId As Integer
+    Friend AddKind As SimNode
+    Friend RemoveId As Integer
     Private JoinHome As UInteger = &HC0FFEE01UI
     Private JoinNodes As New List(Of SimNode)
-    Private FailNext As Boolean
+    Friend FailNext As Boolean
     Private ImageDir As String
     Private StateFile As String
     Private NifDelayMs As Integer
     Friend FragmentTimeoutMs As Integer = 20000
 
     ' Controller function in progress: 0 none, else its function id (4A, 4B, 50).
-    Private Busy As Integer
-    Private BusyCb As Byte
-    Private BusyGen As Integer
-    Private AddedId As Integer
+    Friend Busy As Integer
+    Friend BusyCb As Byte
+    Friend BusyGen As Integer
+    Friend AddedId As Integer
 
     Private ReadOnly Work As New BlockingCollection(Of Action)
     Private ReadOnly SendLock As New Object
@@ -115,7 +115,7 @@ Friend Module Program
         End If
     End Sub
 
-    Private Function SelfNode(id As Integer) As SimNode
+    Friend Function SelfNode(id As Integer) As SimNode
         Return SimNode.Parse(id & ",0000,0001,0001,4.54,0000,0,controller")
     End Function
 
@@ -207,11 +207,11 @@ Friend Module Program
         End SyncLock
     End Sub
 
-    Private Sub Res(func As Byte, ParamArray payload() As Byte)
+    Friend Sub Res(func As Byte, ParamArray payload() As Byte)
         Send(1, func, payload)
     End Sub
 
-    Private Sub Req(func As Byte, ParamArray payload() As Byte)
+    Friend Sub Req(func As Byte, ParamArray payload() As Byte)
         Send(0, func, payload)
     End Sub
 
@@ -270,7 +270,7 @@ Friend Module Program
     End Sub
 
     ''' <summary>A 29-byte node mask (bit n-1 for node n).</summary>
-    Private Function NodeMask(ids As IEnumerable(Of Integer)) As Byte()
+    Friend Function NodeMask(ids As IEnumerable(Of Integer)) As Byte()
         Dim mask(28) As Byte
         For Each id In ids
             mask((id - 1) \ 8) = mask((id - 1) \ 8) Or CByte(1 << ((id - 1) Mod 8))
@@ -366,7 +366,7 @@ Friend Module Program
 #End Region
 
 #Region "Controller functions"
-    Private Function TakeFail() As Boolean
+    Friend Function TakeFail() As Boolean
         If Not FailNext Then Return False
         FailNext = False
         Log("answering FAILED (--fail-next)")
@@ -374,13 +374,13 @@ Friend Module Program
     End Function
 
     ''' <summary>Sends a callback only while the same function run is still in progress.</summary>
-    Private Sub Later(ms As Integer, gen As Integer, a As Action)
+    Friend Sub Later(ms As Integer, gen As Integer, a As Action)
         Schedule(ms, Sub()
                          If gen = BusyGen AndAlso Busy <> 0 Then a()
                      End Sub)
     End Sub
 
-    Private Function Start(func As Integer, cb As Byte) As Integer
+    Friend Function Start(func As Integer, cb As Byte) As Integer
         Busy = func : BusyCb = cb : AddedId = 0
         BusyGen += 1
         Return BusyGen
@@ -506,7 +506,7 @@ Friend Module Program
         Schedule(300, Sub() If cb <> 0 Then Req(&H42, cb))
     End Sub
 
-    Private Sub NewOwnNetwork()
+    Friend Sub NewOwnNetwork()
         HomeId = CUInt(Rnd.Next(&H100000, Integer.MaxValue)) Or &HC0000000UI
         OwnId = 1 : Caps = &H18 : SucId = 1
         Nodes.Clear()
@@ -563,7 +563,7 @@ Friend Module Program
         Console.WriteLine(DateTime.Now.ToString("HH:mm:ss.fff") & " " & s)
     End Sub
 
-    Private Function Hex(b As Byte()) As String
+    Friend Function Hex(b As Byte()) As String
         Return BitConverter.ToString(b).Replace("-", " ")
     End Function
 

@@ -6,7 +6,7 @@ Imports System.Globalization
 Imports System.IO
 
 ''' <summary>A node of the simulated network: identity, version and its firmware update session.</summary>
-Friend Class SimNode
+Partial Friend Class SimNode
     Public Id As Integer
     Public Mfg As Integer
     Public ProdType As Integer
@@ -18,6 +18,8 @@ Friend Class SimNode
     Public FwIdAccepted As Integer
     Public FwUpdate As Boolean
     Public IsController As Boolean
+    ''' <summary>The spec's words after the seventh field (controller and others), lower case.</summary>
+    Public Options As New HashSet(Of String)
     ''' <summary>CRC-16 of the firmware the node runs (the image received last, else of nothing).</summary>
     Public FwChecksum As Integer = &H1D0F
     ''' <summary>Last working route: four repeaters (0 = none, so direct) and the speed (3 = 100 kbit/s).</summary>
@@ -48,6 +50,7 @@ Friend Class SimNode
         n.FwId = Hx(fw(0)) : n.FwIdAccepted = Hx(fw(fw.Length - 1))
         n.FwUpdate = (p(6).Trim = "1" OrElse p(6).Trim.ToLower = "true")
         n.IsController = (p.Length > 7 AndAlso p(7).Trim.ToLower.StartsWith("c"))
+        n.Options.UnionWith(p.Skip(7).Select(Function(o) o.Trim.ToLower))
         Return n
     End Function
 
