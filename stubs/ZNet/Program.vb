@@ -248,6 +248,7 @@ Friend Module Program
                 If p.Length > 0 AndAlso Nodes.TryGetValue(p(0), n) Then Res(&H41, n.ProtocolInfo) Else Res(&H41, 0, 0, 0, 0, 0, 0)
             Case &H42 : SetDefault(p)
             Case &H46, &H47, &H51, &H55 : Routes(func, p)
+            Case &H48 : NeighbourUpdate(p)
             Case &H4A : AddNode(p)
             Case &H4B : RemoveNode(p)
             Case &H50 : LearnMode(p)
@@ -284,6 +285,15 @@ Friend Module Program
         Res(&H80, NodeMask(If(known, Nodes.Keys.Where(Function(id) id <> p(0)), Enumerable.Empty(Of Integer))))
     End Sub
 
+    ''' <summary>REQUEST NODE NEIGHBOR UPDATE (48): node, callback id; callbacks STARTED (21), then DONE (22) or FAILED (23).</summary>
+    Private Sub NeighbourUpdate(p As Byte())
+        If p.Length < 2 Then Return
+        Dim ok = Nodes.ContainsKey(p(0))
+        Log(String.Format("neighbour update of node {0}: {1}", p(0), If(ok, "done", "failed, no such node")))
+        Req(&H48, p(1), &H21)
+        Schedule(200, Sub() Req(&H48, p(1), CByte(If(ok, &H22, &H23))))
+    End Sub
+
     Private Sub InitData()
         Dim mask = NodeMask(Nodes.Keys)
         Dim cap = If((Caps And 1) <> 0, 4, 0) Or If((Caps And &H10) <> 0, 8, 0)
@@ -296,7 +306,7 @@ Friend Module Program
     ''' <summary>The functions this stand-in implements, as the 32-byte bitmap of SERIAL_API_GET_CAPABILITIES.</summary>
     Private Sub Capabilities()
         Dim bm(31) As Byte
-        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
+        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
             bm((f - 1) \ 8) = bm((f - 1) \ 8) Or CByte(1 << ((f - 1) Mod 8))
         Next
         Res(7, B(1, 0, 0, 0, 0, 1, 0, 1).Concat(bm).ToArray)
