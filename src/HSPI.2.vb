@@ -314,6 +314,9 @@ Partial Public Class HSPI
         bUseLocation2 = Convert.ToBoolean(hs.GetINISetting("Settings", "bUseLocation2", "True", INI_FILE).Trim)
         bLocationFirst = Convert.ToBoolean(hs.GetINISetting("Settings", "bLocationFirst", "False", INI_FILE).Trim)
         gGlobalTempScaleF = Convert.ToBoolean(hs.GetINISetting("Settings", "gGlobalTempScaleF", "True", INI_FILE).Trim)
+        gSendTimeout = Convert.ToInt32(hs.GetINISetting("Settings", "gSendTimeout", CStr(DEFAULT_SEND_TIMEOUT), INI_FILE).Trim)
+        gEnablePolling = Convert.ToBoolean(hs.GetINISetting("Settings", "gEnablePolling", "True", INI_FILE).Trim)
+        gDeviceDebug = Convert.ToBoolean(hs.GetINISetting("Settings", "gDeviceDebug", "False", INI_FILE).Trim)
 
     End Sub
 
