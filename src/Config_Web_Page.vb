@@ -533,7 +533,7 @@ Public Class ConfigWebPage
                 If gSendTimeout > 1000 Then
                     s = CStr(gSendTimeout / 1000)
                 Else
-                    s = CStr(8000)
+                    s = CStr(8)
                     gSendTimeout = 8000
                 End If
                 Dim txtBox As New clsJQuery.jqTextBox("txtsendtimeout", "text", s, pageName, 4, False) 'textbox Size=4
