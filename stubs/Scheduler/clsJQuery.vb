@@ -30,9 +30,9 @@ Namespace Scheduler
             Return PostData(pageName, "'id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
-        ''' <summary>As PostScript, with the fields of the control's form before it (check boxes as checked/unchecked).</summary>
-        Private Shared Function FormPostScript(ByVal pageName As String, ByVal name As String, ByVal valueExpr As String) As String
-            Return PostData(pageName, "$(this).closest('form').find(':input').not(':checkbox,button').serialize() + $(this).closest('form').find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
+        ''' <summary>As PostScript, with the fields of the control's form (or of the form formExpr finds) before it (check boxes as checked/unchecked).</summary>
+        Private Shared Function FormPostScript(ByVal pageName As String, ByVal name As String, ByVal valueExpr As String, Optional ByVal formExpr As String = "$(this).closest('form')") As String
+            Return PostData(pageName, formExpr & ".find(':input').not(':checkbox,button').serialize() + " & formExpr & ".find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
                             " + '&id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
@@ -41,7 +41,7 @@ Namespace Scheduler
             Return " title=""" & Enc(toolTip) & """"
         End Function
 
-        ''' <summary>A dialog box (a hidden div shown as a jQuery UI dialog) with one button that closes it.</summary>
+        ''' <summary>A dialog box (a hidden div shown as a jQuery UI dialog) with one button that posts the dialog's form to its page and closes it.</summary>
         Public Shared Function AddDialog(ByVal id As String, ByVal content As String, ByVal width As Integer, ByVal autoOpen As Boolean,
                                          ByVal pageName As String, ByVal className As String, ByVal title As String, ByVal buttonText As String,
                                          ByVal posX As Integer, ByVal posY As Integer, ByVal modal As Boolean, ByVal closeOnEscape As Boolean,
@@ -51,7 +51,7 @@ Namespace Scheduler
                                  ", title: '" & Js(title) & "'"
             If width > 0 Then opts &= ", width: " & width.ToString
             If posX >= 0 AndAlso posY >= 0 Then opts &= ", position: [" & posX.ToString & "," & posY.ToString & "]"
-            opts &= ", buttons: { '" & Js(buttonText) & "': function() { $(this).dialog('close'); } }"
+            opts &= ", buttons: { '" & Js(buttonText) & "': function() { " & FormPostScript(pageName, id, "'" & Js(buttonText) & "'", "$(this).find('form')") & " $(this).dialog('close'); } }"
             Return "<div id=""" & Enc(id) & """" & If(String.IsNullOrEmpty(className), "", " class=""" & Enc(className) & """") & ">" & content & "</div>" & vbCrLf &
                    "<script type=""text/javascript"">$(function() { $('#" & Js(id) & "').dialog({" & opts & "}); });</script>" & vbCrLf
         End Function
