@@ -70,6 +70,18 @@ Public Module Program
         Return plug
     End Function
 
+    ''' <summary>
+    ''' The plug-in to serve: when it asks its controller for a restart (the program's Globals.ForceDisconnect, set after a
+    ''' factory reset or a data reset), it is ended (ShutdownIO), the request cleared and a new one started as at the start.
+    ''' </summary>
+    Public Function Restarted(plug As IPlugInAPI) As IPlugInAPI
+        Dim f As FieldInfo = GetType(ZUpdate.HSPI).Assembly.GetType("ZUpdate.Globals").GetField("ForceDisconnect", BindingFlags.Static Or BindingFlags.NonPublic)
+        If Not CBool(f.GetValue(Nothing)) Then Return plug
+        plug.ShutdownIO()
+        f.SetValue(Nothing, False)
+        Return StartPlugin()
+    End Function
+
     ''' <summary>Answers one request: GET gives the page, POST its post-back; /js/ files come from jsDir.</summary>
     Public Sub Answer(ctx As HttpListenerContext, plug As IPlugInAPI, jsDir As String)
         Dim page As String = ctx.Request.Url.AbsolutePath.TrimStart("/"c)
@@ -154,6 +166,7 @@ Public Module Program
                                                    Do
                                                        Dim ctx As HttpListenerContext = listener.GetContext
                                                        Try
+                                                           plug = Restarted(plug)
                                                            Answer(ctx, plug, jsDir)
                                                        Catch ex As Exception
                                                            Console.WriteLine("request " & ctx.Request.Url.ToString & ": " & ex.Message)
