@@ -162,6 +162,7 @@ Partial Module Util
         Thread.Sleep(2000)
         Try
             IO.File.Delete(FixPath(gExePath & "\Config\Z-Wave.ini"))
+            IO.File.Delete(FixPath(gExePath & "\Config\Z-Wave.ini.bak")) ' the copy ReadINI restores a missing INI from
         Catch exException As Exception
         End Try
         FactoryResetProgress &= "<br>Deleting database file..."
