@@ -408,6 +408,8 @@ Partial Public Class ZWhoWebPage
             For Each zd As clsZWaveDevice In Net.MyDevicesSortedNode(True)
                 If zd Is Nothing OrElse zd.ZWData Is Nothing Then Continue For
                 Dim nd As NodeDetails = GetNodeDetails(zd)
+                Dim route As New clsJQuery.jqTextBox("set_route_" & nd.NodeID & "_" & Net.HomeID, "text", "", Me.PageName, 12, True)
+                route.toolTip = "Set the last working route: repeaters r1,r2,r3,r4 (0 for none)"
                 stb.Append(HTML_StartRow & vbCrLf)
                 stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT) & nd.NodeID.ToString & "</td>" & vbCrLf)
                 stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & NavyWrap("Name: ") & nd.Name & "<br>" & NavyWrap("Manufacturer: ") & nd.Manufacturer & "<br>" &
@@ -417,7 +419,7 @@ Partial Public Class ZWhoWebPage
                 stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & NavyWrap("Library: ") & nd.Library & "<br>" & NavyWrap("Firmware: ") & nd.Firmware & "<br>" &
                            NavyWrap("Hardware: ") & nd.Hardware & "<br>" & NavyWrap("Speed: ") & nd.Speed & "</td>" & vbCrLf)
                 stb.Append(HTML_StartCell("tablecell", 2, HTML_Align.LEFT) & NavyWrap("Count: ") & nd.NeighborCount.ToString & "<br>" & nd.Neighbors & "<br>" &
-                           NavyWrap("Last Route: ") & nd.LastWorkingRoute & "</td>" & vbCrLf)
+                           NavyWrap("Last Route: ") & nd.LastWorkingRoute & "<br>" & route.Build & "</td>" & vbCrLf)
                 stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.LEFT) & GetPagePlugin_NetDetails_Polling(zd) & "<br>" & NavyWrap("Supported: ") & nd.CCSupported & "<br>" &
                            NavyWrap("Controlled: ") & nd.CCControlled & "<br>" & NavyWrap("Secure: ") & nd.CCSupportedSecure & "<br>" &
                            NavyWrap("Secure Controlled: ") & nd.CCControlledSecure & "</td>" & vbCrLf)
