@@ -71,16 +71,31 @@ Imports System.Threading
     Friend SPIF As clsSmallProcInterfaceReassign = Nothing
     ''' <summary>
     ''' This receives progress lines, many of them built with HTML font tags. Add passes each
-    ''' one through StripHTML first.
+    ''' one through StripHTML first and keeps it until the page takes it (TakeNew).
     ''' </summary>
     Public Class _Status
+        Private ReadOnly Lines As New List(Of String)
         Public Sub Add(msg As String)
             msg = StripHTML(msg, False)
+            SyncLock Lines
+                Lines.Add(msg)
+            End SyncLock
         End Sub
 
         Public Sub Clear()
-
+            SyncLock Lines
+                Lines.Clear()
+            End SyncLock
         End Sub
+
+        ''' <summary>The lines added since the last call, each ended by a line break.</summary>
+        Public Function TakeNew() As String
+            SyncLock Lines
+                Dim s As String = String.Concat(Lines.Select(Function(l) l & "<br>"))
+                Lines.Clear()
+                Return s
+            End SyncLock
+        End Function
     End Class
     ''' <summary>
     ''' This is False before Start and after the worker thread exits. Callers should read Result

@@ -45,7 +45,7 @@ Partial Public Class ControllersWebPage
         ' other postback is a form submission.
         If parts("action") = "updatetime" Then
             If MyControllerFunc IsNot Nothing Then
-                Dim s As String = ""
+                Dim s As String = MyControllerFunc.Status.TakeNew()
                 If s = "" Then
                 Else
                     divToUpdate.Add("ZWC_Func", s)
