@@ -10,8 +10,8 @@ Imports System.Web
 Imports HomeSeerAPI
 
 ''' <summary>
-''' The program's own host object (src/hsapi.vb) with the controller's page part added: the frame of a full page.
-''' Every other member is hsapi's.
+''' The program's own host object (src/hsapi.vb) with the controller's page part added: the frame of a full page;
+''' and its log, written to the console. Every other member is hsapi's.
 ''' </summary>
 Public Class PageHost
     Inherits ZUpdate.hsapi
@@ -42,6 +42,16 @@ Public Class PageHost
         Return "<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf & "<head>" & vbCrLf & head & "</head>" & vbCrLf &
                "<body onload=""" & HttpUtility.HtmlAttributeEncode(HSOnload) & """>" & vbCrLf & body.ToString
     End Function
+
+    ''' <summary>The controller's log: a line on its console (hsapi's WriteLog would write into FrmMain, which the controller has not).</summary>
+    Public Shadows Sub WriteLog(mtype As String, message As String) Implements IHSApplication.WriteLog
+        Console.WriteLine(DateTime.Now.ToString("HH:mm:ss") & " " & mtype & ": " & message)
+    End Sub
+
+    ''' <summary>A coloured log line: on the console as WriteLog (the colour has no place there).</summary>
+    Public Shadows Sub WriteLogEx(mtype As String, message As String, Color As String) Implements IHSApplication.WriteLogEx
+        WriteLog(mtype, message)
+    End Sub
 
     ''' <summary>The end of a page: the closing body and html tags, unless NoEndTags.</summary>
     Public Shadows Function GetPageFooter(Optional NoEndTags As Boolean = False) As String Implements IHSApplication.GetPageFooter
