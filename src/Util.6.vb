@@ -436,6 +436,7 @@ Partial Module Util
                 iSet.IsMain = Convert.ToBoolean(GetINISetting("Interfaces", sHidx & "_IsMain", "False"))
                 ' _Node is read as hexadecimal, so "1A" gives node 26. The default "00" gives 0.
                 iSet.Node = Byte.Parse(GetINISetting("Interfaces", sHidx & "_Node", "00").Trim, NumberStyles.HexNumber)
+                iSet.FriendlyName = GetINISetting("Interfaces", sHidx & "_Name", "")
 
                 If iSet.FriendlyName Is Nothing Then iSet.FriendlyName = ""
                 If String.IsNullOrEmpty(iSet.FriendlyName.Trim) = True Then
