@@ -442,7 +442,17 @@ Partial Class ZWaveAPI
 		End If
 	End Function
 
+	''' <summary>
+	''' Writes the network as RestoreNodeInfoFromFile reads it (CRLF lines): the home ID in 8 hex digits, this
+	''' controller's node, then a line per node: id,capability,security,reserved,basic,generic,specific (decimal).
+	''' </summary>
 	Friend Function SaveNodeInfoToFile(fname As String, ByRef Res As ControllerFunction) As Boolean
+		Dim lines As New List(Of String) From {CTRL_HomeID, CTRL_Node.ToString}
+		For Each r As clsZWaveRoot_3dot0 In LocalRoot
+			If r IsNot Nothing AndAlso r.Exists Then lines.Add(String.Join(",", r.NodeID, r.Capability, r.Security, r.Reserved, r.BasicType, CByte(r.GenericType), r.SpecificType))
+		Next
+		IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(fname))
+		IO.File.WriteAllText(fname, String.Join(vbCrLf, lines) & vbCrLf)
 		Return True
     End Function
 
