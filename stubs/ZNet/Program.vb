@@ -234,7 +234,7 @@ Friend Module Program
             Case &H3 : ' SERIAL_API_APPL_NODE_INFORMATION: no reply
             Case &H5 : Res(5, Caps)
             Case &H7 : Capabilities()
-            Case &H8 : Log("soft reset")
+            Case &H8 : SoftReset()
             Case &H13 : SendData(p)
             Case &H15
                 Dim v = Encoding.ASCII.GetBytes("Z-Wave 4.54" & ChrW(0))
@@ -243,14 +243,16 @@ Friend Module Program
             Case &H17 : Res(&H17, 1)
             Case &HBA : Res(&HBA, 0)
             Case &H20 : Res(&H20, B(CInt(HomeId >> 24), CInt((HomeId >> 16) And 255), CInt((HomeId >> 8) And 255), CInt(HomeId And 255), OwnId))
+            Case &H24 : PutBuffer(p)
             Case &H41
                 Dim n As SimNode = Nothing
                 If p.Length > 0 AndAlso Nodes.TryGetValue(p(0), n) Then Res(&H41, n.ProtocolInfo) Else Res(&H41, 0, 0, 0, 0, 0, 0)
-            Case &H42 : SetDefault(p)
+            Case &H42 : LeaveBehind() : SetDefault(p)
             Case &H46, &H47, &H51, &H55 : Routes(func, p)
             Case &H48 : NeighbourUpdate(p)
             Case &H4A : AddNode(p)
             Case &H4B : RemoveNode(p)
+            Case &H4D : ControllerChange(p)
             Case &H50 : LearnMode(p)
             Case &H54
                 If p.Length >= 5 AndAlso (Caps And 1) = 0 Then
@@ -306,7 +308,7 @@ Friend Module Program
     ''' <summary>The functions this stand-in implements, as the 32-byte bitmap of SERIAL_API_GET_CAPABILITIES.</summary>
     Private Sub Capabilities()
         Dim bm(31) As Byte
-        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
+        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H24, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H4D, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
             bm((f - 1) \ 8) = bm((f - 1) \ 8) Or CByte(1 << ((f - 1) Mod 8))
         Next
         Res(7, B(1, 0, 0, 0, 0, 1, 0, 1).Concat(bm).ToArray)
