@@ -55,11 +55,11 @@ Partial Public Class PluginHostTests
     ''' <summary>
     ''' Enables the saved interface from the controllers page as a browser does: its Enable button (posting its
     ''' form's fields first), the reload the answer asks for, then the page's refresh post, which starts it.
-    ''' Returns the interface's id.
+    ''' Returns the interface's id. A name typed into its name box may be given.
     ''' </summary>
-    Private Function EnableFromControllersPage() As String
+    Private Function EnableFromControllersPage(Optional name As String = "") As String
         Dim u As String = Regex.Match(Page("ZWaveControllers"), "id=""INIT_(\w+)""").Groups(1).Value
-        Assert.Contains("""REFRESH"":""TRUE""", Post("ZWaveControllers", String.Format("NewName_{0}=&IFModel_{0}=35&IPAddress_{0}=127.0.0.1&IPPort_{0}={1}&id=INIT_{0}&INIT_{0}=Submit", u, Z.Port)))
+        Assert.Contains("""REFRESH"":""TRUE""", Post("ZWaveControllers", String.Format("NewName_{0}={2}&IFModel_{0}=35&IPAddress_{0}=127.0.0.1&IPPort_{0}={1}&id=INIT_{0}&INIT_{0}=Submit", u, Z.Port, name)))
         Page("ZWaveControllers")
         Post("ZWaveControllers", "action=updatetime")
         Return u
