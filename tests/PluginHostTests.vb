@@ -105,6 +105,7 @@ Partial Public Class PluginHostTests
             Assert.Contains("AEON Labs", who)
             Assert.Contains("Fibargroup", who)
             Assert.Contains("Direct (100K)", who)
+            Assert.Contains("Zwaveplus Info, Version, Manufacturer Specific, Firmware Update Md", who)
             Assert.Equal(1, Regex.Matches(who, "<title>").Count)
         Finally
             Finish()
