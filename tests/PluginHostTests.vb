@@ -152,10 +152,7 @@ Partial Public Class PluginHostTests
         Start()
         Try
             ImportAndScan(EnableFromControllersPage())
-            ' the reference of node 2's device, which the scan made (Util.CreateHomeSeerDevice counts them)
-            Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
-            Dim ref As Integer = (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
-                                  Where CInt(StartTests.Member(zd, "Node_ID")) = 2 Select CInt(StartTests.Member(zd, "dvRef"))).First
+            Dim ref As Integer = DeviceRefOfNode(2)
 
             ' each tab opened on the device page (the stand-in's deviceutility, which calls back while the plug-in asks for it), then the page built again
             PluginHost.Program.PostDevice(P, ref, "id=node_associations_slider&node_associations_slider=tab_open")
@@ -164,12 +161,12 @@ Partial Public Class PluginHostTests
             Assert.Contains("id=""GetAssoc_" & ref & """", pg)
             Assert.Contains("There is no association information for this device.", pg)
 
-            ' node 2's product has two settings of its own in the program; the stand-in's node does not answer them
+            ' node 2's product has two settings of its own in the program; the stand-in's node answers them
             PluginHost.Program.PostDevice(P, ref, "id=node_settings_slider&node_settings_slider=tab_open")
             pg = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
             Assert.Contains("id=""dvPre"" value=""" & ref & """", pg)
             Assert.Contains("This setting determines whether automatic notifications of switch status changes will take place.", pg)
-            Assert.Contains("No response from the device.", pg)
+            Assert.DoesNotContain("No response from the device.", pg)
         Finally
             Finish()
         End Try

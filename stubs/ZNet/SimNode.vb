@@ -83,6 +83,7 @@ Partial Friend Class SimNode
         Dim pi = ProtocolInfo()
         l.AddRange(New Byte() {pi(3), pi(4), pi(5), &H5E, &H86, &H72})
         If FwUpdate Then l.Add(&H7A)
+        l.AddRange(New Byte() {&H70, &H85}) ' Configuration, Association (SimNode.Config.vb)
         Return l.ToArray
     End Function
 
@@ -92,6 +93,8 @@ Partial Friend Class SimNode
             Case &H5E, &H72, &H86 : Return 2
             Case &H20 : Return 1
             Case &H7A : Return CByte(If(FwUpdate, 2, 0))
+            Case &H70 : Return 1
+            Case &H85 : Return 2
         End Select
         Return 0
     End Function
@@ -115,6 +118,8 @@ Partial Friend Class SimNode
                 End If
             Case &H7A
                 If FwUpdate Then Firmware(cmd)
+            Case &H70 : Configuration(cmd)
+            Case &H85 : Association(cmd)
         End Select
     End Sub
 

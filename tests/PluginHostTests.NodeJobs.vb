@@ -1,0 +1,65 @@
+Imports System.Reflection
+
+''' <summary>
+''' The device page's node jobs under the controller stand-in, for node 2 of the Z-NET stand-in once its network
+''' is enabled and scanned: Node Settings and Node Associations reach the node.
+''' </summary>
+Partial Public Class PluginHostTests
+
+    ''' <summary>The reference of a node's device, which the scan made (Util.CreateHomeSeerDevice counts them).</summary>
+    Private Function DeviceRefOfNode(node As Integer) As Integer
+        Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
+        Return (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
+                Where CInt(StartTests.Member(zd, "Node_ID")) = node Select CInt(StartTests.Member(zd, "dvRef"))).First
+    End Function
+
+    Private Function NodePage(ref As Integer, Optional post As String = Nothing) As String
+        If post IsNot Nothing Then PluginHost.Program.PostDevice(P, ref, post)
+        Return P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+    End Function
+
+    <Fact>
+    Public Sub NodeSettings_ShowTheNodesValues_GenericParameterSetAtTheNodeAndReadBack()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = DeviceRefOfNode(2)
+            NodePage(ref, "id=node_settings_slider&node_settings_slider=tab_open")
+            ' the product's own setting (parameter 80), set and shown with the value the node holds
+            Assert.Contains("<option value=""2"" selected>Enabled", NodePage(ref, "ZWCONFIG=TRUE&aeonsew_notify=2&id=set_aeonsew_notify&set_aeonsew_notify=Submit"))
+
+            ' a generic parameter: an empty value sends nothing; 42 in 1 byte reaches the node and is read back from it
+            Dim generic As String = "ZWCONFIG=TRUE&parm_GENERIC=5&size_GENERIC=1&id=set_GENERIC&set_GENERIC=Submit&value_GENERIC="
+            NodePage(ref, generic)
+            Assert.DoesNotContain("13 02 05 70 04 05", Z.Log)
+            Dim pg As String = NodePage(ref, generic & "42")
+            Assert.Contains("13 02 05 70 04 05 01 2A", Z.Log)
+            Assert.Contains("id=""value_GENERIC"" name=""value_GENERIC"" value=""42""", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NodeAssociations_RetrieveListsTheGroups_Node1AddedAndRemovedAtTheNode()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = DeviceRefOfNode(2)
+            NodePage(ref, "id=node_associations_slider&node_associations_slider=tab_open")
+            Dim retrieve As String = String.Format("zwave_source={0}&id=GetAssoc_{0}&GetAssoc_{0}=Submit", ref)
+            Assert.Contains("<option value=""3"">Group 3", NodePage(ref, retrieve))
+
+            ' node 1, the controller ("HomeSeer" on the page), added to group 1 and removed again, each read back by Retrieve
+            NodePage(ref, "zwave_source=" & ref & "&zwave_group=1&zwave_destination=-1&id=add_association&add_association=Submit")
+            Assert.Contains("HomeSeer (ID: 1)", NodePage(ref, retrieve))
+            NodePage(ref, "zwave_source=" & ref & "&id=del_1_0_1&del_1_0_1=Submit")
+            Dim pg As String = NodePage(ref, retrieve)
+            Assert.DoesNotContain("HomeSeer (ID: 1)", pg)
+            Assert.Contains("No associations or could not get association information from the device.", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+End Class
