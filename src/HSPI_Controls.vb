@@ -55,10 +55,10 @@ Partial Public Class HSPI
             ' nichts.tun
         Else
             Try
-                Dim data() As Byte = Nothing
+                Dim data() As Byte = zd.API(Nothing).App.FIRMWARE_UPDATE_MD_FIRMWARE_GET(zd.Node_ID)
                 If data IsNot Nothing AndAlso data.Length > 7 Then
-                    ReDim zd.Firmware_Report(5)
-                    Array.Copy(data, 2, zd.Firmware_Report, 0, 6)
+                    ReDim zd.Firmware_Report(data.Length - 3)
+                    Array.Copy(data, 2, zd.Firmware_Report, 0, data.Length - 2)
                 End If
             Catch ex As Exception
                 zd.Firmware_Report = Nothing

@@ -262,6 +262,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                                         oldcrc(0) = Convert.ToByte(zwDevice.Firmware_CRC And &HFF)
                                                         oldcrc(1) = Convert.ToByte((zwDevice.Firmware_CRC And &HFF00) >> 8)
                                                         zwDevice.Firmware_Status = ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.Requires_authentication
+                                                        zwDevice.API.App.FIRMWARE_UPDATE_MD_FIRMWARE_UPDATE_REQUEST_GET(zwDevice.Node_ID, mfr, id, oldcrc)
                                                         zwDevice.Firmware_Byte_Count = 0
                                                         FirmwareUpdateInProgress = True
                                                         Return Enums.ConfigDevicePostReturn.CallbackTimer

@@ -177,7 +177,7 @@ Public Class FirmwareUpdateTests
         Answering(r, Sub() cmb.SelectedIndex = cmb.Items.IndexOf(name))
     End Sub
 
-    Private Shared Function Image(size As Integer, seed As Integer) As Byte()
+    Friend Shared Function Image(size As Integer, seed As Integer) As Byte()
         Dim b(size - 1) As Byte
         Dim rnd As New Random(seed)
         rnd.NextBytes(b)
@@ -185,7 +185,7 @@ Public Class FirmwareUpdateTests
     End Function
 
     ''' <summary>The image as Intel HEX text, 16 data bytes a record from address 0.</summary>
-    Private Shared Function IntelHex(img As Byte()) As String
+    Friend Shared Function IntelHex(img As Byte()) As String
         Dim sb As New StringBuilder
         For a As Integer = 0 To img.Length - 1 Step 16
             Dim n As Integer = Math.Min(16, img.Length - a)

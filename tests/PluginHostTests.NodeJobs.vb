@@ -1,8 +1,9 @@
+Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
 ''' The device page's node jobs under the controller stand-in, for node 2 of the Z-NET stand-in once its network
-''' is enabled and scanned: Node Settings and Node Associations reach the node.
+''' is enabled and scanned: Node Settings, Node Associations and Firmware Update reach the node.
 ''' </summary>
 Partial Public Class PluginHostTests
 
@@ -59,6 +60,36 @@ Partial Public Class PluginHostTests
             Assert.Contains("No associations or could not get association information from the device.", pg)
         Finally
             Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareUpdate_HexUploadedThroughThePageAndStarted_ArrivesAtTheNode()
+        Dim dir As String = Path.Combine(Path.GetTempPath, "pluginhost-firmware")
+        Start(extra:="--image-dir " & dir)
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = DeviceRefOfNode(2)
+            Assert.Contains("Version: 1.2", NodePage(ref))
+
+            ' the uploader's form as the browser posts it (multipart, the file with the uploader's values), then Start
+            Dim img As Byte() = FirmwareUpdateTests.Image(3000, 7)
+            Dim part As String = "--b" & vbCrLf & "Content-Disposition: form-data; name="
+            Dim body As String = part & """ref""" & vbCrLf & vbCrLf & ref & vbCrLf & part & """firmwarefile""" & vbCrLf & vbCrLf & "true" & vbCrLf &
+                                 part & """uploader""; filename=""fw.hex""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf & FirmwareUpdateTests.IntelHex(img) & vbCrLf & "--b--" & vbCrLf
+            Assert.Contains("id=""FirmwareStart""", NodePage(ref, PluginHost.Program.Upload("multipart/form-data; boundary=b", body)))
+            NodePage(ref, "FirmRef=" & ref & "&id=FirmwareStart&FirmwareStart=Submit")
+
+            Dim pg As String = ""
+            Assert.True(StartTests.WaitFor(Function()
+                                               pg = NodePage(ref)
+                                               Return pg.Contains("Firmware Completion Status: Finished")
+                                           End Function, 60), pg & Z.Log)
+            Assert.Equal(img, File.ReadAllBytes(Path.Combine(dir, "node2.bin")))
+            Assert.Contains("Version: 1.3", pg)
+        Finally
+            Finish()
+            If Directory.Exists(dir) Then Directory.Delete(dir, True)
         End Try
     End Sub
 

@@ -6,6 +6,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Reflection
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Web
 Imports HomeSeerAPI
 
@@ -81,11 +82,11 @@ Public Module Program
             Dim s As String
             Dim post As String = Nothing
             If ctx.Request.HttpMethod = "POST" Then
-                Using r As New StreamReader(ctx.Request.InputStream, ctx.Request.ContentEncoding)
+                Using r As New StreamReader(ctx.Request.InputStream, If(IsUpload(ctx), Latin1, ctx.Request.ContentEncoding))
                     post = r.ReadToEnd
                 End Using
             End If
-            If page = "deviceutility" Then
+            If page.ToLower = "deviceutility" Then
                 s = DevicePage(ctx, plug, post)
             ElseIf post IsNot Nothing Then
                 s = plug.PostBackProc(page, post, User, Rights)
@@ -119,16 +120,51 @@ Public Module Program
 
     ''' <summary>
     ''' The controller's device page, where the plug-in configures a device (ConfigDevice): GET deviceutility?ref=N
-    ''' frames ConfigDevice(N); a post goes to ConfigDevicePost and the page is built again.
+    ''' frames ConfigDevice(N); a post goes to ConfigDevicePost and the page is built again (after an upload, the
+    ''' uploader's form post, the browser is sent back to the page).
     ''' </summary>
     Private Function DevicePage(ctx As HttpListenerContext, plug As IPlugInAPI, post As String) As String
-        If post IsNot Nothing Then
+        If IsUpload(ctx) Then
+            PostDevice(plug, DeviceRef, Upload(ctx.Request.ContentType, post))
+            ctx.Response.Redirect("deviceutility?ref=" & DeviceRef)
+            Return ""
+        ElseIf post IsNot Nothing Then
             PostDevice(plug, DeviceRef, post)
             Return "{""divs"":{},""commands"":{""REFRESH"":""TRUE""},""properties"":{}}"
         End If
         DeviceRef = CInt(Val(HttpUtility.ParseQueryString(ctx.Request.Url.Query)("ref")))
         Dim host As IHSApplication = New PageHost
         Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & plug.ConfigDevice(DeviceRef, User, Rights, False) & host.GetPageFooter()
+    End Function
+
+    ''' <summary>Bytes as characters one for one: an upload's file is read and saved unchanged.</summary>
+    Private ReadOnly Latin1 As Encoding = Encoding.GetEncoding(28591)
+
+    Private Function IsUpload(ctx As HttpListenerContext) As Boolean
+        Return ctx.Request.HttpMethod = "POST" AndAlso If(ctx.Request.ContentType, "").StartsWith("multipart/form-data")
+    End Function
+
+    ''' <summary>
+    ''' The controller's file uploader (jqFileUploader's form, a multipart post read one character per byte): the file
+    ''' is saved to a temporary file, and the post handed to ConfigDevicePost holds the uploader's values with
+    ''' uploader_temp_file (that file) and uploader_original_file (the file's name in the browser).
+    ''' </summary>
+    Public Function Upload(contentType As String, body As String) As String
+        Dim post As New List(Of String)
+        For Each part As String In body.Split({"--" & contentType.Substring(contentType.IndexOf("boundary=") + 9).Trim(""""c)}, StringSplitOptions.None)
+            Dim h As Integer = part.IndexOf(vbCrLf & vbCrLf)
+            If h < 0 Then Continue For
+            Dim name As Match = Regex.Match(part.Substring(0, h), "name=""([^""]*)""(; filename=""([^""]*)"")?")
+            Dim value As String = part.Substring(h + 4, part.Length - h - 6)
+            If name.Groups(2).Success Then
+                Dim temp As String = Path.GetTempFileName
+                File.WriteAllBytes(temp, Latin1.GetBytes(value))
+                post.Add("uploader_temp_file=" & HttpUtility.UrlEncode(temp) & "&uploader_original_file=" & HttpUtility.UrlEncode(name.Groups(3).Value))
+            ElseIf name.Success Then
+                post.Add(HttpUtility.UrlEncode(name.Groups(1).Value) & "=" & HttpUtility.UrlEncode(value))
+            End If
+        Next
+        Return String.Join("&", post)
     End Function
 
     Public Function Main(args As String()) As Integer

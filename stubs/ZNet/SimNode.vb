@@ -92,7 +92,7 @@ Partial Friend Class SimNode
         Select Case cc
             Case &H5E, &H72, &H86 : Return 2
             Case &H20 : Return 1
-            Case &H7A : Return CByte(If(FwUpdate, 2, 0))
+            Case &H7A : Return CByte(If(FwUpdate, 3, 0))
             Case &H70 : Return 1
             Case &H85 : Return 2
         End Select
@@ -129,8 +129,8 @@ Partial Friend Class SimNode
 
     Private Sub Firmware(cmd As Byte())
         Select Case cmd(1)
-            Case &H1 ' FIRMWARE_MD_GET
-                Reply(&H7A, 2, Mfg >> 8, Mfg And 255, FwId >> 8, FwId And 255, FwChecksum >> 8, FwChecksum And 255)
+            Case &H1 ' FIRMWARE_MD_GET: a version 3 report, upgradable, no other targets, fragments up to 40 bytes
+                Reply(&H7A, 2, Mfg >> 8, Mfg And 255, FwId >> 8, FwId And 255, FwChecksum >> 8, FwChecksum And 255, &HFF, 0, 0, 40)
             Case &H3 ' FIRMWARE_UPDATE_MD_REQUEST_GET: mfg, firmware id, checksum of the new image
                 If cmd.Length < 8 Then Return
                 Dim m = cmd(2) * 256 + cmd(3), f = cmd(4) * 256 + cmd(5)
