@@ -49,11 +49,13 @@ Friend Module Program
             Console.Error.WriteLine(ex.Message)
             Console.Error.WriteLine("usage: ZNet.exe [--port N] [--nodes FILE] [--node SPEC]... [--home HEX] [--add-node SPEC] [--remove-node N]" &
                                     " [--join-home HEX] [--join-node SPEC]... [--fail-next] [--image-dir DIR] [--state FILE] [--nif-delay MS] [--fragment-timeout MS]" &
-                                    "   SPEC = id,mfg,type,prodid,major.minor,fwid,fw[,controller] (hex mfg/type/prodid/fwid, fw 1/0; fwid may be reported/accepted)")
+                                    "   SPEC = id,mfg,type,prodid,major.minor,fwid,fw[,controller] (hex mfg/type/prodid/fwid, fw 1/0; fwid may be reported/accepted)" &
+                                    "   input lines (redirected): fail N = node N no longer answers")
             Return 2
         End Try
         Dim worker As New Thread(AddressOf WorkLoop) With {.IsBackground = True}
         worker.Start()
+        ReadCommands()
         Dim listener As New TcpListener(IPAddress.Loopback, Port)
         listener.Start()
         Log(String.Format("listening on 127.0.0.1:{0}, home id {1:X8}, controller node {2}", Port, HomeId, OwnId))
@@ -263,7 +265,8 @@ Friend Module Program
             Case &H56 : Res(&H56, CByte(SucId))
             Case &H60 : RequestNodeInfo(p)
             Case &H61 : RemoveFailed(p)
-            Case &H62 : Res(&H62, 0)
+            Case &H62 : Res(&H62, CByte(If(p.Length > 0 AndAlso Failed.Contains(p(0)), 1, 0)))
+            Case &H63 : ReplaceFailed(p)
             Case &H80 : Neighbours(p)
             Case &H92, &H93 : LastRoute(func, p)
             Case Else : Log(String.Format("function {0:X2} not supported, ignored", func))
@@ -288,8 +291,8 @@ Friend Module Program
     ''' <summary>REQUEST NODE NEIGHBOR UPDATE (48): node, callback id; callbacks STARTED (21), then DONE (22) or FAILED (23).</summary>
     Private Sub NeighbourUpdate(p As Byte())
         If p.Length < 2 Then Return
-        Dim ok = Nodes.ContainsKey(p(0))
-        Log(String.Format("neighbour update of node {0}: {1}", p(0), If(ok, "done", "failed, no such node")))
+        Dim ok = Nodes.ContainsKey(p(0)) AndAlso Not Failed.Contains(p(0))
+        Log(String.Format("neighbour update of node {0}: {1}", p(0), If(ok, "done", "failed, no such node or a failed one")))
         Req(&H48, p(1), &H21)
         Schedule(200, Sub() Req(&H48, p(1), CByte(If(ok, &H22, &H23))))
     End Sub
@@ -306,7 +309,7 @@ Friend Module Program
     ''' <summary>The functions this stand-in implements, as the 32-byte bitmap of SERIAL_API_GET_CAPABILITIES.</summary>
     Private Sub Capabilities()
         Dim bm(31) As Byte
-        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
+        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H63, &H80, &H92, &H93, &HBA}
             bm((f - 1) \ 8) = bm((f - 1) \ 8) Or CByte(1 << ((f - 1) Mod 8))
         Next
         Res(7, B(1, 0, 0, 0, 0, 1, 0, 1).Concat(bm).ToArray)
@@ -321,7 +324,7 @@ Friend Module Program
         Array.Copy(p, 2, data, 0, dlen)
         Dim cb = p(dlen + 3)
         Dim n As SimNode = Nothing
-        Dim ok = node <> OwnId AndAlso Nodes.TryGetValue(node, n)
+        Dim ok = node <> OwnId AndAlso Nodes.TryGetValue(node, n) AndAlso Not Failed.Contains(node)
         Res(&H13, 1)
         If cb <> 0 Then Req(&H13, cb, CByte(If(ok OrElse node = &HFF, 0, 1)))
         If ok Then n.Receive(data)
@@ -334,6 +337,7 @@ Friend Module Program
             Return
         End If
         Res(&H60, 1)
+        If Failed.Contains(n.Id) Then Req(&H49, &H81, 0, 0) : Return ' NODE_INFO_REQ_FAILED
         Dim nif = n.NodeInfo
         Dim send = Sub()
                        Dim u As New List(Of Byte) From {&H84, CByte(n.Id), CByte(nif.Length)}
@@ -365,13 +369,15 @@ Friend Module Program
     End Sub
 
     Private Sub RemoveFailed(p As Byte())
-        ' Every simulated node answers, so none is a failed node.
+        ' A node that answers is no failed node (callback NODE_OK, 0); a failed one is removed (FAILED_NODE_REMOVED, 1).
         If p.Length < 1 OrElse Not Nodes.ContainsKey(p(0)) Then
             Res(&H61, 8)
             Return
         End If
         Res(&H61, 0)
-        If p.Length > 1 AndAlso p(1) <> 0 Then Req(&H61, p(1), 0)
+        Dim removed = Failed.Remove(p(0)) AndAlso Nodes.Remove(p(0))
+        If removed Then Log("failed node removed: " & p(0)) : StateChanged()
+        If p.Length > 1 AndAlso p(1) <> 0 Then Req(&H61, p(1), CByte(If(removed, 1, 0)))
     End Sub
 #End Region
 
