@@ -13,7 +13,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
 
     ''' <summary>
     ''' The host's device configuration page for one device: the messages ConfigDevicePost leaves, the
-    ''' information, options and firmware update sections, and the node settings and associations sliders
+    ''' information and options, the node functions' buttons (and an audit's result), the firmware update section, the node settings and associations sliders
     ''' whose posts ConfigDevicePost handles (drawn open while it has them displayed for this device).
     ''' </summary>
     Public Function ConfigDevice(ByVal [ref] As Integer, ByVal user As String, ByVal userRights As Integer, ByVal newDevice As Boolean) As String Implements IPlugInAPI.ConfigDevice
@@ -26,6 +26,18 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
         If FunctionMessage <> "" AndAlso FunctionMessageNodeID = zd.Node_ID Then stb.Append("<b>" & FunctionMessage & "</b><br>" & vbCrLf)
         stb.Append(ConfigDevice_GenInfo(zd, NetID))
         stb.Append(ConfigDevice_GenOptions(zd, NetID))
+
+        ' A button for each node function that ConfigDevicePost starts: it posts the page's form (the device's ref) and its id.
+        Dim Functions() As String = {"Rescan", "Remove", "Replace", "Optimize_Light", "Optimize_Regular", "Optimize_Full", "Find_Best_Interface", "AuditStart_" & [ref]}
+        Dim Labels() As String = {"Rescan", "Remove Failed Node", "Replace Failed Node", "Optimize (Light)", "Optimize", "Optimize (Full)", "Find Best Interface", "Audit"}
+        stb.Append(Web_UI_Util.HTML_StartTable(0) & Web_UI_Util.HTML_StartRow() & Web_UI_Util.HTML_StartCell("tableheader", 1) & "Functions</td></tr>" & vbCrLf)
+        stb.Append(Web_UI_Util.HTML_StartRow() & Web_UI_Util.HTML_StartCell("tablecell", 1, Web_UI_Util.HTML_Align.LEFT))
+        For i As Integer = 0 To Functions.Length - 1
+            stb.Append(New clsJQuery.jqButton(Functions(i), Labels(i), "deviceutility", True).Build & vbCrLf)
+        Next
+        stb.Append("</td></tr></table>" & vbCrLf)
+        ' The audit's result, shown once: the next function posted for this device then runs that function.
+        If AuditRef = [ref] Then stb.Append(AuditResult) : AuditRef = 0
 
         Dim SetTab As New clsJQuery.jqSlidingTab("node_settings_slider", "deviceutility", True)
         SetTab.tab.tabName.Unselected = "Node Settings"
