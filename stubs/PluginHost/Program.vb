@@ -85,7 +85,7 @@ Public Module Program
                     post = r.ReadToEnd
                 End Using
             End If
-            If page = "deviceutility" Then
+            If page.ToLower = "deviceutility" Then
                 s = DevicePage(ctx, plug, post)
             ElseIf post IsNot Nothing Then
                 s = plug.PostBackProc(page, post, User, Rights)
@@ -119,7 +119,8 @@ Public Module Program
 
     ''' <summary>
     ''' The controller's device page, where the plug-in configures a device (ConfigDevice): GET deviceutility?ref=N
-    ''' frames ConfigDevice(N); a post goes to ConfigDevicePost and the page is built again.
+    ''' frames ConfigDevice(N) in a form with the device's ref (its controls post the form's fields); a post goes to
+    ''' ConfigDevicePost and the page is built again.
     ''' </summary>
     Private Function DevicePage(ctx As HttpListenerContext, plug As IPlugInAPI, post As String) As String
         If post IsNot Nothing Then
@@ -128,7 +129,8 @@ Public Module Program
         End If
         DeviceRef = CInt(Val(HttpUtility.ParseQueryString(ctx.Request.Url.Query)("ref")))
         Dim host As IHSApplication = New PageHost
-        Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & plug.ConfigDevice(DeviceRef, User, Rights, False) & host.GetPageFooter()
+        Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & "<form id=""deviceutility_form""><input type=""hidden"" name=""ref"" value=""" & DeviceRef & """>" &
+               plug.ConfigDevice(DeviceRef, User, Rights, False) & "</form>" & host.GetPageFooter()
     End Function
 
     Public Function Main(args As String()) As Integer

@@ -211,18 +211,18 @@ Namespace Scheduler
                 extensions.Add(extension)
             End Sub
 
+            ''' <summary>The file box: a chosen file is posted to the page as multipart form data with the values (no form of
+            ''' its own, which the page's form would swallow), then the page is loaded again.</summary>
             Public Function Build() As String
-                Dim sb As New StringBuilder
-                sb.Append("<form id=""" & Enc(name) & "_form"" method=""post"" enctype=""multipart/form-data"" action=""" & Enc(pageName) & """>")
+                Dim send As New StringBuilder("var d = new FormData();")
                 For Each kv As KeyValuePair(Of String, String) In values
-                    sb.Append("<input type=""hidden"" name=""" & Enc(kv.Key) & """ value=""" & Enc(kv.Value) & """>")
+                    send.Append(" d.append('" & Js(kv.Key) & "', '" & Js(kv.Value) & "');")
                 Next
+                send.Append(" d.append('" & Js(name) & "', this.files[0]); $.ajax({url: '" & Js(pageName) & "', type: 'POST', data: d, processData: false, contentType: false}).always(function() { window.location.reload(); });")
                 Dim accept As String = String.Join(",", extensions.ConvertAll(Function(e) e.TrimStart("*"c)))
                 If accept = "" Then accept = acceptFiles
-                sb.Append("<label for=""" & Enc(name) & """>" & HttpUtility.HtmlEncode(label) & "</label>")
-                sb.Append("<input type=""file"" id=""" & Enc(name) & """ name=""" & Enc(name) & """ accept=""" & Enc(accept) & """" & TitleAttr(toolTip) & " onchange=""this.form.submit();"">")
-                sb.Append("</form>")
-                Return sb.ToString
+                Return "<label for=""" & Enc(name) & """>" & HttpUtility.HtmlEncode(label) & "</label>" &
+                       "<input type=""file"" id=""" & Enc(name) & """ name=""" & Enc(name) & """ accept=""" & Enc(accept) & """" & TitleAttr(toolTip) & " onchange=""" & Enc(send.ToString) & """>"
             End Function
         End Class
 
@@ -413,23 +413,29 @@ Namespace Scheduler
                 Me.name = name : Me.label = label : Me.pageName = pageName : Me.submitForm = submitForm
             End Sub
 
-            ''' <summary>Number boxes for days (if shown), hours, minutes and seconds (if shown), named name_days etc.</summary>
+            ''' <summary>
+            ''' Number boxes for days (if shown), hours, minutes and seconds (if shown), with ids name_days etc.; their
+            ''' time span is the value of the field named name, as h:m:s (d.h:m:s from a day on), posted (submitForm) when a box changes.
+            ''' </summary>
             Public Function Build() As String
                 Dim sb As New StringBuilder("<span id=""" & Enc(name) & """" & TitleAttr(toolTip) & ">")
                 If Not String.IsNullOrEmpty(label) Then sb.Append(HttpUtility.HtmlEncode(label))
+                sb.Append("<input type=""hidden"" name=""" & Enc(name) & """ value=""" & defaultTimeSpan.ToString & """>")
                 Dim hours As Integer = If(showDays, defaultTimeSpan.Hours, CInt(Math.Floor(defaultTimeSpan.TotalHours)))
                 Dim minutes As Integer = defaultTimeSpan.Minutes
-                If showDays Then sb.Append(Part("days", defaultTimeSpan.Days, "d"))
-                sb.Append(Part("hours", hours, "h"))
-                sb.Append(Part("minutes", minutes, "m"))
-                If showSeconds Then sb.Append(Part("seconds", defaultTimeSpan.Seconds, "s"))
+                If showDays Then sb.Append(Part("days", defaultTimeSpan.Days, "d", 86400))
+                sb.Append(Part("hours", hours, "h", 3600))
+                sb.Append(Part("minutes", minutes, "m", 60))
+                If showSeconds Then sb.Append(Part("seconds", defaultTimeSpan.Seconds, "s", 1))
                 Return sb.Append("</span>").ToString
             End Function
 
-            Private Function Part(ByVal unit As String, ByVal value As Integer, ByVal suffix As String) As String
+            Private Function Part(ByVal unit As String, ByVal value As Integer, ByVal suffix As String, ByVal seconds As Integer) As String
                 Dim id As String = name & "_" & unit
-                Dim s As String = "<input type=""number"" min=""0"" id=""" & Enc(id) & """ name=""" & Enc(id) & """ value=""" & value.ToString & """ size=""3"""
-                If submitForm Then s &= " onchange=""" & Enc(PostScript(pageName, id, "this.value")) & """"
+                Dim total As String = "var t = 0; $(this).parent().find('input[data-seconds]').each(function() { t += (parseInt(this.value) || 0) * $(this).data('seconds'); });" &
+                                      " var v = (t < 86400 ? '' : Math.floor(t / 86400) + '.') + Math.floor(t / 3600) % 24 + ':' + Math.floor(t / 60) % 60 + ':' + t % 60; $(this).siblings('input[type=hidden]').val(v);"
+                Dim s As String = "<input type=""number"" min=""0"" id=""" & Enc(id) & """ data-seconds=""" & seconds & """ value=""" & value.ToString & """ size=""3"""
+                s &= " onchange=""" & Enc(total & If(submitForm, " " & PostScript(pageName, name, "v"), "")) & """"
                 Return s & ">" & suffix
             End Function
         End Class
