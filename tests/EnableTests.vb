@@ -43,7 +43,7 @@ Public Class EnableTests
         Return StartStandInWith("", nodes)
     End Function
 
-    ''' <summary>The same with more options of the stand-in (e.g. "--nif-delay 1500").</summary>
+    ''' <summary>The same with more options of the stand-in (e.g. "--nif-delay 1500"); its input (Proc.StandardInput) takes lines such as "fail 3".</summary>
     Friend Shared Function StartStandInWith(extra As String, ParamArray nodes() As String) As StandIn
         Dim z As New StandIn With {.Port = FreePort()}
         z.StateFile = Path.Combine(Path.GetTempPath, "znet-enable-" & z.Port & ".state")
@@ -53,7 +53,7 @@ Public Class EnableTests
             args.Append(" --node " & n)
         Next
         args.Append(" " & extra)
-        Dim psi As New ProcessStartInfo("mono", args.ToString) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim psi As New ProcessStartInfo("mono", args.ToString) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True}
         z.Proc = Process.Start(psi)
         AddHandler z.Proc.OutputDataReceived, Sub(s, e)
                                                   SyncLock z.Output

@@ -1,0 +1,96 @@
+Imports System.Reflection
+
+''' <summary>
+''' The device page's node functions and options under the controller stand-in: each started by the post of its control
+''' (a button posts the page's form, the device's ref first, then its id), handed to ConfigDevicePost as the controller
+''' does it, and run to its end; the page built again shows the outcome.
+''' </summary>
+Partial Public Class PluginHostTests
+
+    ''' <summary>The reference of the device that the scan made for a node.</summary>
+    Private Function NodeRef(node As Integer) As Integer
+        Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
+        Return (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
+                Where CInt(StartTests.Member(zd, "Node_ID")) = node Select CInt(StartTests.Member(zd, "dvRef"))).First
+    End Function
+
+    ''' <summary>A button of the device page pressed (with the form's other fields, if any); returns the page built again.</summary>
+    Private Function Press(ref As Integer, id As String, Optional fields As String = "") As String
+        PluginHost.Program.PostDevice(P, ref, "ref=" & ref & fields & "&id=" & id & "&" & id & "=Submit")
+        Return P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+    End Function
+
+    <Fact>
+    Public Sub DevicePage_NodeFunctions_EachStartedByItsButton_EndWithTheirMessages()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = NodeRef(2)
+            Dim pg As String = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+            For Each id As String In {"Rescan", "Remove", "Replace", "Optimize_Light", "Optimize_Regular", "Optimize_Full", "Find_Best_Interface", "AuditStart_" & ref}
+                Assert.Contains("id=""" & id & """", pg)
+            Next
+
+            Assert.Contains("Successfully sent a frame to node 2", Press(ref, "Optimize_Light"))
+            Assert.Contains("<b>Optimization succeeded</b>", Press(ref, "Optimize_Regular"))
+            Assert.Contains("<b>Optimization succeeded.</b>", Press(ref, "Optimize_Full"))
+            Assert.Contains("neighbour update of node 2: done", Z.Log)
+            Assert.Contains("<< 06 00 46 02 01", Z.Log) ' the full one's return route from node 2 to the controller
+            Assert.Contains("Successfully updated the best interface for node 2", Press(ref, "Find_Best_Interface"))
+            Assert.Matches("Rescan of .+ finished\.", Press(ref, "Rescan"))
+
+            ' the audit's result is shown once; the next function posted runs itself
+            Assert.Contains("Auditing node 2", Press(ref, "AuditStart_" & ref))
+            pg = Press(ref, "Optimize_Light")
+            Assert.DoesNotContain("Auditing node 2", pg)
+            Assert.Contains("Successfully sent a frame to node 2", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DevicePage_FailedNodes_ReplacedByTheIncludedNodeAndRemoved()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref2 As Integer = NodeRef(2), ref3 As Integer = NodeRef(3)
+            Z.Proc.StandardInput.WriteLine("fail 2")
+            Z.Proc.StandardInput.WriteLine("fail 3")
+            Assert.True(StartTests.WaitFor(Function() Z.Log.Contains("node 3 failed"), 10))
+
+            ' node 3 (0x010F) replaced by the node that the stand-in includes (its --add-node kind, 0x0086), scanned anew
+            Press(ref3, "Replace")
+            Assert.Contains("failed node replaced: 3 mfg=0086", Z.Log)
+            Dim pg As String = P.ConfigDevice(NodeRef(3), PluginHost.Program.User, PluginHost.Program.Rights, False)
+            Assert.Contains("Successfully replaced node 3", pg)
+            Assert.Contains("AEON Labs", pg)
+
+            ' node 2 removed: gone from the stand-in's network and, with its device, from the page
+            Assert.Contains("device passed to GenInfo is NOTHING", Press(ref2, "Remove"))
+            Assert.Contains("failed node removed: 2", Z.Log)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DevicePage_PollingIntervalAndPollChange_SetThroughTheirControls()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = NodeRef(2)
+            ' the interval picker posts its time span on its own; Add opens a change's row, whose time and interval its
+            ' button posts with the page's form
+            PluginHost.Program.PostDevice(P, ref, String.Format("id=Opt_PollRate_{0}&Opt_PollRate_{0}=0:5:0", ref))
+            Assert.Contains("id=""New_ChangeTo""", Press(ref, "PCAddNew"))
+            Dim pg As String = Press(ref, "PCAdd", "&New_ChangeAt=10:30 PM&New_ChangeTo=0:10:0")
+            Assert.Contains("5 Minutes, 0 Seconds", pg)
+            Assert.Contains(New DateTime(1, 1, 1, 22, 30, 0).ToShortTimeString, pg)
+            Assert.Contains("10 Minutes, 0 Seconds", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+End Class
