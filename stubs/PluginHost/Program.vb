@@ -142,8 +142,9 @@ Public Module Program
 
     ''' <summary>
     ''' The controller's device page, where the plug-in configures a device (ConfigDevice): GET deviceutility?ref=N
-    ''' frames ConfigDevice(N); a post goes to ConfigDevicePost and the page is built again (after an upload, the
-    ''' uploader's form post, the browser is sent back to the page).
+    ''' frames ConfigDevice(N) in a form with the device's ref (its controls post the form's fields); a post goes to
+    ''' ConfigDevicePost and the page is built again (after an upload, the uploader's multipart post, the browser is sent
+    ''' back to the page).
     ''' </summary>
     Private Function DevicePage(ctx As HttpListenerContext, plug As IPlugInAPI, post As String) As String
         If IsUpload(ctx) Then
@@ -156,7 +157,8 @@ Public Module Program
         End If
         DeviceRef = CInt(Val(HttpUtility.ParseQueryString(ctx.Request.Url.Query)("ref")))
         Dim host As IHSApplication = New PageHost
-        Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & plug.ConfigDevice(DeviceRef, User, Rights, False) & host.GetPageFooter()
+        Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & "<form id=""deviceutility_form""><input type=""hidden"" name=""ref"" value=""" & DeviceRef & """>" &
+               plug.ConfigDevice(DeviceRef, User, Rights, False) & "</form>" & host.GetPageFooter()
     End Function
 
     ''' <summary>Bytes as characters one for one: an upload's file is read and saved unchanged.</summary>
