@@ -236,6 +236,7 @@ Friend Module Program
             Case &H7 : Capabilities()
             Case &H8 : Log("soft reset")
             Case &H13 : SendData(p)
+            Case &H14 : Multicast(p)
             Case &H15
                 Dim v = Encoding.ASCII.GetBytes("Z-Wave 4.54" & ChrW(0))
                 Res(&H15, v.Concat({CByte(1)}).ToArray)
@@ -306,7 +307,7 @@ Friend Module Program
     ''' <summary>The functions this stand-in implements, as the 32-byte bitmap of SERIAL_API_GET_CAPABILITIES.</summary>
     Private Sub Capabilities()
         Dim bm(31) As Byte
-        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
+        For Each f In {&H2, &H3, &H5, &H7, &H8, &H13, &H14, &H15, &H16, &H17, &H20, &H41, &H42, &H46, &H47, &H48, &H4A, &H4B, &H50, &H51, &H54, &H55, &H56, &H60, &H61, &H62, &H80, &H92, &H93, &HBA}
             bm((f - 1) \ 8) = bm((f - 1) \ 8) Or CByte(1 << ((f - 1) Mod 8))
         Next
         Res(7, B(1, 0, 0, 0, 0, 1, 0, 1).Concat(bm).ToArray)

@@ -74,7 +74,7 @@ Partial Friend Class SimNode
     ''' <summary>ZW_GET_NODE_PROTOCOL_INFO: capability, security, reserved, basic, generic, specific.</summary>
     Public Function ProtocolInfo() As Byte()
         If IsController Then Return New Byte() {&HD3, &H9C, &H1, &H2, &H2, &H1}
-        Return New Byte() {&HD3, &H16, &H1, &H4, &H10, &H1}
+        Return New Byte() {&HD3, &H16, &H1, &H4, If(SwitchClass() = &H26, &H11, &H10), &H1}
     End Function
 
     ''' <summary>Node information frame: basic, generic, specific, supported command classes.</summary>
@@ -83,6 +83,7 @@ Partial Friend Class SimNode
         Dim pi = ProtocolInfo()
         l.AddRange(New Byte() {pi(3), pi(4), pi(5), &H5E, &H86, &H72})
         If FwUpdate Then l.Add(&H7A)
+        l.AddRange(SceneClasses)
         Return l.ToArray
     End Function
 
@@ -92,6 +93,7 @@ Partial Friend Class SimNode
             Case &H5E, &H72, &H86 : Return 2
             Case &H20 : Return 1
             Case &H7A : Return CByte(If(FwUpdate, 2, 0))
+            Case &H25, &H26, &H2B, &H2C : Return CByte(If(SceneClasses.Contains(CByte(cc)), 1, 0))
         End Select
         Return 0
     End Function
@@ -99,6 +101,7 @@ Partial Friend Class SimNode
     ''' <summary>Handles one command the host sent to this node; replies go through Program.SendFromNode.</summary>
     Public Sub Receive(cmd As Byte())
         If cmd.Length < 2 Then Return ' NOP and the like: the ACK was all
+        If SceneCommand(cmd) Then Return
         Dim cc = cmd(0), c = cmd(1)
         Select Case cc
             Case &H20
