@@ -36,6 +36,121 @@ Public Class ScenesWebPage
     Public Sub New(pagename As String)
         MyBase.New(pagename)
     End Sub
+
+    ''' <summary>
+    ''' A scene name as the page keeps it: without quotes, trimmed ("" for Nothing).
+    ''' </summary>
+    Private Shared Function CleanSceneName(ByVal name As String) As String
+        Return (name & "").Replace("'", "").Replace("""", "").Trim
+    End Function
+#End Region
+
+#Region "Post Back"
+    ''' <summary>
+    ''' Handles the page's posts: the network and scene chosen; a scene created, renamed or deleted; its scene number,
+    ''' ramp rate and check boxes; members added, set (level, thermostat) or removed. Save keeps the scene, Save &amp;
+    ''' Deploy programs each member's scene actuator configuration, Save &amp; Test runs the deployed scene.
+    ''' </summary>
+    ''' <remarks>The drop lists post only their own value; the buttons and check boxes post the form's fields with
+    ''' theirs (the network, the new scene's name, the scene's settings and each member's level).</remarks>
+    Public Overrides Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
+
+        Dim parts As Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(data)
+        Dim pName As String = ""
+        Dim pValue As String = ""
+        Dim ThisZWNetwork As clsZWNetwork_V3dot0 = Nothing
+        Dim thisscene As clsZWScene = Nothing
+
+        ' The user's network and scene, kept as the page reads them
+        If parts("Network") IsNot Nothing Then Homey(user) = parts("Network").Trim.ToUpper
+        If parts("Select_Scene") IsNot Nothing Then Sceney(user) = CleanSceneName(parts("Select_Scene"))
+
+        Try
+            ' With no network chosen Scene_Get throws, and nothing is done
+            ThisZWNetwork = DM.Network_Get_30(Homey(user))
+            thisscene = ThisZWNetwork.Scene_Get(CStr(Sceney(user)))
+
+            For i As Integer = 0 To parts.Count - 1
+                pName = parts.GetKey(i)
+                pValue = parts(pName).Trim
+                Try
+                    If thisscene Is Nothing Then
+                        ' No scene chosen, so nothing to set
+                    ElseIf pName = "home_scene_number" Then
+                        thisscene.HomeScene = CInt(pValue)
+                    ElseIf pName = "aspire_scene_number" Then
+                        thisscene.AspireScene = CInt(pValue)
+                    ElseIf pName = "scene_ramprate" Then
+                        thisscene.RampRate = CInt(pValue)
+                    ElseIf pName = "scene_includehs" Then
+                        thisscene.IncludeHS = (pValue = "checked")
+                    ElseIf pName = "aspire_incontroller" Then
+                        thisscene.InController = (pValue = "checked")
+                    ElseIf pName.StartsWith("scene_level_") Then
+                        thisscene.GetSceneDevice(CInt(pName.Substring(12))).Level = CShort(pValue)
+                    ElseIf pName.StartsWith("FanMode_") Then
+                        thisscene.GetSceneDevice(CInt(pName.Substring(8))).ThermScene.ThermFanMode = CInt(pValue)
+                    ElseIf pName.StartsWith("Mode_") Then
+                        thisscene.GetSceneDevice(CInt(pName.Substring(5))).ThermScene.ThermMode = CInt(pValue)
+                    ElseIf pName.StartsWith("Setpoint_") Then
+                        thisscene.GetSceneDevice(CInt(pName.Substring(9))).ThermScene.ThermSetpoint = CDbl(pValue)
+                    ElseIf pName = "scene_device_add" Then
+                        ' As a node is added to a scene controller's scene: on (99 for a dimmer), not scene-capable without Scene Actuator Configuration
+                        Dim zd As clsZWaveDevice = DM.Device_Get(CInt(pValue))
+                        thisscene.AddDevice(New clsZWSceneData With {.dvRef = zd.dvRef, .NodeID = zd.Node_ID, .Level = If(zd.Can_Dim, 99, 255),
+                                                                     .NonSceneCapable = Not zd.ZWRoot.CheckClass(CommandClasses.Types.SCENE_ACTUATOR_CONF)})
+                    ElseIf pName.StartsWith("delete_device_") Then
+                        thisscene.DeleteSceneDevice(CInt(pName.Substring(14)))
+                    ElseIf pName = "scene_name_rename" And CleanSceneName(pValue) <> "" Then
+                        ' The network keeps its scenes by name: the scene is added under the new name, then removed under the old
+                        Dim oldname As String = thisscene.SceneName
+                        thisscene.SceneName = CleanSceneName(pValue)
+                        If ThisZWNetwork.Scene_Add(thisscene) Then
+                            ThisZWNetwork.Scene_Remove(oldname)
+                            Sceney(user) = thisscene.SceneName
+                        Else
+                            thisscene.SceneName = oldname
+                            gLastSceneError = "The scene was not renamed: another scene is named " & CleanSceneName(pValue) & "."
+                        End If
+                    End If
+                Catch ex As Exception
+                    ' A value that is no number (a blank choice) leaves the setting as it was
+                End Try
+            Next i
+
+            ' A new scene, chosen at once; the network takes no empty name and no name of another scene
+            Dim newscene As String = CleanSceneName(parts("scene_name_add"))
+            If parts("scene_name_add") IsNot Nothing And (newscene <> "" Or thisscene Is Nothing) Then
+                Dim ns As New clsZWScene(ThisZWNetwork.HomeIDRaw)
+                ns.SceneName = newscene
+                If ThisZWNetwork.Scene_Add(ns) Then
+                    thisscene = ns
+                    Sceney(user) = newscene
+                Else
+                    gLastSceneError = "No scene was created: a new scene needs a name that no other scene has."
+                End If
+            End If
+
+            If parts("id") = "delete" Then
+                ThisZWNetwork.Scene_Remove(parts("delete_scene_name"))
+                DoDBConfigItem(DBDoWhat.DeleteZWScene, thisscene)
+                Sceney.Remove(user)
+            ElseIf parts("id") = "Save" Or parts("id") = "savereprogram" Or parts("id") = "saveandtest" Then
+                DoDBConfigItem(DBDoWhat.SaveZWScene, thisscene)
+            End If
+            If parts("id") = "savereprogram" AndAlso ThisZWNetwork.gZWave.Program_Saved_ZWave_Scene(thisscene) = False Then
+                gLastSceneError = "The scene could not be deployed (it needs a scene number); see the log."
+            End If
+            If parts("id") = "saveandtest" AndAlso ThisZWNetwork.gZWave.Execute_ZWave_Saved_Scene(thisscene, True, 0, False) = False Then
+                gLastSceneError = "The scene could not be run (it needs members and a scene number); see the log."
+            End If
+        Catch ex As Exception
+
+        End Try
+
+        Me.pageCommands.Add("REFRESH", "TRUE")
+        Return MyBase.postBackProc(page, data, user, userRights)
+    End Function
 #End Region
 
 #Region "Get Page"
@@ -66,7 +181,8 @@ Public Class ScenesWebPage
         Dim ThisZWNetwork As clsZWNetwork_V3dot0 = Nothing
         Dim tbuf As String = ""
 
-        Dim got_incontroller As Boolean = False
+        ' A Cooper remote that holds scenes (set by its replication): its scenes may be Aspire scenes
+        Dim got_incontroller As Boolean = (GetINISetting("Settings", "CooperRemotePresent", "False") = "True")
         Dim Thisdata As clsZWSceneData = Nothing
 
         Dim dsel As Boolean = False

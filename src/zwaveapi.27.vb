@@ -144,7 +144,7 @@ Partial Friend Class ZWaveAPI
                             CooperReplication_DataValid = True
                             LogInfo(": Cooper replication completed successfully.")
                             'set an INI value so that other parts of the software will initialize the new PLAI and PLAO LPs and set their values
-                            SaveINISetting("Settings", "CooperRemotePresent", "True", False)
+                            SaveINISetting("Settings", "CooperRemotePresent", "True")
                         End If
                     Else
                         ' The length is not 11, so byte 10 tells a start (199) from anything else,
@@ -224,7 +224,7 @@ Partial Friend Class ZWaveAPI
                                 CooperReplication_DataValid = True
                                 LogInfo(": Cooper replication completed successfully.")
                                 'set an INI value so that other parts of the software will initialize the new PLAI and PLAO LPs and set their values
-                                SaveINISetting("Settings", "CooperRemotePresent", "True", False)
+                                SaveINISetting("Settings", "CooperRemotePresent", "True")
                             End If
                         Else
                             ' After the C5 byte, byte 11 decides the meaning: 1 is a sync, 2 is an
