@@ -66,7 +66,7 @@ Public Class ScenesWebPage
         If parts("Select_Scene") IsNot Nothing Then Sceney(user) = CleanSceneName(parts("Select_Scene"))
 
         Try
-            ' With no network chosen Scene_Get throws, and nothing is done
+            ' With no network chosen Scene_Get throws: nothing is done and nothing to show again
             ThisZWNetwork = DM.Network_Get_30(Homey(user))
             thisscene = ThisZWNetwork.Scene_Get(CStr(Sceney(user)))
 
@@ -144,11 +144,11 @@ Public Class ScenesWebPage
             If parts("id") = "saveandtest" AndAlso ThisZWNetwork.gZWave.Execute_ZWave_Saved_Scene(thisscene, True, 0, False) = False Then
                 gLastSceneError = "The scene could not be run (it needs members and a scene number); see the log."
             End If
+            Me.pageCommands.Add("REFRESH", "TRUE")
         Catch ex As Exception
 
         End Try
 
-        Me.pageCommands.Add("REFRESH", "TRUE")
         Return MyBase.postBackProc(page, data, user, userRights)
     End Function
 #End Region
