@@ -28,7 +28,8 @@ Public Class PageHost
     ''' </summary>
     Public Shadows Function GetPageHeader(pageName As String, title As String, extra_meta As String, HSOnload As String, ExcludeNavLinks As Boolean, NoHeader As Boolean, Optional HeadContentOnly As Boolean = False, Optional BodyContentOnly As Boolean = False, Optional BodyOnLoadOnly As Boolean = False) As String Implements IHSApplication.GetPageHeader
         Dim head As String = "<title>" & HttpUtility.HtmlEncode(title) & "</title>" & vbCrLf &
-                             "<script type=""text/javascript"" src=""/js/jquery.js""></script>" & vbCrLf & extra_meta & vbCrLf
+                             "<script type=""text/javascript"" src=""/js/jquery.js""></script>" & vbCrLf &
+                             "<script type=""text/javascript"" src=""/js/jquery-ui.js""></script>" & vbCrLf & extra_meta & vbCrLf
         Dim body As New StringBuilder
         If Not ExcludeNavLinks Then
             For Each p As String In Pages
@@ -93,13 +94,14 @@ Public Module Program
         Return StartPlugin()
     End Function
 
-    ''' <summary>Answers one request: GET gives the page, POST its post-back; /js/ files come from jsDir.</summary>
+    ''' <summary>Answers one request: GET gives the page, POST its post-back; /js/ files come from the first of jsDir's folders (":" between them) that has them.</summary>
     Public Sub Answer(ctx As HttpListenerContext, plug As IPlugInAPI, jsDir As String)
         Dim page As String = ctx.Request.Url.AbsolutePath.TrimStart("/"c)
         Dim data As Byte()
-        If page.StartsWith("js/") AndAlso File.Exists(Path.Combine(jsDir, Path.GetFileName(page))) Then
+        Dim js As String = (From d As String In jsDir.Split(":"c) Select Path.Combine(d, Path.GetFileName(page))).FirstOrDefault(AddressOf File.Exists)
+        If page.StartsWith("js/") AndAlso js IsNot Nothing Then
             ctx.Response.ContentType = "application/javascript"
-            data = File.ReadAllBytes(Path.Combine(jsDir, Path.GetFileName(page)))
+            data = File.ReadAllBytes(js)
         Else
             Dim s As String
             Dim post As String = Nothing
@@ -193,7 +195,7 @@ Public Module Program
 
     Public Function Main(args As String()) As Integer
         Dim port As Integer = 8088
-        Dim jsDir As String = "/usr/share/javascript/jquery"
+        Dim jsDir As String = "/usr/share/javascript/jquery:/usr/share/javascript/jquery-ui"
         For i As Integer = 0 To args.Length - 2 Step 2
             Select Case args(i)
                 Case "--port" : port = CInt(args(i + 1))
@@ -201,7 +203,7 @@ Public Module Program
             End Select
         Next
         If args.Length Mod 2 <> 0 Then
-            Console.Error.WriteLine("usage: PluginHost.exe [--port N (8088)] [--js DIR (jquery.js, " & jsDir & ")]")
+            Console.Error.WriteLine("usage: PluginHost.exe [--port N (8088)] [--js DIR:DIR (jquery.js, jquery-ui.js; " & jsDir & ")]")
             Return 2
         End If
 
