@@ -63,6 +63,7 @@ Partial Friend Class SimNode
     Public Function Clone(newId As Integer) As SimNode
         Dim n = DirectCast(MemberwiseClone(), SimNode)
         n.Id = newId : n.fwActive = False : n.fwImage = Nothing
+        n.NewlyIncluded()
         Return n
     End Function
 
@@ -83,6 +84,7 @@ Partial Friend Class SimNode
         Dim pi = ProtocolInfo()
         l.AddRange(New Byte() {pi(3), pi(4), pi(5), &H5E, &H86, &H72})
         If FwUpdate Then l.Add(&H7A)
+        If Secure Then l.Add(&H98)
         Return l.ToArray
     End Function
 
@@ -92,6 +94,7 @@ Partial Friend Class SimNode
             Case &H5E, &H72, &H86 : Return 2
             Case &H20 : Return 1
             Case &H7A : Return CByte(If(FwUpdate, 2, 0))
+            Case &H98 : Return CByte(If(Secure, 1, 0))
         End Select
         Return 0
     End Function
@@ -99,6 +102,7 @@ Partial Friend Class SimNode
     ''' <summary>Handles one command the host sent to this node; replies go through Program.SendFromNode.</summary>
     Public Sub Receive(cmd As Byte())
         If cmd.Length < 2 Then Return ' NOP and the like: the ACK was all
+        If Not PassOn(cmd) Then Return
         Dim cc = cmd(0), c = cmd(1)
         Select Case cc
             Case &H20
@@ -119,7 +123,8 @@ Partial Friend Class SimNode
     End Sub
 
     Private Sub Reply(ParamArray b() As Integer)
-        Program.SendFromNode(Id, Array.ConvertAll(b, Function(x) CByte(x And 255)))
+        Dim f = Array.ConvertAll(b, Function(x) CByte(x And 255))
+        If replySecure Then SendSecure(f) Else Program.SendFromNode(Id, f)
     End Sub
 
     Private Sub Firmware(cmd As Byte())
