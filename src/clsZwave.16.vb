@@ -167,6 +167,7 @@ Partial Friend Class clsZwave
             ' mode.
             If ZWMain.CTRL_IsSecondaryOrInclusion = False Then
                 Devices_04_XDS_Security(NoQueue, SyncScanType, Res)
+                Devices_03_Manufacturer(True, NoQueue, SyncScanType, Res)
                 If Res IsNot Nothing Then
                     If Res.Abort Then
                         LogWarning("Device synchronization/creation aborted by timeout or by the user.", Res, "")
