@@ -63,6 +63,7 @@ Partial Friend Class SimNode
     Public Function Clone(newId As Integer) As SimNode
         Dim n = DirectCast(MemberwiseClone(), SimNode)
         n.Id = newId : n.fwActive = False : n.fwImage = Nothing
+        n.NewlyIncluded()
         Return n
     End Function
 
@@ -85,6 +86,7 @@ Partial Friend Class SimNode
         If FwUpdate Then l.Add(&H7A)
         l.AddRange(New Byte() {&H70, &H85}) ' Configuration, Association (SimNode.Config.vb)
         l.AddRange(SceneClasses)
+        If Secure Then l.Add(&H98)
         Return l.ToArray
     End Function
 
@@ -97,6 +99,7 @@ Partial Friend Class SimNode
             Case &H70 : Return 1
             Case &H85 : Return 2
             Case &H25, &H26, &H2B, &H2C : Return CByte(If(SceneClasses.Contains(CByte(cc)), 1, 0))
+            Case &H98 : Return CByte(If(Secure, 1, 0))
         End Select
         Return 0
     End Function
@@ -104,6 +107,7 @@ Partial Friend Class SimNode
     ''' <summary>Handles one command the host sent to this node; replies go through Program.SendFromNode.</summary>
     Public Sub Receive(cmd As Byte())
         If cmd.Length < 2 Then Return ' NOP and the like: the ACK was all
+        If Not PassOn(cmd) Then Return
         If SceneCommand(cmd) Then Return
         Dim cc = cmd(0), c = cmd(1)
         Select Case cc
@@ -127,7 +131,8 @@ Partial Friend Class SimNode
     End Sub
 
     Private Sub Reply(ParamArray b() As Integer)
-        Program.SendFromNode(Id, Array.ConvertAll(b, Function(x) CByte(x And 255)))
+        Dim f = Array.ConvertAll(b, Function(x) CByte(x And 255))
+        If replySecure Then SendSecure(f) Else Program.SendFromNode(Id, f)
     End Sub
 
     Private Sub Firmware(cmd As Byte())
