@@ -151,7 +151,8 @@ Partial Friend Class clsZwave
     ''' Makes sure node entry CDIndex of colDevicesCreate has its root (parent) device: a stored
     ''' root found by Devices_01 is reused (DidRunAlready True), otherwise a new one is created and
     ''' added to the data manager. The node data gathered by the scan is copied onto the root, and
-    ''' then the child devices are created. Returns False when the root cannot be had.
+    ''' then the child devices are created. Returns False when the root cannot be had; True for the
+    ''' controller's own node, which the scan skips on purpose and which gets no root device.
     ''' </summary>
     Friend Function Devices_10_CreateRootDevice_Util(ByVal CDIndex As Integer, ByVal NoQueue As Boolean, ByVal SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ControllerFunction, ByRef DidRunAlready As Boolean) As Boolean
         Dim CD As clsDevicesInfo = Nothing
@@ -160,6 +161,7 @@ Partial Friend Class clsZwave
         Catch ex As Exception
             CD = Nothing
         End Try
+        If CD IsNot Nothing AndAlso IsControllerInterface(CD.Node_ID) Then Return True
         If CD Is Nothing OrElse CD.StopCreate Then Return False
 
         Dim zd As clsZWaveDevice = CD.FoundDevice

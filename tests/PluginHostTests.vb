@@ -99,6 +99,7 @@ Partial Public Class PluginHostTests
             Assert.Contains("There are no interfaces initialized for this network.", Page("ZWaveWho"))
 
             ImportAndScan(EnableFromControllersPage())
+            Assert.DoesNotContain("Creation of the root device", Post("ZWaveControllers", "action=updatetime"))
             Dim who As String = Page("ZWaveWho")
             Assert.DoesNotContain("no interfaces initialized", who)
             Assert.Contains("Node Information for Network DEADBEEF", who)
