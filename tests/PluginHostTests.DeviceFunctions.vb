@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' The device page's node functions and options under the controller stand-in: each started by the post of its control
 ''' (a button posts the page's form, the device's ref first, then its id), handed to ConfigDevicePost as the controller
@@ -7,17 +5,9 @@ Imports System.Reflection
 ''' </summary>
 Partial Public Class PluginHostTests
 
-    ''' <summary>The reference of the device that the scan made for a node.</summary>
-    Private Function NodeRef(node As Integer) As Integer
-        Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
-        Return (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
-                Where CInt(StartTests.Member(zd, "Node_ID")) = node Select CInt(StartTests.Member(zd, "dvRef"))).First
-    End Function
-
     ''' <summary>A button of the device page pressed (with the form's other fields, if any); returns the page built again.</summary>
     Private Function Press(ref As Integer, id As String, Optional fields As String = "") As String
-        PluginHost.Program.PostDevice(P, ref, "ref=" & ref & fields & "&id=" & id & "&" & id & "=Submit")
-        Return P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+        Return NodePage(ref, "ref=" & ref & fields & "&id=" & id & "&" & id & "=Submit")
     End Function
 
     <Fact>
@@ -25,8 +15,8 @@ Partial Public Class PluginHostTests
         Start()
         Try
             ImportAndScan(EnableFromControllersPage())
-            Dim ref As Integer = NodeRef(2)
-            Dim pg As String = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+            Dim ref As Integer = DeviceRefOfNode(2)
+            Dim pg As String = NodePage(ref)
             For Each id As String In {"Rescan", "Remove", "Replace", "Optimize_Light", "Optimize_Regular", "Optimize_Full", "Find_Best_Interface", "AuditStart_" & ref}
                 Assert.Contains("id=""" & id & """", pg)
             Next
@@ -54,7 +44,7 @@ Partial Public Class PluginHostTests
         Start()
         Try
             ImportAndScan(EnableFromControllersPage())
-            Dim ref2 As Integer = NodeRef(2), ref3 As Integer = NodeRef(3)
+            Dim ref2 As Integer = DeviceRefOfNode(2), ref3 As Integer = DeviceRefOfNode(3)
             Z.Proc.StandardInput.WriteLine("fail 2")
             Z.Proc.StandardInput.WriteLine("fail 3")
             Assert.True(StartTests.WaitFor(Function() Z.Log.Contains("node 3 failed"), 10))
@@ -62,7 +52,7 @@ Partial Public Class PluginHostTests
             ' node 3 (0x010F) replaced by the node that the stand-in includes (its --add-node kind, 0x0086), scanned anew
             Press(ref3, "Replace")
             Assert.Contains("failed node replaced: 3 mfg=0086", Z.Log)
-            Dim pg As String = P.ConfigDevice(NodeRef(3), PluginHost.Program.User, PluginHost.Program.Rights, False)
+            Dim pg As String = NodePage(DeviceRefOfNode(3))
             Assert.Contains("Successfully replaced node 3", pg)
             Assert.Contains("AEON Labs", pg)
 
@@ -79,7 +69,7 @@ Partial Public Class PluginHostTests
         Start()
         Try
             ImportAndScan(EnableFromControllersPage())
-            Dim ref As Integer = NodeRef(2)
+            Dim ref As Integer = DeviceRefOfNode(2)
             ' the interval picker posts its time span on its own; Add opens a change's row, whose time and interval its
             ' button posts with the page's form
             PluginHost.Program.PostDevice(P, ref, String.Format("id=Opt_PollRate_{0}&Opt_PollRate_{0}=0:5:0", ref))

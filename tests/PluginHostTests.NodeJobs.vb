@@ -1,23 +1,10 @@
 Imports System.IO
-Imports System.Reflection
 
 ''' <summary>
 ''' The device page's node jobs under the controller stand-in, for node 2 of the Z-NET stand-in once its network
 ''' is enabled and scanned: Node Settings, Node Associations and Firmware Update reach the node.
 ''' </summary>
 Partial Public Class PluginHostTests
-
-    ''' <summary>The reference of a node's device, which the scan made (Util.CreateHomeSeerDevice counts them).</summary>
-    Private Function DeviceRefOfNode(node As Integer) As Integer
-        Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
-        Return (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
-                Where CInt(StartTests.Member(zd, "Node_ID")) = node Select CInt(StartTests.Member(zd, "dvRef"))).First
-    End Function
-
-    Private Function NodePage(ref As Integer, Optional post As String = Nothing) As String
-        If post IsNot Nothing Then PluginHost.Program.PostDevice(P, ref, post)
-        Return P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
-    End Function
 
     <Fact>
     Public Sub NodeSettings_ShowTheNodesValues_GenericParameterSetAtTheNodeAndReadBack()

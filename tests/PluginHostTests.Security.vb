@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.Reflection
 Imports System.Text.RegularExpressions
 
 ''' <summary>
@@ -19,28 +17,8 @@ Partial Public Class PluginHostTests
     ''' </summary>
     Private Function AddSecureNode(ByRef addLog As String) As String
         Dim u As String = EnableFromControllersPage()
-        addLog = RunAction(u, 3)
+        addLog = HostLog(Sub() RunAction(u, 3))
         Return u
-    End Function
-
-    ''' <summary>
-    ''' Runs an action of the controllers page's Actions list (3 add, 4 add non secure, 7 full scan) until its
-    ''' function has ended, the page polling as it does; returns what the plug-in logged meanwhile (the host object
-    ''' writes its log to the console).
-    ''' </summary>
-    Private Function RunAction(u As String, op As Integer) As String
-        Dim log As New StringWriter, console As TextWriter = System.Console.Out
-        System.Console.SetOut(TextWriter.Synchronized(log))
-        Try
-            Post("ZWaveControllers", String.Format("id=OpSelect_{0}&OpSelect_{0}={1}", u, op))
-            Post("ZWaveControllers", String.Format("OpSelect_{0}={1}&id=GO_{0}-{1}&GO_{0}-{1}=Submit", u, op))
-            Dim func = Function() StartTests.Member(StartTests.Member(P, "ControllerPage"), "MyControllerFunc")
-            Assert.True(StartTests.WaitFor(Function() Post("ZWaveControllers", "action=updatetime") IsNot Nothing AndAlso
-                                               Not CBool(StartTests.Member(func(), "Running")), 120), "action " & op & " did not end:" & vbCrLf & Z.Log)
-        Finally
-            System.Console.SetOut(console)
-        End Try
-        Return log.ToString
     End Function
 
     <Fact>
@@ -50,14 +28,14 @@ Partial Public Class PluginHostTests
             Dim log As String = Nothing, u As String = AddSecureNode(log)
             Assert.Contains("Security device (Node 3) is verified as operating securely in this network.", log)
             Assert.Contains("node 3: network key set", Z.Log)
-            Assert.DoesNotContain("Security device", RunAction(u, 4))
+            Assert.DoesNotContain("Security device", HostLog(Sub() RunAction(u, 4)))
             Assert.DoesNotContain("node 4: network key", Z.Log)
 
             ' node 3 lists Security and its secure classes (Manufacturer Specific, Version); node 4 neither
             Dim who As String = Page("ZWaveWho")
             Assert.Equal(2, Regex.Matches(who, "Fibargroup").Count)
-            Assert.Single(Regex.Matches(who, "Unknown, Security<br>"))
-            Assert.Single(Regex.Matches(who, "<b>Secure: </b></font>Unknown, Version<br>"))
+            Assert.Single(Regex.Matches(who, "Association, Security<br>"))
+            Assert.Single(Regex.Matches(who, "<b>Secure: </b></font>Manufacturer Specific, Version<br>"))
         Finally
             Finish()
         End Try
@@ -69,7 +47,7 @@ Partial Public Class PluginHostTests
         Try
             Dim log As String = Nothing, u As String = AddSecureNode(log)
             ' node 3 now holds the network key and takes Manufacturer Specific and Version only encapsulated
-            log = RunAction(u, 7)
+            log = HostLog(Sub() RunAction(u, 7))
             Assert.Contains("node 3: decrypted 72 04", Z.Log)
             Assert.Contains("node 3: decrypted 86 11", Z.Log)
             Assert.DoesNotContain("node 3: class", Z.Log)
@@ -77,10 +55,7 @@ Partial Public Class PluginHostTests
             Assert.Contains("Node 3 is Z-Wave version: Lib: 4.61 App: 3.25", log)
 
             Assert.Contains("Fibargroup", Page("ZWaveWho"))
-            Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
-            Dim ref As Integer = (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
-                                  Where CInt(StartTests.Member(zd, "Node_ID")) = 3 Select CInt(StartTests.Member(zd, "dvRef"))).First
-            Dim pg As String = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+            Dim pg As String = NodePage(DeviceRefOfNode(3))
             Assert.Contains("Information About Node 3", pg)
             Assert.Contains("Fibargroup (ID=0x10F)", pg)
             Assert.Contains("<b>Application Version</b></td>" & vbCrLf & "<td class=""tablecell"" colspan=""3"" align=""left"">3.25</td>", pg)
@@ -95,7 +70,7 @@ Partial Public Class PluginHostTests
         Start(nodes:={"2,0086,0003,0062,1.2,0001,1,secure"})
         Try
             Dim u As String = EnableFromControllersPage()
-            Assert.Contains("Security class information is NOT present - cannot continue loading node 2", RunAction(u, 2))
+            Assert.Contains("Security class information is NOT present - cannot continue loading node 2", HostLog(Sub() RunAction(u, 2)))
             Assert.Contains("node 2: authentication code does not match, frame refused", Z.Log)
             Assert.DoesNotContain("node 2: decrypted", Z.Log)
         Finally

@@ -52,6 +52,19 @@ Partial Public Class PluginHostTests
         Return P.PostBackProc(name, data, PluginHost.Program.User, PluginHost.Program.Rights)
     End Function
 
+    ''' <summary>The reference of a node's device, which the scan made (Util.CreateHomeSeerDevice counts them).</summary>
+    Private Function DeviceRefOfNode(node As Integer) As Integer
+        Dim dm As Object = StartTests.Member(Nothing, "DM", GlobalsType)
+        Return (From zd As Object In CType(dm.GetType.GetMethod("Device_Get_All", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dm, Nothing), IEnumerable)
+                Where CInt(StartTests.Member(zd, "Node_ID")) = node Select CInt(StartTests.Member(zd, "dvRef"))).First
+    End Function
+
+    ''' <summary>The device page of a device, built again after a post to it (handed to ConfigDevicePost as the controller does).</summary>
+    Private Function NodePage(ref As Integer, Optional post As String = Nothing) As String
+        If post IsNot Nothing Then PluginHost.Program.PostDevice(P, ref, post)
+        Return P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+    End Function
+
     ''' <summary>
     ''' Enables the saved interface from the controllers page as a browser does: its Enable button (posting its
     ''' form's fields first), the reload the answer asks for, then the page's refresh post, which starts it.
@@ -156,15 +169,13 @@ Partial Public Class PluginHostTests
             Dim ref As Integer = DeviceRefOfNode(2)
 
             ' each tab opened on the device page (the stand-in's deviceutility, which calls back while the plug-in asks for it), then the page built again
-            PluginHost.Program.PostDevice(P, ref, "id=node_associations_slider&node_associations_slider=tab_open")
-            Dim pg As String = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+            Dim pg As String = NodePage(ref, "id=node_associations_slider&node_associations_slider=tab_open")
             Assert.Contains("Information About Node 2", pg)
             Assert.Contains("id=""GetAssoc_" & ref & """", pg)
             Assert.Contains("There is no association information for this device.", pg)
 
             ' node 2's product has two settings of its own in the program; the stand-in's node answers them
-            PluginHost.Program.PostDevice(P, ref, "id=node_settings_slider&node_settings_slider=tab_open")
-            pg = P.ConfigDevice(ref, PluginHost.Program.User, PluginHost.Program.Rights, False)
+            pg = NodePage(ref, "id=node_settings_slider&node_settings_slider=tab_open")
             Assert.Contains("id=""dvPre"" value=""" & ref & """", pg)
             Assert.Contains("This setting determines whether automatic notifications of switch status changes will take place.", pg)
             Assert.DoesNotContain("No response from the device.", pg)
