@@ -146,7 +146,7 @@ Public Module Program
     ''' The controller's device page, where the plug-in configures a device (ConfigDevice): GET deviceutility?ref=N
     ''' frames ConfigDevice(N) in a form with the device's ref (its controls post the form's fields); a post goes to
     ''' ConfigDevicePost and the page is built again (after an upload, the uploader's multipart post, the browser is sent
-    ''' back to the page).
+    ''' back to the page), except after a choice in one of its drop lists, which stays for the button that posts it.
     ''' </summary>
     Private Function DevicePage(ctx As HttpListenerContext, plug As IPlugInAPI, post As String) As String
         If IsUpload(ctx) Then
@@ -155,13 +155,18 @@ Public Module Program
             Return ""
         ElseIf post IsNot Nothing Then
             PostDevice(plug, DeviceRef, post)
-            Return "{""divs"":{},""commands"":{""REFRESH"":""TRUE""},""properties"":{}}"
+            Dim list As Boolean = LastDevicePage.Contains("<select id=""" & HttpUtility.ParseQueryString(post)("id") & """")
+            Return "{""divs"":{},""commands"":{" & If(list, "", """REFRESH"":""TRUE""") & "},""properties"":{}}"
         End If
         DeviceRef = CInt(Val(HttpUtility.ParseQueryString(ctx.Request.Url.Query)("ref")))
         Dim host As IHSApplication = New PageHost
-        Return host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & "<form id=""deviceutility_form""><input type=""hidden"" name=""ref"" value=""" & DeviceRef & """>" &
-               plug.ConfigDevice(DeviceRef, User, Rights, False) & "</form>" & host.GetPageFooter()
+        LastDevicePage = host.GetPageHeader("deviceutility", "Device " & DeviceRef, "", "", False, False) & "<form id=""deviceutility_form""><input type=""hidden"" name=""ref"" value=""" & DeviceRef & """>" &
+                         plug.ConfigDevice(DeviceRef, User, Rights, False) & "</form>" & host.GetPageFooter()
+        Return LastDevicePage
     End Function
+
+    ''' <summary>The device page as it was served last.</summary>
+    Private LastDevicePage As String = ""
 
     ''' <summary>Bytes as characters one for one: an upload's file is read and saved unchanged.</summary>
     Private ReadOnly Latin1 As Encoding = Encoding.GetEncoding(28591)

@@ -143,6 +143,7 @@ Namespace Scheduler
             Public Selected As Boolean
         End Class
 
+        ''' <summary>A drop list; a choice posts its value to the page (the pages' handlers act on a list's own post, e.g. OpSelect_, zwave_destination).</summary>
         Public Class jqDropList
             Public name As String
             Public pageName As String
@@ -166,7 +167,7 @@ Namespace Scheduler
                 sb.Append("<select id=""" & Enc(name) & """ name=""" & Enc(name) & """")
                 If Not String.IsNullOrEmpty(style) Then sb.Append(" style=""" & Enc(style) & """")
                 If Not enabled Then sb.Append(" disabled")
-                If submitForm Then sb.Append(" onchange=""" & Enc(PostScript(pageName, name, "this.value")) & """")
+                sb.Append(" onchange=""" & Enc(PostScript(pageName, name, "this.value")) & """")
                 sb.Append(">")
                 For Each it As jqListItem In items
                     sb.Append("<option value=""" & Enc(it.Value) & """" & If(it.Selected, " selected", "") & ">" & HttpUtility.HtmlEncode(If(it.Name, "")) & "</option>")
