@@ -91,8 +91,8 @@ Namespace Scheduler
                     sb.Append("<button type=""button"" id=""" & Enc(name) & """ name=""" & Enc(name) & """")
                 Else
                     sb.Append("<input type=""image"" id=""" & Enc(name) & """ name=""" & Enc(name) & """ src=""" & Enc(imagePathNormal) & """ alt=""" & Enc(label) & """")
-                    If Not String.IsNullOrEmpty(imagePathHover) Then sb.Append(" onmouseover=""this.src='" & Enc(imagePathHover) & "'"" onmouseout=""this.src='" & Enc(imagePathNormal) & "'""")
-                    If Not String.IsNullOrEmpty(imagePathPressed) Then sb.Append(" onmousedown=""this.src='" & Enc(imagePathPressed) & "'""")
+                    If Not String.IsNullOrEmpty(imagePathHover) Then sb.Append(" onmouseover=""this.src='" & Enc(Js(imagePathHover)) & "'"" onmouseout=""this.src='" & Enc(Js(imagePathNormal)) & "'""")
+                    If Not String.IsNullOrEmpty(imagePathPressed) Then sb.Append(" onmousedown=""this.src='" & Enc(Js(imagePathPressed)) & "'""")
                 End If
                 If Not String.IsNullOrEmpty(style) Then sb.Append(" style=""" & Enc(style) & """")
                 sb.Append(TitleAttr(toolTip))
