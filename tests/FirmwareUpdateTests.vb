@@ -77,29 +77,31 @@ Public Class FirmwareUpdateTests
     ''' <summary>
     ''' Runs a handler while a test-side timer answers the modal windows it opens: a message box is
     ''' noted and closed with OK; the open-file dialog gets r.DialogFile typed in and its Open button
-    ''' pressed (Cancel when no file is set).
+    ''' pressed (Cancel when no file is set, or after three tries). The button is pressed after the tick, and
+    ''' message boxes are answered first, so that one that the dialog itself opens is answered by a later tick.
     ''' </summary>
     Private Shared Sub Answering(r As Run, act As Action)
         Dim tmr As New System.Windows.Forms.Timer With {.Interval = 100}
+        Dim tries As Integer = 0
         AddHandler tmr.Tick, Sub()
-                                 Dim dlg As OpenFileDialog = Ctl(Of OpenFileDialog)(r.Frm, "DlgSelectHexFile")
-                                 Dim df As Form = CType(StartTests.Member(dlg, "form", GetType(FileDialog)), Form)
-                                 If df IsNot Nothing AndAlso df.Visible Then
-                                     If r.DialogFile Is Nothing Then
-                                         df.DialogResult = DialogResult.Cancel
-                                     Else
-                                         CType(StartTests.Member(dlg, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = r.DialogFile
-                                         CType(StartTests.Member(dlg, "openSaveButton", GetType(FileDialog)), Button).PerformClick()
-                                     End If
-                                     Return
-                                 End If
                                  For Each f As Form In Application.OpenForms
                                      If f.GetType.Name = "MessageBoxForm" AndAlso f.Visible AndAlso f.DialogResult = DialogResult.None Then
                                          r.Messages.Add(CStr(StartTests.Member(f, "msgbox_text")))
                                          f.DialogResult = DialogResult.OK
-                                         Exit For
+                                         Return
                                      End If
                                  Next
+                                 Dim dlg As OpenFileDialog = Ctl(Of OpenFileDialog)(r.Frm, "DlgSelectHexFile")
+                                 Dim df As Form = CType(StartTests.Member(dlg, "form", GetType(FileDialog)), Form)
+                                 If df IsNot Nothing AndAlso df.Visible Then
+                                     If r.DialogFile Is Nothing OrElse tries >= 3 Then
+                                         df.DialogResult = DialogResult.Cancel
+                                     Else
+                                         tries += 1
+                                         CType(StartTests.Member(dlg, "fileNameComboBox", GetType(FileDialog)), ComboBox).Text = r.DialogFile
+                                         df.BeginInvoke(New MethodInvoker(AddressOf CType(StartTests.Member(dlg, "openSaveButton", GetType(FileDialog)), Button).PerformClick))
+                                     End If
+                                 End If
                              End Sub
         tmr.Start()
         Try
@@ -330,8 +332,10 @@ Public Class FirmwareUpdateTests
             Assert.False(Ctl(Of GroupBox)(r.Frm, "GroupBoxStep4UpdateDevice").Enabled)
             Ctl(Of ComboBox)(r.Frm, "CmbFiles").SelectedIndex = -1
             r.DialogFile = hec
+            ' the dialog opens where Mono's file dialog was last used, which may be gone
+            Ctl(Of OpenFileDialog)(r.Frm, "DlgSelectHexFile").InitialDirectory = Path.GetTempPath
             PickFile(r, "Select File...")
-            Assert.Equal(hec, Ctl(Of Label)(r.Frm, "LblFileSelected").Text)
+            Assert.True(hec = Ctl(Of Label)(r.Frm, "LblFileSelected").Text, "not chosen in the open dialog: " & String.Join(" | ", r.Messages))
             Assert.True(StartUpdate(r))
             Assert.True(WaitDone(r, 120), "the update did not finish: " & LogText(r))
             Assert.Equal(img, z.Image(2))
