@@ -44,13 +44,7 @@ Friend Module ChangeAndMemory
         Dim n = SelfNode(nid), nif = n.NodeInfo
         Later(1000, g, Sub() Req(&H4D, cb, 2, 0, 0))                                                       ' NODE_FOUND
         Later(1300, g, Sub() Req(&H4D, {cb, CByte(4), CByte(nid), CByte(nif.Length)}.Concat(nif).ToArray)) ' ADDING_CONTROLLER
-        Later(1600, g, Sub()
-                           Nodes(nid) = n
-                           AddedId = nid
-                           Log("controller added: " & n.ToString)
-                           StateChanged()
-                           Req(&H4D, cb, 5, CByte(nid), 0)                                                  ' PROTOCOL_DONE
-                       End Sub)
+        Later(1600, g, Sub() Joined(&H4D, cb, n))
     End Sub
 
     ''' <summary>MEMORY_PUT_BUFFER (24): offset (2 bytes), length (2 bytes), data; kept until the next soft reset.</summary>

@@ -451,15 +451,18 @@ Friend Module Program
                            Later(300, g, Sub()
                                              Dim nif = n.NodeInfo
                                              Req(&H4A, B(cb, If(n.IsController, 4, 3), nid, nif.Length).Concat(nif).ToArray) ' ADDING_SLAVE/CONTROLLER
-                                             Later(300, g, Sub()
-                                                               Nodes(nid) = n
-                                                               AddedId = nid
-                                                               Log("node added: " & n.ToString)
-                                                               StateChanged()
-                                                               Req(&H4A, cb, 5, CByte(nid), 0) ' PROTOCOL_DONE
-                                                           End Sub)
+                                             Later(300, g, Sub() Joined(&H4A, cb, n))
                                          End Sub)
                        End Sub)
+    End Sub
+
+    ''' <summary>A node taken into the network by an add (4A) or a controller change (4D): kept, then PROTOCOL_DONE.</summary>
+    Friend Sub Joined(func As Byte, cb As Byte, n As SimNode)
+        Nodes(n.Id) = n
+        AddedId = n.Id
+        Log("node added: " & n.ToString)
+        StateChanged()
+        Req(func, cb, 5, CByte(n.Id), 0)
     End Sub
 
     Private Sub RemoveNode(p As Byte())
