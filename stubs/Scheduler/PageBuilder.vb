@@ -68,12 +68,12 @@ Namespace Scheduler.PageBuilderAndMenu
             mFooter.Append(html)
         End Sub
 
-        ''' <summary>The whole page: header, the jQuery script when a jq control is used, body, footer and, unless
-        ''' suppressDefaultFooter, the closing tags.</summary>
+        ''' <summary>The whole page: header, the jQuery script when a jq control is used and the header loads none,
+        ''' body, footer and, unless suppressDefaultFooter, the closing tags.</summary>
         Public Function BuildPage() As String
             Dim sb As New StringBuilder
             sb.Append(mHeader.ToString)
-            If UsesJqAll OrElse UsesjqCheckBox OrElse UsesjqDynSpinner OrElse UsesjqScrollingRegion OrElse UsesJqTabs OrElse UsesJqTimePicker Then
+            If (UsesJqAll OrElse UsesjqCheckBox OrElse UsesjqDynSpinner OrElse UsesjqScrollingRegion OrElse UsesJqTabs OrElse UsesJqTimePicker) AndAlso Not mHeader.ToString.Contains("/js/jquery.js") Then
                 sb.Append("<script type=""text/javascript"" src=""/js/jquery.js""></script>" & vbCrLf)
             End If
             sb.Append(mBody.ToString)
