@@ -84,6 +84,7 @@ Public Class ConfigWebPage
             Dim tReset As New System.Threading.Thread(AddressOf Me.restart_plugin)
             tReset.Start()
 
+            Return MyBase.postBackProc(page, data, user, userRights)
         End If
 
         If (postParams("id") = "butreset") Then
@@ -119,6 +120,7 @@ Public Class ConfigWebPage
             divToUpdate.Add("dyndialog", stb.ToString)
             pageCommands.Add("opendialog", "dyndialog")
 
+            Return MyBase.postBackProc(page, data, user, userRights)
 
         End If
 
@@ -135,6 +137,7 @@ Public Class ConfigWebPage
                 reset_in_progress = True
                 FactoryResetStart()
             End If
+            Return MyBase.postBackProc(page, data, user, userRights)
         End If
 
         Dim tempBoolean As Boolean
