@@ -45,13 +45,14 @@ Partial Public Class PluginHostTests
         Try
             EnableFromControllersPage()
             PostConfig(12, "unchecked", "checked")
-            ' the dialog comes with the page's next answer; its Ok button posts its form
-            Post("ZWaveConfig", "id=butreset&butreset=Factory%20Reset")
-            Dim dialog As String = Regex.Unescape(Post("ZWaveConfig", "action=updatetime"))
+            ' the button's answer brings the dialog and opens it; its Ok button posts its form
+            Dim dialog As String = Regex.Unescape(Post("ZWaveConfig", "id=butreset&butreset=Factory%20Reset"))
+            Assert.Contains("""commands"":{""opendialog"":""dyndialog""}", dialog)
             Assert.Contains("name='ConfirmReset' value='Yes'", dialog)
             Assert.Contains("'Ok': function() { $.post('ZWaveConfig', $(this).find('form').find(':input')", dialog)
-            Post("ZWaveConfig", "ConfirmReset=Yes&reset_delete_devices=checked&id=dyndialog&dyndialog=Ok")
-            Assert.True(StartTests.WaitFor(Function() CBool(StartTests.Member(Nothing, "ForceDisconnect", GlobalsType)), 60), "no restart asked for")
+            Assert.DoesNotContain("Exception", Post("ZWaveConfig", "ConfirmReset=Yes&reset_delete_devices=checked&id=dyndialog&dyndialog=Ok"))
+            Dim restartAsked As Func(Of Boolean) = Function() CBool(StartTests.Member(Nothing, "ForceDisconnect", GlobalsType))
+            Assert.True(StartTests.WaitFor(restartAsked, 60), "no restart asked for")
             Assert.Contains("reset to default: new home id", Z.Log)
 
             ' the controller restarts it (the old plug-in's threads ended as Finish ends them): no network, no
@@ -63,6 +64,10 @@ Partial Public Class PluginHostTests
             Assert.Contains("There are no networks operational at this time.", pg)
             Assert.DoesNotContain("value=""" & Z.Port & """", pg)
             Assert.Contains("name=""txtsendtimeout"" value=""8""", Page("ZWaveConfig"))
+
+            ' Reset Z-Wave Data answers with its message and asks for a restart
+            Assert.Contains("The Z-Wave plug-in will now restart", Post("ZWaveConfig", "id=butcleardb&butcleardb=Reset%20Z-Wave%20Data"))
+            Assert.True(StartTests.WaitFor(restartAsked, 60), "no restart asked for")
         Finally
             Finish()
         End Try
