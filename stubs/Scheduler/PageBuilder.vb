@@ -82,12 +82,12 @@ Namespace Scheduler.PageBuilderAndMenu
             Return sb.ToString
         End Function
 
-        ''' <summary>A script that posts postData to the page every RefreshIntervalMilliSeconds and puts the answer's
-        ''' div contents into the page (after what a div holds when the answer's properties give it appenddiv).</summary>
+        ''' <summary>A script that posts postData to the page every RefreshIntervalMilliSeconds and applies the answer as a
+        ''' control's post does (clsJQuery.AnswerScript: divs, properties and commands).</summary>
         Public Function AddAjaxHandlerPost(ByVal postData As String, ByVal pageName As String) As String
             Dim ms As Integer = If(RefreshIntervalMilliSeconds > 0, RefreshIntervalMilliSeconds, 1000)
             Return "<script type=""text/javascript"">" & vbCrLf &
-                   "setInterval(function() { $.post('" & pageName & "', '" & postData & "', function(r) { if (r && r.divs) { for (var k in r.divs) { if (/^appenddiv/.test((r.properties || {})[k])) $('#' + k).append(r.divs[k]); else $('#' + k).html(r.divs[k]); } } }, 'json'); }, " & ms.ToString & ");" & vbCrLf &
+                   "setInterval(function() { $.post('" & pageName & "', '" & postData & "', " & clsJQuery.AnswerScript & ", 'json'); }, " & ms.ToString & ");" & vbCrLf &
                    "</script>" & vbCrLf
         End Function
 
