@@ -36,9 +36,9 @@ Namespace Scheduler
             Return PostData(pageName, "'id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
-        ''' <summary>As PostScript, with the fields of the control's form (or of the form formExpr finds) before it (check boxes as checked/unchecked).</summary>
+        ''' <summary>As PostScript, with the other fields of the control's form (or of the form formExpr finds) before it (check boxes as checked/unchecked).</summary>
         Private Shared Function FormPostScript(ByVal pageName As String, ByVal name As String, ByVal valueExpr As String, Optional ByVal formExpr As String = "$(this).closest('form')") As String
-            Return PostData(pageName, formExpr & ".find(':input').not(':checkbox,button').serialize() + " & formExpr & ".find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
+            Return PostData(pageName, formExpr & ".find(':input').not(':checkbox,button').not(this).serialize() + " & formExpr & ".find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
                             " + '&id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
@@ -149,7 +149,8 @@ Namespace Scheduler
             Public Selected As Boolean
         End Class
 
-        ''' <summary>A drop list; a choice posts its value to the page (the pages' handlers act on a list's own post, e.g. OpSelect_, zwave_destination).</summary>
+        ''' <summary>A drop list; a choice posts its value to the page (the pages' handlers act on a list's own post, e.g. OpSelect_, zwave_destination),
+        ''' with its form's fields first when built with submitForm.</summary>
         Public Class jqDropList
             Public name As String
             Public pageName As String
@@ -173,7 +174,7 @@ Namespace Scheduler
                 sb.Append("<select id=""" & Enc(name) & """ name=""" & Enc(name) & """")
                 If Not String.IsNullOrEmpty(style) Then sb.Append(" style=""" & Enc(style) & """")
                 If Not enabled Then sb.Append(" disabled")
-                sb.Append(" onchange=""" & Enc(PostScript(pageName, name, "this.value")) & """")
+                sb.Append(" onchange=""" & Enc(If(submitForm, FormPostScript(pageName, name, "this.value"), PostScript(pageName, name, "this.value"))) & """")
                 sb.Append(">")
                 For Each it As jqListItem In items
                     sb.Append("<option value=""" & Enc(it.Value) & """" & If(it.Selected, " selected", "") & ">" & HttpUtility.HtmlEncode(If(it.Name, "")) & "</option>")
@@ -375,7 +376,7 @@ Namespace Scheduler
                 s &= TitleAttr(toolTip)
                 If Not editable Then s &= " readonly"
                 If Not enabled Then s &= " disabled"
-                If submitForm Then s &= " onchange=""" & Enc(PostScript(pageName, name, "this.value")) & """"
+                If submitForm Then s &= " onchange=""" & Enc(FormPostScript(pageName, name, "this.value")) & """"
                 Return s & ">"
             End Function
         End Class
