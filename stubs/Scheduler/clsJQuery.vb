@@ -352,6 +352,7 @@ Namespace Scheduler
             End Function
         End Class
 
+        ''' <summary>A text box; built not editable, it takes its text in a prompt when clicked and then posts as it posts.</summary>
         Public Class jqTextBox
             Public name As String
             Public type As String
@@ -374,7 +375,7 @@ Namespace Scheduler
                 s &= "<input type=""" & Enc(If(String.IsNullOrEmpty(type), "text", type)) & """ id=""" & Enc(name) & """ name=""" & Enc(name) & """ value=""" & Enc(defaultText) & """"
                 If size > 0 Then s &= " size=""" & size.ToString & """"
                 s &= TitleAttr(toolTip)
-                If Not editable Then s &= " readonly"
+                If Not editable Then s &= " readonly onclick=""" & Enc("var t = prompt('" & Js(label) & "', this.value); if (t !== null) { this.value = t; $(this).change(); }") & """"
                 If Not enabled Then s &= " disabled"
                 If submitForm Then s &= " onchange=""" & Enc(FormPostScript(pageName, name, "this.value")) & """"
                 Return s & ">"
