@@ -18,11 +18,17 @@ Namespace Scheduler
             Return HttpUtility.JavaScriptStringEncode(If(s, ""))
         End Function
 
-        ''' <summary>The script that posts data (a script expression) to a page and applies the page's answer: the
-        ''' divs' contents and the commands popmessage, opendialog, newpage and REFRESH.</summary>
+        ''' <summary>The script function that applies a page's answer to a post (the controls' and the page timer's): the divs'
+        ''' contents (after what a div holds when its property is appenddiv), the properties setcss=css=value, addattr=attr=value,
+        ''' removeattr=attr and button=disabled=true|false on the element the key names (a key name_ID598385 names the control
+        ''' name), then the commands popmessage, opendialog, newpage and REFRESH.</summary>
+        Friend Const AnswerScript As String = "function(r) { if (!r) return; var p = r.properties || {}; for (var k in r.divs) { if (/^appenddiv/.test(p[k])) $('#' + k).append(r.divs[k]); else $('#' + k).html(r.divs[k]); }" &
+            " for (var k in p) { var a = p[k].split('='), e = $('#' + k.replace(/_ID598385$/, '')); if (a[0] == 'setcss') e.css(a[1], a[2]); else if (a[0] == 'addattr') e.attr(a[1], a[2]); else if (a[0] == 'removeattr') e.removeAttr(a[1]); else if (a[0] == 'button') e.prop(a[1], a[2] == 'true'); }" &
+            " var c = r.commands || {}; if (c.popmessage) alert(c.popmessage); if (c.opendialog) $('#' + c.opendialog).dialog('open'); if (c.newpage) window.location.href = c.newpage; else if (c.REFRESH) window.location.reload(); }"
+
+        ''' <summary>The script that posts data (a script expression) to a page and applies the page's answer (AnswerScript).</summary>
         Private Shared Function PostData(ByVal pageName As String, ByVal dataExpr As String) As String
-            Return "$.post('" & Js(pageName) & "', " & dataExpr & ", function(r) { if (!r) return; for (var k in r.divs) $('#' + k).html(r.divs[k]); var c = r.commands || {};" &
-                   " if (c.popmessage) alert(c.popmessage); if (c.opendialog) $('#' + c.opendialog).dialog('open'); if (c.newpage) window.location.href = c.newpage; else if (c.REFRESH) window.location.reload(); }, 'json');"
+            Return "$.post('" & Js(pageName) & "', " & dataExpr & ", " & AnswerScript & ", 'json');"
         End Function
 
         ''' <summary>The script that posts a control's value to its page.</summary>
@@ -30,9 +36,9 @@ Namespace Scheduler
             Return PostData(pageName, "'id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
-        ''' <summary>As PostScript, with the fields of the control's form (or of the form formExpr finds) before it (check boxes as checked/unchecked).</summary>
+        ''' <summary>As PostScript, with the other fields of the control's form (or of the form formExpr finds) before it (check boxes as checked/unchecked).</summary>
         Private Shared Function FormPostScript(ByVal pageName As String, ByVal name As String, ByVal valueExpr As String, Optional ByVal formExpr As String = "$(this).closest('form')") As String
-            Return PostData(pageName, formExpr & ".find(':input').not(':checkbox,button').serialize() + " & formExpr & ".find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
+            Return PostData(pageName, formExpr & ".find(':input').not(':checkbox,button').not(this).serialize() + " & formExpr & ".find(':checkbox').not(this).map(function() { return '&' + encodeURIComponent(this.name) + '=' + (this.checked ? 'checked' : 'unchecked'); }).get().join('')" &
                             " + '&id=" & Js(name) & "&" & Js(name) & "=' + encodeURIComponent(" & valueExpr & ")")
         End Function
 
@@ -143,7 +149,8 @@ Namespace Scheduler
             Public Selected As Boolean
         End Class
 
-        ''' <summary>A drop list; a choice posts its value to the page (the pages' handlers act on a list's own post, e.g. OpSelect_, zwave_destination).</summary>
+        ''' <summary>A drop list; a choice posts its value to the page (the pages' handlers act on a list's own post, e.g. OpSelect_, zwave_destination),
+        ''' with its form's fields first when built with submitForm.</summary>
         Public Class jqDropList
             Public name As String
             Public pageName As String
@@ -167,7 +174,7 @@ Namespace Scheduler
                 sb.Append("<select id=""" & Enc(name) & """ name=""" & Enc(name) & """")
                 If Not String.IsNullOrEmpty(style) Then sb.Append(" style=""" & Enc(style) & """")
                 If Not enabled Then sb.Append(" disabled")
-                sb.Append(" onchange=""" & Enc(PostScript(pageName, name, "this.value")) & """")
+                sb.Append(" onchange=""" & Enc(If(submitForm, FormPostScript(pageName, name, "this.value"), PostScript(pageName, name, "this.value"))) & """")
                 sb.Append(">")
                 For Each it As jqListItem In items
                     sb.Append("<option value=""" & Enc(it.Value) & """" & If(it.Selected, " selected", "") & ">" & HttpUtility.HtmlEncode(If(it.Name, "")) & "</option>")
@@ -345,6 +352,7 @@ Namespace Scheduler
             End Function
         End Class
 
+        ''' <summary>A text box; built not editable, it takes its text in a prompt when clicked and then posts as it posts.</summary>
         Public Class jqTextBox
             Public name As String
             Public type As String
@@ -367,9 +375,9 @@ Namespace Scheduler
                 s &= "<input type=""" & Enc(If(String.IsNullOrEmpty(type), "text", type)) & """ id=""" & Enc(name) & """ name=""" & Enc(name) & """ value=""" & Enc(defaultText) & """"
                 If size > 0 Then s &= " size=""" & size.ToString & """"
                 s &= TitleAttr(toolTip)
-                If Not editable Then s &= " readonly"
+                If Not editable Then s &= " readonly onclick=""" & Enc("var t = prompt('" & Js(label) & "', this.value); if (t !== null) { this.value = t; $(this).change(); }") & """"
                 If Not enabled Then s &= " disabled"
-                If submitForm Then s &= " onchange=""" & Enc(PostScript(pageName, name, "this.value")) & """"
+                If submitForm Then s &= " onchange=""" & Enc(FormPostScript(pageName, name, "this.value")) & """"
                 Return s & ">"
             End Function
         End Class
