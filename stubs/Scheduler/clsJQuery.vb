@@ -21,10 +21,10 @@ Namespace Scheduler
         ''' <summary>The script function that applies a page's answer to a post (the controls' and the page timer's): the divs'
         ''' contents (after what a div holds when its property is appenddiv), the properties setcss=css=value, addattr=attr=value,
         ''' removeattr=attr and button=disabled=true|false on the element the key names (a key name_ID598385 names the control
-        ''' name), then the commands popmessage, opendialog, newpage and REFRESH.</summary>
+        ''' name), then the commands popmessage, opendialog (once the new divs' ready scripts have set their dialogs up), newpage and REFRESH.</summary>
         Friend Const AnswerScript As String = "function(r) { if (!r) return; var p = r.properties || {}; for (var k in r.divs) { if (/^appenddiv/.test(p[k])) $('#' + k).append(r.divs[k]); else $('#' + k).html(r.divs[k]); }" &
             " for (var k in p) { var a = p[k].split('='), e = $('#' + k.replace(/_ID598385$/, '')); if (a[0] == 'setcss') e.css(a[1], a[2]); else if (a[0] == 'addattr') e.attr(a[1], a[2]); else if (a[0] == 'removeattr') e.removeAttr(a[1]); else if (a[0] == 'button') e.prop(a[1], a[2] == 'true'); }" &
-            " var c = r.commands || {}; if (c.popmessage) alert(c.popmessage); if (c.opendialog) $('#' + c.opendialog).dialog('open'); if (c.newpage) window.location.href = c.newpage; else if (c.REFRESH) window.location.reload(); }"
+            " var c = r.commands || {}; if (c.popmessage) alert(c.popmessage); if (c.opendialog) $(function() { $('#' + c.opendialog).dialog('open'); }); if (c.newpage) window.location.href = c.newpage; else if (c.REFRESH) window.location.reload(); }"
 
         ''' <summary>The script that posts data (a script expression) to a page and applies the page's answer (AnswerScript).</summary>
         Private Shared Function PostData(ByVal pageName As String, ByVal dataExpr As String) As String
