@@ -51,8 +51,8 @@ Public Class ScenesWebPage
     ''' ramp rate and check boxes; members added, set (level, thermostat) or removed. Save keeps the scene, Save &amp;
     ''' Deploy programs each member's scene actuator configuration, Save &amp; Test runs the deployed scene.
     ''' </summary>
-    ''' <remarks>The drop lists post only their own value; the buttons and check boxes post the form's fields with
-    ''' theirs (the network, the new scene's name, the scene's settings and each member's level).</remarks>
+    ''' <remarks>The controls post the form's fields with their own value (the network, the new scene's name, the
+    ''' scene's settings and each member's level); a choice of network or scene sets none of them.</remarks>
     Public Overrides Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
 
         Dim parts As Collections.Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(data)
@@ -69,6 +69,11 @@ Public Class ScenesWebPage
             ' With no network chosen Scene_Get throws: nothing is done and nothing to show again
             ThisZWNetwork = DM.Network_Get_30(Homey(user))
             thisscene = ThisZWNetwork.Scene_Get(CStr(Sceney(user)))
+            ' A choice of network or scene only chooses: the fields posted with it are those of the scene shown before
+            If parts("id") = "Network" Or parts("id") = "Select_Scene" Then
+                Me.pageCommands.Add("REFRESH", "TRUE")
+                Return MyBase.postBackProc(page, data, user, userRights)
+            End If
 
             For i As Integer = 0 To parts.Count - 1
                 pName = parts.GetKey(i)

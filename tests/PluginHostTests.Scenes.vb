@@ -4,9 +4,9 @@ Partial Public Class PluginHostTests
 
     ''' <summary>
     ''' The scene editor's posts as a browser sends them, on a network with a binary switch (node 2) and a
-    ''' dimmer (node 3): an empty name creates nothing; a scene is created, chosen again after another,
-    ''' given both nodes at two levels and renamed; Save &amp; Deploy programs each node's scene, Save &amp; Test runs it;
-    ''' a member removed and the scene deleted leave the page.
+    ''' dimmer (node 3): an empty name creates nothing; a scene is created, chosen again after another (its list posts
+    ''' the other scene's fields, which set nothing), given both nodes at two levels and renamed; Save &amp; Deploy
+    ''' programs each node's scene, Save &amp; Test runs it; a member removed and the scene deleted leave the page.
     ''' </summary>
     <Fact>
     Public Sub Scenes_MadeDeployedTestedAndDeletedFromThePage()
@@ -25,8 +25,15 @@ Partial Public Class PluginHostTests
 
             form("Evening", "Save")
             form("Morning", "Save")
-            Post("ZWaveScenes", "id=Select_Scene&Select_Scene=Evening")
+            ' the scene list posts the form with its choice: the shown scene's fields (Morning, number 2) set nothing,
+            ' and the blank entry creates no scene
+            Dim choose = Function(name As String) Post("ZWaveScenes", "Network=DEADBEEF&scene_name_add=&scene_name_rename=&delete_scene_name=Morning" &
+                "&home_scene_number=2&scene_ramprate=0&scene_includehs=unchecked&id=Select_Scene&Select_Scene=" & name)
+            choose("+")
+            Assert.DoesNotContain("No scene was created", Page("ZWaveScenes"))
+            choose("Evening")
             Assert.Matches("""Evening"" selected>.*""Morning""", scenes())
+            Assert.Contains(">1 (Current)<", Page("ZWaveScenes"))
             ' both nodes' devices added from the page's list; a member's row shows its node beside its level list
             For Each m As Match In Regex.Matches(Regex.Match(Page("ZWaveScenes"), "id=""scene_device_add"".*?</select>").Value, "value=""(\d+)""")
                 Post("ZWaveScenes", "id=scene_device_add&scene_device_add=" & m.Groups(1).Value)
