@@ -10,6 +10,7 @@ Public Class CiniFile
   Private AllSections As OrderedDictionary
   Private AllSectionsKeyPairs As OrderedDictionary
   Private iniFilePath As String
+  Private ReadFailed As Boolean
   Dim strInI As String = ""
   Private Shared SettingsLock As New Object
   Private Shared INIFiles As New SortedList
@@ -35,6 +36,7 @@ Public Class CiniFile
     Dim Settings As String()
     Dim strSection As String = ""
       iniFilePath = strInI
+    ReadFailed = False
 
     ' If the main file is missing, it is restored from the .bak copy that SaveSettings writes. If
     ' the copy fails, the file is treated as absent and the settings start empty.
@@ -48,6 +50,7 @@ Public Class CiniFile
       End If
 
     End If
+    SyncLock SettingsLock
     If INIFileDates.ContainsKey(INIFile) Then
       If Not File.Exists(INIFile) Then
         INIFileDates.Remove(INIFile)
@@ -67,6 +70,7 @@ Public Class CiniFile
         End If
       End If
     End If
+    End SyncLock
     AllSectionsKeyPairs = New OrderedDictionary
     AllSections = New OrderedDictionary
 
@@ -89,10 +93,15 @@ Public Class CiniFile
               fs.Close()
               Exit Do
             Catch ex As Exception
+              If sr IsNot Nothing Then sr.Close()
+              If fs IsNot Nothing Then fs.Close()
+              sr = Nothing
+              fs = Nothing
               Thread.Sleep(50)
               intlocks += 1
               If intlocks >= 100 Then
                 hsutil.WriteMon("Warning", "Could not read INI file " & INIFile & ":" & ex.Message)
+                ReadFailed = True
                 Exit Sub
               End If
             End Try
@@ -282,7 +291,7 @@ SkipIt:
 
     Try
       SyncLock SettingsLock
-        SS = SectionKeyPair(settingName.ToLower)
+        SS = SectionKeyPair(settingName.ToLower.Trim)
         If Not SS Is Nothing Then
           If settingValue = "" Then
             SectionKeyPair.Remove(settingName.ToLower.Trim)
@@ -324,7 +333,7 @@ SkipIt:
       Try
         If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
           SectionKeyPair = AllSectionsKeyPairs(sectionName.ToLower)
-          If SectionKeyPair.Contains(settingName.ToLower) Then
+          If SectionKeyPair.Contains(settingName.ToLower.Trim) Then
             SectionKeyPair.Remove(settingName.Trim.ToLower)
             ' SyncLock is re-entrant, so SaveSettings can take the same lock while it is held
             ' here.
@@ -366,6 +375,10 @@ SkipIt:
     Dim SectionKeyPair As OrderedDictionary
     Dim StrBld As New System.Text.StringBuilder
 
+    If ReadFailed Then
+      hsutil.WriteMon("Warning", "INI file " & INIFile & " was not read, so it is not rewritten")
+      Exit Sub
+    End If
     Try
       SyncLock SettingsLock
 
