@@ -88,6 +88,7 @@ Public Module Class_NoObfuscation
         ' Start at midnight 
         PCLastFound.ChangeAt = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0)
         Dim dChangesAt = PCLastFound.ChangeAt
+        Dim bFound As Boolean = False
 
         ' The midnight placeholder carries PollRate, so an untouched placeholder means no change
         ' has passed yet.
@@ -99,7 +100,8 @@ Public Module Class_NoObfuscation
             RecTemp = Lst.GetByIndex(A)
             ' Only changes already passed today count; keep the latest of them
             If RecTemp.ChangeAt.TimeOfDay < DateTime.Now.TimeOfDay Then
-                If RecTemp.ChangeAt.TimeOfDay > PCLastFound.ChangeAt.TimeOfDay Then
+                If RecTemp.ChangeAt.TimeOfDay >= PCLastFound.ChangeAt.TimeOfDay Then
+                    bFound = True
                     PCLastFound.ChangeAt = RecTemp.ChangeAt
                     PCLastFound.ChangeTo = RecTemp.ChangeTo
                 End If
@@ -108,7 +110,7 @@ Public Module Class_NoObfuscation
         ' Example: with 06:00 → 30 and 18:00 → 300, a call at 12:00 gives 30 and one at 20:00
         ' gives 300. At 05:00 it gives PollRate, because yesterday's 18:00 change is not carried
         ' past midnight.
-        If PCLastFound.ChangeAt.TimeOfDay = dChangesAt.TimeOfDay Then Return PollRate
+        If Not bFound Then Return PollRate
 
         Return PCLastFound.ChangeTo
     End Function
@@ -120,10 +122,10 @@ Public Module Class_NoObfuscation
         If mvarPollChanges Is Nothing Then mvarPollChanges = New List(Of PollChange)
         ' Returns the current point on the schedule
         Dim PCLastFound As PollChange, Rec As PollChange
-        Dim PCIndex As Integer
+        Dim PCIndex As Integer = -1
         If mvarPollChanges.Count < 1 Then Return False
-        ' Start at 23:59:59 - for next
-        PCLastFound.ChangeAt = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 23, 59, 59)
+        ' Start at midnight - find the latest change already passed
+        PCLastFound.ChangeAt = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0)
         Dim dChangesAt = PCLastFound.ChangeAt
 
         PCLastFound.ChangeTo = PollRate
@@ -133,7 +135,7 @@ Public Module Class_NoObfuscation
         For A As Integer = 0 To Lst.Count - 1
             Rec = Lst.GetByIndex(A)
             If Rec.ChangeAt.TimeOfDay < DateTime.Now.TimeOfDay Then
-                If Rec.ChangeAt.TimeOfDay < PCLastFound.ChangeAt.TimeOfDay Then
+                If Rec.ChangeAt.TimeOfDay >= PCLastFound.ChangeAt.TimeOfDay Then
                     ' PCIndex is a position in the sorted copy, not in mvarPollChanges.
                     PCIndex = A
                     PCLastFound.ChangeAt = Rec.ChangeAt
@@ -1626,8 +1628,8 @@ Public Module Class_NoObfuscation
             Return L.ToArray
         End Function
         Public Function AGIEndPoints_EP(ByVal EP As Byte) As clsAGITable()
-            If AGITableEPs Is Nothing Then Return Nothing
-            If AGITableEPs.Count < 1 Then Return Nothing
+            If AGITableEPs Is Nothing AndAlso EP > 0 Then Return Nothing
+            If EP > 0 AndAlso AGITableEPs.Count < 1 Then Return Nothing
             Dim AGI As clsAGITable = Nothing
             ' EP 0 answers with the root entries.
             If EP < 1 Then
