@@ -98,6 +98,7 @@ Partial Class ZWApplication
 
         ' EndPoint 0 falls back to the child's CommandClass_Instance, the same rule as the add.
         If EndPoint < 1 Then
+            If zd.ZWData Is Nothing Then Return "ERROR"
             If zd.ZWData.CommandClass_Instance > 0 Then EndPoint = zd.ZWData.CommandClass_Instance
         End If
         Dim res As String = ""
