@@ -106,7 +106,7 @@ Friend Class clsControllerSupports
         'The original code says the byte starts at 1, but it appears by testing that it 0 based i.e., the first byte is index 0, offset 0.
         BitX = Bytex * 8
         BitX = Temp - BitX
-        ByteRemain = CByte(BitX And 15)
+        ByteRemain = CByte(1 << BitX)
         ' Functions beyond the supplied bytes report False rather than failing. DataBytes stays
         ' Nothing until BytesInput accepts a non-empty array, so check Loaded before calling.
         If Bytex > DataBytes.Length - 1 Then Return False
@@ -696,11 +696,11 @@ End Class
             ' Scale_Supported uses, while Populated keeps its previous value.
             _Version = Version
             Try
-                ' A 2-byte array becomes the frame itself, by reference. A longer array is read
+                ' A 2-byte array is copied to become the frame. A longer array is read
                 ' from offset 2, so it needs at least 4 bytes. A 3-byte array makes Array.Copy
                 ' throw, which the Catch only logs.
                 If value.Length = 2 Then
-                    _frame2 = value
+                    _frame2 = CType(value.Clone(), Byte())
                 Else
                     Array.Copy(value, 2, _frame2, 0, 2)
                 End If
@@ -778,7 +778,7 @@ End Class
                             Case 1
                                 If _Scale_Supported = 1 Then Return ZW_ConstantsEnums.ZW_METER_SCALE_SUPPORTED_VALUES.ACCUMULATED
                             Case 2
-                                If _Scale_Supported = 1 Then Return ZW_ConstantsEnums.ZW_METER_SCALE_SUPPORTED_VALUES.ACCUMULATED
+                                If _Scale_Supported = 2 Then Return ZW_ConstantsEnums.ZW_METER_SCALE_SUPPORTED_VALUES.ACCUMULATED
                         End Select
                 End Select
                 Return ZW_ConstantsEnums.ZW_METER_SCALE_SUPPORTED_VALUES.NOT_SUPPORTED
