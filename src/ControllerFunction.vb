@@ -69,6 +69,8 @@ Imports System.Threading
     ''' </summary>
     Friend Op_Timeout As New TimeSpan(0, 0, 120)
     Friend SPIF As clsSmallProcInterfaceReassign = Nothing
+    Private Shared ReadOnly OnlyOneLock As New Object
+    Private KeepCreatingDevices As Boolean = False
     ''' <summary>
     ''' This receives progress lines, many of them built with HTML font tags. Add passes each
     ''' one through StripHTML first and keeps it until the page takes it (TakeNew).
@@ -252,11 +254,19 @@ Imports System.Threading
         Try
             ' The flag is set before dispatch. Each operation clears it at its end, and it is
             ' cleared again after the saves below.
-            ZWave_Controller_OnlyOne = True
+            SyncLock OnlyOneLock
+                If ZWave_Controller_OnlyOne Then
+                    Result = False
+                    ErrorString = "The Z-Wave class/network already has a controller function going on."
+                    Exit Sub
+                End If
+                ZWave_Controller_OnlyOne = True
+            End SyncLock
+            KeepCreatingDevices = False
 
             Dim Success As Boolean = False
 
-            If Not Running AndAlso APITarget IsNot Nothing Then
+            If APITarget IsNot Nothing Then
                 ControllerMsgTime = Date.MinValue
             End If
             Select Case Func
@@ -342,10 +352,11 @@ Imports System.Threading
         End Try
 
         ' The flags are cleared here only when the target still has its gZWave object. The
-        ' called operation has already cleared them itself.
+        ' called operation has already cleared them itself. CreatingDevices is kept when a
+        ' scan or include was refused because another synchronization holds it.
         If APITarget IsNot Nothing Then
             If APITarget.gZWave IsNot Nothing Then
-                CreatingDevices = False
+                If Not KeepCreatingDevices Then CreatingDevices = False
                 ZWave_Controller_OnlyOne = False
             End If
         End If
@@ -711,6 +722,7 @@ Imports System.Threading
                 Status.Add("Starting move operation...")
                 If APITarget.Move_This_Interface_to_Network(Me, MyN.HomeID) = True Then
                     Status.Add("Move Operation Completed Successfully.")
+                    Result = True
                 Else
                     Call LogInfo("The operation to move interface " & APITarget.gFriendlyName & " to another network FAILED.  Please check the interface.", Me, "#FF0000")
                 End If
@@ -1577,13 +1589,14 @@ Imports System.Threading
                 Dim DoneSend As Boolean = False
                 Dim DoneRec As Boolean = False
                 Dim FaultAbort As Boolean = False
+                Dim LearnStartedSeen As Boolean = False
 
-                ' Each pass refreshes both responses, handles any abort, then processes the
-                ' receive side (StepA1) and the send side (StepB1), checks for errors, and
-                ' waits 50 ms.
+                ' Each pass refreshes the response of each side not yet done, handles any abort,
+                ' then processes the receive side (StepA1) and the send side (StepB1), checks for
+                ' errors, and waits 50 ms.
                 Do
-                    AI_ReplNode.OpResponse = APITarget.Response(AI_ReplNode.OpRet)
-                    SIS_AddNode.OpResponse = SISAPI.Response(SIS_AddNode.OpRet)
+                    If Not DoneRec Then AI_ReplNode.OpResponse = APITarget.Response(AI_ReplNode.OpRet)
+                    If Not DoneSend Then SIS_AddNode.OpResponse = SISAPI.Response(SIS_AddNode.OpRet)
                     ' Abort is also raised internally after a NOT_PRIMARY or FAILED reply, so
                     ' either source leads here on a later pass.
                     If Abort Then
@@ -1766,10 +1779,9 @@ Imports System.Threading
                         Exit Do
                     End If
 
-' This is the target of GoTo when the SIS side has finished and only the receive side is still
-' pending. The jump lands after the Response refresh and the abort block at the top of the loop.
+' DoneRec stops the receive side from being handled again after the receiver has finished.
 StepA1:
-                    If AI_ReplNode.OpResponse IsNot Nothing Then
+                    If AI_ReplNode.OpResponse IsNot Nothing And DoneRec = False Then
                         If AI_ReplNode.OpResponse.Started Then
                             If StatusShown = False Then
                                 Status.Add("Replicate Receive started...")
@@ -1778,7 +1790,10 @@ StepA1:
                             If AI_ReplNode.OpResponse.Error_Abort = False Then
                                 Select Case AI_ReplNode.OpResponse.StatusReturn.LEARN_MODE_Status
                                     Case ZW_ControllerConst.LEARN_MODE_Status.LEARN_MODE_STARTED
-                                        OperationTime = Date.Now
+                                        If Not LearnStartedSeen Then
+                                            LearnStartedSeen = True
+                                            OperationTime = Date.Now
+                                        End If
                                     Case ZW_ControllerConst.LEARN_MODE_Status.LEARN_MODE_FAILED
                                         ErrorString = "Error - Replicate Receive Failed reported by controller - you may try again.  Use ""Restart"" on your controller if necessary."
                                         Result = False
@@ -1986,19 +2001,10 @@ StepB1:
                     End If
                     If FaultAbort Then Exit Do
                     ' When both sides are done the loop ends. When only one side is done,
-                    ' control jumps back to the section for the side still pending, skipping
-                    ' the other side's handling.
+                    ' the next pass handles only the side still pending.
                     If DoneRec And DoneSend Then
 
                         Exit Do
-
-                    ElseIf DoneSend And DoneRec = False Then
-
-                        GoTo StepA1
-
-                    ElseIf DoneRec And DoneSend = False Then
-
-                        GoTo StepB1
 
                     End If
 
@@ -2090,7 +2096,7 @@ StepB1:
                         ' Setting Error_Abort makes the Error_Abort check near the end of this
                         ' same pass end the loop. A user abort therefore finishes within one
                         ' pass after the abort command and the 5-second wait.
-                        AI_ReplNode.OpResponse.Error_Abort = True
+                        If AI_ReplNode.OpResponse IsNot Nothing Then AI_ReplNode.OpResponse.Error_Abort = True
                     End If
                     If AI_ReplNode.OpResponse IsNot Nothing Then
                         If AI_ReplNode.OpResponse.Started Then
@@ -2739,7 +2745,8 @@ StepB1:
             Else
                 ErrorString = "A synchronization is already in progress - please wait for that to finish before launching a new one."
                 Result = False
-                Exit Try
+                KeepCreatingDevices = True
+                Exit Sub
             End If
             Started = Date.Now
             Status.Add("Loading network information from your Z-Wave interface...")
@@ -2831,6 +2838,7 @@ StepB1:
             Else
                 ErrorString = "A synchronization is already in progress - please wait for that to finish before launching a new operation."
                 Result = False
+                KeepCreatingDevices = True
                 Exit Sub
             End If
             OperationTime = Date.Now
