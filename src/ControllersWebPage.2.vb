@@ -412,7 +412,11 @@ Partial Public Class ControllersWebPage
                                     sbDev.Append(HTML_StartCell("tablecell", 1, Web_UI_Util.HTML_Align.LEFT, False, 0, "", Web_UI_Util.HTML_VertAlign.NotSet, 0) & vbCrLf)
                                     'Note: This displays the value derived from HS both as an analysis
                                     ' and debugging tool for the user.
-                                    sbDev.Append(Control.CTRL_NodeCountLocal.ToString)
+                                    If Control Is Nothing Then
+                                        sbDev.Append(Web_UI_Util.AddNBSP(1))
+                                    Else
+                                        sbDev.Append(Control.CTRL_NodeCountLocal.ToString)
+                                    End If
                                     sbDev.Append("</td>" & vbCrLf)
 
                                     'interface name value
