@@ -248,8 +248,6 @@ Partial Public Class ControllersWebPage
                 End If
             End If
             stb.Append("</td>" & vbCrLf)
-            stb.Append("</td>" & vbCrLf)
-            stb.Append("</td>" & vbCrLf)
         ElseIf ISet.IFace.ZType = ZW_ConstantsEnums.ZwaveInterfaceType.ETHERNET Then
             stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False) & vbCrLf)
             tb = New jqTextBox("IPAddress_" & ISet.Unique, "text", ISet.IPAddress, Me.PageName, 14, True)
