@@ -203,8 +203,7 @@ Partial Public Class ControllersWebPage
                     Dim jq As clsJQuery.jqButton
                     Dim NewLine As Boolean = False
 
-                    If DoTheRest And Not MyManageModeInProgress And MyManageModeGo And ControllerOK() Then
-                    Else
+                    If DoTheRest And Not MyManageModeInProgress And ManageMode = ZW_ControllerConst.enumMM.aa_No_Action And Not MyManageModeGo Then
                         If MyManageMode = ZW_ControllerConst.enumMM.cc_Test_Connectivity Then
                             jq = New clsJQuery.jqButton("GO_" & Unique & "-" & Convert.ToInt32(MyManageMode).ToString, "START", PageName, True)
                             str.Append(jq.Build)
