@@ -98,6 +98,8 @@ Partial Public Class ControllersWebPage
             If Not (queryString = "") Then
 
 
+                If ((userRights And 1) Or (userRights And 8)) <> 0 Then Return ""
+
                 parts = HttpUtility.ParseQueryString(queryString)
 
                 If Not parts Is Nothing Then
