@@ -8,7 +8,7 @@ Module CryptoAPI
     Private Const SERVICE_PROVIDER As String = "Microsoft Base Cryptographic Provider v1.0"
     Private Const KEY_CONTAINER As String = "Metallica"
 
-    Private Declare Function CryptGetProvParam Lib "advapi32.dll" Alias "CryptGetProvParam" (ByVal hProv As Integer, ByVal dwParam As Integer, ByRef pbData As String, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Integer
+    Private Declare Function CryptGetProvParam Lib "advapi32.dll" Alias "CryptGetProvParam" (ByVal hProv As Integer, ByVal dwParam As Integer, ByRef pbData As Byte, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Integer
     Private Const PP_NAME As Integer = 4
     Private Const PP_CONTAINER As Integer = 6
 
@@ -52,14 +52,14 @@ Module CryptoAPI
             Try
                 EncryptData = HSCompWebTable.Encrypt_Real(data) 'Will use the hard coded password, sa, and ir
             Catch ex As Exception
-                Console.WriteLine("Error", "Exception in E2: " & ex.Message)
+                Console.WriteLine("Error: Exception in E2: " & ex.Message)
                 EncryptData = ""
             End Try
         Else
             Try
                 EncryptData = HSCompWebTable.Encrypt(data, Password, SaltPhrase, InitVector)
             Catch ex As Exception
-                Console.WriteLine("Error", "Exception in E2: " & ex.Message)
+                Console.WriteLine("Error: Exception in E2: " & ex.Message)
                 EncryptData = ""
             End Try
         End If
@@ -115,7 +115,7 @@ Module CryptoAPI
         Dim DataLen As Integer
         Dim sReturn As String = ""
 
-        If CryptAcquireContext(CSPKeyHandle, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, CRYPT_NEWKEYSET) = 0 Then
+        If CryptAcquireContext(CSPKeyHandle, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, CRYPT_NEWKEYSET) = 0 AndAlso CryptAcquireContext(CSPKeyHandle, KEY_CONTAINER, SERVICE_PROVIDER, PROV_RSA_FULL, 0) = 0 Then
             HandleError("Error during CryptAcquireContext for a new key container." + vbCrLf + "A container with this name probably already exists.")
             Return ""
         End If
@@ -214,7 +214,7 @@ Module CryptoAPI
         Dim i As Integer
         Dim returnstring As String
         returnstring = ""
-        For i = LBound(ByteArray) To (LBound(ByteArray) + lLength)
+        For i = LBound(ByteArray) To (LBound(ByteArray) + lLength - 1)
             returnstring = returnstring & Chr(ByteArray(i))
         Next
         ByteToStr = returnstring
