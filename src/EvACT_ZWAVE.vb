@@ -300,10 +300,10 @@ Friend Class EvACT_ZWAVE
                         If (protNodes IsNot Nothing) Then
                             If (protNodes.Length > 0) Then
                                 ' The stored ZA_int is one above the protection mode sent: 1 gives
-                                ' 0, 2 gives 1 and 3 gives 2. Values above 3 fall back to 0. Only
-                                ' the upper side is clamped.
+                                ' 0, 2 gives 1 and 3 gives 2. Values above 3 or below 1 fall back
+                                ' to 0.
                                 Dim protMode As Integer = ZA_int - 1
-                                If protMode > 2 Then
+                                If protMode > 2 OrElse protMode < 0 Then
                                     protMode = 0
                                 End If
                                 _network.gZWave.ZWMain.App.PROTECTION_PROTECTION_SET(protNodes, protMode, True)     'True = wait for devices to change state
@@ -314,9 +314,9 @@ Friend Class EvACT_ZWAVE
                         If (protNodes IsNot Nothing) Then
                             If (protNodes.Length > 0) Then
                                 ' The same mapping applies as in the all-network branch: ZA_int 1
-                                ' to 3 gives mode 0 to 2, and anything above 3 gives 0.
+                                ' to 3 gives mode 0 to 2, and anything above 3 or below 1 gives 0.
                                 Dim protMode As Integer = ZA_int - 1
-                                If protMode > 2 Then
+                                If protMode > 2 OrElse protMode < 0 Then
                                     protMode = 0
                                 End If
                                 _network.gZWave.ZWMain.App.PROTECTION_PROTECTION_SET(protNodes, protMode, False)     'False = don't wait for devices to change state
@@ -889,7 +889,7 @@ Friend Class EvACT_ZWAVE
                                             For Each ch As clsZWaveDevice In devs
                                                 ' Of the associated devices, only those of the
                                                 ' SCENE_CONTROLLER_CONF class are marked.
-                                                If (ch.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.SCENE_CONTROLLER_CONF) Then
+                                                If (ch IsNot Nothing) AndAlso (ch.ZWData IsNot Nothing) AndAlso (ch.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.SCENE_CONTROLLER_CONF) Then
                                                     If (Result) Then
                                                         If ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On Then
                                                             Util.UpdateValueMarkChange(ch, 255, "Indicator On", "", "", False)
