@@ -30,7 +30,7 @@ Friend Class HSCompWebTable
     End Function
 
     Public Shared Function Encrypt(ByVal plainText As String, ByVal passPhrase As String, ByVal sa As String, ByVal ir As String) As String
-        If Not _Initialized Then Console.WriteLine("Warning", "Attempt to Encrypt failed, not initialized") : Return ""
+        If Not _Initialized Then Console.WriteLine("Warning: Attempt to Encrypt failed, not initialized") : Return ""
 
         If plainText Is Nothing Then Return ""
         If plainText.Trim = "" Then Return ""
@@ -106,7 +106,7 @@ Friend Class HSCompWebTable
             ' Return encrypted string.
             Return "HSENC2" & cipherText
         Catch ex As Exception
-            Console.WriteLine("Error", "In Encrypt_RealX:" & ex.Message)
+            Console.WriteLine("Error: In Encrypt_RealX:" & ex.Message)
             Return ""
         End Try
 
