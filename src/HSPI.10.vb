@@ -348,10 +348,12 @@ Partial Public Class HSPI
                     Else
                         If Not zDevice.ZWRoot.Node_Type = GenericDevices.Types.SwitchRemote Then
 
-                            ' This probe also writes EVA.ZA_int, either to 0 or to the scene
-                            ' button, for each device it probes.
+                            ' This probe also writes EVA.ZA_int, so the stored value is kept
+                            ' and put back after each device it probes.
                             cLocation = Nothing
+                            Dim SavedInt = EVA.ZA_int
                             Indicator_Buttons(zDevice, zNet, cLocation, sUnique, EVA)
+                            EVA.ZA_int = SavedInt
                             ' With no button list the device is dropped. A list of exactly 2 items
                             ' holds only the blank and "All Buttons" entries, so the device has no
                             ' usable buttons and is dropped too.
@@ -417,6 +419,7 @@ Partial Public Class HSPI
         sb.Append(cDevice.Build)
         sb.Append("</td>" & vbCrLf)
 
+        zDevice = Nothing
         If EVA.ZA_ref > 0 Then
             Try
                 zDevice = DM.Device_Get(EVA.ZA_ref)
