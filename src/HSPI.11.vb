@@ -326,7 +326,7 @@ skip:
                         End Select
 
                         pp.Name = sDevLine
-                        p.Add(pp)
+                        If Not p.Contains(pp) Then p.Add(pp)
 
                     End If
                 Next
