@@ -121,7 +121,7 @@ Partial Public Class HSPI
                 Dim checkresult As String = ControllerPage.ControllerActionCheck(doit)
                 If checkresult <> "" Then
                     sResult = checkresult
-                    ControllerPage.MyControllerFunc.ErrorString = ""
+                    If ControllerPage.MyControllerFunc IsNot Nothing Then ControllerPage.MyControllerFunc.ErrorString = ""
                 Else
                     If ControllerPage IsNot Nothing AndAlso ControllerPage.MyControllerFunc IsNot Nothing Then
                         ' If the previous function has finished, the stale in-progress flag is
