@@ -169,13 +169,13 @@ Partial Public Class HSPI
                         If bDeviceValid = False Then
                             StringBuilder.Append(HTML_Font("", "", "event_Txt_Error") & "(A Z-Wave device supporting User Code command class must be chosen first.)</font>")
                         Else
-                            ' The slot must be at least 1 and strictly below User_Codes_Count.
-                            ' With a count of 30, slots 1 through 29 are described, while slot 0
-                            ' or 30 gets the "location must be chosen" message. Remove user code
+                            ' The slot must be at least 1 and at most User_Codes_Count.
+                            ' With a count of 30, slots 1 through 30 are described, while slot 0
+                            ' or 31 gets the "location must be chosen" message. Remove user code
                             ' below uses the same bounds.
                             If theDevice.ZWData.User_Codes_Count > 0 AndAlso _
                                 theAction.ZA_int > 0 AndAlso _
-                                theAction.ZA_int < theDevice.ZWData.User_Codes_Count Then
+                                theAction.ZA_int <= theDevice.ZWData.User_Codes_Count Then
                                 'We have more checks to make.... 
 
                                 Dim sUserCode As String = ""
@@ -222,7 +222,7 @@ Partial Public Class HSPI
                         Else
                             If theDevice.ZWData.User_Codes_Count > 0 AndAlso _
                                 theAction.ZA_int > 0 AndAlso _
-                                theAction.ZA_int < theDevice.ZWData.User_Codes_Count Then
+                                theAction.ZA_int <= theDevice.ZWData.User_Codes_Count Then
                                 StringBuilder.Append("Remove user code ")
                                 StringBuilder.Append("<b>" & HTML_Font("", "", "event_Txt_Selection") & theAction.ZA_int.ToString & "</font></b>")
                                 StringBuilder.Append(" on device ")
