@@ -483,6 +483,7 @@ Partial Public Class HSPI
                 If Not Util.SerializeObject(actArgs, data) Then
                     Util.LogError("Serialization of the event action failed! ", Nothing, "")
                     mRet.sResult = "Error, Serialization Failed."
+                    Return mRet
                 Else
                     mRet.DataOut = data
                 End If
@@ -492,6 +493,7 @@ Partial Public Class HSPI
 
                 Util.LogError("Serialization of the event action failed, error= " & ex.Message, Nothing, "")
                 mRet.sResult = "Error, Serialization Failed. Ex=" & ex.Message
+                Return mRet
             End Try
 
         Catch ex As Exception
