@@ -29,8 +29,6 @@ Partial Public Class HSPI
     Private FunctionMessageNodeID As Integer
     Private AuditRef, NodeSettingsRef, NodeAssocRef As Integer
 
-    Private vst As Class_NoObfuscation.ZWaveVersionInfo
-
     Friend Shared ReturnMeTo As CDReturnTo
     Friend SPIF As clsSmallProcInterfaceReassign
 

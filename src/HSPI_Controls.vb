@@ -21,6 +21,8 @@ Imports System.Threading
 Partial Public Class HSPI
     Implements IPlugInAPI
 
+    Private ReadOnly FirmwareVersionByDevice As New Dictionary(Of String, Class_NoObfuscation.ZWaveVersionInfo)
+
 
 #Region "Web Page Processing Related"
     ''' <summary>
@@ -94,7 +96,7 @@ Partial Public Class HSPI
             ' The fragment size is read big-endian from bytes 8 and 9. A zero high byte falls back
             ' to 40 whatever byte 9 holds. For example, bytes 0x00,0x80 give 40, not 128, and
             ' bytes 0x01,0x00 give 256.
-            fsize = zd.Firmware_Report(8)
+            If zd.Firmware_Report.Length > 9 Then fsize = zd.Firmware_Report(8)
             If fsize = 0 Then
                 fsize = 40
             Else
@@ -240,7 +242,7 @@ Partial Public Class HSPI
                             ' A stored-OK completion is rewritten to DoneUpdatingVersion before
                             ' anything else. This makes the 4-second pause, the version query and
                             ' the full device resync run once. Later renders skip this block and
-                            ' only show the version already held in vst.
+                            ' only show the version already held for this device.
                             If (zd.Firmware_Completion_Status = FIRMWARE_UPDATE_MD_STATUS_REPORT_STATUS.Image_stored_ok_device_restarting) Or (zd.Firmware_Completion_Status = FIRMWARE_UPDATE_MD_STATUS_REPORT_STATUS.DoneUpdatingVersion) Or (zd.Firmware_Completion_Status = FIRMWARE_UPDATE_MD_STATUS_REPORT_STATUS.Image_stored_ok_restart_required) Then
 
                                 If (zd.Firmware_Completion_Status <> FIRMWARE_UPDATE_MD_STATUS_REPORT_STATUS.DoneUpdatingVersion) Then
@@ -248,16 +250,22 @@ Partial Public Class HSPI
                                     ' Blocks this page request for 4 seconds before the version is
                                     ' read back from the device.
                                     Thread.Sleep(4000)
-                                    vst = zd.API(Nothing).App.VERSION_VERSION_GET(zd.Node_ID, False)
+                                    Dim newVst As Class_NoObfuscation.ZWaveVersionInfo = zd.API(Nothing).App.VERSION_VERSION_GET(zd.Node_ID, False)
+                                    SyncLock FirmwareVersionByDevice
+                                        FirmwareVersionByDevice(zd.dvRef.ToString) = newVst
+                                    End SyncLock
                                     zd.API(Nothing).gZWave.Devices_00_Start(False, Nothing, SyncType.Full, zd, 0)
 
                                 End If
 
-                                ' vst is a class field, so the version read after the update still
-                                ' shows on later renders that skip the query. The one field is
-                                ' shared by every device this instance renders.
-                                If (vst IsNot Nothing) Then
-                                    sTmp.Append("Version: " & vst._AppString.ToString)
+                                ' The version is kept per device, so the version read after the
+                                ' update still shows on later renders that skip the query.
+                                Dim devVst As Class_NoObfuscation.ZWaveVersionInfo = Nothing
+                                SyncLock FirmwareVersionByDevice
+                                    FirmwareVersionByDevice.TryGetValue(zd.dvRef.ToString, devVst)
+                                End SyncLock
+                                If (devVst IsNot Nothing) Then
+                                    sTmp.Append("Version: " & devVst._AppString.ToString)
                                 End If
                                 sTmp.Append("<br>" & vbCrLf)
                             End If
@@ -340,6 +348,7 @@ Partial Public Class HSPI
                             ' message is shown in red and t_crc16 stays 0.
                             t_crc16 = Zensys.Utils.Util.CalcCrc16(New List(Of Byte)(zd.FIRMWARE_UPDATE))
                         Catch ex As Exception
+                            zd.FIRMWARE_UPDATE = Nothing
                             sTmp.Append(Web_UI_Util.HTML_StartFont("#FF0000") & "<b>")
                             sTmp.Append("Error reading firmware file: " & ex.Message)
                             sTmp.Append("</b></font>")
