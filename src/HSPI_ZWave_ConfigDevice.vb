@@ -185,9 +185,9 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                 Catch ex As Exception
                                     zwDevice = Nothing
                                 End Try
-                                If (Not zwDevice Is Nothing) Then
-                                    zwDevice.Firmware_File = dest
-                                End If
+                            End If
+                            If (Not zwDevice Is Nothing) Then
+                                zwDevice.Firmware_File = dest
                             End If
                         End If
                     End If
