@@ -327,9 +327,10 @@ Class RFNSObject
                                 Dim ReplaceStarted As Boolean = zIf.MyNetwork.Classes_Present(mvarNodeID)
                                 zIf.App.DS_Get_Protocol_NodeInfo(mvarNodeID)
 
+                                ySleeprAdd = 0
                                 Do
                                     System.Threading.Thread.Sleep(100)
-                                    ySleeprAdd += 100
+                                    ySleeprAdd += 1
                                 Loop While zIf.MyNetwork.Classes_Present(mvarNodeID) = False And ySleeprAdd < 50
 
                                 ' A fixed 3 s pause before the class check.
@@ -342,8 +343,9 @@ Class RFNSObject
                                     If zIf.gZWave.XDS_Security_Add_Node(mvarNodeID) = False Then
                                         Status = "Could not add new node securely, a security scheme could not be negotiated."
                                         UpdateJSONStatus(Status)
-                                        ' NextLoop skips clearing respf, and this outcome is not
+                                        ' NextLoop skips clearing respf; this outcome is
                                         ' added to iFail.
+                                        iFail += 1
                                         GoTo NextLoop
                                     End If
                                 End If
@@ -359,7 +361,9 @@ Class RFNSObject
                                 Status = "Successfully replaced node " & mvarNodeID.ToString & " in interface " & zIf.gFriendlyName & "."
                                 UpdateJSONStatus(Status)
                             Catch ex As Exception
-
+                                iFail += 1
+                                Status = "Failed to replace node " & mvarNodeID.ToString & " in interface " & zIf.gFriendlyName & ": " & ex.Message
+                                UpdateJSONStatus(Status)
                             End Try
                         ' Removal succeeded. Controllers without Explorer support are soft reset
                         ' and given SOFT_RESET_TIME to restart before controller info is reread.
