@@ -327,9 +327,8 @@ Public Class ScenesWebPage
             End If
             If newscene Is Nothing Then newscene = ""
             If ThisZWNetwork Is Nothing = False Then
-                ' The scene object is looked up only from the name stored for this user. The name
-                ' from the current query string is saved to Sceney above and does not cause a
-                ' lookup here.
+                ' The scene object is looked up from the name in the current query string or,
+                ' when none was given, from the name stored for this user.
                 If String.IsNullOrEmpty(newscene.Trim) = True Then
                     Try
                         newscene = Sceney.Item(user).ToString
@@ -337,7 +336,8 @@ Public Class ScenesWebPage
                         newscene = ""
                     End Try
                     If newscene Is Nothing Then newscene = ""
-                    If String.IsNullOrEmpty(newscene.Trim) = False Then
+                End If
+                If String.IsNullOrEmpty(newscene.Trim) = False Then
 
                         thisscene = Nothing
                         Try
@@ -346,7 +346,6 @@ Public Class ScenesWebPage
                             thisscene = Nothing
                         End Try
 
-                    End If
                 End If
             End If
 
@@ -780,6 +779,7 @@ Public Class ScenesWebPage
                                         ' A reference of 0 or less has no device to look up. The
                                         ' row still shows its node ID, and later only a remove
                                         ' button.
+                                        ThisDevice = Nothing
                                         If Thisdata.dvRef > 0 Then
 
                                             ThisDevice = Nothing
@@ -1107,6 +1107,7 @@ Public Class ScenesWebPage
                                             ' add list, matched by device reference.
                                             If thisscene.AllSceneData_Array Is Nothing = False Then
                                                 For iy As Integer = 0 To thisscene.AllSceneData_Array.Length - 1
+                                                    If thisscene.AllSceneData_Array(iy) Is Nothing Then Continue For
                                                     If thisscene.AllSceneData_Array(iy).dvRef = ThisDevice.dvRef Then
                                                         inScene = True
                                                         Exit For
