@@ -146,6 +146,7 @@ Partial Module Util
         Else
             zd = zdx.GetParent
         End If
+        If zd Is Nothing Then Return True
 
         If zd.ZWData Is Nothing Then Return True
 
