@@ -564,9 +564,9 @@ Partial Module Util
                 ' The thread waits only when the queue is empty, so a backlog drains without
                 ' pauses. The wait lasts up to 5 seconds unless AREV_ZWEA is set first, so
                 ' producers should set it after enqueueing to get prompt handling.
-                If zwEventActionQ.Count = 0 Then
+                If zwEventActionQ Is Nothing OrElse zwEventActionQ.Count = 0 Then
                     AREV_ZWEA.Reset()
-                    AREV_ZWEA.WaitOne(5000, True)
+                    If zwEventActionQ Is Nothing OrElse zwEventActionQ.Count = 0 Then AREV_ZWEA.WaitOne(5000, True)
                 End If
 
             Loop
