@@ -372,7 +372,7 @@ GenNew:
             If Not [Enum].IsDefined(GetType(LogType), LType) Then LType = LogType.LOG_ERROR
             Dim LH As strLogHold
             If LogHold IsNot Nothing Then
-                If LogHold.Count > 0 Then
+                If LogHold.Count > 0 AndAlso hs IsNot Nothing Then
                     Do While LogHold.Count > 0
                         LH = LogHold.Dequeue
                         If String.IsNullOrEmpty(Color.Trim) Then
