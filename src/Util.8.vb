@@ -5,6 +5,7 @@ Imports System.Text
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 
+Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.IO
 Imports HomeSeerAPI
@@ -158,6 +159,7 @@ Partial Module Util
         Try
             typeOut = ObjOut.GetType
             ObjOut = Nothing
+            Binary.Binder = New KnownTypesBinder(typeOut)
             MemoryStream = New MemoryStream(bteIn)
             any = Binary.Deserialize(MemoryStream)
             If any Is Nothing Then Return False
@@ -215,6 +217,34 @@ Partial Module Util
         End Try
         Return False
     End Function
+    Private NotInheritable Class KnownTypesBinder
+        Inherits SerializationBinder
+        Private ReadOnly _asms As Assembly()
+        Public Sub New(ByVal expected As Type)
+            _asms = New Assembly() {expected.Assembly, Assembly.GetExecutingAssembly(), GetType(clsZWaveDevice).Assembly, GetType(METER_REPORT_METER_TYPE).Assembly, GetType(HomeSeerAPI.CAPI.CAPIControl).Assembly}
+        End Sub
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim t As Type = Assembly.Load(assemblyName).GetType(typeName, False)
+            If t Is Nothing OrElse Not Allowed(t) Then Throw New SerializationException("Type not permitted: " & typeName)
+            Return t
+        End Function
+        Private Function Allowed(ByVal t As Type) As Boolean
+            If t.IsArray Then Return Allowed(t.GetElementType)
+            If t.IsGenericType AndAlso Not t.IsGenericTypeDefinition Then
+                For Each a As Type In t.GetGenericArguments
+                    If Not Allowed(a) Then Return False
+                Next
+                Return Allowed(t.GetGenericTypeDefinition)
+            End If
+            If t.IsEnum OrElse t.IsPrimitive Then Return True
+            If t.Assembly Is GetType(Object).Assembly Then
+                If t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(DateTime) OrElse t Is GetType(TimeSpan) OrElse t Is GetType(Guid) OrElse t Is GetType(Nullable(Of )) Then Return True
+                If GetType(StringComparer).IsAssignableFrom(t) Then Return True
+                Return t.Namespace = "System.Collections.Generic" OrElse t.Namespace = "System.Collections" OrElse t.Namespace = "System.Globalization"
+            End If
+            Return Array.IndexOf(_asms, t.Assembly) >= 0
+        End Function
+    End Class
 #End Region
 
 #Region "Utility"
