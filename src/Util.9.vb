@@ -97,9 +97,10 @@ Partial Module Util
         Friend Finished As Boolean
 
         Public Sub Sandwiches()
-            Dim wh As New Threading.ManualResetEvent(False)
-            ' A zero or negative period skips the wait, so Finished is set at once.
-            If PeriodMS > 0 Then wh.WaitOne(CInt(PeriodMS))
+            Using wh As New Threading.ManualResetEvent(False)
+                ' A zero or negative period skips the wait, so Finished is set at once.
+                If PeriodMS > 0 Then wh.WaitOne(CInt(PeriodMS))
+            End Using
             Finished = True
         End Sub
     End Class
