@@ -187,7 +187,7 @@ Partial Module Util
             Thread.Sleep(2000)
             Try
                 Dev = CType(hs.GetDeviceEnumerator, Scheduler.Classes.clsDeviceEnumeration)
-                If Dev Is Nothing Then Exit Sub
+                If Dev Is Nothing Then Exit Try
                 Do While Not Dev.Finished
                     DevStuff = Dev.GetNext
                     If DevStuff Is Nothing Then Continue Do
