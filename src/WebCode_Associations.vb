@@ -461,7 +461,7 @@ Public Class WebCode_Associations
                 DestDrop.AddItem(" ", " ", True)
                 If zWaveNet.gNoHSZWave = False Then
                     ' The HomeSeer choice is omitted when gNoHSZWave is set.
-                    DestDrop.AddItem("HomeSeer", "-1", True)
+                    DestDrop.AddItem("HomeSeer", "-1", destRef = -1)
                 End If
 
                 If slAll IsNot Nothing AndAlso slAll.Count > 0 Then
@@ -547,7 +547,7 @@ Public Class WebCode_Associations
                                             ' sd is left at the matched device.
                                             If sd IsNot Nothing AndAlso sd.ZWData IsNot Nothing AndAlso sd.Node_ID = ane2.Node Then FoundDev = True
                                             If ane2.Endpoint > 0 Then
-                                                If sd.ZWData.CommandClass_Instance <> ane2.Endpoint Then
+                                                If sd Is Nothing OrElse sd.ZWData Is Nothing OrElse sd.ZWData.CommandClass_Instance <> ane2.Endpoint Then
                                                     FoundDev = False
                                                 End If
                                             End If
