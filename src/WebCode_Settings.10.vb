@@ -80,7 +80,8 @@ Partial Public Class WebCode_Settings
                         'ZW31x/32x
                         If clsZwave.IsAEONEnergyPowerStrip(zd) Then
                             st.Append(Web_UI_Util.FormCheckBox("Meter (kWh)", "AS" & (item - 100).ToString & "_kW_T", "2", Util.IIf((current_parm_val And 2) <> 0, True, False), False) & vbCrLf)
-                            st.Append(Web_UI_Util.FormCheckBox("Meter (W)", "AS" & (item - 100).ToString & "_W_T", "32", Util.IIf((current_parm_val And &H200) <> 0, True, False), False) & vbCrLf)
+                            ' The Set of group 1 sends the W box's 32 as &H7E00, groups 2 and 3 send 32 as it is.
+                            st.Append(Web_UI_Util.FormCheckBox("Meter (W)", "AS" & (item - 100).ToString & "_W_T", "32", Util.IIf((current_parm_val And If(item = 101, &H200, 32)) <> 0, True, False), False) & vbCrLf)
                         Else
                             st.Append(Web_UI_Util.FormCheckBox("Meter (kWh)", "AS" & (item - 100).ToString & "_kW_T", "8", Util.IIf((current_parm_val And 8) <> 0, True, False), False) & vbCrLf)
                             st.Append(Web_UI_Util.FormCheckBox("Meter (W)", "AS" & (item - 100).ToString & "_W_T", "4", Util.IIf((current_parm_val And 4) <> 0, True, False), False) & vbCrLf)
