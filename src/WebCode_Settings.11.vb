@@ -132,7 +132,7 @@ Partial Public Class WebCode_Settings
                     ' stays empty apart from the warning.
                     dl3 = New clsJQuery.jqDropList("fibaro_tamper_mode", PageName, False)
                     If Success = True Then
-                        dl3.AddItem("Unknown", "0", True)
+                        dl3.AddItem("Unknown", current_parm_val.ToString, True)
                         ' Util.IIf returns Object, so CBool is needed under Option Strict On. The
                         ' drop list offers only modes 0, 1 and 4. Any other value read matches no
                         ' mode entry, so only "Unknown" is marked selected.
