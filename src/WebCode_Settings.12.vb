@@ -336,7 +336,7 @@ Partial Public Class WebCode_Settings
                         IIf(((current_parm_val And 1) <> 0), True, False), False) & vbNewLine)
 
                     ' Additional options for model 100 only
-                    If (zd.ZWRoot.Manufacturer_Prod_Type = 258) And (zd.ZWRoot.Manufacturer_Prod_ID = 100) Then
+                    If ((zd.ZWRoot.Manufacturer_Prod_Type = 258) Or (zd.ZWRoot.Manufacturer_Prod_Type = 2)) And (zd.ZWRoot.Manufacturer_Prod_ID = 100) Then
 
                         st.Append(FormCheckBox("Ultraviolet (Index)", "AS" & (AS_grp - 100).ToString & "_16", "16",
                             IIf(((current_parm_val And 16) <> 0), True, False), False) & vbNewLine)
