@@ -62,8 +62,6 @@ Partial Public Class WebCode_Settings
                 DL.AddItem("Dim " & b.ToString & "%", b.ToString, (current_parm_val = b))
             Next
 
-            DL.AddItem("Unknown", "-1", True)
-
             st.Append("Device Activation State:")
             st.Append(DL.Build)
             If current_parm_val = 0 Then st.Append("<br>" & vbCrLf & Web_UI_Util.HTML_StartFont("#008000") & RM.GS("hawking_last"))
@@ -218,6 +216,9 @@ Partial Public Class WebCode_Settings
             st.Append("Light Level Report Interval minutes:")
             st.Append(DL.Build)
         End If
+
+        st.Append("</td>")
+        st.Append("</tr>" & vbCrLf)
 
         '*********************************************************************
         ' Temperature Report Interval parm 4
