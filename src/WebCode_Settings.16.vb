@@ -364,8 +364,10 @@ Partial Public Class WebCode_Settings
             Else
                 b_OK = False
             End If
-            current_parm_val = CITB(current_parm_val)
-            st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName, False))
+            If b_OK = True Then
+                current_parm_val = CITB(current_parm_val)
+                st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName, False))
+            End If
             st.Append("<br>" & vbCrLf)
             If Rube = False Then
                 b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 8, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
