@@ -120,6 +120,7 @@ Partial Public Class WebCode_Settings
             st.Append("</td>")
             st.Append("</tr>" & vbNewLine)
 
+            st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell"))
             st.Append(FormButton("set_dimrate_remote", "Set", PageName))
             st.Append("</td>")
