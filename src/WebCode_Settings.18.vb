@@ -44,6 +44,7 @@ Partial Public Class WebCode_Settings
             st.Append("</td>")
             st.Append("</tr>" & vbCrLf)
 
+            st.Append(HTML_StartRow())
             st.Append(HTML_StartCell(cssclass:="tablecell" _
                                         , colspan:=1 _
                                         ))
@@ -282,10 +283,12 @@ Partial Public Class WebCode_Settings
                         ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 7, current_parm_val, size, zd.ZWData.CommandClass_Instance)
                     End If
 
-                    current_parm_val = CITB(current_parm_val)
-                    ' The step box takes 1 to 99 per its label. The box is three characters wide
-                    ' to fit that range.
-                    st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands" & "<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName))
+                    If ParamReceived Then
+                        current_parm_val = CITB(current_parm_val)
+                        ' The step box takes 1 to 99 per its label. The box is three characters wide
+                        ' to fit that range.
+                        st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands" & "<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName))
+                    End If
 
                     st.Append("<br>" & vbCrLf)
 
