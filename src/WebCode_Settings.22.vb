@@ -156,6 +156,7 @@ Partial Public Class WebCode_Settings
                 Dim kb As String() = ConfigString.Split("-"c)
                 ConfigNum = CInt(kb(4))
                 ConfigSize = CInt(kb(5))
+                ' The field is named SETTING<n>-...-<size>-<n> (WebCode_Settings.2.vb), so ConfigNum holds the size and ConfigSize the parameter number.
                 Return_Code = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, CByte(ConfigSize), ConfigValue, CByte(ConfigNum))
                 gLastConfigError = Return_Code
                 ' A non-empty return code is taken as "not applied now". The value is queued for
@@ -169,6 +170,7 @@ Partial Public Class WebCode_Settings
                     wakeUpCItem.item_type = enumWakeUp_Queue_Item_Types.CONFIG_COMMAND
                     wakeUpCItem.config_number = CByte(ConfigSize)
                     wakeUpCItem.config_value = ConfigValue
+                    wakeUpCItem.config_size = CByte(ConfigNum)
                     zd.ZWRoot.WakeUp_CQ.Enqueue(wakeUpCItem)
                 Else
                     ItemsChanged = True
@@ -1875,7 +1877,7 @@ Partial Public Class WebCode_Settings
 
                                 If k2 = "action" And v2 = "updatetime" Then Continue For
 
-                                If k2 = "pollgroup1" And Convert.ToInt32(v2) >= 0 Then
+                                If k2 = "pollgroup1" AndAlso Convert.ToInt32(v2) >= 0 Then
                                     If gDebugLog Then Util.LogDebug(lastKeyName & ": Secondary K/V is " & k2 & "=" & v2, Nothing, "")
                                     Return_Code = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 21, Convert.ToByte(v2), 0)
                                     gLastConfigError = Return_Code
@@ -2578,7 +2580,7 @@ Partial Public Class WebCode_Settings
 
                 If key = "action" And value = "updatetime" Then Continue For
 
-                If key = "id" Then Continue For
+                If key = "id" AndAlso value.Trim.ToLower <> "test_scene" Then Continue For
 
                 If key.Trim.ToLower = "id" And value.Trim.ToLower = "test_scene" Then
                     Try
