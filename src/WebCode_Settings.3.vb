@@ -269,6 +269,7 @@ Partial Public Class WebCode_Settings
       stb_Settings.Append("The device periodically sends notifications for its sensors. Set the interval as minutes (6-1500).<br>" & vbCrLf & "Note that shorter intervals will reduce battery life.")
       stb_Settings.Append("</td>")
       stb_Settings.Append("</tr>" & vbCrLf)
+      stb_Settings.Append(HTML_StartRow() & "")
 
       stb_Settings.Append(HTML_StartCell(CellClass:="tablecell", ColSpan:=1))
       Button = New clsJQuery.jqButton("set_wakeup_interval_1E", "Set", PageName, True)
@@ -345,7 +346,7 @@ Partial Public Class WebCode_Settings
 
               RangeInterval = zd.ZWRoot.WakeUp_Support.Interval_Time
               If TmCount < 2 Then
-                If RangeInterval < 1 Then RangeInterval = RangePlus
+                If RangeInterval < 1 Then RangeInterval = 60
               Else
                 RangeInterval = RangePlus
               End If
@@ -395,9 +396,12 @@ Partial Public Class WebCode_Settings
           Next
 
           RangeInterval = zd.ZWRoot.WakeUp_Support.Interval_Time
-          ' After the first minute, the device step is used. RangePlus is used only when the
-          ' device reports a step below 1.
-          If RangeInterval < 1 Then RangeInterval = RangePlus
+          ' After the first minute, the step that the count above settled on is used.
+          If RangePlus > 0 Then
+            RangeInterval = RangePlus
+          ElseIf RangeInterval < 1 Then
+            RangeInterval = 60
+          End If
           For RangeValue = zd.ZWRoot.WakeUp_Support.Minimum_Time + 60 To zd.ZWRoot.WakeUp_Support.Maximum_Time Step RangeInterval
             Dim bSelect As Boolean = False
             Dim tsWake As TimeSpan = New TimeSpan(0, 0, RangeValue)
