@@ -220,6 +220,7 @@ Partial Public Class WebCode_Settings
         st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
 
+        st.Append(HTML_StartRow())
         st.Append(HTML_StartCell("tablecell", 1))
         jb = New clsJQuery.jqButton("set_GENERIC", "Set", PageName, True)
         st.Append(jb.Build)
