@@ -56,7 +56,7 @@ Partial Public Class WebCode_Settings
 
             ' A named scene is used only when the device's scene is not manual and the network
             ' still has a scene with that name; otherwise the manual setup rows are shown.
-            If sc.IsManual Then
+            If sc IsNot Nothing AndAlso sc.IsManual Then
                 IsScene = False
             Else
                 If zNet.Scene_Exists(zd.ZWData.SceneName) Then
@@ -160,7 +160,7 @@ Partial Public Class WebCode_Settings
                         End If
 
                         For ss = ss To sceneList.Length - 1
-                            If DefaultSceneNumSavedScene > 0 And DefaultSceneNumSavedScene = sceneIDVal Then
+                            If sceneIDVal > 0 And sceneList(ss) = sceneIDVal Then
                                 dl.AddItem(sceneList(ss).ToString & " (Current)", sceneList(ss).ToString, True)
                             Else
                                 dl.AddItem(sceneList(ss).ToString, sceneList(ss).ToString, False)
