@@ -26,6 +26,7 @@ Partial Public Class WebCode_Settings
         Dim z As Integer
         Dim scenearray() As Integer
         Dim focus_set As Boolean = False
+        Dim show_255_note As Boolean = (current_parm_val = 100)
 
         Dim x_default_delay As Integer
         Dim mydevs_name As String
@@ -269,9 +270,9 @@ Partial Public Class WebCode_Settings
 
                             stb.Append(vdl1.Build)
 
-                            ' A binary row earlier in the loop overwrites current_parm_val with 0
-                            ' or 1. Later dimmer rows then no longer see 100 and show no footnote.
-                            If current_parm_val = 100 Then
+                            ' The footnote follows the value the caller passed, kept before any
+                            ' binary row changes current_parm_val.
+                            If show_255_note Then
                                 stb.Append("&nbsp;*&nbsp;255&nbsp;is&nbsp;a&nbsp;special value for dimmers not supported by all devices.")
                             End If
                             stb.Append("</td>")
