@@ -183,7 +183,7 @@ Partial Public Class WebCode_Settings
                                     Else 'Verion 2
                                         user_code_str = System.Text.Encoding.ASCII.GetString(user_code_data, 0, user_code_data.Length).Trim
 
-                                        user_code_str = user_code_str.Replace(1, "")
+                                        user_code_str = user_code_str.Replace(Chr(1), "")
 
                                     End If
                                 Else
