@@ -53,8 +53,12 @@ Partial Public Class WebCode_Settings
                 Try
                     divisor = Convert.ToDouble(value.Trim)
                 Catch ex As Exception
-                    ' A divisor that does not parse is passed on as 0 rather than stopping the
+                    ' An empty divisor is passed on as 0. A divisor that does not parse stops the
                     ' update.
+                    If Not String.IsNullOrEmpty(value.Trim) Then
+                        LogError("The meter pulse divisor '" & value.Trim & "' is not a valid number - the meter pulse settings were not changed.")
+                        Exit Sub
+                    End If
                     divisor = 0
                 End Try
             ElseIf key.Trim.StartsWith("MP_Set") Then 'this is the set button
