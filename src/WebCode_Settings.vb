@@ -115,7 +115,7 @@ Partial Public Class WebCode_Settings
             dev.ZwaveSettingItems.Add(item)
             item = New ZwaveSettingItem("Time sensor beeps before it is muted (10-255 seconds)", control_type_value.droplist, "Seconds", 3, 1)
             item.droplist_range_type = droplist_range_options.range
-            item.range_start = 1
+            item.range_start = 10
             item.range_end = 255
             dev.ZwaveSettingItems.Add(item)
             item = New ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 3, 1)
