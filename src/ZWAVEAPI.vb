@@ -376,7 +376,7 @@ Partial Friend Class ZWaveAPI
                 Return False
             ElseIf mvarZDK = 3.28F Then
                 Return False
-            ElseIf mvarZDK > 2.95 Then
+            ElseIf mvarZDK > 2.95F Then
                 Return True
             Else
                 Return False
@@ -435,7 +435,8 @@ Partial Friend Class ZWaveAPI
                 ' With a node ID server present, this controller counts as secondary or inclusion
                 ' unless it is the network's SIS node.
                 If m_ControllerCaps(Zensys.ZWave.Enums.ControllerCapabilities.NODEID_SERVER_PRESENT) = clsControllerCaps.CapResult.Yes Then
-                    If MyNetwork().SISNodeID = CTRL_Node Then Return False
+                    Dim mvarNetwork As clsZWNetwork_V3dot0 = MyNetwork()
+                    If mvarNetwork IsNot Nothing AndAlso mvarNetwork.SISNodeID = CTRL_Node Then Return False
                     Return True
                 End If
                 If m_ControllerCaps(Zensys.ZWave.Enums.ControllerCapabilities.IS_SECONDARY) = clsControllerCaps.CapResult.Yes Then Return True
@@ -472,7 +473,8 @@ Partial Friend Class ZWaveAPI
                 If CTRL_SupportsExplorer Then
                     If m_LibType = Zensys.ZWave.Enums.Libraries.ControllerStaticLib Then
                         If m_ControllerCaps(Zensys.ZWave.Enums.ControllerCapabilities.NODEID_SERVER_PRESENT) = clsControllerCaps.CapResult.Yes Then
-                            If MyNetwork().SISNodeID = CTRL_Node Then Return False
+                            Dim mvarNetwork As clsZWNetwork_V3dot0 = MyNetwork()
+                            If mvarNetwork IsNot Nothing AndAlso mvarNetwork.SISNodeID = CTRL_Node Then Return False
                             Return True
                         End If
                     End If
