@@ -143,8 +143,8 @@ Partial Friend Class ZWApplication
                                 ' enables poll-error logging and this is a priority poll.
                                 If (do_log And Priority) Then
                                     Util.LogWarning("No response or error for IRRIGATION SYSTEM STATUS GET on " & Util.DeviceName(zd.dvRef) & " (" & n.ToString & ")")
-                                    Request_Node_Level_Real = -3
                                 End If
+                                Request_Node_Level_Real = -3
                             End If
 
                         Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_BARRIER_OPERATOR
