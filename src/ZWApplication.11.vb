@@ -104,7 +104,7 @@ Partial Friend Class ZWApplication
         '   FF is 100%
         '   or 1 to 99 for dimming (100% "dims'), only the controlling nodes will understand this (end devices might not), so if needed you can trick HS into sending this using a plain slider control (VSP), not a special "dim slider"
 
-        Dim SceneCmd(6) As Byte
+        Dim SceneCmd(5) As Byte
         Dim rpt() As Byte = Nothing
         Dim msg As String = ""
 
