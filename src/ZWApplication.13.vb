@@ -62,7 +62,7 @@ Partial Friend Class ZWApplication
                 LogDebug("SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_GET ERROR: Supported Report " & i.ToString & " does not match the Supported Report received.")
                 Return False
             End If
-            BitOffset = 0
+            If i = 1 Then BitOffset = 0
             For j = 3 To (ThisReport.Length - 1)
                 Dim AVCommandBit As UInt16
                 For BitNumber As UInt16 = 0 To 7
@@ -190,6 +190,7 @@ Partial Friend Class ZWApplication
             End If
             Return ""
         Catch ex As Exception
+            ReturnValue = "ERROR"
         End Try
         Return ReturnValue
     End Function
@@ -579,7 +580,7 @@ Partial Friend Class ZWApplication
         If zd.ZWData Is Nothing Then Return False
         If InvalidNode(zd.Node_ID) Then Return False
         If [Enum].IsDefined(GetType(ZW_ConstantsEnums.ZW_Thermostat_Fan_Mode_Type), Mode) = False Then
-            Return True
+            Return False
         End If
         Dim data_set() As Byte = Zensys.ZWave.FrameGenerator.Zw_ThermostatFanModeSetFrame(Convert.ToByte(Mode))
         Dim ret_data() As Byte = Nothing
