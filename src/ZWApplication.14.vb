@@ -76,7 +76,7 @@ Partial Friend Class ZWApplication
         End If
 
         If Not System.Enum.IsDefined(GetType(ZW_ConstantsEnums.ZW_Thermostat_Mode_Type), Mode) Then
-            Return True
+            Return False
         End If
 
 
@@ -188,6 +188,7 @@ Partial Friend Class ZWApplication
         Try
 
             Dim sUnits As String = ""
+            Dim hsValue As Double = ToValue
             ' "=" binds tighter than And, so this reads gGlobalTempScaleF And (Scale = 0). Scale 0
             ' is Celsius and 1 is Fahrenheit. The value is turned into the device's scale before
             ' it is encoded.
@@ -293,7 +294,7 @@ Partial Friend Class ZWApplication
                     bytVal(1) = CByte(iValue And &HFF)
                 Case 4
                     ReDim bytVal(3)
-                    bytVal(0) = CByte((iValue And &HFF000000) >> 24)
+                    bytVal(0) = CByte((iValue >> 24) And &HFF)
                     bytVal(1) = CByte((iValue And &HFF0000) >> 16)
                     bytVal(2) = CByte((iValue And &HFF00) >> 8)
                     bytVal(3) = CByte(iValue And &HFF)
@@ -339,8 +340,8 @@ Partial Friend Class ZWApplication
                 Catch ex As Exception
                 End Try
 
-                ' The stored value is the converted one, in the scale that was sent.
-                UpdateValueMarkChange(zd, ToValue, ToValue.ToString)
+                ' The stored value is the one passed in, in the controller's scale.
+                UpdateValueMarkChange(zd, hsValue, hsValue.ToString)
             Else
                 ' The device is only marked invalid on failure when the caller asks for it.
                 If UpdateOnError Then
@@ -458,7 +459,7 @@ Partial Friend Class ZWApplication
         End If
 
         If InvalidNode(zd.Node_ID) Then
-            Return True
+            Return False
         End If
 
         If Capabilities Is Nothing Then
@@ -551,7 +552,7 @@ Partial Friend Class ZWApplication
         Try
             rdata(0) = 139 'time parameters command class
             rdata(1) = 2   'time parameters get
-            If (Not mvarAPI.MASTER_Send_Data(NodeID, Endpoint, rdata, True, 138, {2}, rbyte, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)) Then
+            If (Not mvarAPI.MASTER_Send_Data(NodeID, Endpoint, rdata, True, 139, {3}, rbyte, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)) Then
                 LogWarning("Error getting TIME PARAMETERS information for node " & NodeID.ToString & ", Send failed.")
                 Return System.Text.Encoding.ASCII.GetBytes("ERROR")
             End If
