@@ -109,10 +109,11 @@ Partial Friend Class ZWApplication
         End If
         Try
             Dim myTZ As TimeZone = TimeZone.CurrentTimeZone
-            ' The offset is taken for the current instant, so it already includes daylight saving
-            ' while that is in effect.
+            ' The offset is taken for the current instant, so it includes daylight saving while
+            ' that is in effect; the daylight-saving delta is taken off so the standard offset is sent.
             Dim myUtcOffset As TimeSpan = myTZ.GetUtcOffset(Date.Now)
             Dim myDTChanges As System.Globalization.DaylightTime = myTZ.GetDaylightChanges(Date.Now.Year)
+            If myTZ.IsDaylightSavingTime(Date.Now) Then myUtcOffset = myUtcOffset.Subtract(myDTChanges.Delta)
 
             myBytes(0) = &H8AS
             myBytes(1) = &H7S
@@ -187,14 +188,14 @@ Partial Friend Class ZWApplication
             myBytes(0) = &H8AS
             myBytes(1) = &H5S
             If HourTZO < 0 Then
-                myBytes(2) = HourTZO And &H7FS
+                myBytes(2) = Math.Abs(CInt(HourTZO)) And &H7FS
                 myBytes(2) = myBytes(2) Or &H80S
             Else
                 myBytes(2) = HourTZO And &H7FS
             End If
             myBytes(3) = MinuteTZO
             If MinuteOffsetDST < 0 Then
-                myBytes(4) = MinuteOffsetDST And &H7FS
+                myBytes(4) = Math.Abs(CInt(MinuteOffsetDST)) And &H7FS
                 myBytes(4) = myBytes(4) Or &H80S
             Else
                 myBytes(4) = MinuteOffsetDST And &H7FS
