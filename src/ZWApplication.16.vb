@@ -39,10 +39,10 @@ Partial Friend Class ZWApplication
                 sendData(2) = CByte(mvarAPI.m_LibType)
                 ' The controller version splits into whole part and hundredths; 6.04 gives 6
                 ' here and 4 in the next byte.
-                sendData(3) = CType(CShort(Convert.ToByte(mvarAPI.CTRL_ZDKVersion)), Byte)
+                sendData(3) = CType(CShort(Convert.ToByte(Math.Truncate(mvarAPI.CTRL_ZDKVersion))), Byte)
                 Dim sub_ver As Short
                 Try
-                    sub_ver = CShort((mvarAPI.CTRL_ZDKVersion - Convert.ToInt16(mvarAPI.CTRL_ZDKVersion)) * 100)
+                    sub_ver = CShort((mvarAPI.CTRL_ZDKVersion - Math.Truncate(mvarAPI.CTRL_ZDKVersion)) * 100)
                 Catch ex As Exception
                     ' A failure computing the fraction sends 0 as the sub-version.
                     sub_ver = 0
@@ -75,10 +75,10 @@ Partial Friend Class ZWApplication
             sendData2(0) = 134
             sendData2(1) = &H12
             sendData2(2) = CByte(mvarAPI.m_LibType)
-            sendData2(3) = CType(CShort(Convert.ToByte(mvarAPI.CTRL_ZDKVersion)), Byte)
+            sendData2(3) = CType(CShort(Convert.ToByte(Math.Truncate(mvarAPI.CTRL_ZDKVersion))), Byte)
             Dim sub_ver2 As Short
             Try
-                sub_ver2 = CShort((mvarAPI.CTRL_ZDKVersion - Convert.ToInt16(mvarAPI.CTRL_ZDKVersion)) * 100)
+                sub_ver2 = CShort((mvarAPI.CTRL_ZDKVersion - Math.Truncate(mvarAPI.CTRL_ZDKVersion)) * 100)
             Catch ex As Exception
                 sub_ver2 = 0
             End Try
@@ -322,7 +322,7 @@ Partial Friend Class ZWApplication
         ' The text is for the log only; 5400 seconds gives "1 hours and 30 minutes." and 90000
         ' gives "1 days, 1 hours, and 0 minutes.".
         If seconds > 60 Then
-            If ts.TotalHours > 0 Then
+            If ts.TotalHours >= 1 Then
 
                 If ts.TotalHours > 23 Then
                     f = ts.Days.ToString & " days, " & ts.Hours.ToString & " hours, and " & ts.Minutes.ToString & " minutes."
