@@ -157,7 +157,7 @@ Partial Friend Class ZWApplication
 
             Dim sg As Integer
             ' Bit 7 is the sign and bits 6-0 the hour magnitude, e.g. 0x85 gives -5 hours. The
-            ' minute byte is added unsigned.
+            ' minute byte takes the same sign.
             If (bteIN(2) And 128) > 0 Then  'CHECK MS BIT for Sign
                 sg = (bteIN(2) And 127)
                 sg *= -1
@@ -186,7 +186,7 @@ Partial Friend Class ZWApplication
             dayEnd = bteIN(9)
             hourEnd = bteIN(10)
 
-            DeviceOffset = New TimeSpan(hUTCOffset, mUTCOffset, 0)
+            DeviceOffset = New TimeSpan(hUTCOffset, If((bteIN(2) And 128) > 0, -mUTCOffset, mUTCOffset), 0)
 
             If DeviceOffset.TotalMinutes = UTCOffset.TotalMinutes Then
                 OffsetsMatch = True
@@ -382,7 +382,7 @@ Partial Friend Class ZWApplication
             If DataIn.Length > 12 Then
                 UserCodeLength = DataIn(12)
                 If UserCodeLength > 0 Then
-                    ReDim UserCode(UserCodeLength)
+                    ReDim UserCode(UserCodeLength - 1)
                     Try
                         Array.Copy(DataIn, 13, UserCode, 0, UserCodeLength)
                     Catch ex As Exception
@@ -617,7 +617,8 @@ Partial Friend Class ZWApplication
                 Else
                     Prev_Value = dvChild.EnergyPrevValue
                     dvChild.EnergyPrevValue = Value
-                    Delta = (Date.Now - dvChild.EnergyLastReportTime).Seconds
+                    Delta = CInt((Date.Now - dvChild.EnergyLastReportTime).TotalSeconds)
+                    dvChild.EnergyLastReportTime = vbLib.Now
                     If Delta < 0 Then
                         Delta = 0
                         Prev_Value = 0
