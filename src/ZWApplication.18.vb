@@ -12,7 +12,7 @@ Partial Class ZWApplication
         Dim lstBytes As New List(Of Byte)
 
         If bteIN Is Nothing Then Return Nothing
-        If bteIN.Length < 3 Then Return Nothing
+        If bteIN.Length < 4 Then Return Nothing
         ' Byte 0 must be the notification command class, 0x71 in the format above.
         If Not (bteIN(0) = 113) Then Return Nothing    'NOTIFICATION COMMAND CLASS
         If Not bteIN(1) = 2 Then Return Nothing 'All notifications are SUPPORTED_REPORT
