@@ -235,6 +235,7 @@ Partial Friend Class ZWApplication
                     Return "ERROR - Association failed. Device may not support associations or could not be contacted."
                 End If
             Catch ex As Exception
+                Return "ERROR - Association failed. " & ex.Message
             End Try
             Util.LogDebug("SET ASSOCIATION FROM " & zd.Node_ID.ToString & " TO " & dest_id.Node.ToString & "/" & dest_id.Endpoint.ToString & " FOR GROUP " & group.ToString)
 
@@ -432,7 +433,7 @@ Partial Friend Class ZWApplication
         Else
             MainDeviceReq = zdx.GetParent()
         End If
-        If MainDeviceReq.ZWData Is Nothing Then
+        If MainDeviceReq Is Nothing OrElse MainDeviceReq.ZWData Is Nothing Then
             Return s
         End If
 
