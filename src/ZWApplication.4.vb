@@ -113,7 +113,7 @@ Partial Friend Class ZWApplication
             Else
                 ' Nothing is awaited. The Security and CRC16 values copy the incoming
                 ' ReceiveFlags, so the answer uses the same encapsulation as the request.
-                If Not mvarAPI.MASTER_Send_Data(NodeID, -1, cmd, False, [Types].COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE, Nothing, rtn_cmd, False, Security, CRC16) Then
+                If Not mvarAPI.MASTER_Send_Data(NodeID, -1, cmd, False, [Types].COMMAND_CLASS_CLOCK, Nothing, rtn_cmd, False, Security, CRC16) Then
                     Util.LogWarning("Error Sending CLOCK.CLOCK_REPORT information to node " & NodeID.ToString & ", Send failed.")
                     Return False
                 End If
