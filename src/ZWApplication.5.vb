@@ -108,8 +108,9 @@ Partial Friend Class ZWApplication
 
                 Else
                     If Not pZWDevice.API(Nothing).App.AssignReturnRoutes_Queued(pZWDevice, bN) Then
-                        ' A refused queue request leaves the Try early. myReturn is still
-                        ' Successful from its initial value, so that is what is returned.
+                        ' A refused queue request leaves the Try early with ARR_Error as the
+                        ' result.
+                        myReturn = ZW_ConstantsEnums.ARR_Returns.ARR_Error
                         Exit Try
                     End If
 
@@ -154,6 +155,7 @@ Partial Friend Class ZWApplication
 
                 Else
                     If Not pZWDevice.API(Nothing).App.AssignReturnRoutes_Queued(pZWDevice, pZWDevice.API(Nothing).CTRL_Node) Then
+                        myReturn = ZW_ConstantsEnums.ARR_Returns.ARR_Error
                         Exit Try
                     End If
 
