@@ -97,6 +97,8 @@ Partial Friend Class ZWApplication
 			Res = True
 		End If
 
+		If Res And zd.ZWData Is Nothing Then Return False
+
 		Dim Node As Integer = zd.Node_ID
 		' The node ID matters only when a request is about to be sent, so it is checked only then.
 		If Res And ZWave_Utils.InvalidNode(Node) Then
