@@ -243,7 +243,7 @@ Partial Friend Class ZWApplication
                 ' With a limit of 3, the third failed waited poll in a row marks the device
                 ' invalid. The counter then goes back to 0, so a further three failures are needed
                 ' before it is marked again.
-                If zd.ZWData.Poll_Failures >= MyNetwork.gZwavePollFailures Then
+                If MyNetwork IsNot Nothing AndAlso zd.ZWData.Poll_Failures >= MyNetwork.gZwavePollFailures Then
                     'Set the device to invalid value
                     Try
                         If gDebugLog Then LogDebugExec("Device being set to Invalid in GetAllLevels: " & DeviceName(zd))
@@ -510,9 +510,10 @@ Partial Friend Class ZWApplication
                     End If
                 End If
             Catch ex As Exception
+                LogError("Exception removing node " & NR.ToString & " from the system after DEVICE RESET LOCALLY - please remove the node using the UI.  Ex=" & ex.Message)
             End Try
         Catch ex As Exception
-            ' Errors inside the inner try are swallowed there, so this message is logged only for
+            ' Errors inside the inner try are logged there, so this message is logged only for
             ' failures before removal starts.
             LogError("Exception removing node " & NR.ToString & " from the system after DEVICE RESET LOCALLY - please remove the node using the UI.  Ex=" & ex.Message)
         End Try
