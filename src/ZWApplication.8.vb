@@ -86,7 +86,7 @@ Partial Class ZWApplication
         Dim Offset As Integer = 0
         ' The report is accepted with or without its two-byte header. Offset moves the three
         ' 16-bit fields past the header when it is present.
-        If bteIN(0) = 122 And bteIN(1) = 2 Then
+        If bteIN.Length > 1 AndAlso bteIN(0) = 122 AndAlso bteIN(1) = 2 Then
             Offset = 2
         Else
             Offset = 0
