@@ -109,12 +109,13 @@ Partial Friend Class ZWApplication
 
         ' cc must agree with how data is encoded: 0 goes with ASCII bytes and 2 with UTF-16 bytes.
         ' In ASCII, characters outside that range become "?". In Unicode, each character takes two
-        ' bytes, so 16 characters give 32 bytes.
+        ' bytes, so the text is cut to 8 characters to keep it within 16 bytes.
         If (ASCII) Then
             cc = Convert.ToByte(0)
             data = System.Text.Encoding.ASCII.GetBytes(location)
         Else
             cc = Convert.ToByte(2)
+            If (location.Length > 8) Then location = Left(location, 8)
             data = System.Text.Encoding.Unicode.GetBytes(location)
         End If
 
@@ -245,6 +246,7 @@ Partial Friend Class ZWApplication
             data = System.Text.Encoding.ASCII.GetBytes(name)
             cc = Convert.ToByte(0)
         Else
+            If (name.Length > 8) Then name = Left(name, 8)
             data = System.Text.Encoding.Unicode.GetBytes(name)
             cc = Convert.ToByte(2)
         End If
