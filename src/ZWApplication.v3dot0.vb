@@ -243,7 +243,7 @@ Partial Friend Class ZWApplication
 
         Dim mRetBytes() As Byte = MANUFACTURER_SPECIFIC_MANUFACTURER_SPECIFIC_GET(node_id, False)
 
-        If mRetBytes Is Nothing Then Return False
+        If mRetBytes Is Nothing OrElse mRetBytes.Length < 1 Then Return False
 
         ' A 5-byte reply may be the "ERROR" marker rather than a frame, so it is compared as
         ' upper-case text before byte 0 is examined.
@@ -579,6 +579,7 @@ Partial Friend Class ZWApplication
                     If Globals.gDebugLog Then
                         LogDebug("GetSet_Door_Lock failed, but this is a Schlage and so now attempting BASIC_GET", Nothing, "")
                     End If
+                    Return -1
 
                 Else
                     GetSecondaryIfFail = True
@@ -779,6 +780,8 @@ Partial Friend Class ZWApplication
             LogDebug("GetSet_ScreenMD called for " & DeviceName(zd.dvRef) & ", the request was made but the return was incomplete.", Nothing, "")
             boo = True
         End If
+
+        If boo Then Exit Sub
 
         mvarAPI.gZWave.Set_New_Level_Enqueue(zd, Zensys.ZWave.CommandClasses.Types.Screen_MD, Data, zd.ZWData.CommandClass_Instance)
 
