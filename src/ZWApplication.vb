@@ -455,8 +455,8 @@ Partial Friend Class ZWApplication
 						If gDebugLog Then LogDebug("Handling ASSOCIATION_GRP_INFO.ASSOCIATION_GROUP_INFO_REPORT: Invalid GroupID on Group Info #" & GroupCount.ToString)
 						Continue For
 					End If
-					Dim Properties1 As Byte = bteIN(PTR + 5)	'multiarray [4] will hold Profile MSB for Lifeline
-					Dim Properties3 As Byte = bteIN(PTR + 6)	'multiarray [3] will hold Profile LSB for Lifeline
+					Dim Properties1 As Byte = bteIN(PTR + 2)	'multiarray [4] will hold Profile MSB for Lifeline
+					Dim Properties3 As Byte = bteIN(PTR + 3)	'multiarray [3] will hold Profile LSB for Lifeline
 					Dim AGIT As Class_NoObfuscation.clsAssInformationV3.clsAGITable
 					If zd IsNot Nothing Then
 						AGIT = zd.ZWRoot.Associations.AGIEndPoint(EP, GroupID)
