@@ -495,8 +495,8 @@ Partial Friend Class ZWaveAPI
     End Function
 
     ''' <summary>
-    ''' Stamps Last_Network_Update before sending. The earlier time is restored only when a reply
-    ''' arrives with a status other than ZW_SUC_UPDATE_DONE.
+    ''' Stamps Last_Network_Update before sending. The earlier time is restored when the wait fails
+    ''' or a reply arrives with a status other than ZW_SUC_UPDATE_DONE.
     ''' </summary>
     Friend Function Friend_FUNC_ID_ZW_RequestNetworkUpdate() As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status
         Dim rr As ZW_ConstantsEnums.ZW_Response_Frame_Keys
@@ -509,7 +509,10 @@ Partial Friend Class ZWaveAPI
         ' Keys whose FuncID is not a FUNC member mean the request was never queued.
         If [Enum].IsDefined(GetType(FUNC), rr.FuncID) Then
             ResultOK = WaitForFinish(rr, "Friend_FUNC_ID_ZW_RequestNetworkUpdate", True, False)
-            If Not ResultOK Then Return ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE
+            If Not ResultOK Then
+                Last_Network_Update = Last_Success
+                Return ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_NOT_SUPPORTED
+            End If
             Dim rfo As Response_Frame_Object = Response(rr)
             ' A finished wait with no stored reply is reported as not supported, and the new
             ' timestamp is kept.
