@@ -313,21 +313,25 @@ Partial Friend Class ZWaveAPI
 
     End Function
 
+    Private ReadOnly MASTER_Send_Data_REAL_Busy_Lock As New Object
+
     ''' <summary>
     ''' Polls every 10 ms until no other send holds the flag, then takes it. The caller owns
     ''' clearing it.
     ''' </summary>
     Private Sub MASTER_Send_Data_REAL_Busy_Check_Wait()
-        If MASTER_Send_Data_REAL_Busy Then
-            'Wait for Completion
-            Do
-                System.Threading.Thread.Sleep(10)
-            Loop Until MASTER_Send_Data_REAL_Busy = False
-            MASTER_Send_Data_REAL_Busy = True
-        Else
-            'Set Busy Flag
-            MASTER_Send_Data_REAL_Busy = True
-        End If
+        SyncLock MASTER_Send_Data_REAL_Busy_Lock
+            If MASTER_Send_Data_REAL_Busy Then
+                'Wait for Completion
+                Do
+                    System.Threading.Thread.Sleep(10)
+                Loop Until MASTER_Send_Data_REAL_Busy = False
+                MASTER_Send_Data_REAL_Busy = True
+            Else
+                'Set Busy Flag
+                MASTER_Send_Data_REAL_Busy = True
+            End If
+        End SyncLock
     End Sub
 
     '***
@@ -423,9 +427,9 @@ Partial Friend Class ZWaveAPI
                         newFrame(0) = &H60
                         newFrame(1) = &HD
                         newFrame(2) = &H1
-                        ' Only the low three bits of the endpoint are sent, so endpoint 9 goes
-                        ' out as 1.
-                        newFrame(3) = Endpoint_Instance And &H7
+                        ' Only the low seven bits of the endpoint are sent; the top bit is
+                        ' the bit-address flag.
+                        newFrame(3) = Endpoint_Instance And &H7F
                         Array.Copy(Frame, 0, newFrame, 4, Frame.Length)
                         Dim _Resp_Type As Zensys.ZWave.CommandClasses.Types = Frame(0)
                         Dim FMM() As Byte
