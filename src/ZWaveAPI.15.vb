@@ -140,6 +140,23 @@ Partial Friend Class ZWaveAPI
         End If
 
 
+        Dim HomeIDbytes(0 To 3) As Byte
+        Dim nKnownSlaveHomeID As Byte
+
+        Try
+            HomeIDbytes(0) = Util.HexToByte(sLine(0).Substring(0, 2))
+            HomeIDbytes(1) = Util.HexToByte(sLine(0).Substring(2, 2))
+            HomeIDbytes(2) = Util.HexToByte(sLine(0).Substring(4, 2))
+            HomeIDbytes(3) = Util.HexToByte(sLine(0).Substring(6, 2))
+
+            nKnownSlaveHomeID = Convert.ToByte(sLine(1))
+        Catch ex As Exception
+            Res.ErrorString = "Error reading controller information from file - " & ex.Message
+            Res.Status.Add(Res.ErrorString)
+            Res.Result = False
+            Return False
+        End Try
+
         'first, erase the interface
         Util.LogWarning("Erasing the interface...", Nothing, "")
         Res.Status.Add("Erasing the interface...")
@@ -159,18 +176,6 @@ Partial Friend Class ZWaveAPI
         Util.DoWait(5000)
 
         respFrame = Nothing
-
-        Dim HomeIDbytes(0 To 3) As Byte
-
-        HomeIDbytes(0) = Util.HexToByte(sLine(0).Substring(0, 2))
-        HomeIDbytes(1) = Util.HexToByte(sLine(0).Substring(2, 2))
-        HomeIDbytes(2) = Util.HexToByte(sLine(0).Substring(4, 2))
-        HomeIDbytes(3) = Util.HexToByte(sLine(0).Substring(6, 2))
-
-
-        Dim nKnownSlaveHomeID As Byte
-
-        nKnownSlaveHomeID = Convert.ToByte(sLine(1))
 
         Select Case CTRL_ChipType
             'remember that type=5 is what the library calls Sigma/Intel
@@ -275,10 +280,12 @@ Partial Friend Class ZWaveAPI
 
                     Res2 = Me.WaitForFinish(fResult, "RestoreNodeInfoFromFile_2", False, False)
 
-                    ' A failed write here is only recorded in ErrorString and the loop goes on.
-                    ' Only a parse exception stops the restore.
+                    ' A failed write here stops the restore.
                     If Res2 = False Then
                         Res.ErrorString = "Error restoring node info for node " & nID.ToString & ". Transmit did not start or failed."
+                        Res.Status.Add(Res.ErrorString)
+                        Res.Result = False
+                        Return False
                     End If
 
                     waitcnt = waitcnt + 1
@@ -343,12 +350,15 @@ Partial Friend Class ZWaveAPI
                     nKnownSlave3(9) = Convert.ToByte(tmp(6))
 
                     fResult = Nothing
-                    ' All seven fields are passed in file order. A failed store is ignored and the
-                    ' loop continues.
+                    ' All seven fields are passed in file order. A failed store stops the restore.
                     fResult = FUNC_ID_ZW_StoreNodeInfo(nKnownSlave3(3), nKnownSlave3(4), nKnownSlave3(5), nKnownSlave3(6), nKnownSlave3(7), nKnownSlave3(8), nKnownSlave3(9), True)
                     Res2 = Me.WaitForFinish(fResult, "RestoreNodeInfoFromFile_2", False, False)
 
                     If Res2 = False Then
+                        Res.ErrorString = "Error restoring node info for node " & nKnownSlave3(3).ToString & ". Transmit did not start or failed."
+                        Res.Status.Add(Res.ErrorString)
+                        Res.Result = False
+                        Return False
                     End If
                 Catch ex As Exception
                     Res.ErrorString = "Error restoring node info (" & Util.Erl().ToString & "): " & ex.Message
@@ -384,7 +394,7 @@ Partial Friend Class ZWaveAPI
         Res.Status.Add("Restore of node information COMPLETE.")
 
         ' Res.Result is never set to True in this method, so callers must rely on the return
-        ' value. True is returned even if individual node writes failed.
+        ' value. A failed node write returns False before this point.
         Return True
 
     End Function
