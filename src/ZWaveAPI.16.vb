@@ -502,7 +502,8 @@ Partial Friend Class ZWaveAPI
 								' bytes go on, so frames fully handled inside the unwrapping
 								' (multi-command, capability get, bad CRC) stop here.
 								If RefFrameOut IsNot Nothing AndAlso RefFrameOut.Length > 5 Then ApplicationCommandHandler_Real(RefFrameOut, refReceiveFlags)
-							Catch
+							Catch ex As Exception
+								Util.LogWarning("Exception handling received application frame " & Debug_Frame(refFrameIN) & ": " & ex.Message)
 							End Try
 						End If
 					End If
