@@ -29,7 +29,7 @@ Partial Class ZWaveAPI
             Dim timeout As TimeSpan = New TimeSpan(0, 0, 105)
             ' Generic types 1 and 2 never get the return route step. SkipARR is forced on for
             ' them, so the queued command becomes a NoARR variant.
-            If Not SkipARR Then If zd.API.LocalRoot(zd.Node_ID).GenericType = CType(2, Zensys.ZWave.GenericDevices.Types) Or zd.API.LocalRoot(zd.Node_ID).GenericType = CType(1, Zensys.ZWave.GenericDevices.Types) Then SkipARR = True
+            If Not SkipARR AndAlso zd.API.LocalRoot(zd.Node_ID) IsNot Nothing Then If zd.API.LocalRoot(zd.Node_ID).GenericType = CType(2, Zensys.ZWave.GenericDevices.Types) Or zd.API.LocalRoot(zd.Node_ID).GenericType = CType(1, Zensys.ZWave.GenericDevices.Types) Then SkipARR = True
 
             Dim FUNC_ID_ZW_REQUEST_NODE_NEIGHBOR_UPDATE As Boolean = False
             Dim FUNC_ID_ZW_REQUEST_NODE_NEIGHBOR_UPDATE_process As Boolean = False
@@ -172,7 +172,7 @@ Partial Class ZWaveAPI
                 Dim okg As Boolean
                 Do
                     DoWait(50)
-                    okg = TransmitQ.Count < 1 AndAlso APIQueueCount < 1
+                    okg = (TransmitQ Is Nothing OrElse TransmitQ.Count < 1) AndAlso APIQueueCount < 1
                 Loop Until okg Or vblib.Now.Subtract(startt).TotalMilliseconds > 3999
             End If
             Dim retkey As ZW_ConstantsEnums.ZW_Response_Frame_Keys = FUNC_ID_ZW_StoreNodeInfo(nodeid, Node.Capability, Node.Security, Node.Reserved, Node.BasicType, CByte(Node.GenericType), Node.SpecificType, True)
