@@ -396,10 +396,9 @@ ContinueWith:
                     ' Nothing here, can use this node
                     Continue For
                 Else
-                    ' Only nodes that exist locally and appear in Main's node list go on. Below, a
-                    ' node is removed only when its listed entry is not marked existing and Main
-                    ' has no existing root for it.
-                    If Not ValidNodes(ThisNodeId) Then Continue For
+                    ' Only nodes that exist locally go on. Below, a node is removed only when it
+                    ' has no existing entry in Main's node list and Main has no existing root for
+                    ' it.
                     If Not LocalRoot(ThisNodeId).Exists Then
                         ' Not here, can use this node
                         Continue For
@@ -407,15 +406,17 @@ ContinueWith:
                 End If
 
                 ' We need to check 
-                For CheckCount As Integer = 0 To NodeList.Length - 1
-                    If NodeList(CheckCount) Is Nothing Then Continue For
-                    If NodeList(CheckCount).NodeID = ThisNodeId Then
-                        If NodeList(CheckCount).Exists Then
-                            Found = True
-                            Exit For
+                If ValidNodes(ThisNodeId) Then
+                    For CheckCount As Integer = 0 To NodeList.Length - 1
+                        If NodeList(CheckCount) Is Nothing Then Continue For
+                        If NodeList(CheckCount).NodeID = ThisNodeId Then
+                            If NodeList(CheckCount).Exists Then
+                                Found = True
+                                Exit For
+                            End If
                         End If
-                    End If
-                Next
+                    Next
+                End If
                 If Found Then Continue For
 
                 ' We will see if there is a device in this slot.
