@@ -152,7 +152,7 @@ Partial Class ZWaveAPI
                     ' Reset at SOF throws away any partial frame left by the timeout above, which
                     ' clears only the flags and leaves FrameBuffer filled.
                     GotSOF = True
-                    ReceiveTimeout.Reset()
+                    ReceiveTimeout.Restart()
 
                 ElseIf b = &H15 Or b = &H18 Then
                     'Got NAK or CAN (Cancel)
@@ -316,7 +316,8 @@ Connect:
                         client.Client.Disconnect(False)
                     Catch ex As Exception
                     End Try
-
+                    client.Close()
+                    client = Nothing
                 End If
             End If
 
@@ -331,9 +332,10 @@ Connect:
                 If Not client Is Nothing Then
                     Try
                         client.Client.Disconnect(False)
-                        client = Nothing
                     Catch ex As Exception
                     End Try
+                    client.Close()
+                    client = Nothing
                 End If
                 ' The previous client is disconnected first. The TcpClient constructor connects at
                 ' once and throws if the host cannot be reached, which lands in the Catch below.
@@ -343,8 +345,7 @@ Connect:
                     Try
                         ' A linger time of 0 makes a close reset the socket at once. NoDelay turns
                         ' off Nagle, so one-byte ACKs and short frames go out without delay.
-                        client.LingerState.Enabled = True
-                        client.LingerState.LingerTime = 0
+                        client.LingerState = New LingerOption(True, 0)
                         client.NoDelay = True
 
                     Catch ex As Exception
@@ -528,6 +529,7 @@ Connect:
                         If client IsNot Nothing Then
                             Try
                                 client.Client.Disconnect(False)
+                                client.Close()
                                 client = Nothing
                             Catch ex As Exception
                             End Try
@@ -610,6 +612,12 @@ Connect:
             End If
 
 
+            If HidDevice IsNot Nothing Then
+                Try
+                    HidDevice.Disconnect()
+                Catch ex As Exception
+                End Try
+            End If
             HidDevice = New USBHID.HIDAccess
 
             Dim BufSize As Integer
