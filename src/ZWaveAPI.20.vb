@@ -284,6 +284,8 @@ Partial Friend Class ZWaveAPI
     Private Sub GetControllerInfo_CheckNodeInMain()
     End Sub
 
+    Private ReadOnly GetControllerInfoLock As New Object
+
     Friend Function GetControllerInfo(ByVal RecheckNetwork As Boolean, ByVal ResetAllNodes As Boolean) As Boolean
 
         Dim CurInfoNode As Byte
@@ -291,18 +293,20 @@ Partial Friend Class ZWaveAPI
         ' Waits for another GetControllerInfo call to finish, polling every 50 ms for up to 3000
         ' ms. If that call is still running, this one returns False without touching inCGI or
         ' InitFull, because the flag belongs to the running call.
-        If inCGI = True Then
-            'We'll give this three seconds to finish, or we let it fail.
-            Dim qt As Stopwatch = New Stopwatch
-            qt.Start()
-            Do
-                Util.DoWait(50)
-            Loop Until (inCGI = False Or qt.ElapsedMilliseconds > 3000)
-            If inCGI = True Then Return False
-        End If
-        ' Set before the Try. Both exit labels clear it, so every path out of the Try has to end
-        ' at EXIT_FUNCTIONOK or LEAVE, or later callers will wait out the three seconds and fail.
-        inCGI = True
+        SyncLock GetControllerInfoLock
+            If inCGI = True Then
+                'We'll give this three seconds to finish, or we let it fail.
+                Dim qt As Stopwatch = New Stopwatch
+                qt.Start()
+                Do
+                    Util.DoWait(50)
+                Loop Until (inCGI = False Or qt.ElapsedMilliseconds > 3000)
+                If inCGI = True Then Return False
+            End If
+            ' Set before the Try. Both exit labels clear it, so every path out of the Try has to end
+            ' at EXIT_FUNCTIONOK or LEAVE, or later callers will wait out the three seconds and fail.
+            inCGI = True
+        End SyncLock
 
         Util.LogDebug(" ")
         Util.LogDebug("PROCEDURE: GetControllerInfo - START")
