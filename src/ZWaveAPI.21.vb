@@ -12,17 +12,24 @@ Partial Class ZWaveAPI
 
     Friend Function GetControllerInfo_SimpleUpdate(ResetAllNodes As Boolean, NodeAdded As Byte) As Boolean
         'Simply updates input information to Z-Wave Network
-        If inCGI Then
-            Dim swatch As New Stopwatch()
-            swatch.Start()
-            ' Waits up to 3 seconds in 50 ms steps for another call to finish, and returns False
-            ' rather than running two refreshes at once.
-            Do : DoWait(50) : Loop Until Not inCGI Or swatch.ElapsedMilliseconds > 3000
-            If inCGI Then Return False
-        End If
+        ' Waits up to 3 seconds in 50 ms steps for another call to finish, and returns False
+        ' rather than running two refreshes at once.
         ' Cleared again on both the success return and CloseOutError, so every exit after this
         ' point must go through one of them.
-        inCGI = True
+        Dim gotCGI As Boolean = False
+        Dim swatch As New Stopwatch()
+        swatch.Start()
+        Do
+            SyncLock GetControllerInfoLock
+                If Not inCGI Then
+                    inCGI = True
+                    gotCGI = True
+                End If
+            End SyncLock
+            If gotCGI Then Exit Do
+            If swatch.ElapsedMilliseconds > 3000 Then Return False
+            DoWait(50)
+        Loop
 
         LogDebug(":  =============================================================")
         LogDebug(": PROCEDURE: GetControllerInfo_Simple - START")
@@ -81,11 +88,12 @@ Partial Class ZWaveAPI
             If Net IsNot Nothing Then ds = Net.GetStuff
 
             If ResetAllNodes Then
-                Dim z As Byte
-                Try
-                    If LocalRoot(z) IsNot Nothing Then LocalRoot(z).Exists = False
-                Catch ex As Exception
-                End Try
+                For z As Integer = 0 To LocalRoot.Length - 1
+                    Try
+                        If LocalRoot(z) IsNot Nothing Then LocalRoot(z).Exists = False
+                    Catch ex As Exception
+                    End Try
+                Next
             End If
             'resave all the interface information in case something has changed after failure was detected, HomeID could have changed or something else with HSDEV or ZWNODE
             If HSPI.mvarShutDown Then GoTo CloseOutError
