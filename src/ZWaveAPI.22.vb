@@ -281,6 +281,9 @@ Partial Friend Class ZWaveAPI
             End Select
 
         Catch ex As Exception
+            ErrorList &= CInt(zd.Node_ID) & " "
+            If Not Quietly Then LogWarning("Unable to optimize node " & zd.Node_ID.ToString & ", " & DeviceName(zd.dvRef) & ", an error occurred: " & ex.Message, Res, "#D58000")
+            Return RNNU_ARR_Returns.RNNU_Error_ARR_Not_Done
         End Try
 
         '' Call Find_Best_Interface to appoint a new interface
