@@ -144,6 +144,8 @@ Partial Friend Class ZWaveAPI
             Dim capival As Double = -1
             Dim capiType As Enums.CAPIControlType = CType(-1, Enums.CAPIControlType)
             For Each zeslist In outerList
+                capival = -1
+                capiType = CType(-1, Enums.CAPIControlType)
                 Do
                     Other_CC = Nothing
                     Other_CC = New List(Of ZWExecSet)
