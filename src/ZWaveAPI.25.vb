@@ -48,6 +48,7 @@ Partial Friend Class ZWaveAPI
                 If xZ.CC = 0 Then
                     If gDebugLog Then Util.LogDebugExec("Eliminated (Fail) because CC is 0 for " & Util.DeviceName(xZ.zd))
                     colInvalid.Add(xZ)
+                    Continue For
                 End If
                 ' CC and LEVEL are overwritten on every pass, so after the loop they hold the
                 ' class and value of the last command that got this far. Every command in colNow
@@ -90,7 +91,7 @@ Partial Friend Class ZWaveAPI
                 Util.LogError("Z-Wave Exception in pre-processing of Z-Wave commands to be executed: " & ex.Message)
             End Try
         Next
-        ' CC is still 0 when every command was skipped, or when the last one had no class. In that
+        ' CC is still 0 when every command was skipped or had no class. In that
         ' case the batch ends here with 0. Nothing is sent, nothing is queued for wake-up, and
         ' invalid commands are not reported.
         If CC = 0 Then
@@ -127,7 +128,7 @@ Partial Friend Class ZWaveAPI
         Try
             cTotal = 0
             Select Case CC
-                ' This branch records its results in c only. cTotal is not changed here.
+                ' This branch collects its results in c and adds them to cTotal at the end.
                 Case Types.ColorControlV3 'Issue color commands
                     Try
                         Dim sSd As String = "" 'this routine is set up to send the RGB state set that indicates what changes will be made by the device.
@@ -237,6 +238,7 @@ Partial Friend Class ZWaveAPI
                     Catch ex As Exception
                         c = -1
                     End Try
+                    cTotal = IIf(c = -1, -1, cTotal + c)
 
                 Case Types.NotificationV3
                     Dim colH As New List(Of ZWExecSet)
@@ -646,7 +648,7 @@ Partial Friend Class ZWaveAPI
                     For Each xZ In colNow
                         If xZ.zd Is Nothing Then Continue For
                         If App.IRRIGATION_VALVE_RUN(I_LEVEL, xZ.zd, True, False) Then
-                            cTotal = IIf(c = -1, -1, cTotal + c)
+                            cTotal += 1
                             ' On success the device value is set to LEVEL. On failure the device
                             ' is marked invalid.
                             Util.UpdateValueMarkChange(xZ.zd, LEVEL, "", "", "", False)
@@ -955,9 +957,9 @@ Partial Friend Class ZWaveAPI
                                 cTotal = -1
                             End If
                         Case Else
-                            ' LEVEL 0 is outside the accepted range, so it is logged as a bad
-                            ' value and counts as a failure.
-                            If (LEVEL > 0 AndAlso LEVEL < 256) Or (LEVEL < 0 AndAlso LEVEL > -129) Then
+                            ' A value outside the accepted range is logged as a bad value and
+                            ' counts as a failure.
+                            If (LEVEL >= 0 AndAlso LEVEL < 256) Or (LEVEL < 0 AndAlso LEVEL > -129) Then
                                 If ZWApplication.BASIC_BASIC_SET_Wakeup(CByte(LEVEL), xZ.zd) Then
                                     cTotal += 1
                                 Else
