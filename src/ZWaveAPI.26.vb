@@ -81,10 +81,10 @@ Partial Friend Class ZWaveAPI
                     End If
 
                     ' Reached only when the network is available. Both queues must already
-                    ' exist, because this loop never creates them. Indicator entries alone do
-                    ' not pass this check: they are handled only on a pass where the command
-                    ' queue is empty and the poll queue is not.
-                    If zwCmdQ.Count < 1 And zwPollDeviceQ.Count < 1 Then
+                    ' exist, because this loop never creates them. Indicator entries alone
+                    ' also pass this check, so they are handled even when the poll queue is
+                    ' empty.
+                    If zwCmdQ.Count < 1 And zwPollDeviceQ.Count < 1 And zwCooperIndicatorQ.Count < 1 Then
                         'current nothing in the commands queue and nothing in the incoming commands list, so we wait for another event to happen
                     Else
                         If CreatingDevices Then
@@ -508,7 +508,7 @@ Partial Friend Class ZWaveAPI
                                 ElseIf Not InitFull Then
                                     RequeueCommand(zq, sType)
                                 Else
-                                    If gDeviceDebug Then
+                                    If gDeviceDebug AndAlso zq.zd IsNot Nothing Then
                                         Util.LogInfo("Polling device: " & zq.zd.Name)
                                     End If
                                     Dim ZWN As clsZWNetwork_V3dot0
@@ -564,9 +564,9 @@ Partial Friend Class ZWaveAPI
                                         End If
 
                                         ' Resetting PollCounter to PollRate restarts this
-                                        ' device's poll countdown after every poll, whether it
-                                        ' is a parent, a child or neither.
-                                        zq.zd.ZWData.PollCounter = zq.zd.ZWData.PollRate
+                                        ' device's poll countdown after every poll when ZWData
+                                        ' exists, whether it is a parent, a child or neither.
+                                        If zq.zd.ZWData IsNot Nothing Then zq.zd.ZWData.PollCounter = zq.zd.ZWData.PollRate
                                         zq.Result = True
                                         zq.response_boolean = True
                                     Else
