@@ -632,9 +632,12 @@ Partial Friend Class ZWaveAPI
             Reset_Replication_Flags()
 
         Catch ex As Exception
-            ' An exception here is only logged. Res.Result and m_replicationStatus are left as
-            ' they were.
+            ' An exception here marks the send as failed and resets the replication flags.
             LogWarning("Error sending application data to remote control(" & Util.Erl().ToString & "): " & ex.Message)
+            Res.ErrorString = "Error sending application data to remote control: " & ex.Message
+            Res.Result = False
+            m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
+            Reset_Replication_Flags()
         End Try
     End Sub
     ''' <summary>
