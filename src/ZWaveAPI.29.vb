@@ -208,9 +208,12 @@ Partial Class ZWaveAPI
                     End If
                 Next
             Catch ex As Exception
-                ' An exception is only logged. ExitFlag and m_replicationStatus stay unchanged,
-                ' and any thermostats after the failing one are not sent.
+                ' An exception ends the send as a failed one; any thermostats after the failing
+                ' one are not sent.
                 Util.LogWarning("Error sending application data to remote control(CRSADC_Send_Thermostats=" & Util.Erl().ToString() & "): " & ex.Message)
+                Me.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
+                Reset_Replication_Flags()
+                ExitFlag = True
             End Try
         End If
     End Sub
@@ -281,6 +284,9 @@ Partial Class ZWaveAPI
                 Next
             Catch ex As Exception
                 Util.LogWarning("Error sending application data to remote control(CRSADC_Send_Locations=" & Util.Erl().ToString() & "): " & ex.Message)
+                Me.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
+                Reset_Replication_Flags()
+                ExitFlag = True
             End Try
         End If
     End Sub
@@ -448,6 +454,9 @@ Partial Class ZWaveAPI
             ' Res.Result when an exception occurs, and on send and acknowledgement failures.
             Res.ErrorString = "Error sending application data to remote control(CRSADC_Send_Events=" & Util.Erl().ToString() & "): " & ex.Message
             Res.Result = False
+            Me.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
+            Reset_Replication_Flags()
+            ExitFlag = True
         End Try
     End Sub
 
@@ -597,6 +606,9 @@ Partial Class ZWaveAPI
 
         Catch ex As Exception
             Util.LogWarning("Error sending application data to remote control(CRSADC_Send_Scene_Devices=" & Util.Erl().ToString() & "): " & ex.Message)
+            Me.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
+            Reset_Replication_Flags()
+            ExitFlag = True
         End Try
     End Sub
 
@@ -622,11 +634,6 @@ Partial Class ZWaveAPI
             For k As Integer = 0 To Send_Scenes.Count - 1
                 z_Scene = Send_Scenes.GetByIndex(k)
                 If z_Scene Is Nothing Then
-                    Try
-                        Send_Scenes.RemoveAt(k)
-                    Catch ex As Exception
-
-                    End Try
                     Continue For
                 End If
                 cur_Scene = z_Scene
@@ -694,6 +701,9 @@ Partial Class ZWaveAPI
             Next
         Catch ex As Exception
             Util.LogWarning("Error sending application data to remote control(CRSADC_Send_Scenes=" & Util.Erl().ToString() & "): " & ex.Message)
+            Me.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
+            Reset_Replication_Flags()
+            ExitFlag = True
         End Try
     End Sub
 
