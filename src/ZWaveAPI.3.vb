@@ -491,6 +491,17 @@ USBInitFailure:
                 End If
             End If
 
+            If AREV_ProcessFrame Is Nothing Then
+                AREV_ProcessFrame = New System.Threading.AutoResetEvent(False)
+            End If
+
+            If FramesQ Is Nothing Then
+                FramesQReal = New System.Collections.Queue()
+                ' The synchronized wrapper lets the receive thread enqueue and the frame
+                ' thread dequeue at the same time.
+                FramesQ = Collections.Queue.Synchronized(FramesQReal)
+            End If
+
             ' The frame thread is started on the first frame, and again if it has died. The
             ' counters restart from zero with it.
             If First Then
@@ -502,17 +513,6 @@ USBInitFailure:
                 ' the threads of several interfaces can be told apart.
                 ProcessFrame_Thread.Name = "ZWave_Frame_Thread_" & IIf(String.IsNullOrEmpty(Me.gFriendlyName), "Main", gFriendlyName).ToString
                 ProcessFrame_Thread.Start()
-            End If
-
-            If AREV_ProcessFrame Is Nothing Then
-                AREV_ProcessFrame = New System.Threading.AutoResetEvent(False)
-            End If
-
-            If FramesQ Is Nothing Then
-                FramesQReal = New System.Collections.Queue()
-                ' The synchronized wrapper lets the receive thread enqueue and the frame
-                ' thread dequeue at the same time.
-                FramesQ = Collections.Queue.Synchronized(FramesQReal)
             End If
 
             ' Empty references are dropped after the thread, event and queue exist, so those
