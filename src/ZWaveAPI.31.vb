@@ -459,8 +459,10 @@ Partial Friend Class ZWaveAPI
 			End If
 
 		Catch ex As Exception
-			' An exception here is only logged; ExitFlag and Res.Result are left as they were.
+			' An exception here is logged, and ExitFlag and a failed Res.Result stop the transfer.
 			Call LogError(": Error sending application data to remote control(CRSADC_Count_Devices=" & Erl().ToString & "): " & ex.Message, Res)
+			Res.Result = False
+			ExitFlag = True
 		End Try
 
 	End Sub
