@@ -393,13 +393,18 @@ Partial Friend Class ZWaveAPI
         Dim tmps2 As String = ""
         Dim CNT As Integer = 1
         Dim funcRet As ZW_ConstantsEnums.ZW_Response_Frame_Keys
-        ' The loop ends only after 512 successful reads, which is 512 * 32 = 16384 bytes. A failed
-        ' read retries the same offset after 100 ms with no limit on retries. The last address
-        ' read is offset + 16352, which must fit in a UShort, so offset must not exceed 49183.
+        ' The loop ends after 512 successful reads, which is 512 * 32 = 16384 bytes, or earlier on
+        ' shutdown. A failed read retries the same offset after 100 ms, up to 512 failures in all.
+        ' The last address read is offset + 16352, which must fit in a UShort, so offset must not
+        ' exceed 49183.
+        Dim Fails As Integer = 0
         Do
+            If HSPI.mvarShutDown = True Then Exit Sub
             MemID += 1
             funcRet = FUNC_ID_MEMORY_GET_BUFFER(CUShort(offset), CByte(32), False)
             If WaitForFinish(funcRet, "GetNodesListFromEEProm", True, False) = False Then
+                Fails += 1
+                If Fails > 512 Then Exit Sub
                 System.Threading.Thread.Sleep(100)
             Else
                 For i As Integer = 0 To 31
