@@ -89,6 +89,7 @@ Partial Friend Class ZWaveAPI
                         If gDebugLog Then Util.LogDebugSecure("(N" & source.ToString() & ")Received complete sequenced frame. ID: " & securitySequence)
                     Else
                         If gDebugLog Then Util.LogDebugSecure("(N" & source.ToString() & ")Received sequenced frame, out of sequence. Current is: " & securitySequence & "Frame claims: " & (Decrypted(0) And &HF).ToString())
+                        Exit Sub
                     End If
                 ElseIf (Decrypted(0) And &H10) = &H10 Then ' is Start of a Sequence
                     securitySequence = Decrypted(0) And &HF
@@ -284,7 +285,7 @@ Partial Friend Class ZWaveAPI
             End If
 
             payload = payloadList.ToArray
-            payload(2) = cSupported
+            payload(2) = 0
 
             If gDebugLog Then Util.LogDebugSecure("Received SECURITY_COMMANDS_SUPPORTED_GET - sending list in response.")
             ZW_SendDataSecure(source, payload, payload.Length, False)
