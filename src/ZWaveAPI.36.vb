@@ -210,6 +210,8 @@ Partial Friend Class ZWaveAPI
                     'Get New Nonce
                     If Nonces.WaitForTheirNonce(nodeId) = Classes_Other_Security.NonceWaitState.Got_It Then
                         receiversNonceIx = Nonces.RetrieveTheirNonce(nodeId, receiversNonce) 'Get receiver nonce id
+                    Else
+                        receiversNonceIx = 0
                     End If
                 Else
                     Return ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_OK
@@ -253,9 +255,9 @@ Partial Friend Class ZWaveAPI
             End If
 
             ' tempOut is passed ByRef as Item, so after this call it holds the second frame's
-            ' response, and the status returned below is that frame's, not the first's. Only Unset
-            ' and TRANSMIT_COMPLETE_FAIL become failure here; other non-OK results fall through to
-            ' that return.
+            ' response, and the status returned below is that frame's, not the first's. Unset
+            ' becomes failure here, and TRANSMIT_COMPLETE_FAIL and RESPONSE_ERROR are returned as
+            ' they are; other non-OK results fall through to that return.
             If NROMFrame = True Then
                 Dim result As ZW_ControllerConst.SEND_DATA_Status = ZW_ControllerConst.SEND_DATA_Status.Unset
                 ZW_SendDataSecure_SecondFrame(nodeId, receiversNonceIx, receiversNonce, data, dataLength, tempOut,
@@ -263,7 +265,7 @@ Partial Friend Class ZWaveAPI
                 If result = ZW_ControllerConst.SEND_DATA_Status.Unset Then
                     Util.LogDebugSecure("(N" & nodeId.ToString & ")SendDataSecure Returning FAILURE(h) for node " & nodeId.ToString, Nothing, "")
                     Return ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_FAIL
-                ElseIf result = ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_FAIL Then
+                ElseIf result = ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_FAIL OrElse result = ZW_ControllerConst.SEND_DATA_Status.RESPONSE_ERROR Then
                     Util.LogDebugSecure("(N" & nodeId.ToString & ")SendDataSecure Returning FAILURE(i) for node " & nodeId.ToString, Nothing, "")
                     Return result
                 End If
@@ -363,7 +365,11 @@ Partial Friend Class ZWaveAPI
 
             Util.LogDebugSecure("(N" & nodeId.ToString & ")SendDataSecure (2nd Frame, PAYLOAD) for node " & nodeId.ToString, Nothing, "")
             Dim SendDataTask As ZW_ConstantsEnums.ZW_Response_Frame_Keys
-            SendDataTask = FUNC_ID_ZW_SEND_DATA(nodeId, senddata, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, True, True)
+            If META Then
+                SendDataTask = FUNC_ID_ZW_SEND_DATA_META(nodeId, senddata, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, True, True)
+            Else
+                SendDataTask = FUNC_ID_ZW_SEND_DATA(nodeId, senddata, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, True, True)
+            End If
             gotFinish = WaitForFinish(SendDataTask, "(N" & nodeId.ToString & ")SendDataSecure-SECOND FRAME Sending Encrypted Payload", True, False)
             Item = Response(SendDataTask)
             If Item Is Nothing Then
