@@ -163,7 +163,7 @@ Partial Class ZWaveAPI
 
                     término = True
 
-                Case eAddRemRep_Op.Add_Node_to_Network
+                Case eAddRemRep_Op.Add_Node_to_Network, eAddRemRep_Op.Add_Node_to_Network_Replicate_Send
                     ' Every Exit Select on the error paths below jumps past AddProtocolTerminate,
                     ' so the add protocol is only terminated once a response has been read.
                     OpRet = mvarAPI.FUNC_ID_ZW_AddNodeToNetwork
