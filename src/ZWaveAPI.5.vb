@@ -308,7 +308,7 @@ Partial Friend Class ZWaveAPI
 
 								 CTRL_SerialAPIVersion = Frame(3)
 
-								 If Frame.Length > 35 Then ' V5 only
+								 If Frame.Length > 36 Then ' V5 only
 									 mvarChipType = CType(Frame(35), ChipTypes)
 									 mvarChipVersion = Frame(36)
 								 End If
@@ -567,7 +567,7 @@ Partial Friend Class ZWaveAPI
                     If R.FuncID = FUNC.ZW_REMOVE_FAILED_NODE_ID Or R.FuncID = FUNC.ZW_REPLACE_FAILED_NODE Then
                         R.Frame = Frame
                         R.Received = True
-                        If Frame.Length > 3 Then
+                        If Frame.Length > 4 Then
                             ' In a callback, byte 3 is the send ID used for the key, so the status
                             ' is read from byte 4.
                             R.StatusReturn.Status = Frame(4)
