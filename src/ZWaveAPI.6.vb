@@ -24,7 +24,7 @@ Partial Class ZWaveAPI
         Try
 
             sn = 0
-            If Not Frame Is Nothing AndAlso Frame.Length > 2 Then
+            If Not Frame Is Nothing AndAlso Frame.Length > 3 Then
                 sn = Frame(3)
             End If
             ' The key pairs the function with the callback id, so several outstanding adds can be
@@ -145,7 +145,7 @@ Partial Class ZWaveAPI
         Try
 
             sn = 0
-            If Not Frame Is Nothing AndAlso Frame.Length > 2 Then
+            If Not Frame Is Nothing AndAlso Frame.Length > 3 Then
                 sn = Frame(3)
             End If
             key = ResponseKey(ZW_ConstantsEnums.ZW_Functions.ZW_REMOVE_NODE_FROM_NETWORK, sn)
@@ -620,7 +620,7 @@ Partial Class ZWaveAPI
 
             sn = 0
 
-            If Not Frame Is Nothing AndAlso Frame.Length > 2 Then
+            If Not Frame Is Nothing AndAlso Frame.Length > 3 Then
                 sn = Frame(3)
             End If
 
