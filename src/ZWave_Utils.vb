@@ -41,9 +41,9 @@ Module ZWave_Utils
                 s = "(Unknown Error):"
         End Select
 
-        ' The first 14 characters of the member name pick the family, so ToString must yield a
-        ' name at least that long.
-        Select Case Profile_LS.ToString.ToUpper.Substring(0, 14)
+        ' The first 14 characters of the member name pick the family. Shorter text is padded, so
+        ' it falls to the unknown branch.
+        Select Case Profile_LS.ToString.ToUpper.PadRight(14).Substring(0, 14)
             Case "PROFILE_GENERA"
                 ' Other general members leave D empty, which gives just General:.
                 Select Case Profile_LS
@@ -1521,7 +1521,7 @@ Module ZWave_Utils
             Try
                 ' Keys are formatted with two decimals, so 6.5 becomes 6.50, matching the padding
                 ' in the String overload.
-                VLocal = ZWVers(LibIn.ToString("##0.00"))
+                VLocal = ZWVers(LibIn.ToString("##0.00", System.Globalization.CultureInfo.InvariantCulture))
             Catch ex As Exception
                 VLocal = Nothing
             End Try
@@ -1602,7 +1602,7 @@ Module ZWave_Utils
         If ZWVers IsNot Nothing Then
             If ZWVers.Count > 10 Then
                 Try
-                    VLocal = ZWVers(LibIn.ToString("##0.00"))
+                    VLocal = ZWVers(LibIn.ToString("##0.00", System.Globalization.CultureInfo.InvariantCulture))
                 Catch ex As Exception
                     Return Default_
                 End Try
@@ -1905,7 +1905,7 @@ Module ZWave_Utils
             Return L.ToArray
         End If
 
-        For Each j As Integer In GotDV.HSDV.AssociatedDevices(hs)
+        For Each j As Integer In Par.HSDV.AssociatedDevices(hs)
             If j = Par.dvRef Then Continue For     'Already did parent
             t = Nothing
             Try
@@ -2005,7 +2005,7 @@ Module ZWave_Utils
                             Dim s As SByte
                             ' With no size given, a single byte goes through CSByte, not through
                             ' the unsigned path used for Size 1.
-                            s = CSByte(DataIn(0))
+                            s = CSByte(CInt(DataIn(0)) - If(DataIn(0) > 127, 256, 0))
                             Result = Convert.ToDouble(s)
                         Case 2
                             Dim tByte(1) As Byte
@@ -2017,6 +2017,8 @@ Module ZWave_Utils
                             Array.Copy(DataIn, 0, tByte, 0, 4)
                             Array.Reverse(tByte)
                             Result = Convert.ToDouble(BitConverter.ToInt32(tByte, 0))
+                        Case Else
+                            Return False
                     End Select
             End Select
 
