@@ -28,7 +28,7 @@ Partial Public Class ZWhoWebPage
         For i = 0 To parts.Count - 1
             pName = parts.GetKey(i)
             pValue = parts(pName).Trim
-            If pName.StartsWith("set_route") Then
+            If pName.StartsWith("set_route") AndAlso ((userRights And 1) Or (userRights And 8)) = 0 Then
 
                 ' This is for setting a last working route
                 Try
@@ -54,7 +54,7 @@ Partial Public Class ZWhoWebPage
 
                     End If
                 Catch ex As Exception
-
+                    Util.LogError("Error setting Z-Wave last working route:=" & ex.Message, Nothing, "")
                 End Try
             End If
         Next i
