@@ -121,6 +121,7 @@ Imports System.Collections.Concurrent ' the new, thread-safe collection class.
         End Property
         Public ReadOnly Property REQUEST_NETWORK_UPDATE_Status As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status
             Get
+                If mvarStatus < 0 Then Return 99
                 Return CByte(mvarStatus)
             End Get
         End Property
