@@ -304,6 +304,7 @@ Class clsDevicesInfo
             If mvarCC Is Nothing Then mvarCC = New List(Of clsZWaveDataV3dot0)
             If Button < 1 Then Return Nothing
             For Each child As clsZWaveDataV3dot0 In mvarCC
+                If child Is Nothing Then Continue For
                 If child.CommandClass <> CC Then Continue For
                 If Instance > 0 AndAlso child.CommandClass_Instance <> Instance Then Continue For
                 If child.Scene_Button <> Button Then Continue For
@@ -332,6 +333,7 @@ Class clsDevicesInfo
             Dim child As clsZWaveDataV3dot0
             For i As Integer = 0 To mvarCC.Count - 1
                 child = mvarCC(i)
+                If child Is Nothing Then Continue For
                 If child.CommandClass <> CC Then Continue For
                 If Instance > 0 AndAlso child.CommandClass_Instance <> Instance Then Continue For
                 If child.Scene_Button <> Button Then Continue For
