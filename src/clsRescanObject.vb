@@ -60,9 +60,8 @@ Class clsRescanObject
 
         ProcThread = New System.Threading.Thread(AddressOf Start_Proc)
         ProcThread.Name = "Rescan_Proc_" & Util.DeviceName(zdFunction) & "_" & GTS()
-        ProcThread.Start()
-
         mvarStatus = eStatus.Running
+        ProcThread.Start()
     End Sub
 
     Private Sub Start_Proc()
