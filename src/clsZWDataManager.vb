@@ -724,6 +724,7 @@ nextnode:
                                             Util.SaveSettings(False)
                                         End If
                                     End If
+                                    GoTo nextnode
                                 End If
                             End If
                         Next
@@ -956,6 +957,7 @@ nextnetwork:
             DoDBConfigItem(Util.DBDoWhat.SaveZWDevice, zd, zd.dvRef)
         Catch ex As Exception
             Util.LogError("New ZW device added to the system was NOT saved to the database. Ref=" & zd.dvRef.ToString & ", Node=" & zd.Node_ID.ToString)
+            gDevices.TryRemove("K" & zd.dvRef.ToString, odv)
             Return False
         End Try
         ' Listeners are told only after the device is stored in memory and saved to the database.
@@ -978,7 +980,7 @@ nextnetwork:
             Return False
         End Try
         Try
-            If Not gZWData.TryRemove("K" & dvRef.ToString, zdv) Then Return False
+            gZWData.TryRemove("K" & dvRef.ToString, zdv)
         Catch ex As Exception
             Return False
         End Try
@@ -1024,7 +1026,7 @@ nextnetwork:
             Return False
         End Try
         Try
-            If Not gZWData.TryRemove("K" & dvRef.ToString, zdv) Then Return False
+            gZWData.TryRemove("K" & dvRef.ToString, zdv)
         Catch ex As Exception
             Return False
         End Try
@@ -1225,6 +1227,7 @@ nextnetwork:
                         Catch ex As Exception
                             Util.LogDebug("Exception parsing line from product data file: " & ex.Message)
                             Util.LogDebug("Line=" & parser.ErrorLine)
+                            Continue Do
                         End Try
                         ' Rows with fewer than 14 fields are skipped, so indexes up to 13 can be
                         ' read below without a length check. Only column 14 and the optional
@@ -1712,6 +1715,7 @@ verifyallnetsagain:
         ' A root node with no matching interface also falls back to the main interface.
         If nAPI Is Nothing Then
             'Failsafe, return the main interface
+            If net.gZWave Is Nothing Then Return Nothing
             Return net.gZWave.ZWMain
         End If
         Return nAPI
