@@ -737,7 +737,7 @@ Friend Class clsZWNetwork
         ' The old list is dropped first. If no interface group or no interface exists, the list
         ' stays Nothing with a count of 0, so the next GetNodeList or NodeCount call tries again.
         mvarNodeList = Nothing
-        Dim zw As New List(Of Object)
+        Dim zw As New List(Of clsZWaveRoot)
         Dim ztmp As clsZWDataManager.clsZWStuff = Nothing
         Try
             ztmp = GetStuff
@@ -764,14 +764,23 @@ Friend Class clsZWNetwork
                     ' wins. Later interfaces cannot add a second copy of that node id.
                     If zFound.Contains(bTmpTmp) = False Then
                         If zwt.LocalRoot(bTmpTmp) IsNot Nothing AndAlso zwt.LocalRoot(bTmpTmp).Exists = True Then
-                            zw.Add(zwt.LocalRoot(bTmpTmp))
+                            Dim t2 As clsZWaveRoot_3dot0 = zwt.LocalRoot(bTmpTmp)
+                            Dim r As New clsZWaveRoot(bTmpTmp, t2.HomeIDRaw)
+                            r.BasicType = t2.BasicType
+                            r.Capability = t2.Capability
+                            r.Exists = t2.Exists
+                            r.GenericType = t2.GenericType
+                            r.Reserved = t2.Reserved
+                            r.Security = t2.Security
+                            r.SpecificType = t2.SpecificType
+                            zw.Add(r)
                             zFound.Add(bTmpTmp)
                         End If
                     End If
                 Next bTmpTmp
             Next
 
-            mvarNodeList = CType(zw.ToArray, clsZWaveRoot())
+            mvarNodeList = zw.ToArray
             ' At most 232 nodes are collected, so the count fits in a Byte.
             mvarNodeCount = CByte(zw.Count)
 
