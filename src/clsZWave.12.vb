@@ -169,10 +169,12 @@ Partial Friend Class clsZwave
 
             If Not SLD.Frame Is Nothing AndAlso SLD.Frame.Length > 2 Then
                 SensorVal = SLD.Frame(2)
+            Else
+                fError = True
             End If
 
             ' The sensor type byte is read only for version 2 or later.
-            If ccver > 1 Then
+            If ccver > 1 AndAlso Not fError Then
                 If SLD.Frame.Length > 3 Then
                     SensorType = SLD.Frame(3)
                 End If
@@ -190,14 +192,14 @@ Partial Friend Class clsZwave
                     End If
             End Select
 
-            If SensorVal = 0 Then
+            If Not fError AndAlso SensorVal = 0 Then
                 ' not present, alarm cleared:
                 UpdateValueMarkChange(dvChild, 0, "Off/Closed/No Motion")
 
                 ' mark the change with a time stamp, record last change
                 ' before updating the level
                 ResetPoll(dvChild)
-            ElseIf SensorVal = 255 Then
+            ElseIf Not fError AndAlso SensorVal = 255 Then
                 ' Present, Alarm is ON!
                 UpdateValueMarkChange(dvChild, 255, "On/Open/Motion")
 
