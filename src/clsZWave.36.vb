@@ -267,7 +267,7 @@ Partial Friend Class clsZwave
                 Dim ts As New TimeSpan(0, 0, CInt(EVParms(0)))
                 AdditionalData = FormatTimeSpan(ts, True, True, False)
               Else
-                Dim ts As New TimeSpan(0, CInt(EVParms(0)), 0)
+                Dim ts As New TimeSpan(0, CInt(EVParms(0)) - 127, 0)
                 AdditionalData = FormatTimeSpan(ts, True, True, False)
               End If
             Case ZW_ConstantsEnums.NOTIFICATION_EVENT_ACCESS_CONTROL.Barrier_Safety_Beam_Obstacle_DATA
