@@ -243,13 +243,15 @@ Partial Friend Class clsZwave
 ScenesInUse:
         'Next, find which scene numbers are used by SCENES and check for Home Scene number assigned
         Dim scn As clsZWScene = Nothing
-        For i = 0 To MyNetwork().Scene_Count_MinusOne()
-            scn = MyNetwork.Scene_Get_ByIndex(i)
-            If scn IsNot Nothing Then
-                If scn.AspireScene > 0 And scn.AspireScene < 256 Then UsedScene(scn.AspireScene) = True
-                If scn.HomeScene > 0 And scn.HomeScene < 256 Then UsedScene(scn.HomeScene) = True
-            End If
-        Next
+        If MyNetwork IsNot Nothing Then
+            For i = 0 To MyNetwork().Scene_Count_MinusOne()
+                scn = MyNetwork.Scene_Get_ByIndex(i)
+                If scn IsNot Nothing Then
+                    If scn.AspireScene > 0 And scn.AspireScene < 256 Then UsedScene(scn.AspireScene) = True
+                    If scn.HomeScene > 0 And scn.HomeScene < 256 Then UsedScene(scn.HomeScene) = True
+                End If
+            Next
+        End If
 
         ' The lowest free ID wins: with 1, 2 and 4 in use, this returns 3.
         For i = 1 To 255
@@ -280,6 +282,7 @@ ScenesInUse:
             For Each d As clsZWaveDevice In MyNetwork.MyDevices()
                 If d Is Nothing Then Continue For
                 If d.ZWData Is Nothing Then Continue For
+                If d.ZWData.Scene Is Nothing Then Continue For
                 If d.ZWRoot Is Nothing Then Continue For
                 If d.ZWRoot.CheckClass(Types.SceneControllerConf) = False Then Continue For
                 'Even if this is a scene controller, make sure this is not a Parent device as the other devices may not have the Scene ID set up in HS correctly.
@@ -410,7 +413,7 @@ ScenesInUse:
             End If
 
             'We have a device, next flag we have a scene
-            If zd_Button.ZWData.Scene.IsManual = True Then
+            If zd_Button.ZWData.Scene IsNot Nothing AndAlso zd_Button.ZWData.Scene.IsManual = True Then
                 Util.LogDebug("An attempt was made to program a saved scene for a device that indicates it is a manual scene: " & Util.DeviceName(zd_Button))
                 Return False
             End If
@@ -421,7 +424,7 @@ ScenesInUse:
 
             'VERIFY we were able to get a scene from the device
             If zscene Is Nothing Then
-                Util.LogWarning(Util.DeviceName(zd_Button) & " references a Z-Wave scene named " & zd_Button.ZWData.Scene.SceneName & " which cannot be found in the system.")
+                Util.LogWarning(Util.DeviceName(zd_Button) & " references a Z-Wave scene which cannot be found in the system.")
                 Return False
             End If
         End If
@@ -429,7 +432,7 @@ ScenesInUse:
         Dim sceneData As clsZWSceneData = Nothing
 
         If sceneMode = saved_zw_scene_mode.Device Then
-            If IsSceneControllerButton(zd_Button) = True And zscene IsNot Nothing Then
+            If IsSceneControllerButton(zd_Button) = True And zscene IsNot Nothing And zd_Parent IsNot Nothing Then
                 If zd_Button.ZWData.Scene.HomeScene < 1 Or zd_Button.ZWData.Scene.HomeScene > 256 Then
                     Util.LogError("Device " & Util.DeviceName(zd_Button) & " is missing a Scene ID in the named scene being programmed: " & zscene.SceneName)
                     Return False
