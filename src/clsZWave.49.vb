@@ -585,16 +585,20 @@ Partial Friend Class clsZwave
 
                 If ccver = 255 Then
                     'try by class only
+                    Dim bestver As Byte = 0
                     Dim dvarr = Find_Devices_Using_NodeID_and_Class(NodeID, Types.METER)
                     If dvarr IsNot Nothing Then
                         If dvarr?.Count > 0 Then
                             For Each dev In dvarr
                                 If dev Is Nothing Then Continue For
-                                If dev.ZWData.CommandClass_Version > ccver Then
-                                    ccver = dev.ZWData.CommandClass_Version
+                                If dev.ZWData.CommandClass_Version > bestver Then
+                                    bestver = dev.ZWData.CommandClass_Version
                                 End If
                             Next
                         End If
+                    End If
+                    If bestver > 0 Then
+                        ccver = bestver
                     End If
                 End If
 
