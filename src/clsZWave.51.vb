@@ -151,7 +151,7 @@ Partial Friend Class clsZwave
                     If Zlist_raw.Count > 0 Then
                         If Activate Then
                             Util.LogDebug("Activating CONTROLLER SAVED scene " & SceneID.ToString &
-                                                     " on nodes " & MyScenesString & " to Level " & SD_SceneData.Level.ToString &
+                                                     " on nodes " & MyScenesString & " to Level " & If(SD_SceneData IsNot Nothing, SD_SceneData.Level.ToString, "") &
                                                      " at Ramp Rate " & sD.RampRate.ToString)
                             dstat = Set_Scene_Activate(MyScenesString, SceneID, sD.RampRate, No_Queue)
                             DoSomething = True
@@ -471,7 +471,7 @@ Partial Friend Class clsZwave
             Util.LogError("Executing manual Z-Wave scene for " & Util.DeviceName(zd) & " (" & Util.Erl().ToString & "): " & ex.Message)
             Return False
         End Try
-        Return True
+        Return False
 
     End Function
 
@@ -493,7 +493,7 @@ Partial Friend Class clsZwave
             'Maintain thread list
             Dim thid As Integer = 0
             Do
-                If DelayedExecute_Threads.Count > 1 Then
+                If DelayedExecute_Threads.Count > 1 AndAlso thid < DelayedExecute_Threads.Count Then
                     Dim thrd As Thread = DelayedExecute_Threads(thid)
                     If thrd Is Nothing Then
                         'Remove dead threads from list
@@ -531,7 +531,7 @@ Partial Friend Class clsZwave
 
         If DelayedExecute_Queue.Count < 1 Then Exit Sub
         Dim QObj As DelayedExecute_Obj = Nothing
-        Dim SleepEvent As Threading.ManualResetEvent = New Threading.ManualResetEvent(False)
+        Dim SleepEvent As Threading.ManualResetEvent = Nothing
 
         QObj = DelayedExecute_Queue.Dequeue()
 
@@ -549,7 +549,9 @@ Partial Friend Class clsZwave
             If Dur.TotalMilliseconds < 1 Then
                 'At or past target time, run immediately
             Else
+                SleepEvent = New Threading.ManualResetEvent(False)
                 SleepEvent.WaitOne(Dur, True)
+                SleepEvent.Dispose()
             End If
         End If
 
