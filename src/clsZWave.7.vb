@@ -690,6 +690,7 @@ Partial Class clsZwave
                                                                             ' Nothing is treated as empty.
                                                                             If String.IsNullOrEmpty(ec.Trim) = False Then
                                                                                 Util.LogError("Error invoking HomeSeer device action for non-scene devices.  Returned error is " & ec)
+                                                                                hs.DeleteEventByRef(myDelayedEvent)
                                                                             Else
                                                                                 If Delay > 0 Then
                                                                                     'This is an appreciable delay and should be triggered
@@ -702,6 +703,8 @@ Partial Class clsZwave
                                                                                 End If
 
                                                                             End If
+                                                                        Else
+                                                                            hs.DeleteEventByRef(myDelayedEvent)
                                                                         End If 'If controlFound = True Then
                                                                     End If  ' If controlFound = False then
                                                                 End If 'If zdDelayed Is Nothing Then
