@@ -233,7 +233,7 @@ done:
                 ' This rewrite of SLD.Instance happens before the endpoint matching below, so the
                 ' corrected endpoint decides which child device receives the reading. Frame(1) = 5
                 ' is the report command, and Frame(2) is the sensor type.
-                If ((IsHomeManageablesTempHumidity(SLD.zd)) And (SLD.ccType = CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL) And (SLD.Frame(1) = 5)) Then     ' sensor multilevel report
+                If ((IsHomeManageablesTempHumidity(SLD.zd)) AndAlso (SLD.ccType = CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL) AndAlso (SLD.Frame.Length > 2) AndAlso (SLD.Frame(1) = 5)) Then     ' sensor multilevel report
                     If (SLD.Frame(2) = 1) Or (SLD.Frame(2) = 5) Then    ' type 1 or type 5
                         If (gDebugLog = True) Then
                             Call LogDebugSNL("In Set_New_Level_Real, SENSOR_MULTILEVEL for " & DeviceName(SLD.zd) & " received, it is type 1 or 5 so HomeSeer is fixing up the Instance number for this HomeManageables incorrectly engineered piece of hardware.")
