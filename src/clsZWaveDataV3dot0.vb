@@ -111,10 +111,12 @@ Imports Class_NoObfuscation
                 mvar_support_byte_switch_multilevel(1) = Support_Byte(1)
                 Return mvar_support_byte_switch_multilevel
             Catch ex As Exception
+                mvar_support_byte_switch_multilevel = Nothing
                 Return Nothing
             End Try
         End Get
         Set(ByVal value As Byte())
+            mvar_support_byte_switch_multilevel = value
             If mvar_support_byte_switch_multilevel Is Nothing Then Exit Property
             Support_Byte = mvar_support_byte_switch_multilevel
         End Set
@@ -140,9 +142,11 @@ Imports Class_NoObfuscation
                 If Util.DeSerializeObject(Support_Byte, mvarCentralScene, "CentralScene property GET", False) Then
                     Return mvarCentralScene
                 Else
+                    mvarCentralScene = Nothing
                     Return Nothing
                 End If
             Catch ex As Exception
+                mvarCentralScene = Nothing
                 Return Nothing
             End Try
         End Get
