@@ -168,6 +168,7 @@ Imports Scheduler
     Friend WriteOnly Property DeviceTypeMeter() As ZW_ConstantsEnums.METER_REPORT_METER_TYPE
         Set(ByVal value As ZW_ConstantsEnums.METER_REPORT_METER_TYPE)
             If hs Is Nothing Then Exit Property
+            If HSDV() Is Nothing Then Exit Property
             Dim DTI As New DeviceTypeInfo_m.DeviceTypeInfo
             DTI.Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Plug_In
             DTI.Device_Type = 0
@@ -676,7 +677,7 @@ Imports Scheduler
             End If
         End If
         mvarNode = 0
-        ZWData.SetNonNode()
+        If ZWData IsNot Nothing Then ZWData.SetNonNode()
         Address_Set()
         Try
             DoDBConfigItem(DBDoWhat.SaveZWDevice, Me, dvRef)
