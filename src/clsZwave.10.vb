@@ -30,8 +30,10 @@ Partial Friend Class clsZwave
                 CorruptReport = True
             End If
 
-            ' Parsing runs whether or not CorruptReport was set. A missing or too-short frame
-            ' throws on the first index and ends in the catch block with nothing updated.
+            If CorruptReport Then Exit Sub
+
+            ' Parsing runs only when CorruptReport was not set. A frame too short for the offsets
+            ' below throws and ends in the catch block with nothing updated.
             Dim p1 As Byte
             Dim p5 As Byte
             Dim p6 As Byte
@@ -40,11 +42,10 @@ Partial Friend Class clsZwave
             Dim p9 As Byte
 
             ' p1 is the low three bits of byte 4 and moves every later offset. With p1 = 2 the
-            ' master valve setting is read from byte 7.
+            ' pressure size is read from byte 7.
             p1 = SLD.Frame(4) And &H7
-            p5 = SLD.Frame(5 + p1) ' Master valve setting(0xFF to Open, 0x00 to Close)
-            ' The offsets also grow with the value of p5. With p1 = 2 and p5 = 0, p6 is byte 8 and
-            ' p9 is byte 11. A master byte of &HFF moves the reads 255 bytes further on.
+            p5 = SLD.Frame(5 + p1) And &H7 ' Size of the pressure value (Irrigation System Status Report)
+            ' The offsets also grow with p5, like p1. With p1 = 2 and p5 = 1, p6 is byte 9 and p9 is 12.
             p6 = SLD.Frame(6 + p1 + p5) ' Valve table size(Max 64V)
             p7 = SLD.Frame(6 + p1 + p5 + 1) ' Valve Id bits 0..7(Max 64V)
             p8 = SLD.Frame(6 + p1 + p5 + 2) And &H1 ' First bit is valve id bit 8
@@ -103,11 +104,13 @@ Partial Friend Class clsZwave
                 CorruptReport = True
             End If
 
+            If CorruptReport Then Exit Sub
+
             ' --- Signal Open / Close / Stop
             Dim signalStr As String = ""
             Dim sig As ZW_ConstantsEnums.BARRIER_OPERATOR_STATE
             ' The handler fills signalStr. The raw state byte is then stored as the value with
-            ' that text. A missing or short frame throws here and ends in the catch block.
+            ' that text. A missing or short frame has already left the sub above.
             sig = dvChild.API(Nothing).App.Handle_BARRIER_OPERATOR_REPORT(SLD.Frame(2), signalStr)
 
             Util.UpdateValueMarkChange(dvChild, SLD.Frame(2), signalStr, "", "", False)
@@ -225,6 +228,10 @@ Partial Friend Class clsZwave
             ' This is stored before the held-down handling, so a held report swallowed below still
             ' counts as a used sequence number.
             CentralSceneSequence(dvChild.Node_ID) = notificationStatus
+
+            If Not CorruptReport And eventType <> ZW_ConstantsEnums.ZW_CENTRAL_SCENE_KEY_Byte_1.Key_Held_Down Then
+                CentralSceneButtonTime(dvChild.Node_ID) = vblib.Now
+            End If
 
             Dim lastStateValue As Integer
             ' If devValue does not convert, lastStateValue stays 0.
@@ -449,7 +456,7 @@ Partial Friend Class clsZwave
             End If
 
 
-            ' The early exit happens only when the device was not already marked invalid.
+            ' A corrupt report always exits early; it is logged only when not already marked.
             If CorruptReport Then
                 If Not Util.DeviceInvalidValue(dvChild.dvRef) Then
                     ' corrupt report received, report it then use the invalid value method
@@ -458,10 +465,10 @@ Partial Friend Class clsZwave
                     End If
 
                     Util.SetDeviceInvalidValue(dvChild.dvRef)
-
-                    ' exit the function
-                    Exit Sub
                 End If
+
+                ' exit the function
+                Exit Sub
             End If
 
             Dim act As String = ""
