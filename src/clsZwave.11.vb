@@ -36,7 +36,7 @@ Partial Class clsZwave
         End If
 
         Try
-            If Globals.gDebugLog Then LogDebugSNL("Handling CLASS_METER for " & DeviceName(dvChild.dvRef) & " at Node " & SLD.zd.Node_ID.ToString & ", EndPoint=" & SLD.Instance.ToString & ", Type=" & SLD.ccType.ToString)
+            If Globals.gDebugLog Then LogDebugSNL("Handling CLASS_METER for " & DeviceName(dvChild.dvRef) & " at Node " & N.ToString & ", EndPoint=" & SLD.Instance.ToString & ", Type=" & SLD.ccType.ToString)
 
             b = False
             ' Reports under 5 bytes are rejected here, before any byte is read from the frame.
@@ -550,7 +550,7 @@ Partial Class clsZwave
                     Loop Until lx >= SLD.Frame.Length - 1
 
                     Dim sTMP As New StringBuilder
-                    For i As Integer = 1 To 16
+                    For i As Integer = 0 To 16
                         If Lines_Found >= sRows Then
                             Exit For
                         End If
