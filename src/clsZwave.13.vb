@@ -710,7 +710,7 @@ SNL_END_1:
                 Exit Sub
             End If
 
-            Dim iLast As Integer
+            Dim iLast As Double
 
             If dvParent.ZWRoot.Manufacturer_ID = &H1E Then
 
@@ -777,7 +777,7 @@ SNL_END_1:
 
             ' The previous value is captured before the update below, because it decides
             ' do_commit.
-            iLast = CType(dvChild.devValue, Integer)
+            iLast = CType(dvChild.devValue, Double)
 
             ' Every nonzero value is stored as 255 with "Motion", whatever the manufacturer.
             If Value = 0 Then
