@@ -19,15 +19,16 @@ Partial Friend Class clsZwave
             ' ChangeMade.
             If zNet Is Nothing Then Exit Sub
 
-            Dim ProguptimeTS As TimeSpan = DateTime.Now.Subtract(gProgStartTime)
             zStart = New DateTime(gProgStartTime.Year, gProgStartTime.Month, gProgStartTime.Day, zNet.gZHealth_Start.Hour, zNet.gZHealth_Start.Minute, 0)
             zStop = New DateTime(gProgStartTime.Year, gProgStartTime.Month, gProgStartTime.Day, zNet.gZHealth_Stop.Hour, zNet.gZHealth_Stop.Minute, 0)
 
-            ' The window's date is the program start date advanced by whole days of uptime, not by
-            ' the calendar. Example: started at 22:00 and checked at 08:00 the next morning, the
-            ' uptime is 10 hours, so Days is 0 and zStart is still on the start day.
-            zStart = zStart.AddDays(ProguptimeTS.Days)
-            zStop = zStop.AddDays(ProguptimeTS.Days)
+            ' The window's date is the calendar day of the most recent start time at or before the
+            ' current minute. Example: started at 22:00 and checked at 08:00 the next morning with
+            ' a start time of 02:00, zStart is 02:00 on that next morning.
+            Dim DayOffset As Integer = DateTime.Now.Date.Subtract(gProgStartTime.Date).Days
+            If zStart.TimeOfDay > New TimeSpan(DateTime.Now.Hour, DateTime.Now.Minute, 0) Then DayOffset -= 1
+            zStart = zStart.AddDays(DayOffset)
+            zStop = zStop.AddDays(DayOffset)
 
             ' A stop time earlier in the day than the start means the window crosses midnight.
             ' Example: start 23:00, stop 05:00 puts the stop on the following day.
@@ -163,9 +164,9 @@ Partial Friend Class clsZwave
                 Try
                     If ZHealthRunning = False Then
                         If ShouldBeRunning = True Then
-                            ' HaveReported is set by the early finish at 192 and cleared only at
-                            ' 219. That branch needs ZHealthRunning True, so a run that finished
-                            ' early is not started again while HaveReported stays True.
+                            ' HaveReported is set by the early finish at 192 and cleared at 219
+                            ' or once the window has ended, so a run that finished early is not
+                            ' started again within the same window.
                             If HaveReported = False Then
                                 Loops = 0
                                 For X As Integer = 0 To 255
@@ -184,6 +185,8 @@ Partial Friend Class clsZwave
                                 ZHealthRunning = True
                                 LogInfo("ZHealth is starting Z-Wave network optimization for " & zNet.HomeID & " (" & tName & ").", Nothing, "#FFFFFF")
                             End If
+                        Else
+                            HaveReported = False
                         End If
                     End If
                 Catch ex As Exception
@@ -326,8 +329,8 @@ Partial Friend Class clsZwave
 
                     Dim EliminateNode As Boolean = False
                     Try
-                        ' Peek rather than Dequeue so the node stays at the head of the queue when
-                        ' the jumps at 299 and 300 fire. NextLoop lies past the sleep at 463, so
+                        ' Peek rather than Dequeue so the node stays at the head of the queue while
+                        ' devices are being created. NextLoop lies past the sleep at 463, so
                         ' every GoTo NextLoop starts the next pass at once with no pause.
                         CurrentNode = DirectCast(NodesToDo.Peek, clsZWaveDevice)
                         'check for errors in Stage 1
@@ -339,7 +342,7 @@ Partial Friend Class clsZwave
                         If EliminateNode = False Then If CurrentNode.API(Nothing).LocalRoot(CurrentNode.Node_ID).Exists = False Then EliminateNode = True
                         If EliminateNode Then If gDebugLog Then LogHealth(tName & " had a node eliminated in Stage 1")
                         If CreatingDevices Then GoTo NextLoop
-                        If CurrentNode.API(Nothing).InitFull = False Then GoTo NextLoop
+                        If EliminateNode = False AndAlso CurrentNode.API(Nothing).InitFull = False Then EliminateNode = True
                         ' Nodes flagged in Stage 1 are removed here and then skipped. A node
                         ' failing Stage 2 is also dropped for this loop, with no statistics and no
                         ' pause.
