@@ -38,7 +38,7 @@ Partial Class clsZwave
                 Else
                     'This is a slave node
 
-                    ND_Optimized += 1
+                    If ZHStat(ND).RNNUSuccess > 0 Then ND_Optimized += 1
 
                     ' More than three successful RNNU marks a node fully optimized. Four counts
                     ' and three does not.
@@ -146,7 +146,7 @@ Partial Class clsZwave
                 Else
                     'This is a slave node
 
-                    ND_Optimized += 1
+                    If ZHStat(ND).RNNUSuccess > 0 Then ND_Optimized += 1
 
                     If ZHStat(ND).RNNUSuccess > 3 Then ND_FullyOptimized += 1
 
@@ -608,7 +608,7 @@ Partial Class clsZwave
                                 'The only place we *should* check for things like 6,0,6 vs 6,1,6 -- is where function is &H60 and MoreMatch.Length > 3 (see above)
                                 'and we will only absolve the morematch entry containing 0 (i=2) of these three, and then ONLY when YesToCmdSpecial is true
                                 'Go on to less critical bytes
-                            ElseIf i > rd.ReportBuffer.Length - 1 Then
+                            ElseIf i + 1 > rd.ReportBuffer.Length - 1 Then
                                 'Bytes beyond the report buffer are not compared
                             ElseIf MoreMatch(i) <> rd.ReportBuffer(i + 1) Then
                                 If i = 0 And OneOfThem(MoreMatch(i)) And OneOfThem(rd.ReportBuffer(i + 1)) Then
@@ -696,7 +696,7 @@ Partial Class clsZwave
                                     'and we will only absolve the morematch entry containing 0 (i=2) of these three, and then ONLY when YesToCmdSpecial is true
                                     'Go on to less critical bytes
 
-                                ElseIf i > rd.ReportBuffer.Length - 1 Then
+                                ElseIf i + 1 > rd.ReportBuffer.Length - 1 Then
                                     'Bytes beyond the report buffer are not compared
 
                                 ElseIf MoreMatch(i) <> rd.ReportBuffer(i + 1) Then
