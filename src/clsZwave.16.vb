@@ -567,7 +567,9 @@ Partial Friend Class clsZwave
                                     End If
                                 End If
                             Catch ex As Exception
-
+                                d.StopCreate = True
+                                LogError("Node " & d.Node_ID.ToString & " did not provide Wake-Up Command Class information - it will not be processed further.", Res, "")
+                                Continue For
                             End Try
 
                         End If
