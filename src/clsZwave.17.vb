@@ -108,7 +108,7 @@ Partial Class clsZwave
             If MyNetwork.Classes_Present(CD.Node_ID) = True Or MyNetwork.Secure_Classes_Present(CD.Node_ID) = True Then
 
                 If Classes IsNot Nothing Then
-                    If Classes.Length > 1 Then
+                    If Classes.Length > 0 Then
                         For Cnt = 0 To Classes.Length - 1
                             ' The abort is checked before each class, so children made earlier are
                             ' kept.
@@ -280,7 +280,7 @@ Partial Class clsZwave
                             & ", but got " & CapReport(1).ToString & " instead.")
                     Continue For
                 End If
-                If Not CapReport(2) And 127 = EPCount Then
+                If (CapReport(2) And 127) <> EPCount AndAlso Not (EPCount > 4 AndAlso IsAEONEnergyPowerStrip(CD)) Then
                     LogDebug("Error, expected command class MULTI_CHANNEL_V2/CAPABILITY_REPORT number " & EPCount.ToString & " from node " & CD.Node_ID.ToString _
                             & ", but got " & (CapReport(2) And 127).ToString & " instead.")
                     Continue For
