@@ -114,6 +114,7 @@ Partial Class clsZwave
 				' A valid reply starts with the METER class byte, then command 2 (METER report).
 				If parent_DevicesCC_Ver = 1 Then 'this CC Version can use the older METER GET command
 					MySuppBytes = hsMyInterface.App.METER_METER_GET(DevicesInfo.Node_ID, eWaitOrNot.Wait, Zensys.ZWave.FrameGenerator.Zw_MeterGetFrame(), Instance, False)
+					If MySuppBytes Is Nothing OrElse MySuppBytes.Length < 2 Then SuppFound = False
 					If SuppFound AndAlso MySuppBytes(0) <> Types.METER Then SuppFound = False
 					If SuppFound AndAlso MySuppBytes(1) <> 2 Then SuppFound = False 'METER report
 				Else 'version is teh higher one, so use the new METER_SUPPORTED_GET commands
@@ -242,6 +243,7 @@ Partial Class clsZwave
 			Catch exUpdateDevicesInfo_0 As Exception
 			End Try
 		Catch exCreate As Exception
+			Util.LogError("Exception in Devices_06_XDS_NodeClassFeatures_ClassUtil_METER: " & exCreate.Message, Nothing, "")
 		End Try
 	End Sub
 	''' <summary>
