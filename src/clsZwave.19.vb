@@ -143,10 +143,10 @@ Partial Friend Class clsZwave
                 CI.CommandClass = ccType
                 If Not vByte = 255 Then CI.CommandClass_Version = vByte
 
-                If Not dvParent.Associations Is Nothing Then
+                If AssByte = 1 AndAlso Not dvParent.Associations Is Nothing Then
                     If Not dvParent.Associations.AssGroupList Is Nothing Then
-                        ' A group list of exactly one entry is kept; any other list, including no
-                        ' list, is cleared before this button's group is added.
+                        ' On the first button, a group list of exactly one entry is kept; any other
+                        ' list, including no list, is cleared before the buttons' groups are added.
                         If CType(dvParent.Associations.AssGroupList, Byte()).Count = 1 Then
 
                         Else
@@ -157,9 +157,8 @@ Partial Friend Class clsZwave
                     End If
                 End If
 
-                ' The reported group count is forced to 1 on every pass, whatever the device
-                ' reported.
-                dvParent.Associations.Num_Ass_Groups_Reported = 1
+                ' The reported group count is set to the number of buttons being built.
+                dvParent.Associations.Num_Ass_Groups_Reported = SupportsNumButtons
 
                 dvParent.Associations.AddGroup(AssByte)
 
