@@ -356,7 +356,7 @@ Partial Friend Class clsZwave
 				'have not gotten cc version from advanced node query
 				QueryVersion = True
 
-				vByte = devIF.App.VERSION_VERSION_COMMAND_CLASS_GET(CDI.Node_ID, Zensys.ZWave.CommandClasses.Types.CENTRAL_SCENE, False)
+				vByte = devIF.App.VERSION_VERSION_COMMAND_CLASS_GET(CDI.Node_ID, ccType, False)
 				If CInt(vByte) < 255 Then
 					CI.CommandClass_Version = vByte
 					QueryVersion = False
