@@ -218,8 +218,8 @@ Partial Friend Class clsZwave
                         End If
                     End If
 
-                    ' This assigns the node's info even when it is not Populated_Valid.
-                    CDevice.ZWRoot.ZWPlusInfo = CD.ZWPlusInfo
+                    ' This assigns the node's info only when it is Populated_Valid.
+                    If CD.ZWPlusInfo.Populated_Valid Then CDevice.ZWRoot.ZWPlusInfo = CD.ZWPlusInfo
 
                     ' The existing device keeps its version. The class's version is only used when
                     ' none is stored.
@@ -549,6 +549,7 @@ Partial Friend Class clsZwave
                     If Not Appbasedname = "" Then
                         ' Yes!  Use app's name.
                         FinalDevName = Appbasedname
+                        T3 = ""
                     Else
                         ' Not defined by app for this appliance
                         If DevName Is Nothing Then DevName = ""
