@@ -180,8 +180,11 @@ Partial Class clsZwave
                     NotFound = True
                     Exit Do
                 Loop
+            Else
+                NotFound = True
             End If
-            ' NotFound is set only after all fifteen names have been tried without a match.
+            ' NotFound is set after all fifteen names have been tried without a match, or when the
+            ' device has no HomeSeer device structure.
             Return Not NotFound
         Catch ex As Exception
             ' Any exception during the lookup is reported as no image found.
