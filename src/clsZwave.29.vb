@@ -155,9 +155,9 @@ Partial Class clsZwave
                 Dim button_index As Byte = 0
 
                 While button_index < 8 '(8 groups for 8 buttons)
-                    ' This gives 0, 20, 40 … 140 for buttons 1 to 8. The first button's 0 is
-                    ' replaced by 1 on the next line. The largest value, 140, fits in a Byte.
-                    fBrightness = 20 * button_index
+                    ' This gives group identifiers 1 to 8 for buttons 1 to 8, so the zero
+                    ' check on the next line never applies.
+                    fBrightness = button_index + 1
 
                     If fBrightness = 0 Then fBrightness = 1
                     myCmd(2) = fBrightness
@@ -188,14 +188,15 @@ Partial Class clsZwave
 
                         Dim response As Byte() = Nothing
 
-                        ' A failed send or an exception is ignored. The loop moves on to the next
-                        ' button and nothing is queued for the failed one.
+                        ' A failed send is ignored and an exception is logged. The loop moves on to
+                        ' the next button and nothing is queued for the failed one.
                         Try
                             If Not zd.API.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, myCmd, False, Nothing, Nothing, response, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False) Then
                                 'note: can add ones which failed (if real fail - not queued) to a wake-up queue here if desired.
 
                             End If
                         Catch myEx As Exception
+                            LogWarning("FAILED to program Aeon Labs Minimote (Node " & zd.Node_ID.ToString() & "), Button " & (button_index + 1).ToString() & ":=" & myEx.Message, Res)
                         End Try
 
                     End If
