@@ -146,7 +146,16 @@ Partial Friend Class clsZwave
             If Plus2Collection.Count > 0 Then
                 For Each sp In Plus2Collection
                     ' Instance devices are addressed through their own device's interface,
-                    ' using the instance number from their data.
+                    ' using the instance number from their data. Entries without a device use
+                    ' their node's interface and their own Instance.
+                    If sp.zd Is Nothing Then
+                        success = False
+                        API = DM.GetNodeIF(sp.Node, MyNetwork.HomeID)
+                        If Not API Is Nothing Then success = API.MASTER_Send_Data(sp.Node, sp.Instance, Frame, False, Types.OUTSIDE_COMMAND_CLASSES, Nothing, Path_Working, False,
+                                     , , , False)
+                        If Not success Then FinalResult = -1
+                        Continue For
+                    End If
                     API = sp.zd.API(Nothing)
 
                     success = API.MASTER_Send_Data(sp.Node, sp.zd.ZWData.CommandClass_Instance, Frame, False, Types.OUTSIDE_COMMAND_CLASSES, Nothing, Path_Working, False,
@@ -299,7 +308,7 @@ Partial Friend Class clsZwave
                                      , , , False)
 
                     If success Then
-                        FinalResult += 1
+                        If FinalResult >= 0 Then FinalResult += 1
                         If PollChanges_GetCurrent(sp.zd.ZWData.PollChanges, sp.zd.ZWData.PollRate) > 0 Then
                             sp.zd.ZWData.PollCounter = PollChanges_GetCurrent(sp.zd.ZWData.PollChanges, sp.zd.ZWData.PollRate)
                         End If
@@ -558,9 +567,9 @@ Partial Friend Class clsZwave
                 If IsLockEvent Then
                     Select Case AlarmValue
                         Case 501 To 530, 22, 25
-                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 0)
+                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent Is Nothing, dvChild, dvParent).Node_ID, SLD.Instance, 0)
                         Case 18, 21, 24, 27
-                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 255)
+                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent Is Nothing, dvChild, dvParent).Node_ID, SLD.Instance, 255)
                     End Select
                 End If
                 GoTo Done
@@ -626,6 +635,7 @@ Partial Friend Class clsZwave
                         AlarmValue = 190
                     Case Else
                         UseGeneric = True
+                        GoTo DoGeneric
                 End Select
                 ' Values 1000 to 1999 write 1 before the actual value.
                 If AlarmValue > 999 And AlarmValue < 2000 Then UpdateValueMarkChange(dvChild, 1, AlarmValue.ToString)
@@ -641,9 +651,9 @@ Partial Friend Class clsZwave
                 If IsLockEvent Then
                     Select Case AlarmValue
                         Case 1000 To 1249, 110, 120, 140
-                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 0)
+                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent Is Nothing, dvChild, dvParent).Node_ID, SLD.Instance, 0)
                         Case 111, 121, 131
-                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 255)
+                            Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent Is Nothing, dvChild, dvParent).Node_ID, SLD.Instance, 255)
                     End Select
                 End If
                 GoTo Done
