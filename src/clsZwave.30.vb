@@ -420,6 +420,7 @@ Partial Class clsZwave
                 SwitchAssRes = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 10, 63, 1)
             End If
         Catch ex As Exception
+            Call LogError("Error, Exception setting configuration parameter 10 for Fibaro device (" & DeviceName(zd) & "):=" & ex.Message, Res, "")
         End Try
 
         Try
