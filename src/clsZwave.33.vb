@@ -217,8 +217,8 @@ Partial Friend Class clsZwave
                                     If hsDev IsNot Nothing Then
                                         ' ExpectedNodeType is never assigned in this method, so it
                                         ' holds the enum's default value. A stored root counts as
-                                        ' found here only when its Node_Type equals that value.
-                                        If hsDev.ZWRoot.Node_Type = ExpectedNodeType Then
+                                        ' found here only when its Node_Type differs from that value.
+                                        If hsDev.ZWRoot.Node_Type <> ExpectedNodeType Then
                                             'this is a root-type device
                                             is_root_of_an_existing_root_device_by_nodeid = True
                                         End If
