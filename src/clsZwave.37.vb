@@ -21,9 +21,9 @@ Partial Friend Class clsZwave
 			Dim CALpha4(3) As Byte
 			Try
 				' A quotient above 255 makes CByte throw, and the Catch turns that into Nothing.
-				CALpha4(0) = CByte(CD.Manufacturer_Prod_Type / 256)
+				CALpha4(0) = CByte(CD.Manufacturer_Prod_Type \ 256)
 				CALpha4(1) = CByte(CD.Manufacturer_Prod_Type And &HFF)
-				CALpha4(2) = CByte(CD.Manufacturer_Prod_ID / 256)
+				CALpha4(2) = CByte(CD.Manufacturer_Prod_ID \ 256)
 				CALpha4(3) = CByte(CD.Manufacturer_Prod_ID And &HFF)
 				Dim SPD As String = ""
 				SPD = System.Text.ASCIIEncoding.ASCII.GetString(CALpha4)
