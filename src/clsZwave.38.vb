@@ -38,7 +38,7 @@ Partial Friend Class clsZwave
             ' lined up and the array for each byte should start with [n-1] instead of 0 !!!
             ' This is throwing errors on the SYNC as the wrong value was just returned as
             ' one of the supported color
-            If zd.ZWData.Support_Byte(0) = 51 And zd.ZWData.Support_Byte(1) = 2 Then
+            If zd.ZWData.Support_Byte.Length > 1 AndAlso zd.ZWData.Support_Byte(0) = 51 AndAlso zd.ZWData.Support_Byte(1) = 2 Then
 
                 ' Bytes 2 and 3 are read as bitmasks: set bit j of byte 2 gives component j, and
                 ' set bit j of byte 3 gives component j + 8. For example, byte 2 = &H1C and byte 3
@@ -48,7 +48,7 @@ Partial Friend Class clsZwave
 
                 ' Bits are scanned low to high and byte 2 comes before byte 3, so the rebuilt list
                 ' is in ascending order.
-                For i As Integer = 2 To 3
+                For i As Integer = 2 To Math.Min(3, zd.ZWData.Support_Byte.Length - 1)
                     For j As Byte = 0 To 7
                         ' 2 ^ j is a Double, so CLng makes it an integer mask. Under Option Strict
                         ' Off any nonzero And result counts as True.
