@@ -378,7 +378,7 @@ Partial Friend Class clsZwave
                                     Default_VS_Pairs_AddUpdateUtil(dv.dvRef, p)
                                     g = New HomeSeerAPI.VSVGPairs.VGPair With {
                                                 .PairType = VSVGPairs.VSVGPairType.SingleValue,
-                                                .Set_Value = 1,  ' VGVP option must be 'on', otherwise white button sets thermometers status 
+                                                .Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v1_Off,  ' VGVP option must be 'on', otherwise white button sets thermometers status 
                                                 .Graphic = "/images/HomeSeer/status/modeoff.png"
                                     }
                                     Default_VG_Pairs_AddUpdateUtil(dv.dvRef, g)
@@ -545,7 +545,7 @@ Partial Friend Class clsZwave
 
                                     g = New HomeSeerAPI.VSVGPairs.VGPair With {
                                             .PairType = VSVGPairs.VSVGPairType.SingleValue,
-                                            .Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v1_Heat,
+                                            .Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v2_Energy_Save_Heat,
                                             .Graphic = "/images/HomeSeer/status/Heat.png"
                                     }
                                     Default_VG_Pairs_AddUpdateUtil(dv.dvRef, g)
@@ -561,7 +561,7 @@ Partial Friend Class clsZwave
 
                                     g = New HomeSeerAPI.VSVGPairs.VGPair With {
                                             .PairType = VSVGPairs.VSVGPairType.SingleValue,
-                                            .Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v1_Cool,
+                                            .Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v2_Energy_Save_Cool,
                                             .Graphic = "/images/HomeSeer/status/Cool.png"
                                     }
                                     Default_VG_Pairs_AddUpdateUtil(dv.dvRef, g)
