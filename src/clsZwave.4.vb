@@ -191,12 +191,13 @@ Partial Friend Class clsZwave
             If [Type] = ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.NOTIFICATION_TYPE_ACCESS_CONTROL Then
                 ' THIS IS SPECIFIC TO ACCESS CONTROL LOCKS
                 Select Case iEvent
-                    ' Events 1, 3 and 5 mirror the lock as 255 on the parent's door-lock device,
+                    ' Events 1, 3 and 5 mirror the lock as 255 on the door-lock device of the
+                    ' parent's node (the child's own node when there is no parent),
                     ' and events 2, 4 and 6 mirror it as 0.
                     Case 1, 3, 5
-                        Call Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 255)
+                        Call Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(notificationnumber, SLD.Instance, 255)
                     Case 2, 4, 6
-                        Call Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 0)
+                        Call Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(notificationnumber, SLD.Instance, 0)
                 End Select
             End If
 
@@ -433,7 +434,7 @@ Set_New_Level_Real_Zensys_Notification_Finishing:
                                     ' bit 4. Buttons above 6 keep bit 0 and always take the
                                     ' LED-off branch.
                                     If Buttons.ZWData.Scene_Button > 0 Then
-                                        Dim bit As Integer
+                                        Dim bit As Integer = 0
                                         Select Case Buttons.ZWData.Scene_Button
                                             Case 1
                                                 bit = 1
