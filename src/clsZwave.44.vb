@@ -349,7 +349,7 @@ Partial Friend Class clsZwave
         ' from the status-only error value 3.
         Dim newPair As New VSVGPairs.VSPair(ePairStatusControl.Both) With {.PairType = VSVGPairs.VSVGPairType.SingleValue}
         newPair.Value = 0
-        newPair.ControlUse = ePairControlUse._On
+        newPair.ControlUse = ePairControlUse._Off
         newPair.Render = Enums.CAPIControlType.Button
         newPair.Render_Location.Row = 1
         newPair.Render_Location.Column = 1
