@@ -1276,7 +1276,7 @@ SetNewNotification:
             VSPair = New VSVGPairs.VSPair(ePairStatusControl.Status)
             VSPair.PairType = VSVGPairs.VSVGPairType.Range
             VSPair.RangeStart = 1
-            VSPair.RangeEnd = 254
+            VSPair.RangeEnd = 253
             VSPair.RangeStatusPrefix = "Notification Type "
             VSPair.RangeStatusSuffix = " Received, but no alarm types have been defined for this device. (ERROR)"
             VSPair.IncludeValues = True
