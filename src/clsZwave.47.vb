@@ -321,7 +321,7 @@ Partial Class clsZwave
         vg.RangeStatusDecimals = 3
         vg.ZeroPadding = True
 
-        If MeterType = ZW_ConstantsEnums.METER_REPORT_METER_TYPE.Electric_meter Then
+        If MeterType = ZW_ConstantsEnums.METER_REPORT_METER_TYPE.Electric_meter AndAlso zd.ZWData.Meter_Support_Obj IsNot Nothing Then
             ' Unknown scale results leave the device type untouched. The type is read, changed and
             ' written back as a whole, so fields other than API and type keep their values.
             Select Case Util.Convert_Meter_Report_to_Support(zd.ZWData.Meter_Support_Obj.Meter_Type, zd.ZWData.ccs_Scale)
