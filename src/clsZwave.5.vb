@@ -107,7 +107,7 @@ Partial Friend Class clsZwave
             End If
 
         Catch ex As Exception
-
+            bup.Append(Web_UI_Util.HTML_StartFont("#FF0000") & "Exception working with scene: </font>" & ex.Message & "<br>" & vbCrLf & vbCrLf)
         End Try
     End Sub
 
