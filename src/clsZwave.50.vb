@@ -113,7 +113,7 @@ Partial Friend Class clsZwave
 
                 ' Thermostat entries are held back and sent one by one after the switches,
                 ' with their own commands.
-                If ZDevice.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.THERMOSTAT_FAN_MODE Or ZDevice.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.THERMOSTAT_MODE Or ZDevice.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.THERMOSTAT_SETPOINT Then
+                If ZDevice.ZWData IsNot Nothing AndAlso (ZDevice.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.THERMOSTAT_FAN_MODE Or ZDevice.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.THERMOSTAT_MODE Or ZDevice.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.THERMOSTAT_SETPOINT) Then
 
                     NonScenes.Add(SceneData)
 
@@ -156,7 +156,7 @@ Partial Friend Class clsZwave
         If ScenePairs.Count > 0 Then
 
             If Activate Then
-                Util.LogInfoOK("Activating SAVED scene " & Scene_ID.ToString & " on nodes " & NODES_STRING & " to Level " & SceneData.Level.ToString & " at Ramp Rate " & Scene.RampRate.ToString, OKToLogLocal)
+                Util.LogInfoOK("Activating SAVED scene " & Scene_ID.ToString & " on nodes " & NODES_STRING & " to Level " & ScenePairs(ScenePairs.Count - 1).Level.ToString & " at Ramp Rate " & Scene.RampRate.ToString, OKToLogLocal)
                 Result += Set_Scene_Activate(NODES_STRING, Scene_ID, Scene.RampRate, No_Queue)
 
             Else
