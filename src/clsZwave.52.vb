@@ -428,6 +428,10 @@ Partial Friend Class clsZwave
                 '
             End If
             '
+            If zd.ZWData Is Nothing OrElse zd.ZWData.Scene Is Nothing Then
+                LogWarning(DeviceName(zd) & " does not reference a Z-Wave scene.")
+                Return False
+            End If
             'Make sure the controller device is not Manual
             If zd.ZWData.Scene.IsManual Then
                 LogDebug("An attempt was made to program a saved scene for a device that indicates it is a manual scene: " & DeviceName(zd))
@@ -465,6 +469,10 @@ Partial Friend Class clsZwave
                 'If the device is a Scene Controller button and has the MANUAL flag set, we just get the Z-Wave Scene ID and move on
                 If zd.ZWData.Scene.HomeScene < 1 Or zd.ZWData.Scene.HomeScene > 256 Then
                     LogError("Device " & DeviceName(zd) & " is missing a Scene ID in the named scene being programmed: " & ZWave_Scene.SceneName)
+                    Return False
+                End If
+                If ctrl Is Nothing Then
+                    LogWarning("Could not find the parent controller device for button device " & DeviceName(zd))
                     Return False
                 End If
                 '
@@ -544,8 +552,8 @@ Partial Friend Class clsZwave
 
     ''' <summary>
     ''' Returns a text status, never throws for bad input. Only the root (PARENT) device of a node
-    ''' that supports NODE_NAMING is programmed. Location is checked first, so Both goes down the
-    ''' location branch.
+    ''' that supports NODE_NAMING is programmed. Location is programmed first, and Both then also
+    ''' programs the name.
     ''' </summary>
     Friend Function Program_NodeName(ByRef zd As clsZWaveDevice, ByVal Which As Program_NodeName_Function, ByVal DoNotQueueCommand As Boolean) As String
         '
@@ -554,6 +562,7 @@ Partial Friend Class clsZwave
         If Not zd.PARENT Then Return "ERROR: Device " & DeviceName(zd) & " is not the parent/root device.  Node naming was not done."
         If Me.MyNetwork Is Nothing OrElse Not (Me.MyNetwork.NodeSupportsClass(zd, CommandClasses.Types.NODE_NAMING)) Then Return "ERROR: Device " & DeviceName(zd) & " does not support the Z-Wave Node Naming Class"
         '
+        Dim LocRet As String = ""
         If Which = Program_NodeName_Function.Location Or Which = Program_NodeName_Function.Both Then
             '
             'Update location first
@@ -578,8 +587,10 @@ Partial Friend Class clsZwave
             '
             'Max Location length changed from 15 to 16 bytes
             If L.Length > 16 Then L = Left(L, 16)
-            Return "Return: " & IIf(zd.API.App.NODE_NAMING_NODE_LOCATION_SET(zd.Node_ID, L, True), "Success", "Failed")
-        ElseIf Which = Program_NodeName_Function.Name Or Which = Program_NodeName_Function.Both Then
+            LocRet = "Return: " & IIf(zd.API.App.NODE_NAMING_NODE_LOCATION_SET(zd.Node_ID, L, True), "Success", "Failed")
+            If Which = Program_NodeName_Function.Location Then Return LocRet
+        End If
+        If Which = Program_NodeName_Function.Name Or Which = Program_NodeName_Function.Both Then
             '
             Dim Name As String = ""
             '
@@ -592,7 +603,7 @@ Partial Friend Class clsZwave
                 Name = "_____ Node " & zd.Node_ID.ToString
                 zd.HSDV.Name(hs) = Name
             End If
-            Return "Return: " & IIf(zd.API.App.NODE_NAMING_NODE_NAME_SET(zd.Node_ID, Name.Trim, True), "Success", "Failed")
+            Return If(LocRet = "", "", LocRet & "; ") & "Return: " & IIf(zd.API.App.NODE_NAMING_NODE_NAME_SET(zd.Node_ID, Name.Trim, True), "Success", "Failed")
             '
         End If
         Return "ERROR: Invalid function provided."
