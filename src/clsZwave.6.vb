@@ -444,7 +444,7 @@ Partial Class clsZwave
                                 Exit Sub
                             End If
                         Else
-                            If dt.ZWData.LevelChangeStart = DateTime.MaxValue Then Exit Sub
+                            If dt.ZWData.LevelChangeStart = DateTime.MinValue Then Exit Sub
 
                             Dim DimTime As TimeSpan = Date.Now.Subtract(dt.ZWData.LevelChangeStart)
                             LogDebugNC("SWITCH MULTILEVEL LEVEL " & IIf(StartChange, "Start CHANGE", "STOP CHANGE") & ": Time=" & DimTime.TotalMilliseconds.ToString, Nothing, "")
