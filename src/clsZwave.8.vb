@@ -69,6 +69,7 @@ Partial Class clsZwave
 
       If MSG Is Nothing Then MSG = ""
 
+      SyncLock zd.ZWRoot
       If zd.ZWRoot.WakeUp_CQ Is Nothing Then zd.ZWRoot.WakeUp_CQ = New Queue
 
       Dim exists As Boolean = False
@@ -115,6 +116,7 @@ Partial Class clsZwave
       zd.ZWRoot.WakeUp_CQ.Enqueue(wuq)
 
       Return True
+      End SyncLock
 
     Catch ex As Exception
       If gDebugLog Then LogDebug("Exception in Add Return Route WakeUp Enqueue: " & ex.Message)
@@ -211,7 +213,7 @@ Partial Class clsZwave
 
       Dim est_waittime As TimeSpan = Get_Optimize_WaitTime(q_nodes.Count, max_beam_nodes)
 
-      LogInfo("Optimize complete wait time is " & est_waittime.Minutes.ToString & ":" & est_waittime.Seconds.ToString)
+      LogInfo("Optimize complete wait time is " & Math.Floor(est_waittime.TotalMinutes).ToString & ":" & est_waittime.Seconds.ToString)
 
       Dim prior_route_msg As String = ""
 
@@ -417,6 +419,8 @@ cleanup:
         Return
       End If
     End If
+
+    If OptomizeAllStatus = enumOptomizeAllStatus.Incomplete_Error Then Return
 
     Util.LogInfo("Optimization complete.", Res, "#000080")
 
@@ -634,9 +638,9 @@ cleanup:
 
         For Each zd In NonSleepingNodes
 
-          Dim zd_data As clsZWaveDataV3dot0 = zd.ZWData
-
           If zd Is Nothing Then Continue For
+
+          Dim zd_data As clsZWaveDataV3dot0 = zd.ZWData
 
           If zd.ZWRoot Is Nothing Then Continue For
 
@@ -735,6 +739,7 @@ cleanup:
               ' reference is kept on the wake-up queue. Its counter is not reset, so this check
               ' runs again on every pass and the duplicate scan keeps it to one item.
               If zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_WAKE_UP) Then
+                SyncLock zd.ZWRoot
 
                 Dim CreateQ As Boolean = False
 
@@ -787,6 +792,7 @@ cleanup:
                   zd.ZWRoot.WakeUp_CQ.Enqueue(wuq)
 
                 End If
+                End SyncLock
 
               End If
 
