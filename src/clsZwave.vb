@@ -249,7 +249,7 @@ Partial Friend Class clsZwave
 
         Dim Full_Len As Integer = CInt(Frame1.Length) + CInt(Frame2.Length)
         ' The result holds Frame1's bytes followed by Frame2's bytes.
-        Dim full(Full_Len) As Byte
+        Dim full(Full_Len - 1) As Byte
         Array.Copy(Frame1, full, Frame1.Length)
         Array.Copy(Frame2, 0, full, Frame1.Length, Frame2.Length)
         Return full
@@ -376,7 +376,7 @@ Partial Friend Class clsZwave
                 Dim cnt As Integer = stuff.IFace_Count_MinusOne
                 For i As Integer = 0 To cnt
                     Dim zw As ZWaveAPI = stuff.IFace_Get_ByIndex(i)
-                    If zw.InitFull Then
+                    If zw IsNot Nothing AndAlso zw.InitFull Then
                         If ControllerNodes.ContainsKey("K" & zw.CTRL_Node.ToString) Then Continue For
                         Try
                             ControllerNodes.Add("K" & zw.CTRL_Node.ToString, zw.CTRL_Node)
@@ -415,6 +415,7 @@ Partial Friend Class clsZwave
                     If stuff2.ControllerNodes_Contains(dev.Node_ID) Then Continue For
                 End If
                 If IsListener(dev) Then Continue For   'device is a listener
+                Node_Type = 0
                 If dev.API(Nothing).Root Is Nothing Then
                     If dev.API(Nothing).MyNetwork() IsNot Nothing AndAlso dev.API(Nothing).MyNetwork().ZWRoot(dev.Node_ID) IsNot Nothing Then
                         Node_Type = dev.API(Nothing).MyNetwork().ZWRoot(dev.Node_ID).BasicType
@@ -423,8 +424,7 @@ Partial Friend Class clsZwave
                     Node_Type = dev.API(Nothing).Root.BasicType
                 End If
                 ' Only routing slaves are queued. A device whose basic type cannot be read from
-                ' either root is left out unless the previous device was a routing slave, because
-                ' Node_Type keeps the previous device's value.
+                ' either root is left out.
                 If Node_Type <> Enums.BasicTypes.RoutingSlave Then Continue For
                 If Not Nodes_Used(CInt(dev.Node_ID)) Then
                     Nodes_Used(CInt(dev.Node_ID)) = True
@@ -462,7 +462,7 @@ Partial Friend Class clsZwave
                 Dim cnt As Integer = stuff.IFace_Count_MinusOne
                 For i As Integer = 0 To cnt
                     z = stuff.IFace_Get_ByIndex(i)
-                    If z.InitFull Then
+                    If z IsNot Nothing AndAlso z.InitFull Then
                         If ControllerNodes.ContainsKey("K" & z.CTRL_Node.ToString) Then Continue For
                         Try
                             ControllerNodes.Add("K" & z.CTRL_Node.ToString, z.CTRL_Node)
@@ -634,7 +634,7 @@ Partial Friend Class clsZwave
                 If dev Is Nothing Then Continue For
                 If Not dev.CHILD Then Continue For    'only child devices hold scene buttons
                 If dev.Node_ID = NodeID Then
-                    If dev.ZWData.Scene_Button = ButtonID Then Return dev
+                    If dev.ZWData IsNot Nothing AndAlso dev.ZWData.Scene_Button = ButtonID Then Return dev
                 End If
             Next
         End If
