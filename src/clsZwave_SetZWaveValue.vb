@@ -181,10 +181,10 @@ Partial Friend Class clsZwave
                 rFrame = New Byte(3) {38, 1, SVr, dimtime}
                 UNREALreturn = Send_To_Collection(templist(i), rFrame, Priority)
                 ' A negative send result replaces the running total; non-negative results are
-                ' added to it.
+                ' added to it while no failure has been recorded.
                 If (UNREALreturn < 0) Then
                     WthoutDreturn = UNREALreturn
-                Else
+                ElseIf (WthoutDreturn >= 0) Then
                     WthoutDreturn = WthoutDreturn + UNREALreturn
                 End If
             Next
@@ -232,9 +232,10 @@ Partial Friend Class clsZwave
             devR.SetValueIfSuccess = FullValue
             If (Not (devR.zd Is Nothing)) Then
                 If (Not (devR.zd.ZWData Is Nothing)) Then
-                    ' Here any command class version above 1 takes the duration byte.
+                    ' Here command class versions 2 to 254 take the duration byte.
                     If ((devR.zd.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.Switch_Multilevel) _
-                        AndAlso (devR.zd.ZWData.CommandClass_Version > 1)) Then
+                        AndAlso (devR.zd.ZWData.CommandClass_Version > 1) _
+                        AndAlso (devR.zd.ZWData.CommandClass_Version < 255)) Then
                         If Not ListOfDurations.Contains(devR.zd.ZWData.DimmingDuration) Then
                             ListOfDurations.Add(devR.zd.ZWData.DimmingDuration)
                         End If
@@ -282,7 +283,7 @@ Partial Friend Class clsZwave
                 UNREALreturn = Send_To_Collection(templist(i), rFrame, Priority)
                 If (UNREALreturn < 0) Then
                     WthoutDreturn = UNREALreturn
-                Else
+                ElseIf (WthoutDreturn >= 0) Then
                     WthoutDreturn = WthoutDreturn + UNREALreturn
                 End If
             Next
