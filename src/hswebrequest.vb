@@ -78,7 +78,7 @@ Public Class hswebrequest
 
             ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf MyCertificateValidation)
 
-            If payload <> Nothing Then
+            If payload <> Nothing AndAlso action <> "GET" Then
 
                 Dim postBytes As Byte()
                 Dim reqStream As Stream
