@@ -36,7 +36,10 @@ Partial Public Class PluginHostTests
             Dim ref As Integer = DeviceRefOfNode(2)
             NodePage(ref, "id=node_associations_slider&node_associations_slider=tab_open")
             Dim retrieve As String = String.Format("zwave_source={0}&id=GetAssoc_{0}&GetAssoc_{0}=Submit", ref)
-            Assert.Contains("<option value=""3"">Group 3", NodePage(ref, retrieve))
+            Dim groups As String = NodePage(ref, retrieve)
+            Assert.Contains("<option value=""3"">Group 3", groups)
+            ' no destination chosen yet: the blank entry is preselected, not HomeSeer
+            Assert.Contains("<option value=""-1"">HomeSeer</option>", groups)
 
             ' node 1, the controller ("HomeSeer" on the page), added to group 1 and removed again, each read back by Retrieve
             NodePage(ref, "zwave_source=" & ref & "&zwave_group=1&zwave_destination=-1&id=add_association&add_association=Submit")
