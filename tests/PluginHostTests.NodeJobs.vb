@@ -29,6 +29,22 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub NodeSettings_EvolveNodesPollSetting_SetAtTheNodeAndItsIntervalRowShown()
+        Start(nodes:={"2,0001,5457,3033,1.0,0001,0"})
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = DeviceRefOfNode(2)
+            Assert.Contains("id=""pollgroup1""", NodePage(ref, "id=node_settings_slider&node_settings_slider=tab_open"))
+            ' its Set posts the form's other fields as well; parameter 21 reaches the node and its 1 opens the interval row
+            Dim pg As String = NodePage(ref, "ZWCONFIG=TRUE&pollgroup1=1&id=set_pollgroup1&set_pollgroup1=Submit")
+            Assert.Contains("13 02 05 70 04 15 01 01", Z.Log)
+            Assert.Contains("id=""pollgroup1time""", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NodeAssociations_RetrieveListsTheGroups_Node1AddedAndRemovedAtTheNode()
         Start()
         Try
