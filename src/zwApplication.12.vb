@@ -309,7 +309,7 @@ Partial Friend Class ZWApplication
                     VtoS(1) = (ArgOnly And 255)
                 Case 4
                     ReDim VtoS(3)
-                    VtoS(0) = (ArgOnly And &HFF000000) >> 24
+                    VtoS(0) = (ArgOnly >> 24) And &HFF
                     VtoS(1) = (ArgOnly And &HFF0000) >> 16
                     VtoS(2) = (ArgOnly And &HFF00) >> 8
                     VtoS(3) = (ArgOnly And &HFF)
