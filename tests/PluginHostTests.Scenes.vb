@@ -46,6 +46,8 @@ Partial Public Class PluginHostTests
 
             form("", "savereprogram")
             Assert.True(logged("node 2: scene 1 configured: level 255") And logged("node 3: scene 1 configured: level 0"), Z.Log)
+            ' each Scene Actuator Configuration Set is six bytes: class, command, scene, duration, override, level
+            Assert.Contains("00 13 02 06 2C 01 01", Z.Log)
             form("", "saveandtest")
             Assert.True(logged("node 2: level 255 (scene 1)") And logged("node 3: level 0 (scene 1)"), Z.Log)
 
