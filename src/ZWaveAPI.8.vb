@@ -10,7 +10,7 @@ Partial Class ZWaveAPI
         Try
             Dim FrameKey As New ZW_ConstantsEnums.ZW_Response_Frame_Keys
             Dim Func1 As Byte
-            If Frame IsNot Nothing AndAlso Frame.Length > 2 Then
+            If Frame IsNot Nothing AndAlso Frame.Length > 3 Then
                 Func1 = Frame(3)
             End If
             FrameKey = ResponseKey(Zensys.ZWave.Enums.FUNC.ZW_SET_LEARN_MODE, Func1)
@@ -71,7 +71,7 @@ Partial Class ZWaveAPI
 		Try
 			Dim FrameKey As New ZW_ConstantsEnums.ZW_Response_Frame_Keys
 			Dim Func1 As Byte
-			If Frame IsNot Nothing AndAlso Frame.Length > 2 Then
+			If Frame IsNot Nothing AndAlso Frame.Length > 3 Then
 				Func1 = Frame(3)
 			End If
 			FrameKey = ResponseKey(Zensys.ZWave.Enums.FUNC.ZW_SEND_SUC_ID, Func1)
@@ -210,7 +210,7 @@ Partial Class ZWaveAPI
     Private Sub RR_ZW_CONTROLLER_CHANGE(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)
         Try
             Dim Func1 As Byte = 0
-            If Frame IsNot Nothing AndAlso Frame.Length > 2 Then Func1 = Frame(3)
+            If Frame IsNot Nothing AndAlso Frame.Length > 3 Then Func1 = Frame(3)
             Dim FrameKey As ZW_ConstantsEnums.ZW_Response_Frame_Keys = ResponseKey(Zensys.ZWave.Enums.FUNC.ZW_CONTROLLER_CHANGE, Func1)
             ' Frames are handled only while a pending Response entry exists for this function and
             ' callback byte. Otherwise the frame is logged and dropped.
