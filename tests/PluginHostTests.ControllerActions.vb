@@ -131,4 +131,21 @@ Partial Public Class PluginHostTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Restore_FileWithAShortHomeId_RefusedBeforeTheInterfaceIsErased()
+        Dim data As String = Path.Combine(Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location), "Data")
+        Directory.CreateDirectory(Path.Combine(data, "Z-Wave"))
+        File.WriteAllText(Path.Combine(data, "Z-Wave", "Short.ZWave"), "DEADBEE" & vbCrLf & "1" & vbCrLf & "2,211,22,1,4,16,1" & vbCrLf)
+        Start()
+        Try
+            Dim u As String = EnableFromControllersPage()
+            Dim a As String = RunAction(u, 25, String.Format("File_{0}=Short.ZWave&", u), confirm:=True)
+            Assert.Contains("Error reading controller information from file", a)
+            Assert.DoesNotContain("reset to default", Z.Log)
+        Finally
+            Finish()
+            If Directory.Exists(data) Then Directory.Delete(data, True)
+        End Try
+    End Sub
+
 End Class
