@@ -51,6 +51,22 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub ImportAndScan_RunAgain_KeepsTheNodesDevices()
+        Start()
+        Try
+            Dim u As String = EnableFromControllersPage()
+            ImportAndScan(u)
+            Dim ref As Integer = DeviceRefOfNode(2)
+            ' the second scan finds node 2's stored root device by its node id and keeps it
+            Dim log As String = HostLog(Sub() ImportAndScan(u))
+            Assert.Equal(ref, DeviceRefOfNode(2))
+            Assert.DoesNotContain("Created the root device", log)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TestConnectivity_ListsEachNodesAnswerOnThePage()
         Start()
         Try
