@@ -40,6 +40,7 @@ Public Class ConfigWebPage
     ''' <remarks>If Cancel=True in the reset confirmation, no reset is done.</remarks>
     Public Overrides Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
 
+        If ((userRights And 1) Or (userRights And 8)) <> 0 Then Return ""
         Dim postParams As Specialized.NameValueCollection = Web.HttpUtility.ParseQueryString(data)
         If (postParams("action") = "updatetime") Then
 

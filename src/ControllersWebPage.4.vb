@@ -9,6 +9,7 @@ Partial Public Class ControllersWebPage
     Inherits clsPageBuilder
 
     Public Overrides Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
+        If ((userRights And 1) Or (userRights And 8)) <> 0 Then Return ""
         'post back values are coming back form the client
         'use parseQueryString() to turn into name value pairs
         Dim parts As System.Collections.Specialized.NameValueCollection = Nothing
