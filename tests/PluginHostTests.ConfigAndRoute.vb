@@ -79,6 +79,9 @@ Partial Public Class PluginHostTests
         Try
             ImportAndScan(EnableFromControllersPage())
             Assert.Contains("<input type=""text"" id=""set_route_3_DEADBEEF"" name=""set_route_3_DEADBEEF"" value="""" size=""12""", Page("ZWaveWho"))
+            ' a guest's post of the box sets no route
+            P.PostBackProc("ZWaveWho", "id=set_route_3_DEADBEEF&set_route_3_DEADBEEF=2%2C0%2C0%2C0", "guest", 1)
+            Assert.DoesNotContain("<< 09 00 93 03", Z.Log)
             ' the box posts its value when changed
             Assert.Contains("""REFRESH"":""TRUE""", Post("ZWaveWho", "id=set_route_3_DEADBEEF&set_route_3_DEADBEEF=2%2C0%2C0%2C0"))
             Assert.Contains("<< 09 00 93 03 02 00 00 00", Z.Log)
