@@ -432,7 +432,7 @@ ExitTrue:
                 ' check ends the wait early. With no Set, the loop rechecks every 200 ms.
                 If APIQueueCount < 1 Then
                     ZWaveAPIThread_MRE.Reset()
-                    ZWaveAPIThread_MRE.WaitOne(200, True)
+                    If ZWaveAPIThread_Queue.Count + ZWaveAPIThread_Priority.Count < 1 Then ZWaveAPIThread_MRE.WaitOne(200, True)
                 End If
 
                 ' The count is from before the wait, so the loop restarts and recounts instead
