@@ -26,6 +26,7 @@ Partial Public Class PluginHostTests
             Assert.Contains("<b>Optimization succeeded.</b>", Press(ref, "Optimize_Full"))
             Assert.Contains("neighbour update of node 2: done", Z.Log)
             Assert.Contains("<< 06 00 46 02 01", Z.Log) ' the full one's return route from node 2 to the controller
+            Assert.Contains("<< 05 00 51 02", Z.Log) ' and node 2's route to the SIS, a function the controller lists as supported
             Assert.Contains("Successfully updated the best interface for node 2", Press(ref, "Find_Best_Interface"))
             Assert.Matches("Rescan of .+ finished\.", Press(ref, "Rescan"))
 
