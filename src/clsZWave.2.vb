@@ -267,7 +267,7 @@ Partial Friend Class clsZwave
                 ' re-checks the queue at least every five seconds.
                 If zwWakeUpQ.Count < 1 Then
                     WakeUpProcessingARE.Reset()
-                    WakeUpProcessingARE.WaitOne(5000, True)
+                    If zwWakeUpQ.Count < 1 Then WakeUpProcessingARE.WaitOne(5000, True)
                 End If
             Loop
         Catch ex As Exception

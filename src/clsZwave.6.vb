@@ -535,7 +535,7 @@ Partial Class clsZwave
                 ' within about a second even if no signal arrives.
                 If NodeChangeEvent_Queue.Count = 0 Then
                     AREV_NodeChangeEvent.Reset()
-                    AREV_NodeChangeEvent.WaitOne(1000, True)
+                    If NodeChangeEvent_Queue.Count = 0 Then AREV_NodeChangeEvent.WaitOne(1000, True)
                 End If
 
             End While
