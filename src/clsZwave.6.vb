@@ -444,7 +444,7 @@ Partial Class clsZwave
                                 Exit Sub
                             End If
                         Else
-                            If dt.ZWData.LevelChangeStart = DateTime.MaxValue Then Exit Sub
+                            If dt.ZWData.LevelChangeStart = DateTime.MinValue Then Exit Sub
 
                             Dim DimTime As TimeSpan = Date.Now.Subtract(dt.ZWData.LevelChangeStart)
                             LogDebugNC("SWITCH MULTILEVEL LEVEL " & IIf(StartChange, "Start CHANGE", "STOP CHANGE") & ": Time=" & DimTime.TotalMilliseconds.ToString, Nothing, "")
@@ -535,7 +535,7 @@ Partial Class clsZwave
                 ' within about a second even if no signal arrives.
                 If NodeChangeEvent_Queue.Count = 0 Then
                     AREV_NodeChangeEvent.Reset()
-                    AREV_NodeChangeEvent.WaitOne(1000, True)
+                    If NodeChangeEvent_Queue.Count = 0 Then AREV_NodeChangeEvent.WaitOne(1000, True)
                 End If
 
             End While

@@ -51,6 +51,22 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub ImportAndScan_RunAgain_KeepsTheNodesDevices()
+        Start()
+        Try
+            Dim u As String = EnableFromControllersPage()
+            ImportAndScan(u)
+            Dim ref As Integer = DeviceRefOfNode(2)
+            ' the second scan finds node 2's stored root device by its node id and keeps it
+            Dim log As String = HostLog(Sub() ImportAndScan(u))
+            Assert.Equal(ref, DeviceRefOfNode(2))
+            Assert.DoesNotContain("Created the root device", log)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TestConnectivity_ListsEachNodesAnswerOnThePage()
         Start()
         Try
@@ -128,6 +144,23 @@ Partial Public Class PluginHostTests
         Finally
             Finish()
             If Directory.Exists(data) Then Directory.Delete(data, True)     ' Back Up made it
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Restore_FileWithAShortHomeId_RefusedBeforeTheInterfaceIsErased()
+        Dim data As String = Path.Combine(Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location), "Data")
+        Directory.CreateDirectory(Path.Combine(data, "Z-Wave"))
+        File.WriteAllText(Path.Combine(data, "Z-Wave", "Short.ZWave"), "DEADBEE" & vbCrLf & "1" & vbCrLf & "2,211,22,1,4,16,1" & vbCrLf)
+        Start()
+        Try
+            Dim u As String = EnableFromControllersPage()
+            Dim a As String = RunAction(u, 25, String.Format("File_{0}=Short.ZWave&", u), confirm:=True)
+            Assert.Contains("Error reading controller information from file", a)
+            Assert.DoesNotContain("reset to default", Z.Log)
+        Finally
+            Finish()
+            If Directory.Exists(data) Then Directory.Delete(data, True)
         End Try
     End Sub
 

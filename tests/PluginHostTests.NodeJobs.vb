@@ -29,6 +29,22 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub NodeSettings_EvolveNodesPollSetting_SetAtTheNodeAndItsIntervalRowShown()
+        Start(nodes:={"2,0001,5457,3033,1.0,0001,0"})
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim ref As Integer = DeviceRefOfNode(2)
+            Assert.Contains("id=""pollgroup1""", NodePage(ref, "id=node_settings_slider&node_settings_slider=tab_open"))
+            ' its Set posts the form's other fields as well; parameter 21 reaches the node and its 1 opens the interval row
+            Dim pg As String = NodePage(ref, "ZWCONFIG=TRUE&pollgroup1=1&id=set_pollgroup1&set_pollgroup1=Submit")
+            Assert.Contains("13 02 05 70 04 15 01 01", Z.Log)
+            Assert.Contains("id=""pollgroup1time""", pg)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NodeAssociations_RetrieveListsTheGroups_Node1AddedAndRemovedAtTheNode()
         Start()
         Try
@@ -36,7 +52,10 @@ Partial Public Class PluginHostTests
             Dim ref As Integer = DeviceRefOfNode(2)
             NodePage(ref, "id=node_associations_slider&node_associations_slider=tab_open")
             Dim retrieve As String = String.Format("zwave_source={0}&id=GetAssoc_{0}&GetAssoc_{0}=Submit", ref)
-            Assert.Contains("<option value=""3"">Group 3", NodePage(ref, retrieve))
+            Dim groups As String = NodePage(ref, retrieve)
+            Assert.Contains("<option value=""3"">Group 3", groups)
+            ' no destination chosen yet: the blank entry is preselected, not HomeSeer
+            Assert.Contains("<option value=""-1"">HomeSeer</option>", groups)
 
             ' node 1, the controller ("HomeSeer" on the page), added to group 1 and removed again, each read back by Retrieve
             NodePage(ref, "zwave_source=" & ref & "&zwave_group=1&zwave_destination=-1&id=add_association&add_association=Submit")
