@@ -21,7 +21,7 @@ Imports System.Threading
 Partial Public Class HSPI
     Implements IPlugInAPI
 
-    Private ReadOnly FirmwareVersionByDevice As New Dictionary(Of String, Class_NoObfuscation.ZWaveVersionInfo)
+    Private ReadOnly FirmwareVersionByDevice As New Dictionary(Of Integer, Class_NoObfuscation.ZWaveVersionInfo)
 
 
 #Region "Web Page Processing Related"
@@ -252,7 +252,7 @@ Partial Public Class HSPI
                                     Thread.Sleep(4000)
                                     Dim newVst As Class_NoObfuscation.ZWaveVersionInfo = zd.API(Nothing).App.VERSION_VERSION_GET(zd.Node_ID, False)
                                     SyncLock FirmwareVersionByDevice
-                                        FirmwareVersionByDevice(zd.dvRef.ToString) = newVst
+                                        FirmwareVersionByDevice(zd.dvRef) = newVst
                                     End SyncLock
                                     zd.API(Nothing).gZWave.Devices_00_Start(False, Nothing, SyncType.Full, zd, 0)
 
@@ -262,7 +262,7 @@ Partial Public Class HSPI
                                 ' update still shows on later renders that skip the query.
                                 Dim devVst As Class_NoObfuscation.ZWaveVersionInfo = Nothing
                                 SyncLock FirmwareVersionByDevice
-                                    FirmwareVersionByDevice.TryGetValue(zd.dvRef.ToString, devVst)
+                                    FirmwareVersionByDevice.TryGetValue(zd.dvRef, devVst)
                                 End SyncLock
                                 If (devVst IsNot Nothing) Then
                                     sTmp.Append("Version: " & devVst._AppString.ToString)

@@ -221,7 +221,7 @@ Partial Module Util
         Inherits SerializationBinder
         Private ReadOnly _asms As Assembly()
         Public Sub New(ByVal expected As Type)
-            _asms = New Assembly() {expected.Assembly, Assembly.GetExecutingAssembly(), GetType(clsZWaveDevice).Assembly, GetType(METER_REPORT_METER_TYPE).Assembly, GetType(HomeSeerAPI.CAPI.CAPIControl).Assembly}
+            _asms = New Assembly() {expected.Assembly, Assembly.GetExecutingAssembly(), GetType(HomeSeerAPI.CAPI.CAPIControl).Assembly}
         End Sub
         Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
             Dim t As Type = Assembly.Load(assemblyName).GetType(typeName, False)
