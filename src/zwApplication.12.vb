@@ -60,8 +60,8 @@ Partial Friend Class ZWApplication
             Case 1872 To 2122
                 'All legal forms.
             Case Else
-                ' Values outside the three bands return True and queue nothing.
-                Return True
+                ' Values outside the three bands return False and queue nothing.
+                Return False
         End Select
 
         ' The bands are 1000 apart, so the thresholds 200 and 1200 fall in the gaps between them.
@@ -393,10 +393,11 @@ Partial Friend Class ZWApplication
             '       COMMAND_CLASS_TIME, TIME_OFFSET_SET, <HOSTHOUR>, <HOSTMINUTE>, <STDOFFSETSIGN>, <STDOFFSET-1054>, <DSTOFFSET-1054>
             '           <MONTHSTART>, <DAYSTART>, <HOURSTART>, <MONTHEND>, <DAYEND>, <HOUREND>
             Dim tzi As TimeZone = TimeZone.CurrentTimeZone
-            ' This is the offset for the current moment, so it already includes daylight saving
-            ' time when that is in effect.
+            ' This is the offset for the current moment, so it includes daylight saving time when
+            ' that is in effect. The delta is then taken out to leave the standard offset.
             Dim offset As TimeSpan = tzi.GetUtcOffset(DateTime.Now)
             Dim dlt As System.Globalization.DaylightTime = tzi.GetDaylightChanges(DateTime.Now.Year)
+            If tzi.IsDaylightSavingTime(DateTime.Now) Then offset = offset.Subtract(dlt.Delta)
 
             ' Frame layout: class, command, offset hours, offset minutes, DST delta in minutes,
             ' then DST start month/day/hour and end month/day/hour.
