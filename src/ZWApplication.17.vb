@@ -154,6 +154,7 @@ Partial Friend Class ZWApplication
         Try
             Dim LocalTimeZone As TimeZone = TimeZone.CurrentTimeZone
             Dim UTCOffset As TimeSpan = LocalTimeZone.GetUtcOffset(Date.Now)
+            If LocalTimeZone.IsDaylightSavingTime(Date.Now) Then UTCOffset = UTCOffset.Subtract(LocalTimeZone.GetDaylightChanges(Date.Now.Year).Delta)
 
             Dim sg As Integer
             ' Bit 7 is the sign and bits 6-0 the hour magnitude, e.g. 0x85 gives -5 hours. The
