@@ -154,7 +154,8 @@ Partial Friend Class ZWApplication
         Try
             Dim LocalTimeZone As TimeZone = TimeZone.CurrentTimeZone
             Dim UTCOffset As TimeSpan = LocalTimeZone.GetUtcOffset(Date.Now)
-            If LocalTimeZone.IsDaylightSavingTime(Date.Now) Then UTCOffset = UTCOffset.Subtract(LocalTimeZone.GetDaylightChanges(Date.Now.Year).Delta)
+            Dim DaylightTime As Globalization.DaylightTime = LocalTimeZone.GetDaylightChanges(Date.Now.Year)
+            If LocalTimeZone.IsDaylightSavingTime(Date.Now) Then UTCOffset = UTCOffset.Subtract(DaylightTime.Delta)
 
             Dim sg As Integer
             ' Bit 7 is the sign and bits 6-0 the hour magnitude, e.g. 0x85 gives -5 hours. The
@@ -196,7 +197,6 @@ Partial Friend Class ZWApplication
             End If
 
             Dim tmp As Boolean
-            Dim DaylightTime As Globalization.DaylightTime = LocalTimeZone.GetDaylightChanges(Date.Now.Year)
             ' Compared against the local time zone's DST rules for the current year, to month, day
             ' and hour only.
             If DaylightTime.Start.Month = mthStart AndAlso DaylightTime.Start.Day = dayStart AndAlso DaylightTime.Start.Hour = hourStart AndAlso DaylightTime.End.Month = mthEnd AndAlso DaylightTime.End.Day = dayEnd AndAlso DaylightTime.End.Hour = hourEnd Then
