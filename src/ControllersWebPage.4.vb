@@ -119,7 +119,7 @@ Partial Public Class ControllersWebPage
             'Make sure to catch the name of the interface whatever it is
 
             parts_Key = parts.GetKey(I)
-            parts_Value = parts(CStr(parts_Key)).Trim
+            parts_Value = parts(parts_Key).Trim
 
             If parts_Key Is Nothing Then Continue For
             If String.IsNullOrEmpty(parts_Key.Trim) Then Continue For
@@ -253,7 +253,7 @@ Partial Public Class ControllersWebPage
                     End If
                 End If
             End If
-            Dim theNetSinis As clsZWNetwork_V3dot0
+            Dim theNetNoHS As clsZWNetwork_V3dot0
 
             If parts_Key.StartsWith("NoHSZWave_") Then
                 sNetID = parts_Key.Substring(10, 8)
@@ -262,20 +262,20 @@ Partial Public Class ControllersWebPage
                 If String.IsNullOrEmpty(sNetID.Trim) = False Then
                     If sNetID.Length = 8 Then
                         'parts_Value (checkbox value) should be "checked" or "unchecked
-                        theNetSinis = Nothing
-                        theNetSinis = DM.Network_Get_30(sNetID)
-                        If theNetSinis IsNot Nothing Then
+                        theNetNoHS = Nothing
+                        theNetNoHS = DM.Network_Get_30(sNetID)
+                        If theNetNoHS IsNot Nothing Then
                             If parts_Value.Trim.ToLower = "checked" Then
-                                If theNetSinis.gNoHSZWave = False Then
-                                    theNetSinis.gNoHSZWave = True
-                                    SaveINISetting("Net_" & theNetSinis.HomeID, "NoHSZWave", theNetSinis.gNoHSZWave.ToString, "")
-                                    divToUpdate.Add("NetOptions_" & theNetSinis.HomeID, GetOptionsDiv(theNetSinis))
+                                If theNetNoHS.gNoHSZWave = False Then
+                                    theNetNoHS.gNoHSZWave = True
+                                    SaveINISetting("Net_" & theNetNoHS.HomeID, "NoHSZWave", theNetNoHS.gNoHSZWave.ToString, "")
+                                    divToUpdate.Add("NetOptions_" & theNetNoHS.HomeID, GetOptionsDiv(theNetNoHS))
                                 End If
                             ElseIf parts_Value.Trim.ToLower = "unchecked" Then
-                                If theNetSinis.gNoHSZWave = True Then
-                                    theNetSinis.gNoHSZWave = False
-                                    SaveINISetting("Net_" & theNetSinis.HomeID, "NoHSZWave", theNetSinis.gNoHSZWave.ToString, "")
-                                    divToUpdate.Add("NetOptions_" & theNetSinis.HomeID, GetOptionsDiv(theNetSinis))
+                                If theNetNoHS.gNoHSZWave = True Then
+                                    theNetNoHS.gNoHSZWave = False
+                                    SaveINISetting("Net_" & theNetNoHS.HomeID, "NoHSZWave", theNetNoHS.gNoHSZWave.ToString, "")
+                                    divToUpdate.Add("NetOptions_" & theNetNoHS.HomeID, GetOptionsDiv(theNetNoHS))
                                 End If
                             End If
                         End If
@@ -411,10 +411,10 @@ Partial Public Class ControllersWebPage
                     If DM.AddFriendly(HomeID, FriendlyName) = False Then
                         divToUpdate.Add("zwave_errormessage", "Friendly name failed to be added/updated: " & HomeID & "/" & FriendlyName)
                     Else
-                        Dim network23 As clsZWNetwork_V3dot0 = Nothing
-                        network23 = DM.Network_Get_30(HomeID)
-                        If network23 IsNot Nothing Then
-                            divToUpdate.Add("NetOptions_" & network23.HomeID, GetOptionsDiv(network23))
+                        Dim namedNet As clsZWNetwork_V3dot0 = Nothing
+                        namedNet = DM.Network_Get_30(HomeID)
+                        If namedNet IsNot Nothing Then
+                            divToUpdate.Add("NetOptions_" & namedNet.HomeID, GetOptionsDiv(namedNet))
                         End If
                     End If
                 Catch ex As Exception
@@ -533,7 +533,7 @@ Partial Public Class ControllersWebPage
         If Not String.IsNullOrEmpty(sUnique.Trim) Then
             For I As Integer = 0 To parts.Count - 1
                 parts_Key = parts.GetKey(I)
-                parts_Value = parts(CStr(parts_Key)).Trim
+                parts_Value = parts(parts_Key).Trim
 
                 If parts_Key Is Nothing Then Continue For
                 If String.IsNullOrEmpty(parts_Key.Trim) Then Continue For
@@ -597,8 +597,8 @@ Partial Public Class ControllersWebPage
             Next
         End If
 
-        Dim bAddSuccess As Boolean = False
-        Dim Addi As Integer = 0
+        Dim bAddFailed As Boolean = False
+        Dim AddRetries As Integer = 0
         If sMarkForMain Then
             ' "NEWINTERFACE" is the unique of the pending add row, whose values are kept in
             ' AddIFace between posts.
@@ -648,28 +648,28 @@ Partial Public Class ControllersWebPage
                     devAddrInput.FriendlyName = sNewName
                     ' A newly added interface is never main. Promotion is a separate step.
                     devAddrInput.IsMain = False
-                    Addi = 0
-                    ' Add throws on a duplicate key, and the catch sets bAddSuccess to True, so
+                    AddRetries = 0
+                    ' Add throws on a duplicate key, and the catch sets bAddFailed to True, so
                     ' True here means the add failed. Up to 5 GUIDs are tried before giving up.
                     Do
-                        bAddSuccess = False
+                        bAddFailed = False
                         ' The same SyncRoot lock guards every change to the interface collection
                         ' in this method.
                         SyncLock HSPI.gInterfaceSettings.SyncRoot
                             Try
                                 HSPI.gInterfaceSettings.Add(devAddrInput.Unique.Trim.ToUpper, devAddrInput)
                             Catch ex As Exception
-                                bAddSuccess = True
+                                bAddFailed = True
                             End Try
                         End SyncLock
-                        If bAddSuccess Then
-                            Addi += 1
+                        If bAddFailed Then
+                            AddRetries += 1
                             devAddrInput.Unique = GenGUID()
-                            If Addi < 5 Then Continue Do
+                            If AddRetries < 5 Then Continue Do
                         End If
                         Exit Do
                     Loop
-                    If bAddSuccess Then
+                    If bAddFailed Then
                         'FAILED
                         divToUpdate.Add("zwave_errormessage", "Failed to add the interface to the interface collection.")
                         LogError("Config failed to add the interface to the interface collection.", Nothing, "")
@@ -834,7 +834,7 @@ Partial Public Class ControllersWebPage
                                 HSPI.gInterfaceSettings.Add(editIFace.Unique.Trim.ToUpper, editIFace)
 
                             Catch ex As Exception
-                                bAddSuccess = True
+                                bAddFailed = True
                             End Try
                         End SyncLock
 
@@ -847,7 +847,7 @@ Partial Public Class ControllersWebPage
                         End If
                         ' Settings are saved only when the edited entry went back into the
                         ' collection.
-                        If Not bAddSuccess Then SaveSettings(False)
+                        If Not bAddFailed Then SaveSettings(False)
                     End If
 
                     Select Case eb
@@ -856,20 +856,20 @@ Partial Public Class ControllersWebPage
                             ' the interface is then removed from it by its friendly name. Each
                             ' step has its errors ignored so the rest still runs.
                             If editIFace IsNot Nothing AndAlso editIFace.API IsNot Nothing Then
-                                Dim savex As clsZWDataManager.clsZWStuff = Nothing
+                                Dim netStuff As clsZWDataManager.clsZWStuff = Nothing
                                 Try
-                                    savex = DM.IFStuff_Get(editIFace.API.CTRL_HomeID)
+                                    netStuff = DM.IFStuff_Get(editIFace.API.CTRL_HomeID)
                                 Catch ex As Exception
-                                    savex = Nothing
+                                    netStuff = Nothing
                                 End Try
                                 Try
                                     editIFace.API.ShutDown_ZWaveAPI()
                                 Catch ex As Exception
 
                                 End Try
-                                If savex IsNot Nothing Then
+                                If netStuff IsNot Nothing Then
                                     Try
-                                        savex.IFace_Remove(editIFace.API.gFriendlyName)
+                                        netStuff.IFace_Remove(editIFace.API.gFriendlyName)
                                     Catch ex As Exception
 
                                     End Try

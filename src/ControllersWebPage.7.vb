@@ -295,7 +295,7 @@ Partial Public Class ControllersWebPage
         ' MyManageMode matches a later item.
         Hits.AddItem("", "0", False)
 
-        Dim CanUp3 As Boolean = False
+        Dim CanSyncAll As Boolean = False
         Dim OtherInstallFound As Boolean = False
 
         If (ZAPI.InitFull) Then
@@ -321,7 +321,7 @@ Partial Public Class ControllersWebPage
                 IfStuff = DM.IFStuff_Get(ZAPI.CTRL_HomeIDRaw)
 
                 If (IfStuff IsNot Nothing) Then
-                    ' With fewer than two interfaces on the Home ID, CanUp3 and
+                    ' With fewer than two interfaces on the Home ID, CanSyncAll and
                     ' OtherInstallFound stay False, so neither synchronize action is offered.
                     If (IfStuff.IFace_Count < 2) Then
                         'No other controllers. No need.
@@ -358,10 +358,10 @@ Partial Public Class ControllersWebPage
                             ' more than one installer interface is SUC, SIS or primary.
                             If (Not (IfShouldBe)) And (TpCount > 1) Then
                                 'IN case someone changed stuff by hand.
-                                CanUp3 = True
+                                CanSyncAll = True
                             End If
                             If (IfShouldBe) Then
-                                CanUp3 = True
+                                CanSyncAll = True
                             End If
 
                         End If
@@ -405,11 +405,11 @@ Partial Public Class ControllersWebPage
                                     OtherInstallFound = True
                                     If (IfCount > 1) Then
                                         'There are more than one!
-                                        CanUp3 = True
+                                        CanSyncAll = True
                                     End If
                                 Else
                                     'THIS is SIS/PRIM, there is an inclusion controller.
-                                    CanUp3 = True
+                                    CanSyncAll = True
                                 End If
                             End If
                         End If
@@ -478,10 +478,10 @@ Partial Public Class ControllersWebPage
                             Hits.AddItem("Send Network Information to another Controller and make it Primary", Convert.ToInt32(jj).ToString, FoundIt)
                         End If
                     Case ZW_ControllerConst.enumMM.ee_Sync_All
-                        ' CanUp3 and OtherInstallFound are set only in the role checks above.
+                        ' CanSyncAll and OtherInstallFound are set only in the role checks above.
                         ' If InitFull is set but neither branch applies, both synchronize
                         ' actions are hidden.
-                        If (CanUp3) Then
+                        If (CanSyncAll) Then
                             Hits.AddItem("Synchronize All Interfaces in this Network", Convert.ToInt32(jj).ToString, FoundIt)
                         End If
                     Case ZW_ControllerConst.enumMM.ee_Sync_Single_IFace

@@ -249,11 +249,7 @@ Partial Public Class HSPI
 
                             ' The stored code bytes are decoded as ASCII to prefill the box.
                             If EVA.ZA_UserCode IsNot Nothing AndAlso EVA.ZA_UserCode.Length > 0 AndAlso String.IsNullOrEmpty(sCode) Then
-                                Dim ba() As Byte = Nothing
-                                ba = EVA.ZA_UserCode
-                                Dim ba2() As Byte = Nothing
-                                ba2 = ba
-                                sCode = System.Text.Encoding.ASCII.GetString(ba2)
+                                sCode = System.Text.Encoding.ASCII.GetString(EVA.ZA_UserCode)
                             End If
 
                             ' The "password" type masks the code as it is typed.

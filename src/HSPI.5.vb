@@ -549,11 +549,11 @@ Partial Public Class HSPI
                          ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Resume_Polling
                         'no data needed
                     Case 13
-                    Case 100, 101
+                    Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On, ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_Off
                         If zNetwork.bIndicator = False Then
                             Continue For
                         End If
-                    Case 102, 103
+                    Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Panic_Mode_On, ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Panic_Mode_Off
                         If zNetwork.bCooperPanic = False Then
                             Continue For
                         End If
@@ -580,11 +580,11 @@ Partial Public Class HSPI
                     stb.Append(LocationDrops(sUnique, ZEvent.Location1, ZEvent.Location2))
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Protection
                     stb.Append(LocationDrops(sUnique, ZEvent.Location1, ZEvent.Location2))
-                Case 102, 103
+                Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Panic_Mode_On, ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Panic_Mode_Off
                     stb.Append(LocationDrops(sUnique, ZEvent.Location1, ZEvent.Location2))
             End Select
 
-            If ActInfo.SubTANumber = 5 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Protection Then
                 Dim ProtectionMode As New clsJQuery.jqDropList("ProtectionMode" & sUnique, "Events", True)
                 ProtectionMode.AddItem(" ", "-1", True)
                 ' Valid modes are 1 to 3. The blank "-1" entry is what appears when no mode has
@@ -595,15 +595,15 @@ Partial Public Class HSPI
                 stb.Append("Mode:" & ProtectionMode.Build)
             End If
 
-            If ActInfo.SubTANumber = 3 Or ActInfo.SubTANumber = 4 Then 'Scene
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_On Or ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_Off Then 'Scene
                 stb.Append(SceneList(sUnique, zNetwork, ZEvent))
             End If
 
-            If ActInfo.SubTANumber = 6 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_PollNode Then
                 stb.Append(PollNodeList(sUnique, zNetwork, ZEvent))
             End If
 
-            If ActInfo.SubTANumber = 11 Then 'suspend polling 
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Suspend_Polling Then 'suspend polling 
                 Dim jqSuspendClear As New clsJQuery.jqRadioButton("SuspendPollClear" & sUnique, "Events", True)
                 jqSuspendClear.toolTip = "Choose the clear option desired.  You may choose to have all device polls which are already queued in the poll queue to still be processed, or to clear that queue resulting in an immediate cease to polling."
                 jqSuspendClear.buttonset = True
@@ -619,28 +619,28 @@ Partial Public Class HSPI
                 stb.Append(jqSuspendClear.Build & vbCrLf)
             End If
 
-            If ActInfo.SubTANumber = 15 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Send_Infrared Then
                 ' DeviceToCheck is passed as Nothing, since this method never assigns it.
                 stb.Append(Act_SimpleAVCommand(DeviceToCheck, zNetwork, ZEvent, sUnique) & vbCrLf)
             End If
 
-            If ActInfo.SubTANumber = 14 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Set_Configuration Then
                 stb.Append(Act_ConfigurationSetting(DeviceToCheck, zNetwork, ZEvent, sUnique) & vbCrLf)
             End If
 
-            If ActInfo.SubTANumber = 100 Or ActInfo.SubTANumber = 101 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On Or ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_Off Then
                 stb.Append(IndicatorList(sUnique, zNetwork, ZEvent))
             End If
 
-            If ActInfo.SubTANumber = 9 Or ActInfo.SubTANumber = 10 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Set_User_Code Or ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Remove_User_Code Then
                 stb.Append(UserCodeList(sUnique, zNetwork, ZEvent))
             End If
 
-            If ActInfo.SubTANumber = 7 Then
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Reset_Meter Then
                 stb.Append(MeterList(sUnique, zNetwork, ZEvent))
             End If
 
-            If ActInfo.SubTANumber = 8 Then 'set meter rate
+            If ActInfo.SubTANumber = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Set_Meter_Rate Then 'set meter rate
                 stb.Append(MeterList(sUnique, zNetwork, ZEvent))
                 ' The rate box uses the "number" input type with a size of 6.
                 Dim MeterRate As New clsJQuery.jqTextBox("MeterRate" & sUnique, "number", ZEvent.ZA_Meter_Rate.ToString, "Events", 6, True)

@@ -84,7 +84,7 @@ Partial Public Class HSPI
             Dim DL As clsJQuery.jqDropList = Nothing
             Dim bMatchFound As Boolean = False
             Dim itmSimpleAVCommand As clsSimpleAVCommandRec = Nothing
-            Dim NetParmFound As Boolean
+            Dim bItemSelected As Boolean
 
             ' sUnique keeps the control IDs distinct when several actions share one page.
             DL = New clsJQuery.jqDropList("SimpleAVCommand" & sUnique, "Events", True)
@@ -102,10 +102,10 @@ Partial Public Class HSPI
                             itmSimpleAVCommand = Nothing
                         End Try
                         If itmSimpleAVCommand IsNot Nothing Then
-                            NetParmFound = False
+                            bItemSelected = False
                             ' Preselect the saved command.
-                            If (cmdSimpleAV = EVA.ZA_int) Then NetParmFound = True
-                            .AddItem(itmSimpleAVCommand.Label & " (" & itmSimpleAVCommand.CommandNo.ToString & ")", itmSimpleAVCommand.CommandNo.ToString, NetParmFound)
+                            If (cmdSimpleAV = EVA.ZA_int) Then bItemSelected = True
+                            .AddItem(itmSimpleAVCommand.Label & " (" & itmSimpleAVCommand.CommandNo.ToString & ")", itmSimpleAVCommand.CommandNo.ToString, bItemSelected)
                         End If
                     End If
                 Next cmdSimpleAV
@@ -121,17 +121,17 @@ Partial Public Class HSPI
             ' The enum values are converted to Byte. A member above 255 would throw an overflow,
             ' which the outer Catch turns into an error string.
             For Each KeyAction As Byte In System.Enum.GetValues(GetType(ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key))
-                NetParmFound = False
-                If (EVA.ZA_Level = KeyAction) Then NetParmFound = True
+                bItemSelected = False
+                If (EVA.ZA_Level = KeyAction) Then bItemSelected = True
                 Select Case KeyAction
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.ZW_SIMPLE_AV_CONTROL_DOWN_OP
                         DL.AddItem("Key Down", KeyAction.ToString, True)
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.ZW_SIMPLE_AV_CONTROL_UP_OP
-                        DL.AddItem("Key Up", KeyAction.ToString, NetParmFound)
+                        DL.AddItem("Key Up", KeyAction.ToString, bItemSelected)
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.ZW_SIMPLE_AV_CONTROL_KEEP_ALIVE_OP
-                        DL.AddItem("Key Keep-Alive (Stay Down)", KeyAction.ToString, NetParmFound)
+                        DL.AddItem("Key Keep-Alive (Stay Down)", KeyAction.ToString, bItemSelected)
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.ZW_SIMPLE_AV_CONTROL_BUTTON_DOWN_QUICK_INFRA_RED
-                        DL.AddItem("Key Toggle (Down-Up)", KeyAction.ToString, NetParmFound)
+                        DL.AddItem("Key Toggle (Down-Up)", KeyAction.ToString, bItemSelected)
                 End Select
 
             Next
@@ -215,19 +215,19 @@ Partial Public Class HSPI
 
 
             sb.Append("Parameter&nbsp;Number:")
-            Dim bomFound As Boolean, bMatchFound As Boolean = False, intParm As Integer
+            Dim bParmSelected As Boolean, bMatchFound As Boolean = False, intParm As Integer
 
             DL = New clsJQuery.jqDropList("ConfigSetParm" & sUnique, "Events", True)
             DL.AddItem("(Select)", "-1", True)
             ' Parameter numbers span one byte, 0 to 255. ActionConfigured rejects parameter 0, so
             ' picking it leaves the action unconfigured.
             For intParm = 0 To 255
-                bomFound = False
+                bParmSelected = False
                 If (intParm = EVA.ZA_Config_Parm) Then
-                    bomFound = True
+                    bParmSelected = True
                     bMatchFound = True
                 End If
-                DL.AddItem(intParm.ToString, intParm.ToString, bomFound)
+                DL.AddItem(intParm.ToString, intParm.ToString, bParmSelected)
             Next intParm
             sb.Append(DL.Build)
             sb.Append(Web_UI_Util.AddNBSP(2))
@@ -307,8 +307,7 @@ Partial Public Class HSPI
         If (ActInfo.DataIn IsNot Nothing AndAlso ActInfo.DataIn.Length > 10) Then
             Try
                 EVA = New EvACT_ZWAVE(-1)
-                Dim bSuccess As Boolean = Util.DeSerializeObject(ActInfo.DataIn, EVA, "[ActionC]", False)
-                If (Not bSuccess) Then
+                If (Not Util.DeSerializeObject(ActInfo.DataIn, EVA, "[ActionC]", False)) Then
                     Return False
                 End If
             Catch ex As Exception
@@ -510,8 +509,7 @@ Partial Public Class HSPI
         If (ActInfo.DataIn IsNot Nothing AndAlso ActInfo.DataIn.Length > 10) Then
             Try
                 EVA = New EvACT_ZWAVE(-1)
-                Dim bSuccess As Boolean = Util.DeSerializeObject(ActInfo.DataIn, EVA, "[ActionRD]", False)
-                If (Not bSuccess) Then
+                If (Not Util.DeSerializeObject(ActInfo.DataIn, EVA, "[ActionRD]", False)) Then
                     Return False
                 End If
             Catch ex As Exception

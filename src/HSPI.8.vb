@@ -85,11 +85,11 @@ Partial Public Class HSPI
 
                 Dim ZW_struc As Web_UI_Util.EventWebControlInfo
 
-                Dim ZW_KeyID As String
+                Dim ZW_PostValue As String
 
                 s = ZWKey
 
-                ZW_KeyID = PostData.Item(s).Trim
+                ZW_PostValue = PostData.Item(s).Trim
 
 
                 If Util.StringIsNullOrEmpty(s) Then Continue For
@@ -104,27 +104,27 @@ Partial Public Class HSPI
                 Select Case ZW_struc.Name_or_ID
                     Case "Network"
                         If zwn IsNot Nothing Then
-                            If zwn.HomeID = ZW_KeyID Then
+                            If zwn.HomeID = ZW_PostValue Then
 
                             Else
                                 ' Only an 8-character value is taken as a network key. Anything
                                 ' else keeps the network already resolved.
-                                If Not String.IsNullOrEmpty(ZW_KeyID) AndAlso ZW_KeyID.Length = 8 Then
+                                If Not String.IsNullOrEmpty(ZW_PostValue) AndAlso ZW_PostValue.Length = 8 Then
 
                                     zwn = Nothing
                                     Try
-                                        zwn = Globals.DM.Network_Get_30(ZW_KeyID)
+                                        zwn = Globals.DM.Network_Get_30(ZW_PostValue)
                                     Catch ex As Exception
                                         zwn = Nothing
                                     End Try
                                 End If
                             End If
                         Else
-                            If Not String.IsNullOrEmpty(ZW_KeyID) AndAlso ZW_KeyID.Length = 8 Then
+                            If Not String.IsNullOrEmpty(ZW_PostValue) AndAlso ZW_PostValue.Length = 8 Then
                                 zwn = Nothing
 
                                 Try
-                                    zwn = Globals.DM.Network_Get_30(ZW_KeyID)
+                                    zwn = Globals.DM.Network_Get_30(ZW_PostValue)
 
                                 Catch ex As Exception
                                     zwn = Nothing
@@ -150,13 +150,13 @@ Partial Public Class HSPI
 
 
                 Dim s1 As String
-                Dim ZW_KeyID As String
+                Dim ZW_PostValue As String
                 Dim zwc As clsZWaveDevice
                 Dim zws As MEEAScenes
 
                 s = ZWKey
 
-                ZW_KeyID = PostData.Item(s).Trim
+                ZW_PostValue = PostData.Item(s).Trim
 
                 If Util.StringIsNullOrEmpty(s) Then Continue For
 
@@ -172,7 +172,7 @@ Partial Public Class HSPI
 
                         subtype_rem = actArgs.ZA_subtype
                         Try
-                            co_Section = Convert.ToInt32(ZW_KeyID.Trim)
+                            co_Section = Convert.ToInt32(ZW_PostValue.Trim)
                         Catch ex As Exception
                             co_Section = -1
                         End Try
@@ -193,12 +193,12 @@ Partial Public Class HSPI
                         End If
                     Case "Location1"
 
-                        s1 = ZW_KeyID
+                        s1 = ZW_PostValue
                         If s1 Is Nothing Then s1 = ""
                         actArgs.Location1 = s1
                     Case "Location2"
 
-                        s1 = ZW_KeyID
+                        s1 = ZW_PostValue
                         If s1 Is Nothing Then s1 = ""
                         actArgs.Location2 = s1
                     Case "ZWSceneSelect"
@@ -209,7 +209,7 @@ Partial Public Class HSPI
 
                         zws = Nothing
                         Try
-                            zws = CType(zwn.colMD(ZW_KeyID.Trim), MEEAScenes)
+                            zws = CType(zwn.colMD(ZW_PostValue.Trim), MEEAScenes)
                         Catch ex As Exception
                             zws = Nothing
                         End Try
@@ -241,7 +241,7 @@ Partial Public Class HSPI
 
                     Case "PollNodeRoot", "PollNodeKid"
                         Dim ZW_DevRef As Integer
-                        Try : ZW_DevRef = Convert.ToInt32(ZW_KeyID.Trim) : Catch : ZW_DevRef = -1 : End Try
+                        Try : ZW_DevRef = Convert.ToInt32(ZW_PostValue.Trim) : Catch : ZW_DevRef = -1 : End Try
                         ' Only a positive reference to a device the host knows is stored. Zero,
                         ' negative or unparseable input leaves ZA_ref as it was.
                         If ZW_DevRef > 0 Then
@@ -259,7 +259,7 @@ Partial Public Class HSPI
 
                         Try
                             ' Text that is not "True" or "False" leaves the flag unchanged.
-                            If Boolean.TryParse(ZW_KeyID.Trim, blx_rem) Then
+                            If Boolean.TryParse(ZW_PostValue.Trim, blx_rem) Then
                                 If blx_rem = actArgs.ZA_SuspendPollClear Then
 
                                 Else
@@ -274,7 +274,7 @@ Partial Public Class HSPI
 
                     Case "IndDevice", "MeterDevice", "UserDevice", "ConfigParamDevice", "SimpleAVDevice"
                         Dim ZW_DevRef As Integer
-                        Try : ZW_DevRef = Convert.ToInt32(ZW_KeyID.Trim) : Catch : ZW_DevRef = -1 : End Try
+                        Try : ZW_DevRef = Convert.ToInt32(ZW_PostValue.Trim) : Catch : ZW_DevRef = -1 : End Try
 
                         If ZW_DevRef > 0 Then
 
@@ -305,14 +305,14 @@ Partial Public Class HSPI
 
                         blx_rem = False
                         ' Unparseable text keeps the previous rate.
-                        Try : rate_rem = Convert.ToSingle(ZW_KeyID.Trim) : Catch : blx_rem = True : End Try
+                        Try : rate_rem = Convert.ToSingle(ZW_PostValue.Trim) : Catch : blx_rem = True : End Try
                         If blx_rem = False Then actArgs.ZA_Meter_Rate = rate_rem
 
                     Case "Button"
                         Dim zt_rem As Integer
 
                         zt_rem = 0
-                        Try : zt_rem = Convert.ToInt32(ZW_KeyID.Trim) : Catch : zt_rem = -1 : End Try
+                        Try : zt_rem = Convert.ToInt32(ZW_PostValue.Trim) : Catch : zt_rem = -1 : End Try
                         ' Zero is a valid button. Negative or unparseable input keeps the previous
                         ' value.
                         If Not (zt_rem < 0) Then actArgs.ZA_int = zt_rem
@@ -322,7 +322,7 @@ Partial Public Class HSPI
 
 
                         zt_rem = 0
-                        Try : zt_rem = Convert.ToInt32(ZW_KeyID.Trim) : Catch : zt_rem = -1 : End Try
+                        Try : zt_rem = Convert.ToInt32(ZW_PostValue.Trim) : Catch : zt_rem = -1 : End Try
                         ' Only amounts above zero are stored.
                         If zt_rem > 0 Then actArgs.ZA_Level = zt_rem
 
@@ -333,7 +333,7 @@ Partial Public Class HSPI
                         ' 99 marks "no value". Input outside 0 to 255, or a submitted 99, leaves
                         ' ZA_Level unchanged.
                         zt_rem = 99
-                        Try : zt_rem = Convert.ToByte(ZW_KeyID.Trim) : Catch : zt_rem = 99 : End Try
+                        Try : zt_rem = Convert.ToByte(ZW_PostValue.Trim) : Catch : zt_rem = 99 : End Try
                         If zt_rem <> 99 Then actArgs.ZA_Level = zt_rem
 
                     Case "ProtectionMode"
@@ -341,7 +341,7 @@ Partial Public Class HSPI
 
 
                         zt_rem = 0
-                        Try : zt_rem = Convert.ToInt32(ZW_KeyID.Trim) : Catch : zt_rem = -1 : End Try
+                        Try : zt_rem = Convert.ToInt32(ZW_PostValue.Trim) : Catch : zt_rem = -1 : End Try
                         ' Only modes 1 to 3 are kept. Any other input clears the mode to -1 rather
                         ' than keeping the old one.
                         If zt_rem >= 1 And zt_rem <= 3 Then actArgs.ZA_int = zt_rem Else actArgs.ZA_int = -1
@@ -351,7 +351,7 @@ Partial Public Class HSPI
 
 
                         zt_rem = 0
-                        Try : zt_rem = Convert.ToInt32(ZW_KeyID.Trim) : Catch : zt_rem = -1 : End Try
+                        Try : zt_rem = Convert.ToInt32(ZW_PostValue.Trim) : Catch : zt_rem = -1 : End Try
                         ' Negative or unparseable input clears the command to -1.
                         If zt_rem >= 0 Then actArgs.ZA_int = zt_rem Else actArgs.ZA_int = -1
 
@@ -362,7 +362,7 @@ Partial Public Class HSPI
                         zt_rem = 0
                         ' This field is always overwritten. Unparseable or out-of-range input
                         ' stores parameter 0.
-                        Try : zt_rem = Convert.ToByte(ZW_KeyID.Trim) : Catch : zt_rem = 0 : End Try
+                        Try : zt_rem = Convert.ToByte(ZW_PostValue.Trim) : Catch : zt_rem = 0 : End Try
                         actArgs.ZA_Config_Parm = zt_rem
 
 
@@ -374,10 +374,10 @@ Partial Public Class HSPI
                         zt_rem = 0
                         ' An empty field leaves both the size and its set flag alone. Unparseable
                         ' text still marks the size as set, with value 0.
-                        If Not String.IsNullOrEmpty(ZW_KeyID.Trim) Then
+                        If Not String.IsNullOrEmpty(ZW_PostValue.Trim) Then
 
                             Try
-                                zt_rem = Convert.ToByte(ZW_KeyID.Trim)
+                                zt_rem = Convert.ToByte(ZW_PostValue.Trim)
                             Catch ex As Exception
                                 zt_rem = 0
                             End Try
@@ -392,9 +392,9 @@ Partial Public Class HSPI
 
                         zt_rem = 0
                         ' Unparseable text still marks the value as set, but stores -1.
-                        If Not String.IsNullOrEmpty(ZW_KeyID.Trim) Then
+                        If Not String.IsNullOrEmpty(ZW_PostValue.Trim) Then
                             Try
-                                zt_rem = Convert.ToInt32(ZW_KeyID.Trim)
+                                zt_rem = Convert.ToInt32(ZW_PostValue.Trim)
                             Catch ex As Exception
                                 zt_rem = -1
                             End Try
@@ -408,7 +408,7 @@ Partial Public Class HSPI
 
                         zt_rem = 0
                         Try
-                            zt_rem = Convert.ToByte(ZW_KeyID.Trim)
+                            zt_rem = Convert.ToByte(ZW_PostValue.Trim)
                         Catch ex As Exception
                             zt_rem = 0
                         End Try
@@ -433,12 +433,12 @@ Partial Public Class HSPI
                         End If
 
 
-                        If ZW_KeyID IsNot Nothing AndAlso ZW_KeyID.Length > 3 AndAlso zwdev IsNot Nothing Then
+                        If ZW_PostValue IsNot Nothing AndAlso ZW_PostValue.Length > 3 AndAlso zwdev IsNot Nothing Then
 
                             bx = Nothing
                             ' Characters outside ASCII become '?' here, so the digit check below
                             ' rejects them.
-                            bx = System.Text.ASCIIEncoding.ASCII.GetBytes(ZW_KeyID)
+                            bx = System.Text.ASCIIEncoding.ASCII.GetBytes(ZW_PostValue)
 
                             Dim chx As Char()
                             Dim l As Integer, blx As Boolean

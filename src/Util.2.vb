@@ -364,12 +364,8 @@ Partial Module Util
     ''' </summary>
     Friend Function GTS() As String
 
-        Dim rvb As String
-
         Randomize()
-        rvb = Format(Date.Now, "dd-MMM-yyyy HH:mm:ss.ffff") & Format(CInt((9999 * Rnd())), "####")
-
-        Return rvb
+        Return Format(Date.Now, "dd-MMM-yyyy HH:mm:ss.ffff") & Format(CInt((9999 * Rnd())), "####")
 
     End Function
 

@@ -583,7 +583,7 @@ Partial Module Util
                             foundNeighbors = False
                             found_atleast_one_ass = False
                             ' Each group is read live from the node here, not from the cache.
-                            Ass_backup = ZD_Parent.API.App.ASSOCIATION_ASSOCIATIONS_GET(ZD_Parent, CByte(ZD_Ass_Grp), ZD_Parent.ZWRoot.CheckClass(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION_V2))
+                            Ass_backup = ZD_Parent.API.App.ASSOCIATION_ASSOCIATIONS_GET(ZD_Parent, ZD_Ass_Grp, ZD_Parent.ZWRoot.CheckClass(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION_V2))
                             If Ass_backup.Success AndAlso Ass_backup.NodeList IsNot Nothing AndAlso Ass_backup.NodeList.Length > 0 Then
                                 For i As Integer = 0 To Ass_backup.NodeList.Length - 1
                                     Ass_Node_End = Ass_backup.NodeList(i)

@@ -63,8 +63,7 @@ Partial Module Util
         Try
             RestoreInterfaceSettings()
         Catch ex As Exception
-            Dim msg1 As String = "Exception in InitSingleInterface restoring the Z-Wave Interface settings: " & ex.Message
-            LogError(msg1, Nothing, "")
+            LogError("Exception in InitSingleInterface restoring the Z-Wave Interface settings: " & ex.Message, Nothing, "")
             ret.Result = "Exception in RestoreSettings: " & ex.Message
             Return ret
         End Try
@@ -270,11 +269,9 @@ Partial Module Util
                             If iSet Is Nothing Then
 
                             ElseIf iSet.IFace Is Nothing Then
-                                Dim msg As String = "Exception removing interface setting for " & iSet.FriendlyName & ", U=" & iSet.Unique
-                                LogError(msg, Nothing, "")
+                                LogError("Exception removing interface setting for " & iSet.FriendlyName & ", U=" & iSet.Unique, Nothing, "")
                             Else
-                                Dim msg As String = "Exception removing interface setting for " & iSet.FriendlyName & " (" & iSet.IFace.ZModelName & ") U=" & iSet.Unique
-                                LogError(msg, Nothing, "")
+                                LogError("Exception removing interface setting for " & iSet.FriendlyName & " (" & iSet.IFace.ZModelName & ") U=" & iSet.Unique, Nothing, "")
                             End If
                         End Try
 
@@ -284,11 +281,9 @@ Partial Module Util
                             If iSet Is Nothing Then
 
                             ElseIf iSet.IFace Is Nothing Then
-                                Dim msg As String = "Exception adding interface setting for " & iSet.FriendlyName & ", U=" & iSet.Unique
-                                LogError(msg, Nothing, "")
+                                LogError("Exception adding interface setting for " & iSet.FriendlyName & ", U=" & iSet.Unique, Nothing, "")
                             Else
-                                Dim msg As String = "Exception adding interface setting for " & iSet.FriendlyName & " (" & iSet.IFace.ZModelName & ") U=" & iSet.Unique
-                                LogError(msg, Nothing, "")
+                                LogError("Exception adding interface setting for " & iSet.FriendlyName & " (" & iSet.IFace.ZModelName & ") U=" & iSet.Unique, Nothing, "")
                             End If
                         End Try
 
@@ -493,8 +488,7 @@ Partial Module Util
             Loop
 
         Catch ex As Exception
-            Dim msg As String = "Exception in Loop area of RestoreInterfaceSettings: " & ex.Message
-            LogError(msg, Nothing, "")
+            LogError("Exception in Loop area of RestoreInterfaceSettings: " & ex.Message, Nothing, "")
         End Try
 
         If HSPI.gInterfaceSettings Is Nothing Then
@@ -671,8 +665,7 @@ Partial Module Util
             End If
 
         Catch ex As Exception
-            Dim msg As String = "Exception in API section of RestoreInterfaceSettings: " & ex.Message
-            LogError(msg, Nothing, "")
+            LogError("Exception in API section of RestoreInterfaceSettings: " & ex.Message, Nothing, "")
         End Try
 
         Try
@@ -771,8 +764,7 @@ Partial Module Util
             End If
 
         Catch ex As Exception
-            Dim msg As String = "Exception in CheckMain section of RestoreInterfaceSettings: " & ex.Message
-            LogError(msg, Nothing, "")
+            LogError("Exception in CheckMain section of RestoreInterfaceSettings: " & ex.Message, Nothing, "")
         End Try
 
         Try
@@ -786,8 +778,7 @@ Partial Module Util
             Response_Wait = Convert.ToInt32(GetINISetting("Z-Wave", "Response_Wait", "20000"))
             Response_Wait_Secure = Convert.ToInt32(GetINISetting("Z-Wave", "Response_Wait_Secure", "40000"))
         Catch ex As Exception
-            Dim msg As String = "Exception RestoreInterfaceSettings restoring protocol timeouts from the INI file: " & ex.Message
-            LogError(msg, Nothing, "")
+            LogError("Exception RestoreInterfaceSettings restoring protocol timeouts from the INI file: " & ex.Message, Nothing, "")
         End Try
 
         ''restore network options...
@@ -843,8 +834,7 @@ Partial Module Util
             Next
 
         Catch ex As Exception
-            Dim msg As String = "Exception RestoreInterfaceSettings NETWORK OPTIONS from the INI file: " & ex.Message
-            LogError(msg, Nothing, "")
+            LogError("Exception RestoreInterfaceSettings NETWORK OPTIONS from the INI file: " & ex.Message, Nothing, "")
         End Try
 
         LogDebug("RestoreInterfaceSettings: END", Nothing, "")

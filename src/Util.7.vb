@@ -155,11 +155,11 @@ GenNew:
     Friend Function Code_Frame(ByVal Frame() As Byte) As String
         If Frame Is Nothing Then Return ""
         If Frame.Length < 1 Then Return ""
-        Dim Sec As String = ""
+        Dim sHex As String = ""
         For i = 0 To Frame.Length - 1
-            Sec &= Frame(i).ToString("x2").ToUpper
+            sHex &= Frame(i).ToString("x2").ToUpper
         Next
-        Return Sec
+        Return sHex
     End Function
 
 #End Region
@@ -448,12 +448,12 @@ GenNew:
     Friend Function Convert_WakeUp_Bytes(ByVal bIn() As Byte) As Integer
         If bIn Is Nothing Then Return 0
         If bIn.Length < 3 Then Return 0
-        Dim Ret As Integer = bIn(0)
-        Dim tV As Integer = Ret << 16
-        Ret = bIn(1)
-        tV = tV Or (Ret << 8)
-        tV = tV Or bIn(2)
-        Return tV
+        Dim ByteValue As Integer = bIn(0)
+        Dim Result As Integer = ByteValue << 16
+        ByteValue = bIn(1)
+        Result = Result Or (ByteValue << 8)
+        Result = Result Or bIn(2)
+        Return Result
     End Function
 
     ''' <summary>

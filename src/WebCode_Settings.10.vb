@@ -24,7 +24,7 @@ Partial Public Class WebCode_Settings
     '*** Partial Subs Go In Here ***
 
 
-    Private Sub ModDevice_ZWave_AeonLabs_MeterParms_101_103(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_AeonLabs_MeterParms_101_103(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
 
         'Maps to Manual Pg. 36 (07/21/14)
 
@@ -43,12 +43,12 @@ Partial Public Class WebCode_Settings
 
             '-------------------------------
             'Reports
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 ' The read value comes back through the ByRef current_parm_val, so after this
                 ' method returns the caller holds the last value read.
                 api_success = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, item, current_parm_val, param_size, zd.ZWData.CommandClass_Instance)
             Else
-                ' With Rube set, the device is never queried. The checkboxes are left out and the
+                ' With SkipDeviceReads set, the device is never queried. The checkboxes are left out and the
                 ' no-response warning is always shown.
                 api_success = False
             End If
@@ -142,7 +142,7 @@ Partial Public Class WebCode_Settings
         '-------------------------------
         'Manual Pg.25
         If clsZwave.IsAEONEnergyHDSwitch(zd) Or clsZwave.IsAEONSmartSwitch6(zd) Or clsZwave.IsAEONSmartDimmer6(zd) Then
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 ' This reuses current_parm_val and api_success. The report-on-change sections
                 ' append no warning row of their own, so a failed read here shows only as an
                 ' unchecked box.
@@ -176,7 +176,7 @@ Partial Public Class WebCode_Settings
         'HEM Manual Pg 31
 
         If clsZwave.IsAEONHomeEnergyMeterG1(zd) Or clsZwave.IsAEONHomeEnergyMeterG2(zd) Then
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 ' Parameter 3 plays the report-on-change role on the home energy meters, where
                 ' parameter 90 plays it on the switches and dimmer. The button ids and checkbox
                 ' names embed the parameter number so the two stay distinct.
@@ -207,9 +207,9 @@ Partial Public Class WebCode_Settings
         '-------------------------------
 
         'Add Reset Groups - 2013-09-02
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             ' The reset rows read nothing from the device. The warning below therefore appears
-            ' only for Rube or an earlier post_error.
+            ' only for SkipDeviceReads or an earlier post_error.
             api_success = True
         Else
             api_success = False
@@ -252,10 +252,10 @@ Partial Public Class WebCode_Settings
 
     ''' <summary>
     ''' Builds the report-interval rows for parameters 111 to 113, which map to groups 1 to 3, plus
-    ''' a reset-times row. The same rules apply as in the 101 to 103 method: Rube skips device
+    ''' a reset-times row. The same rules apply as in the 101 to 103 method: SkipDeviceReads skips device
     ''' reads, a failed read hides the input, and iTR flips once per group.
     ''' </summary>
-    Private Sub ModDevice_ZWave_AeonLabs_MeterParms_111_113(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_AeonLabs_MeterParms_111_113(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
 
         'Maps to Manual Pg.36
 
@@ -270,7 +270,7 @@ Partial Public Class WebCode_Settings
 
             '-------------------------------
             'Reports
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 api_success = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, item, current_parm_val, param_size, zd.ZWData.CommandClass_Instance)
             Else
                 api_success = False
@@ -320,8 +320,8 @@ Partial Public Class WebCode_Settings
         Next
 
         'Add Reset Times - 2013-09-02
-        If Rube = False Then
-            ' No device read happens for the reset button, so only Rube or post_error triggers the
+        If SkipDeviceReads = False Then
+            ' No device read happens for the reset button, so only SkipDeviceReads or post_error triggers the
             ' warning row.
             api_success = True
         Else

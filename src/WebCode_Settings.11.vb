@@ -16,7 +16,7 @@ Partial Public Class WebCode_Settings
     ''' this returns the caller holds the last value read (parameter 81), clamped to 0 if it was
     ''' negative.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Fibaro(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Fibaro(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim Success As Boolean
         Dim dl3 As clsJQuery.jqDropList = Nothing
         Dim parm_size As Byte
@@ -26,9 +26,9 @@ Partial Public Class WebCode_Settings
         ' listed pairs. Any other device leaves st unchanged.
         If (zd.ZWRoot.Manufacturer_Prod_Type = &H800) Or (zd.ZWRoot.Manufacturer_Prod_Type = &H801) Then
             If (zd.ZWRoot.Manufacturer_Prod_ID = &H2001) Or (zd.ZWRoot.Manufacturer_Prod_ID = &H1001) Then 'FGMS-001
-                ' With Rube = True no parameter is read from the device. Every section then skips
+                ' With SkipDeviceReads = True no parameter is read from the device. Every section then skips
                 ' its input and shows the no-response warning.
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     Success = False
                 Else
                     ' Reads configuration parameter 1 for this node's command class instance. On
@@ -72,7 +72,7 @@ Partial Public Class WebCode_Settings
 
                 ' Success is reassigned before each section, so each warning reflects only its own
                 ' read.
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     Success = False
                 Else
                     ' Parameter 6 is the no-motion time.
@@ -108,7 +108,7 @@ Partial Public Class WebCode_Settings
                 End If
 
                 'Tamper mode
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     Success = False
                 Else
                     ' Parameter 24 is the tamper mode. It is shown as a drop list instead of a
@@ -155,7 +155,7 @@ Partial Public Class WebCode_Settings
                 End If
 
                 'vibration sensitivity
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     Success = False
                 Else
                     ' Parameter 20 is vibration sensitivity. Note that it is read before parameter
@@ -191,7 +191,7 @@ Partial Public Class WebCode_Settings
                     st.Append("</tr>" & vbCrLf)
                 End If
 
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     Success = False
                 Else
                     ' Parameter 22 is the tamper alarm reset delay, in seconds.
@@ -227,7 +227,7 @@ Partial Public Class WebCode_Settings
                 End If
 
                 'led brightness
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     Success = False
                 Else
                     ' Parameter 81 is LED brightness. This is the last read, so it is the value

@@ -16,10 +16,10 @@ Partial Public Class WebCode_Settings
     ''' <summary>
     ''' Appends the configuration rows for Aeon Labs devices to st. current_parm_val is scratch
     ''' space that each CONFIGURATION_GET overwrites. DidConfig is set True whenever a model block
-    ''' matches. When Rube is True no device is queried and every setting is treated as not
+    ''' matches. When SkipDeviceReads is True no device is queried and every setting is treated as not
     ''' answering. post_error forces the warning row even after a successful read.
     ''' </summary>
-    Private Sub ModDevice_ZWave_AeonLabs(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_AeonLabs(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim ret As Boolean
         Dim bt2 As clsJQuery.jqButton = Nothing
         Dim dl As clsJQuery.jqDropList = Nothing
@@ -32,9 +32,9 @@ Partial Public Class WebCode_Settings
 
 
             If clsZwave.IsAEONHomeEnergyMeterG1(zd) Then
-                ' Rube skips the round trip to the device. ret False then hides the control and
+                ' SkipDeviceReads skips the round trip to the device. ret False then hides the control and
                 ' shows the warning.
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     ret = False
                 Else
                     ret = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, retByte, zd.ZWData.CommandClass_Instance)
@@ -85,12 +85,12 @@ Partial Public Class WebCode_Settings
         If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER) = True Then ' 0x32 METER
 
             If clsZwave.IsAEONEnergyPowerStrip(zd) Then ' AEON ENergy Strip 
-                ModDevice_ZWave_AeonLabs_MeterParms_101_103(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, Rube)
+                ModDevice_ZWave_AeonLabs_MeterParms_101_103(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, SkipDeviceReads)
             Else
 
-                ModDevice_ZWave_AeonLabs_MeterParms_101_103(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, Rube)
+                ModDevice_ZWave_AeonLabs_MeterParms_101_103(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, SkipDeviceReads)
             End If
-            ModDevice_ZWave_AeonLabs_MeterParms_111_113(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, Rube)
+            ModDevice_ZWave_AeonLabs_MeterParms_111_113(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, SkipDeviceReads)
 
         End If
 
@@ -100,7 +100,7 @@ Partial Public Class WebCode_Settings
 
             DidConfig = True
 
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ret = False
             Else
                 ret = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 80, current_parm_val, retByte, zd.ZWData.CommandClass_Instance)
@@ -142,7 +142,7 @@ Partial Public Class WebCode_Settings
             iTR = iTR Xor 1
 
             ' GET CURRENT VALUE OF LED MODE setting
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ret = False
             Else
                 ' This reuses current_parm_val, so the notification value read above is
@@ -195,7 +195,7 @@ Partial Public Class WebCode_Settings
 
 
             ' GET CURRENT VALUE OF Motion Sensor enable setting
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ret = False
             Else
                 ret = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 4, current_parm_val, retByte, zd.ZWData.CommandClass_Instance)
@@ -238,7 +238,7 @@ Partial Public Class WebCode_Settings
             iTR = iTR Xor 1
 
             ' GET CURRENT VALUE OF Motion Sensor Timeout
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ret = False
             Else
                 ret = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 3, current_parm_val, retByte, zd.ZWData.CommandClass_Instance)
@@ -258,25 +258,25 @@ Partial Public Class WebCode_Settings
             If ret = True Then
                 If current_parm_val < 0 Then current_parm_val = 0
 
-                Dim psTT3 As String = ""
+                Dim timeoutText As String = ""
                 ' Below 256 the value is shown as seconds. From 256 up it is shown as whole
                 ' minutes, rounded up. For example, 500 gives 500 \ 60 = 8 with remainder 20, so 9
                 ' minutes, while 600 divides evenly to 10 minutes.
                 If current_parm_val < 256 Then
-                    psTT3 = CInt(current_parm_val).ToString & " seconds"
+                    timeoutText = current_parm_val.ToString & " seconds"
                 Else
-                    Dim psTT4 As Integer
+                    Dim timeoutMinutes As Integer
                     If current_parm_val Mod 60 = 0 Then
-                        psTT4 = current_parm_val / 60
+                        timeoutMinutes = current_parm_val / 60
                     Else
-                        psTT4 = (current_parm_val \ 60) + 1
+                        timeoutMinutes = (current_parm_val \ 60) + 1
                     End If
-                    psTT3 = CInt(psTT4).ToString & " minutes"
+                    timeoutText = timeoutMinutes.ToString & " minutes"
                 End If
 
                 ' The text box holds the raw reading in seconds. Only the label shows the
                 ' converted value.
-                st.Append(FormTextBox("Motion timeout (seconds): (Current Value = " & psTT3 & ")", "aeonms_time", current_parm_val.ToString, 3, PageName, False))
+                st.Append(FormTextBox("Motion timeout (seconds): (Current Value = " & timeoutText & ")", "aeonms_time", current_parm_val.ToString, 3, PageName, False))
             End If
 
             st.Append("</td>")
@@ -299,7 +299,7 @@ Partial Public Class WebCode_Settings
                 ' Parameters 101 to 103 map to groups 1 to 3 through AS_grp - 100. That group
                 ' number is built into the button name and the check-box names, for example
                 ' "AS2_64".
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     ret = False
                 Else
                     ret = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, AS_grp, current_parm_val, retByte, zd.ZWData.CommandClass_Instance)
@@ -362,7 +362,7 @@ Partial Public Class WebCode_Settings
 
 
             ' The 111–113 meter parameter rows are also appended for these sensor models.
-            ModDevice_ZWave_AeonLabs_MeterParms_111_113(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, Rube)
+            ModDevice_ZWave_AeonLabs_MeterParms_111_113(zd, zNet, st, current_parm_val, post_error, DidConfig, PageName, SkipDeviceReads)
 
         End If
 

@@ -12,7 +12,7 @@ Partial Public Class WebCode_Settings
     ''' leaves st untouched. current_parm_val and DidConfig are ByRef, so the caller sees the value
     ''' read and whether the read succeeded.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Hawking(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Hawking(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
 
         Dim b As Integer
 
@@ -22,9 +22,9 @@ Partial Public Class WebCode_Settings
             Dim DL As Scheduler.clsJQuery.jqDropList = Nothing
 
 
-            ' When Rube is True the node is not queried, so the page is built as if the device
+            ' When SkipDeviceReads is True the node is not queried, so the page is built as if the device
             ' gave no answer: the error row is shown and DidConfig ends False.
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 parm_okay = False
             Else
                 ' Reads configuration parameter 1; the value and its size come back through the
@@ -92,7 +92,7 @@ Partial Public Class WebCode_Settings
     ''' Builds the off-delay row only for product type 8194 with product ID 515, using parameter 1.
     ''' This method never sets DidConfig.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Linear(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Linear(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
 
         Dim b As Integer
 
@@ -101,7 +101,7 @@ Partial Public Class WebCode_Settings
             Dim parm_okay As Boolean
             Dim DL As Scheduler.clsJQuery.jqDropList = Nothing
 
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 parm_okay = False
             Else
                 parm_okay = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -144,14 +144,14 @@ Partial Public Class WebCode_Settings
     ''' and 4 are read in that order into the same current_parm_val, so the caller sees parameter
     ''' 4's value on return.
     ''' </summary>
-    Private Sub ModDevice_ZWave_HSM200(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_HSM200(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
 
         Dim b As Integer
         Dim parm_okay As Boolean
         Dim size As Byte
         Dim DL As Scheduler.clsJQuery.jqDropList = Nothing
 
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             parm_okay = False
         Else
             parm_okay = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -188,7 +188,7 @@ Partial Public Class WebCode_Settings
         '*********************************************************************
         ' Light Level Report Interval parm 3
         '*********************************************************************
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             parm_okay = False
         Else
             ' Parameter 3 holds the light level report interval; 0 turns automatic reporting off.
@@ -223,7 +223,7 @@ Partial Public Class WebCode_Settings
         '*********************************************************************
         ' Temperature Report Interval parm 4
         '*********************************************************************
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             parm_okay = False
         Else
             ' Parameter 4 holds the temperature report interval; 0 turns automatic reporting off.

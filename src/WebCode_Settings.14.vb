@@ -16,14 +16,14 @@ Partial Public Class WebCode_Settings
     ''' read hides that parameter's drop-down and adds a red warning row. current_parm_val is ByRef,
     ''' so the caller sees the last value read.
     ''' </summary>
-    Private Sub ModDevice_ZWave_HSM100(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_HSM100(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim b As Integer
         Dim configured As Boolean
         Dim d As Scheduler.clsJQuery.jqDropList = Nothing
         Dim a As Byte
-        ' When Rube is True the device is never queried, so every group renders only its label,
+        ' When SkipDeviceReads is True the device is never queried, so every group renders only its label,
         ' button and warning row.
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             configured = False
         Else
             ' Parameter 2 is the off delay. The return value says whether the read succeeded and
@@ -74,7 +74,7 @@ Partial Public Class WebCode_Settings
         ' Flips between 0 and 1 once per parameter group, and the value carries over to the next
         ' call.
         iTR = iTR Xor 1
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             configured = False
         Else
             ' Parameter 3 is the LED setting.
@@ -121,7 +121,7 @@ Partial Public Class WebCode_Settings
         End If
 
         iTR = iTR Xor 1
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             configured = False
         Else
             ' Parameter 1 is the sensitivity.
@@ -172,7 +172,7 @@ Partial Public Class WebCode_Settings
         If zd.ZWRoot.Node_Version_Info._ZWave = 2.9 And zd.ZWRoot.Node_Version_Info._App = 1.1 Then
             'skip this one - seems to be a firmware quirk
         Else
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 configured = False
             Else
                 ' Parameter 6 is the level sent to the second switch.
@@ -227,7 +227,7 @@ Partial Public Class WebCode_Settings
             iTR = iTR Xor 1
         End If
 
-        If Rube = True Then
+        If SkipDeviceReads = True Then
             configured = False
         Else
             ' Parameter 5 is the sleep mode.

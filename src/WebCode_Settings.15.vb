@@ -24,7 +24,7 @@ Partial Public Class WebCode_Settings
     ''' current_parm_val is overwritten by each read, so the caller ends up with the timeout value.
     ''' DidConfig ends up reflecting the last row only.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Intermatic(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Intermatic(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim bFirstTime As Boolean
         Dim list As clsJQuery.jqDropList = Nothing
         Dim this_size As Byte
@@ -33,7 +33,7 @@ Partial Public Class WebCode_Settings
         If (clsZwave.IsIntermaticPE653(zd)) Then
 
             'Parameter #19 in PE653RC's manual: HOM-19 - Operating Mode
-            bFirstTime = Not Rube AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 19, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
+            bFirstTime = Not SkipDeviceReads AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 19, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
 
 
             st.Append(Web_UI_Util.HTML_StartRow())
@@ -64,7 +64,7 @@ Partial Public Class WebCode_Settings
             st.Append(list.Build)
             st.Append("</td>")
             st.Append("</tr>" & vbCrLf)
-            ' A warning row appears when the read failed, when Rube skipped the read, or when the
+            ' A warning row appears when the read failed, when SkipDeviceReads skipped the read, or when the
             ' last post failed. The post failure message takes precedence.
             If (Not bFirstTime Or post_error) Then
                 DidConfig = False
@@ -81,7 +81,7 @@ Partial Public Class WebCode_Settings
 
 
             'Parameter #2 in PE653RC's manual: HOM-2 - Fireman Timeout
-            bFirstTime = Not Rube AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
+            bFirstTime = Not SkipDeviceReads AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
             ' The low 8 bits are dropped before the value is compared with the list, so a raw 1280
             ' (0x0500) becomes 5. The shift runs even when the read failed.
             current_parm_val = current_parm_val >> 8
@@ -146,15 +146,15 @@ Partial Public Class WebCode_Settings
     ''' sending (parameter 3). Unlike the Intermatic rows, a row whose read fails gets no drop list
     ''' at all, and the warning text asks the user to wake the sensor.
     ''' </summary>
-    Private Sub ModDevice_ZWave_LS861_Temp(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_LS861_Temp(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim i As Integer
         Dim bFirstTime As Boolean
         Dim rlist As clsJQuery.jqDropList = Nothing
         Dim this_size As Byte
 
-        ' AndAlso short-circuits, so when Rube is True the device is never queried and every row
+        ' AndAlso short-circuits, so when SkipDeviceReads is True the device is never queried and every row
         ' shows its warning.
-        bFirstTime = Not Rube AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
+        bFirstTime = Not SkipDeviceReads AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
 
         st.Append(Web_UI_Util.HTML_StartRow())
         st.Append(Web_UI_Util.HTML_StartCell("tablecell", 8))
@@ -177,7 +177,7 @@ Partial Public Class WebCode_Settings
             rlist = New clsJQuery.jqDropList("861_delta_value", PageName, False)
             rlist.AddItem("2", "2", True)
             For i = 3 To 50
-                rlist.AddItem(i.ToString, i.ToString, CBool(IIf(current_parm_val = CInt(i), True, False)))
+                rlist.AddItem(i.ToString, i.ToString, CBool(IIf(current_parm_val = i, True, False)))
             Next
             st.Append(RM.GS("temp_report"))
             st.Append(rlist.Build)
@@ -203,7 +203,7 @@ Partial Public Class WebCode_Settings
 
         'Parameter #2 in  LS861 Aeon Temp Sensor User's Manual: Celsius or Fahrenheit
 
-        bFirstTime = Not Rube AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
+        bFirstTime = Not SkipDeviceReads AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
 
         st.Append(Web_UI_Util.HTML_StartRow())
         st.Append(Web_UI_Util.HTML_StartCell("tablecell", 8))
@@ -243,7 +243,7 @@ Partial Public Class WebCode_Settings
 
         iTR = iTR Xor 1
 
-        bFirstTime = Not Rube AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 3, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
+        bFirstTime = Not SkipDeviceReads AndAlso zd.API().App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 3, current_parm_val, this_size, zd.ZWData.CommandClass_Instance)
 
         'Parameter #3 in LS861 Aeon Temp Sensor User's Manual: Wake up/send options
         st.Append(Web_UI_Util.HTML_StartRow())

@@ -11,7 +11,7 @@ Partial Public Class WebCode_Settings
     ''' threshold and parameter 2 for sending on wake-up. Each value is read from the device. The
     ''' last value read is left in current_parm_val for the caller, because the argument is ByRef.
     ''' </summary>
-    Private Sub ModDevice_ZWave_LS861_Humidity(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_LS861_Humidity(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim hv As Integer
         Dim b_OK As Boolean
         Dim jdl As clsJQuery.jqDropList = Nothing
@@ -19,9 +19,9 @@ Partial Public Class WebCode_Settings
 
         'Get the current value of Humidity Reporting Threshold
         Dim bSZ As Byte
-        ' When Rube is True, the device is not queried. b_OK stays False, so the drop list is left
+        ' When SkipDeviceReads is True, the device is not queried. b_OK stays False, so the drop list is left
         ' out and the red hint row below is shown instead.
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
         Else
             b_OK = False
@@ -72,7 +72,7 @@ Partial Public Class WebCode_Settings
         ' across the other ModDevice routines on this page object.
         Me.iTR = Me.iTR Xor 1
 
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
         Else
             b_OK = False
@@ -123,14 +123,14 @@ Partial Public Class WebCode_Settings
     ''' names ("set_861_delta", "861_delta_value", "861_wakeup_send"), so both sensors reach the
     ''' same form fields.
     ''' </summary>
-    Private Sub ModDevice_ZWave_LS861_VariControl(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_LS861_VariControl(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim hv As Integer
         Dim b_OK As Boolean
         Dim jdl As clsJQuery.jqDropList = Nothing
 
 
         Dim bSZ As Byte
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
         Else
             b_OK = False
@@ -176,7 +176,7 @@ Partial Public Class WebCode_Settings
         End If
         Me.iTR = Me.iTR Xor 1
 
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
         Else
             b_OK = False
@@ -222,9 +222,9 @@ Partial Public Class WebCode_Settings
 
     ''' <summary>
     ''' Reads the setback from the cached zd.ZWData value rather than querying the device. That is
-    ''' why this block has no wake-up hint and ignores Rube and post_error.
+    ''' why this block has no wake-up hint and ignores SkipDeviceReads and post_error.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Climate_Control(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Climate_Control(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim bVal As Byte
         Dim h As String
         Dim hv As Short
@@ -284,13 +284,13 @@ Partial Public Class WebCode_Settings
     ''' reversal). For two product models it also adds parameters 7 to 10 (dim rates). These reads
     ''' address zd.ZWRoot.NodeID, not zd.Node_ID.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Jasco(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Jasco(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim b_OK As Boolean
         Dim jdl As clsJQuery.jqDropList = Nothing
 
 
         Dim bSZ As Byte
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 3, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
         Else
             b_OK = False
@@ -321,7 +321,7 @@ Partial Public Class WebCode_Settings
         'Now End Jasco Switch
         iTR = iTR Xor 1
 
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 4, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
         Else
             b_OK = False
@@ -359,7 +359,7 @@ Partial Public Class WebCode_Settings
             st.Append(Web_UI_Util.HTML_StartCell("tablecell", 3))
             ' Parameters 7 and 8 set the ramp for On/Off commands. Parameters 9 and 10 set the
             ' ramp for local control at the paddle.
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 7, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
             Else
                 b_OK = False
@@ -369,7 +369,7 @@ Partial Public Class WebCode_Settings
                 st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName, False))
             End If
             st.Append("<br>" & vbCrLf)
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 8, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
             Else
                 b_OK = False
@@ -388,7 +388,7 @@ Partial Public Class WebCode_Settings
             st.Append("</td>")
 
             st.Append(Web_UI_Util.HTML_StartCell("tablecell", 3))
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 9, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
             Else
                 b_OK = False
@@ -398,7 +398,7 @@ Partial Public Class WebCode_Settings
                 st.Append(FormTextBox("&nbsp;Ramp Rate for Local Control<br>Step (1-99):", "local_step", current_parm_val, 3, PageName, False))
             End If
             st.Append("<br>" & vbCrLf)
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 b_OK = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 10, current_parm_val, bSZ, zd.ZWData.CommandClass_Instance)
             Else
                 b_OK = False

@@ -13,11 +13,11 @@ Partial Public Class WebCode_Settings
 #Region "Device Modifications"
 
     ''' <summary>
-    ''' Adds settings rows for the two product types and four product IDs checked below. When Rube
+    ''' Adds settings rows for the two product types and four product IDs checked below. When SkipDeviceReads
     ''' is True the device is never queried, so each row shows only its Set button and no input.
     ''' current_parm_val ends up holding the last value read.
     ''' </summary>
-    Private Sub ModDevice_ZWave_Dragon(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, PageName As String, Optional Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Dragon(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, PageName As String, Optional SkipDeviceReads As Boolean = False)
         Dim worked As Boolean
         Dim WS As Byte
         Dim preset As clsJQuery.jqDropList = Nothing
@@ -28,7 +28,7 @@ Partial Public Class WebCode_Settings
             zd.ZWRoot.Manufacturer_Prod_ID = 12337 Or zd.ZWRoot.Manufacturer_Prod_ID = 12338) Then
             ' Parameter 4 (switch reverse) is read only for IDs 12340 and 12339.
             If zd.ZWRoot.Manufacturer_Prod_ID = 12340 Or zd.ZWRoot.Manufacturer_Prod_ID = 12339 Then
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     worked = False
                 Else
                     worked = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 4, current_parm_val, WS, zd.ZWData.CommandClass_Instance)
@@ -56,7 +56,7 @@ Partial Public Class WebCode_Settings
             ' Parameter 3 (LED mode) is read for 12339, 12337 and 12338, so 12339 gets both this
             ' row and the reverse row.
             If zd.ZWRoot.Manufacturer_Prod_ID = 12339 Or zd.ZWRoot.Manufacturer_Prod_ID = 12337 Or zd.ZWRoot.Manufacturer_Prod_ID = 12338 Then
-                If Rube = True Then
+                If SkipDeviceReads = True Then
                     worked = False
                 Else
                     worked = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 3, current_parm_val, WS, zd.ZWData.CommandClass_Instance)
@@ -88,7 +88,7 @@ Partial Public Class WebCode_Settings
             st.Append(FormButton("set_dimrate_local", "Set", PageName))
             st.Append("</td>")
             st.Append(HTML_StartCell("tablecell", 3))
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 worked = False
             Else
                 ' Parameters 9 and 10 are the local step and timer, and 7 and 8 are the remote
@@ -100,7 +100,7 @@ Partial Public Class WebCode_Settings
                 st.Append(FormTextBox("Ramp Rate for Local Control<br><br>Step (1-99):", "local_step", current_parm_val, 3, PageName))
             End If
             st.Append("<br>" & vbNewLine)
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 worked = False
             Else
                 worked = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 10, current_parm_val, WS, zd.ZWData.CommandClass_Instance)
@@ -125,7 +125,7 @@ Partial Public Class WebCode_Settings
             st.Append(FormButton("set_dimrate_remote", "Set", PageName))
             st.Append("</td>")
             st.Append(HTML_StartCell("tablecell", 3))
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 worked = False
             Else
                 worked = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 7, current_parm_val, WS, zd.ZWData.CommandClass_Instance)
@@ -137,7 +137,7 @@ Partial Public Class WebCode_Settings
                 st.Append(FormTextBox("Ramp Rate for Remote Control<br><br>Step (1-99):", "local_step_7", current_parm_val, 3, PageName))
             End If
             st.Append("<br>" & vbNewLine)
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 worked = False
             Else
                 worked = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 8, current_parm_val, WS, zd.ZWData.CommandClass_Instance)

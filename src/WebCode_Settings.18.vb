@@ -12,11 +12,11 @@ Partial Public Class WebCode_Settings
     ''' Appends settings rows to st for one Z-Wave device. Blocks are chosen by Manufacturer_ID,
     ''' Manufacturer_Prod_Type and Manufacturer_Prod_ID, and one device can match several blocks.
     ''' Each read is a CONFIGURATION_GET round trip that overwrites current_parm_val, so on return
-    ''' the caller's variable holds the last value read, not any particular parameter. When Rube is
+    ''' the caller's variable holds the last value read, not any particular parameter. When SkipDeviceReads is
     ''' True most reads are skipped and ParamReceived stays False, so those rows show only their Set
     ''' button.
     ''' </summary>
-    Private Sub ModDevice_ZWave_ACT_Evolve(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_ACT_Evolve(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim i As Integer
         Dim ParamReceived As Boolean
         Dim dr As jqDropList = Nothing
@@ -26,9 +26,9 @@ Partial Public Class WebCode_Settings
         'Evolve appliances - these can do a lot of different things depending on the device type of the appliance
         'Auber Temp controller
         If zd.ZWRoot.Manufacturer_Prod_ID = 12336 And zd.ZWRoot.Manufacturer_Prod_Type = 18770 Then
-            ' With Rube set the read is skipped, so this block always ends in the "No response"
+            ' With SkipDeviceReads set the read is skipped, so this block always ends in the "No response"
             ' warning below unless post_error is set.
-            If Rube Then
+            If SkipDeviceReads Then
                 ParamReceived = False
             Else
                 ' Parameter 18 is the value this block offers as the off delay in minutes.
@@ -96,7 +96,7 @@ Partial Public Class WebCode_Settings
 
         If zd.ZWRoot.Manufacturer_Prod_Type = 17495 Or zd.ZWRoot.Manufacturer_Prod_Type = 21079 Or zd.ZWRoot.Manufacturer_Prod_Type = 21591 Or zd.ZWRoot.Manufacturer_Prod_Type = 21074 Then
 
-            If Rube Then
+            If SkipDeviceReads Then
                 ParamReceived = False
             Else
                 ' Parameter 3 holds the LED mode as 0 or 1. Any other value matches neither entry,
@@ -133,7 +133,7 @@ Partial Public Class WebCode_Settings
         If zd.ZWRoot.Manufacturer_Prod_Type = 17495 Or zd.ZWRoot.Manufacturer_Prod_Type = 21079 Or zd.ZWRoot.Manufacturer_Prod_Type = 21591 Or zd.ZWRoot.Manufacturer_Prod_Type = 21074 Then
             ' Product type 21074 gets the LED mode row above but no Switch Reverse row.
             If zd.ZWRoot.Manufacturer_Prod_Type <> 21074 Then
-                If Rube Then
+                If SkipDeviceReads Then
                     ParamReceived = False
                 Else
                     ' Parameter 4 selects which paddle turns the load on, 0 for top and 1 for
@@ -177,7 +177,7 @@ Partial Public Class WebCode_Settings
                 ' Only manufacturers 1 and 275 get the LED flicker row. Other makers with the same
                 ' product types skip it.
                 If zd.ZWRoot.Manufacturer_ID = 1 Or zd.ZWRoot.Manufacturer_ID = 275 Then
-                    If Rube Then
+                    If SkipDeviceReads Then
                         ParamReceived = False
                     Else
                         ' Parameter 19 takes 0, 1 or 2 for the three flicker modes.
@@ -221,7 +221,7 @@ Partial Public Class WebCode_Settings
 
             ' Parameter 29 is read only for the three exact manufacturer, type and ID combinations
             ' in the condition above.
-            If Rube Then
+            If SkipDeviceReads Then
                 ParamReceived = False
             Else
                 ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 29, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -277,7 +277,7 @@ Partial Public Class WebCode_Settings
                     st.Append(HTML_StartCell(cssclass:="tablecell" _
                                                 , colspan:=3 _
                                                 ))
-                    If Rube Then
+                    If SkipDeviceReads Then
                         ParamReceived = False
                     Else
                         ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 7, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -292,7 +292,7 @@ Partial Public Class WebCode_Settings
 
                     st.Append("<br>" & vbCrLf)
 
-                    If Rube Then
+                    If SkipDeviceReads Then
                         ParamReceived = False
                     Else
                         ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 8, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -324,7 +324,7 @@ Partial Public Class WebCode_Settings
                     st.Append(HTML_StartCell(cssclass:="tablecell" _
                                                 , colspan:=3 _
                                                 ))
-                    If Rube Then
+                    If SkipDeviceReads Then
                         ParamReceived = False
                     Else
                         ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 9, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -337,7 +337,7 @@ Partial Public Class WebCode_Settings
                     End If
                     st.Append("<br>" & vbCrLf)
 
-                    If Rube Then
+                    If SkipDeviceReads Then
                         ParamReceived = False
                     Else
                         ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 10, current_parm_val, size, zd.ZWData.CommandClass_Instance)
@@ -377,7 +377,7 @@ Partial Public Class WebCode_Settings
                     End If
                     st.Append("<br>" & vbCrLf)
 
-                    If Rube Then
+                    If SkipDeviceReads Then
                         ParamReceived = False
                     Else
                         ParamReceived = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 12, current_parm_val, size, zd.ZWData.CommandClass_Instance)

@@ -17,9 +17,9 @@ Partial Public Class WebCode_Settings
     ''' <summary>
     ''' Adds the settings rows for a siren or a water valve (product type &amp;H213); other devices
     ''' add nothing and leave DidConfig unchanged. current_parm_val returns the last value read, and
-    ''' when Rube is True no device reads are made.
+    ''' when SkipDeviceReads is True no device reads are made.
     ''' </summary>
-    Private Sub ModDevice_ZWave_FortrezZ(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_FortrezZ(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
 
         Dim LastSuccess As Boolean
 
@@ -28,9 +28,9 @@ Partial Public Class WebCode_Settings
             Dim current_val As Byte
             Dim jqdl As jqDropList = Nothing
             DidConfig = True
-            ' With Rube set, LastSuccess stays False, so the delay box is left out and the red
+            ' With SkipDeviceReads set, LastSuccess stays False, so the delay box is left out and the red
             ' failure row is shown.
-            If Not Rube Then LastSuccess = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, current_val, zd.ZWData.CommandClass_Instance)
+            If Not SkipDeviceReads Then LastSuccess = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, current_val, zd.ZWData.CommandClass_Instance)
 
             st.Append(HTML_StartRow("", "", HTML_Align.left, "", HTML_VertAlign.middle))
             st.Append(HTML_StartCell("tablecell", 8))
@@ -91,7 +91,7 @@ Partial Public Class WebCode_Settings
 
             Dim current_val As Byte
             Dim jqdl As jqDropList = Nothing
-            If Not Rube Then LastSuccess = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 0, current_parm_val, current_val, zd.ZWData.CommandClass_Instance)
+            If Not SkipDeviceReads Then LastSuccess = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 0, current_parm_val, current_val, zd.ZWData.CommandClass_Instance)
 
             st.Append(HTML_StartRow("", "", HTML_Align.left, "", HTML_VertAlign.middle))
             st.Append(HTML_StartCell("tablecell", 8))
@@ -134,7 +134,7 @@ Partial Public Class WebCode_Settings
 
             ' Parameter 1 is read only in water level mode and only after parameter 0 was read,
             ' and it overwrites current_parm_val, which the caller then receives.
-            If Rube = False And LastSuccess = True And current_parm_val = 255 Then
+            If SkipDeviceReads = False And LastSuccess = True And current_parm_val = 255 Then
 
                 LastSuccess = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, current_val, zd.ZWData.CommandClass_Instance)
                 If LastSuccess = False Then

@@ -12,12 +12,12 @@ Partial Public Class WebCode_Settings
     Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
     '==================================================================================================
-    Private Sub ModDevice_ZWave_Yale(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, PageName As String, Optional Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_Yale(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, PageName As String, Optional SkipDeviceReads As Boolean = False)
         '==================================================================================================
         Dim b As Boolean
         ' Renders the configuration rows for the lock, one block per Z-Wave configuration
         ' parameter: 8 operating mode, 1 audio, 5 language, 2 auto re-lock, 3 re-lock delay, 4
-        ' wrong-code limit and 7 lockout period. With Rube True no parameter is read and b stays
+        ' wrong-code limit and 7 lockout period. With SkipDeviceReads True no parameter is read and b stays
         ' False, so only the descriptions and Set buttons are emitted, with no drop-lists and no
         ' warnings. current_parm_val is ByRef, so the caller is left with the last value read.
         Dim selection As Scheduler.clsJQuery.jqDropList = Nothing
@@ -26,7 +26,7 @@ Partial Public Class WebCode_Settings
 
         ' Each read overwrites b and current_parm_val. Every block below must test b before using
         ' the value.
-        If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 8, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+        If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 8, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
         DidConfig = True
         st.Append(HTML_StartRow)
         st.Append(HTML_StartCell("tablecell", 8))
@@ -54,7 +54,7 @@ Partial Public Class WebCode_Settings
         End If
         st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             ' post_error comes from the caller and is not reset here. When it is set, this warning
             ' repeats under every rendered setting, even for reads that succeeded.
             If b = False Or post_error = True Then
@@ -71,7 +71,7 @@ Partial Public Class WebCode_Settings
         iTR = iTR Xor 1
 
         DidConfig = True
-        If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+        If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
         st.Append(HTML_StartRow)
         st.Append(HTML_StartCell("tablecell", 8))
         st.Append("This setting sets the audio mode for the lock.")
@@ -99,7 +99,7 @@ Partial Public Class WebCode_Settings
         End If
         st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             If b = False Or post_error = True Then
                 st.Append(HTML_StartRow)
                 st.Append(HTML_StartCell("tablecell", 8))
@@ -113,7 +113,7 @@ Partial Public Class WebCode_Settings
         ' The language parameter is read and shown only for product types 1 and 2. For other types
         ' neither the read nor the iTR toggle happens.
         If zd.ZWRoot.Manufacturer_Prod_Type = 1 Or zd.ZWRoot.Manufacturer_Prod_Type = 2 Then
-            If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 5, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+            If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 5, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
             If b = True Then current_parm_val = CITB(current_parm_val)
 
             DidConfig = True
@@ -136,7 +136,7 @@ Partial Public Class WebCode_Settings
             End If
             st.Append("</td>")
             st.Append("</tr>" & vbCrLf)
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 If b = False Or post_error = True Then
                     st.Append(HTML_StartRow)
                     st.Append(HTML_StartCell("tablecell", 8))
@@ -149,7 +149,7 @@ Partial Public Class WebCode_Settings
         End If
 
 
-        If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+        If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
         If b = True Then current_parm_val = CITB(current_parm_val)
 
         DidConfig = True
@@ -172,7 +172,7 @@ Partial Public Class WebCode_Settings
         End If
         st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             If b = False Or post_error = True Then
                 st.Append(HTML_StartRow)
                 st.Append(HTML_StartCell("tablecell", 8))
@@ -184,19 +184,19 @@ Partial Public Class WebCode_Settings
 
         iTR = iTR Xor 1
 
-        Dim bDidRun4 As Boolean = False
+        Dim bAutoRelockOn As Boolean = False
 
         ' Parameter 2 is read again here only to decide whether the delay row is shown. The delay
         ' row appears only when that read succeeds and reports auto re-lock on. If the read fails,
-        ' the row and its warning are both omitted. With Rube True this never runs.
-        If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+        ' the row and its warning are both omitted. With SkipDeviceReads True this never runs.
+        If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
         If b = True Then current_parm_val = CITB(current_parm_val)
-        If b = True And current_parm_val > 0 Then bDidRun4 = True
+        If b = True And current_parm_val > 0 Then bAutoRelockOn = True
 
-        If bDidRun4 = True Then
+        If bAutoRelockOn = True Then
             ' This overwrites current_parm_val and b from the parameter 2 read with the delay
             ' reading.
-            If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 3, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+            If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 3, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
 
             DidConfig = True
             st.Append(HTML_StartRow)
@@ -229,7 +229,7 @@ Partial Public Class WebCode_Settings
             st.Append("</td>")
             st.Append("</tr>" & vbCrLf)
 
-            If Rube = False Then
+            If SkipDeviceReads = False Then
                 If b = False Or post_error = True Then
                     st.Append(HTML_StartRow)
                     st.Append(HTML_StartCell("tablecell", 8))
@@ -242,7 +242,7 @@ Partial Public Class WebCode_Settings
 
         End If
 
-        If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 4, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+        If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 4, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
 
         DidConfig = True
         st.Append(HTML_StartRow)
@@ -272,7 +272,7 @@ Partial Public Class WebCode_Settings
         End If
         st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             If b = False Or post_error = True Then
                 st.Append(HTML_StartRow)
                 st.Append(HTML_StartCell("tablecell", 8))
@@ -285,7 +285,7 @@ Partial Public Class WebCode_Settings
 
         ' The lockout period is parameter 7, read directly after the wrong-code limit (parameter
         ' 4).
-        If Rube = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 7, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
+        If SkipDeviceReads = False Then b = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 7, current_parm_val, iBufferSize, zd.ZWData.CommandClass_Instance)
 
         DidConfig = True
         st.Append(HTML_StartRow)
@@ -315,7 +315,7 @@ Partial Public Class WebCode_Settings
         End If
         st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
-        If Rube = False Then
+        If SkipDeviceReads = False Then
             If b = False Or post_error = True Then
                 st.Append(HTML_StartRow)
                 st.Append(HTML_StartCell("tablecell", 8))

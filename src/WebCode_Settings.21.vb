@@ -13,12 +13,12 @@ Partial Public Class WebCode_Settings
     ''' <summary>
     ''' Appends one settings row per configuration parameter the node supports, in the order 1, 6,
     ''' 2, 3, 7, 5. Each row gets a Set button and, only when the device read succeeded, a drop-down
-    ''' preset to the reported value. When Rube is True no device reads are made, so no drop-downs
+    ''' preset to the reported value. When SkipDeviceReads is True no device reads are made, so no drop-downs
     ''' appear and the failure row is added. current_parm_val is ByRef, so the caller sees the last
     ''' value read.
     ''' </summary>
     Private Sub ModDevice_ZWave_Cooper(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, _
-                                            ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+                                            ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         If zd Is Nothing Then Exit Sub
         If zd.ZWData Is Nothing Then Exit Sub
         '   This function modifies  devices
@@ -36,7 +36,7 @@ Partial Public Class WebCode_Settings
         End Select
         If b_signed Then
             '   parameter 1
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ok = False
             Else
                 Dim z As clsZWNetwork_V3dot0 = Nothing
@@ -79,7 +79,7 @@ Partial Public Class WebCode_Settings
 
         If b_signed Then
             '   parameter 6, Panic mode Enable
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ok = False
             Else
                 Dim z As clsZWNetwork_V3dot0 = Nothing
@@ -115,7 +115,7 @@ Partial Public Class WebCode_Settings
 
         ' panic mode ON time
         If b_signed Then
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ok = False
             Else
                 Dim z As clsZWNetwork_V3dot0 = Nothing
@@ -150,7 +150,7 @@ Partial Public Class WebCode_Settings
 
             ' Parameter 3, the OFF time in panic mode, is read separately. A failure here
             ' overrides the result for parameter 2 in ok.
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ok = False
             Else
                 Dim z As clsZWNetwork_V3dot0 = Nothing
@@ -188,7 +188,7 @@ Partial Public Class WebCode_Settings
         ' Ramp Rate
         If (zd.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.Switch_Multi_Level) Then
             '   parameter 7
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ok = False
             Else
                 Dim z As clsZWNetwork_V3dot0 = Nothing
@@ -225,7 +225,7 @@ Partial Public Class WebCode_Settings
         ' power on level
         If (zd.ZWRoot.GenericType <> Zensys.ZWave.GenericDevices.Types.Switch_Remote) Then
 
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 ok = False
             Else
                 Dim z As clsZWNetwork_V3dot0 = Nothing

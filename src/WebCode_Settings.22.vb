@@ -22,8 +22,8 @@ Partial Public Class WebCode_Settings
         If zd Is Nothing Then Exit Sub
         If zNet Is Nothing Then Exit Sub
 
-        Dim ConfigNum As Integer
         Dim ConfigSize As Integer
+        Dim ConfigNum As Integer
         Dim ConfigString As String
         Dim ConfigValue As Integer
         Dim ConfigData As Integer
@@ -146,7 +146,7 @@ Partial Public Class WebCode_Settings
             Try
                 ' Substring(4) drops the first four characters of the id, which leaves the name of
                 ' the form field that holds the value. That name is split on "-", and parts 4 and
-                ' 5 are read as ConfigNum and ConfigSize. Example: id "SET_SETTING-a-b-c-7-2"
+                ' 5 are read as ConfigSize and ConfigNum. Example: id "SET_SETTING-a-b-c-7-2"
                 ' names field "SETTING-a-b-c-7-2", whose parts 4 and 5 are 7 and 2. Fewer than six
                 ' parts, or non-numeric ones, throw into the catch below and nothing is sent.
                 ConfigString = parts.Item("id").Substring(4)
@@ -154,10 +154,10 @@ Partial Public Class WebCode_Settings
                 ' 0. Text that is not a number throws.
                 ConfigValue = Convert.ToInt32(parts.Item(ConfigString))
                 Dim kb As String() = ConfigString.Split("-"c)
-                ConfigNum = CInt(kb(4))
-                ConfigSize = CInt(kb(5))
-                ' The field is named SETTING<n>-...-<size>-<n> (WebCode_Settings.2.vb), so ConfigNum holds the size and ConfigSize the parameter number.
-                Return_Code = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, CByte(ConfigSize), ConfigValue, CByte(ConfigNum))
+                ConfigSize = CInt(kb(4))
+                ConfigNum = CInt(kb(5))
+                ' The field is named SETTING<n>-...-<size>-<n> (WebCode_Settings.2.vb), so ConfigSize holds the size and ConfigNum the parameter number.
+                Return_Code = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, CByte(ConfigNum), ConfigValue, CByte(ConfigSize))
                 gLastConfigError = Return_Code
                 ' A non-empty return code is taken as "not applied now". The value is queued for
                 ' the device's next wake-up and the device is not marked changed. An empty code
@@ -168,9 +168,9 @@ Partial Public Class WebCode_Settings
                     If zd.ZWRoot.WakeUp_CQ Is Nothing Then zd.ZWRoot.WakeUp_CQ = New Queue()
                     Dim wakeUpCItem As clsWakeUp_Queue_Item = New clsWakeUp_Queue_Item
                     wakeUpCItem.item_type = enumWakeUp_Queue_Item_Types.CONFIG_COMMAND
-                    wakeUpCItem.config_number = CByte(ConfigSize)
+                    wakeUpCItem.config_number = CByte(ConfigNum)
                     wakeUpCItem.config_value = ConfigValue
-                    wakeUpCItem.config_size = CByte(ConfigNum)
+                    wakeUpCItem.config_size = CByte(ConfigSize)
                     zd.ZWRoot.WakeUp_CQ.Enqueue(wakeUpCItem)
                 Else
                     ItemsChanged = True

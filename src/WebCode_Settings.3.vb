@@ -15,7 +15,7 @@ Partial Public Class WebCode_Settings
   ''' can't be found, or the network has no main Z-Wave object, it returns a plain error sentence
   ''' instead of a table. zNet is ByRef, so a network looked up here replaces the caller's Nothing.
   ''' </summary>
-  Friend Function ZWave_Settings_MAIN(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef Rube As Boolean, PageName As String) As String
+  Friend Function ZWave_Settings_MAIN(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef SkipDeviceReads As Boolean, PageName As String) As String
     Dim stb_Settings As New StringBuilder
 
     If zd Is Nothing Then
@@ -41,7 +41,7 @@ Partial Public Class WebCode_Settings
     Dim config_device As Boolean = False
     ' Scratch value shared by every section below. Each section assigns it before use, and it is
     ' also handed to the manufacturer handlers.
-    Dim GetEnableDisable As Integer
+    Dim current_parm_val As Integer
     Dim DoSetButtonOnly As Boolean
 
     Dim DropList As clsJQuery.jqDropList = Nothing
@@ -99,7 +99,7 @@ Partial Public Class WebCode_Settings
       stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
       stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
       config_device = True
-      Call ModDevice_ZWave_SceneController(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName)
+      Call ModDevice_ZWave_SceneController(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName)
     End If
 
     ' Only the first matching branch of this chain renders. Branches that pass config_device let
@@ -107,58 +107,58 @@ Partial Public Class WebCode_Settings
     If clsZwave.IsHSM200(zd) Then
       stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
       stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-      Call ModDevice_ZWave_HSM200(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+      Call ModDevice_ZWave_HSM200(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
       config_device = True
     Else
       If clsZwave.IsHSM100(zd) Or clsZwave.IsHSM101(zd) Then
         stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
         stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-        Call ModDevice_ZWave_HSM100(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+        Call ModDevice_ZWave_HSM100(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
         config_device = True
       Else
         If zd.ZWRoot.Manufacturer_ID = 271 Then
           stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
           stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-          Call ModDevice_ZWave_Fibaro(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+          Call ModDevice_ZWave_Fibaro(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
         Else
           If zd.ZWRoot.Manufacturer_ID = 134 Then
             stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
             stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-            Call ModDevice_ZWave_AeonLabs(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+            Call ModDevice_ZWave_AeonLabs(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
           Else
             ' Only product types 1 to 4 from this manufacturer get the section.
             If zd.ZWRoot.Manufacturer_ID = 297 And (zd.ZWRoot.Manufacturer_Prod_Type > 0 And zd.ZWRoot.Manufacturer_Prod_Type < 5) Then
               stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
               stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-              Call ModDevice_ZWave_Yale(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+              Call ModDevice_ZWave_Yale(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
             Else
               ' Cooper scene controllers are excluded here.
               If (zd.ZWRoot.Manufacturer_ID = 26 Or zd.ZWRoot.Manufacturer_ID = 121) And Not clsZwave.IsCooperSceneController(zd) Then
                 stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                 stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-                Call ModDevice_ZWave_Cooper(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                Call ModDevice_ZWave_Cooper(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                 config_device = True
               Else
                 If zd.ZWRoot.Manufacturer_ID = 96 Then
                   stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                   stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-                  Call ModDevice_ZWave_Hawking(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+                  Call ModDevice_ZWave_Hawking(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
 
                 Else
                   If zd.ZWRoot.Manufacturer_ID = 132 Then
                     stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                     stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-                    Call ModDevice_ZWave_FortrezZ(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+                    Call ModDevice_ZWave_FortrezZ(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
                   Else
                     If zd.ZWRoot.Manufacturer_ID = 5 Then
                       stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                       stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-                      Call ModDevice_ZWave_Intermatic(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+                      Call ModDevice_ZWave_Intermatic(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
                     Else
                       If zd.ZWRoot.Manufacturer_ID = 99 Then
                         stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                         stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-                        Call ModDevice_ZWave_Jasco(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, config_device, PageName, Rube)
+                        Call ModDevice_ZWave_Jasco(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, config_device, PageName, SkipDeviceReads)
                       Else
                         ' For product ID 861, only types 2, 4 and 5 render anything. Other types
                         ' of this product fall through with no section.
@@ -167,13 +167,13 @@ Partial Public Class WebCode_Settings
                             stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                             stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
                             If zd.ZWRoot.Manufacturer_Prod_Type = 2 Then
-                              Call ModDevice_ZWave_LS861_Temp(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                              Call ModDevice_ZWave_LS861_Temp(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                             Else
                               If zd.ZWRoot.Manufacturer_Prod_Type = 4 Then
-                                Call ModDevice_ZWave_LS861_Humidity(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                                Call ModDevice_ZWave_LS861_Humidity(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                               Else
                                 If zd.ZWRoot.Manufacturer_Prod_Type = 5 Then
-                                  Call ModDevice_ZWave_LS861_VariControl(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                                  Call ModDevice_ZWave_LS861_VariControl(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                                 End If
                               End If
                             End If
@@ -186,17 +186,17 @@ Partial Public Class WebCode_Settings
                                 Or zd.ZWRoot.Manufacturer_Prod_Type = 17488 Or zd.ZWRoot.Manufacturer_Prod_Type = 21074 Or zd.ZWRoot.Manufacturer_Prod_Type = 21072 And zd.ZWRoot.Manufacturer_Prod_ID = 12336 Then 'HDAC1403V02 HDAC1440V01 HDAC1493V03 HDAC1499V03   HAD1401V03 HAD1403V01 HAD1409V02 HAD1493V01 HAD1499V02
                               stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
                               stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-                              Call ModDevice_ZWave_ACT_Evolve(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                              Call ModDevice_ZWave_ACT_Evolve(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                               config_device = True
                             End If
                           Else
                             ' The Dragon and Linear branches add no spacer row and leave
                             ' config_device unchanged.
                             If zd.ZWRoot.Manufacturer_ID = 388 Or zd.ZWRoot.Manufacturer_ID = 12 Then '' Dragon
-                              Call ModDevice_ZWave_Dragon(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                              Call ModDevice_ZWave_Dragon(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                             Else
                               If zd.ZWRoot.Manufacturer_ID = 335 Then
-                                Call ModDevice_ZWave_Linear(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+                                Call ModDevice_ZWave_Linear(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
                               End If
                             End If
 
@@ -220,12 +220,12 @@ Partial Public Class WebCode_Settings
       stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
       stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
 
-      ' With Rube the device is not queried. 256 matches none of the option values 0, 1, 2 or 255,
+      ' With SkipDeviceReads the device is not queried. 256 matches none of the option values 0, 1, 2 or 255,
       ' so no option is preselected.
-      If Rube Then
-        GetEnableDisable = &H100
+      If SkipDeviceReads Then
+        current_parm_val = &H100
       Else
-        GetEnableDisable = zd.API(Nothing).App.SWITCH_ALL_SWITCH_ALL_GET(zd.Node_ID, -1)
+        current_parm_val = zd.API(Nothing).App.SWITCH_ALL_SWITCH_ALL_GET(zd.Node_ID, -1)
       End If
 
       stb_Settings.Append(HTML_StartRow() & "")
@@ -243,10 +243,10 @@ Partial Public Class WebCode_Settings
       stb_Settings.Append(HTML_StartCell(CellClass:="tablecell", ColSpan:=3))
       DropList = New clsJQuery.jqDropList("all_on_off", PageName, False)
       ' The option values 0, 1, 2 and 255 are the ones submitted for the chosen response.
-      DropList.AddItem("Not Included", "0", CBool(IIf(GetEnableDisable = 0, True, False)))
-      DropList.AddItem("All Off Only", "1", CBool(IIf(GetEnableDisable = 1, True, False)))
-      DropList.AddItem("All On Only", "2", CBool(IIf(GetEnableDisable = 2, True, False)))
-      DropList.AddItem("Both All On and All Off", "255", CBool(IIf(GetEnableDisable = 255, True, False)))
+      DropList.AddItem("Not Included", "0", CBool(IIf(current_parm_val = 0, True, False)))
+      DropList.AddItem("All Off Only", "1", CBool(IIf(current_parm_val = 1, True, False)))
+      DropList.AddItem("All On Only", "2", CBool(IIf(current_parm_val = 2, True, False)))
+      DropList.AddItem("Both All On and All Off", "255", CBool(IIf(current_parm_val = 255, True, False)))
       stb_Settings.Append(DropList.Build)
       stb_Settings.Append("</td>")
       stb_Settings.Append("</tr>" & vbCrLf)
@@ -257,11 +257,11 @@ Partial Public Class WebCode_Settings
       config_device = True
       stb_Settings.Append(HTML_StartRow() & HTML_StartCell(CellClass:="tablecell", ColSpan:=8) & vbCrLf)
       stb_Settings.Append("</td></tr>" & vbCrLf & vbCrLf)
-      ' With Rube the device is not queried and the interval reads as 0.
-      If Rube Then
-        GetEnableDisable = 0
+      ' With SkipDeviceReads the device is not queried and the interval reads as 0.
+      If SkipDeviceReads Then
+        current_parm_val = 0
       Else
-        GetEnableDisable = zd.API(Nothing).App.WAKE_UP_WAKE_UP_INTERVAL_GET(zd.Node_ID, -1)
+        current_parm_val = zd.API(Nothing).App.WAKE_UP_WAKE_UP_INTERVAL_GET(zd.Node_ID, -1)
       End If
 
       stb_Settings.Append(HTML_StartRow() & "")
@@ -292,8 +292,8 @@ Partial Public Class WebCode_Settings
         ' The simple list is in minutes, so the interval in seconds is converted. For example,
         ' 3600 becomes 60. CInt rounds, so 90 becomes 2. A -1 result is left as it is, so the
         ' failure notice below still fires.
-        If GetEnableDisable > 0 Then
-          GetEnableDisable = CInt(GetEnableDisable / 60)
+        If current_parm_val > 0 Then
+          current_parm_val = CInt(current_parm_val / 60)
         End If
       End If
 
@@ -385,7 +385,7 @@ Partial Public Class WebCode_Settings
             CurrentValue = tsWake.Hours.ToString + ":" + tsWake.Minutes.ToString("00") + ":" + tsWake.Seconds.ToString("00")
             ' Every entry at or below the current interval is flagged selected, not only an exact
             ' match.
-            If Not (RangeValue > GetEnableDisable) Then
+            If Not (RangeValue > current_parm_val) Then
               bSelect = True
             End If
 
@@ -406,7 +406,7 @@ Partial Public Class WebCode_Settings
             Dim bSelect As Boolean = False
             Dim tsWake As TimeSpan = New TimeSpan(0, 0, RangeValue)
             CurrentValue = tsWake.Hours.ToString + ":" + tsWake.Minutes.ToString("00") + ":" + tsWake.Seconds.ToString("00")
-            If Not (RangeValue > GetEnableDisable) Then
+            If Not (RangeValue > current_parm_val) Then
               bSelect = True
             End If
 
@@ -421,7 +421,7 @@ Partial Public Class WebCode_Settings
           stb_Settings.Append(DropList.Build)
         Else
           CurrentValue = ""
-          Dim currentTimeSpan As TimeSpan = New TimeSpan(0, 0, GetEnableDisable)
+          Dim currentTimeSpan As TimeSpan = New TimeSpan(0, 0, current_parm_val)
 
           ' With a negative Minimum_Time, the cell is left empty and no picker is shown.
           If Not (zd.ZWRoot.WakeUp_Support.Minimum_Time < 0) Then
@@ -450,8 +450,8 @@ Partial Public Class WebCode_Settings
         ' exact match.
         For Cnt As Integer = 0 To 0 + 254
           Dim bSelect As Boolean = False
-          If Cnt = GetEnableDisable Then
-            GetEnableDisable = Cnt
+          If Cnt = current_parm_val Then
+            current_parm_val = Cnt
             bSelect = True
 
           End If
@@ -464,8 +464,8 @@ Partial Public Class WebCode_Settings
       stb_Settings.Append("</td>")
       stb_Settings.Append("</tr>" & vbCrLf)
 
-      ' A -1 from the interval query signals failure. With Rube the interval is never -1.
-      If GetEnableDisable = -1 Or DoSetButtonOnly Then
+      ' A -1 from the interval query signals failure. With SkipDeviceReads the interval is never -1.
+      If current_parm_val = -1 Or DoSetButtonOnly Then
         stb_Settings.Append(HTML_StartRow() & "")
         stb_Settings.Append(HTML_StartCell(CellClass:="tablecell", ColSpan:=8))
         stb_Settings.Append(HTML_StartFont("#FF0000") & "The command failed to be sent, the sensor might not be awake.")
@@ -520,7 +520,7 @@ Partial Public Class WebCode_Settings
         ModDevice_ZWave_HomeManageables_ST814_2(stb_Settings)
       End If
 
-      Call ModDevice_ZWave_CONFIGURATION(zd, zNet, stb_Settings, GetEnableDisable, DoSetButtonOnly, PageName, Rube)
+      Call ModDevice_ZWave_CONFIGURATION(zd, zNet, stb_Settings, current_parm_val, DoSetButtonOnly, PageName, SkipDeviceReads)
       config_device = True
     End If
 

@@ -158,10 +158,10 @@ Partial Public Class WebCode_Settings
 
     ''' <summary>
     ''' Builds the form for reading and setting one numbered configuration parameter. When a
-    ''' parameter from 0 to 255 is remembered and Rube is False, current_parm_val is overwritten
+    ''' parameter from 0 to 255 is remembered and SkipDeviceReads is False, current_parm_val is overwritten
     ''' with the value read from the device. post_error adds a failure warning row.
     ''' </summary>
-    Private Sub ModDevice_ZWave_CONFIGURATION(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_CONFIGURATION(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal SkipDeviceReads As Boolean = False)
         Dim bValueIsSigned As Boolean = True
         Dim jb As clsJQuery.jqButton = Nothing
 
@@ -179,9 +179,9 @@ Partial Public Class WebCode_Settings
         If gLastGenericParmNumber >= 0 And gLastGenericParmNumber <= 255 Then
             Dim ps As Byte
 
-            ' With Rube set, the device is not queried and the flag stays False. A remembered
+            ' With SkipDeviceReads set, the device is not queried and the flag stays False. A remembered
             ' parameter then shows "ERROR" in the value box.
-            If Rube = True Then
+            If SkipDeviceReads = True Then
                 bValueIsSigned = False
             Else
                 ' The call's Boolean result decides whether the box shows the returned value or

@@ -214,7 +214,7 @@ Partial Public Class WebCode_Settings
 
                             stb.Append(Web_UI_Util.HTML_StartCell("tablecell", 3))
 
-                            Select Case CType(user_code_id_status, ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS)
+                            Select Case user_code_id_status
                                 Case ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS.Available_not_set
 
                                     Dim txtb_usercode As New clsJQuery.jqTextBox("user_code", "text", "", PageName, 8, False)
@@ -319,7 +319,7 @@ show_done:
     ''' <param name="parts">The collection of NameValuePairs.</param>
     Private Sub Handle_ZWave_User_Code_Post(ByRef parts As System.Collections.Specialized.NameValueCollection)
 
-        Dim ronin As Integer
+        Dim partIndex As Integer
         Dim i As Byte
 
         Dim dvRef As Integer = -1
@@ -341,8 +341,8 @@ show_done:
         If parts Is Nothing Then Exit Sub
         If parts.Count < 1 Then Exit Sub
 
-        For ronin = 0 To parts.Count - 1
-            key = parts.GetKey(ronin)
+        For partIndex = 0 To parts.Count - 1
+            key = parts.GetKey(partIndex)
             data = parts.Item(key).Trim
 
             If key Is Nothing Then Continue For

@@ -49,7 +49,7 @@ Partial Public Class WebCode_Settings
             'Examine post data to find values ...
             For i As Integer = 0 To parts.Count - 1
                 sCtlName = parts.GetKey(i)
-                sCtlValue = CStr(parts(sCtlName)).Trim
+                sCtlValue = parts(sCtlName).Trim
                 If sCtlName Is Nothing Then Continue For 'Not sure how this happens.
                 If String.IsNullOrEmpty(sCtlName.Trim) Then Continue For 'Again, not sure how this happens, but it apparently does in the UI.
                 ' This key is matched case-insensitively, while the other keys are case-sensitive.
@@ -360,7 +360,7 @@ Partial Public Class WebCode_Settings
         Dim zNet As clsZWNetwork_V3dot0
         For i As Integer = 0 To parts.Count - 1
             sCtlName = parts.GetKey(i)
-            sCtlValue = CStr(parts(sCtlName)).Trim
+            sCtlValue = parts(sCtlName).Trim
             If sCtlName Is Nothing Then Continue For 'Not sure how this happens.
             If String.IsNullOrEmpty(sCtlName.Trim) Then Continue For 'Again, not sure how this happens, but it apparently does in the UI.
             ' The device reference is accepted under either "dvref" or "ref", matched

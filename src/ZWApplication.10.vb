@@ -326,7 +326,7 @@ Partial Friend Class ZWApplication
                             ' value is returned instead, and Exit Try skips the failure count.
                             If (mvarAPI.gZWave.IsPollable(zd)) Then
                                 Util.LogDebug("RNLR: Getting REMOTE SWITCH status for " & Util.DeviceName(zd.dvRef) & " (Node " & n.ToString & ")")
-                                anint = CInt(INDICATOR_INDICATOR_GET(n, Util.IIf(WaitForResponse, ZW_ConstantsEnums.eWaitOrNot.Wait, ZW_ConstantsEnums.eWaitOrNot.DoNotWait), zd.ZWData.CommandClass_Instance)) 'get the status of the REMOTE Switch status
+                                anint = INDICATOR_INDICATOR_GET(n, Util.IIf(WaitForResponse, ZW_ConstantsEnums.eWaitOrNot.Wait, ZW_ConstantsEnums.eWaitOrNot.DoNotWait), zd.ZWData.CommandClass_Instance) 'get the status of the REMOTE Switch status
                                 If Not WaitForResponse Then
                                     Request_Node_Level_Real = -2
                                     Util.LogDebug("RNLR: Not waiting for response on " & Util.DeviceName(zd.dvRef) & " (Node " & n.ToString & ")")

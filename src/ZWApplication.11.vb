@@ -510,7 +510,7 @@ DoneError:
                     ' longer report overflows in CByte, lands in the Catch and returns False with
                     ' Sensors left Nothing.
                     BitCnr = CByte((x - 2) * 8 + c)
-                    SensorNum = CByte(BitCnr)
+                    SensorNum = BitCnr
                     ' Type 0 (bit 0 of the first mask byte) is never added to the list, even when
                     ' it is set.
                     If SensorNum = 0 Then Continue For 'All
@@ -544,8 +544,7 @@ DoneError:
             ' ignored.
             If CCVer < 5 Then
                 'old school
-                Dim frame() As Byte = {&H31, &H4}
-                Return frame
+                Return New Byte() {&H31, &H4}
             End If
 
             Dim frm() As Byte = {&H31, &H4, 0, 0}

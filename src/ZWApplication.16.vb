@@ -39,7 +39,7 @@ Partial Friend Class ZWApplication
                 sendData(2) = CByte(mvarAPI.m_LibType)
                 ' The controller version splits into whole part and hundredths; 6.04 gives 6
                 ' here and 4 in the next byte.
-                sendData(3) = CType(CShort(Convert.ToByte(Math.Truncate(mvarAPI.CTRL_ZDKVersion))), Byte)
+                sendData(3) = Convert.ToByte(Math.Truncate(mvarAPI.CTRL_ZDKVersion))
                 Dim sub_ver As Short
                 Try
                     sub_ver = CShort((mvarAPI.CTRL_ZDKVersion - Math.Truncate(mvarAPI.CTRL_ZDKVersion)) * 100)
@@ -75,7 +75,7 @@ Partial Friend Class ZWApplication
             sendData2(0) = 134
             sendData2(1) = &H12
             sendData2(2) = CByte(mvarAPI.m_LibType)
-            sendData2(3) = CType(CShort(Convert.ToByte(Math.Truncate(mvarAPI.CTRL_ZDKVersion))), Byte)
+            sendData2(3) = Convert.ToByte(Math.Truncate(mvarAPI.CTRL_ZDKVersion))
             Dim sub_ver2 As Short
             Try
                 sub_ver2 = CShort((mvarAPI.CTRL_ZDKVersion - Math.Truncate(mvarAPI.CTRL_ZDKVersion)) * 100)

@@ -125,7 +125,7 @@ Partial Friend Class ZWApplication
                             ' The association reports below read bit 7 of an endpoint byte as a
                             ' bit-mask flag, so it is cleared here to send one endpoint number;
                             ' endpoints above 127 lose their high bit.
-                            Data(intCounter) = CByte(CByte(anend.Endpoint) And &H7F)
+                            Data(intCounter) = CByte(anend.Endpoint And &H7F)
                             intCounter += 1
                         End If
                     Next
@@ -219,7 +219,7 @@ Partial Friend Class ZWApplication
                 ' Multi-channel SET with no plain node ids: class 142, command 1, group, the zero
                 ' marker, then a single node/endpoint pair.
                 ReDim data(5)
-                data(0) = 142
+                data(0) = CByte(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
                 data(1) = 1
                 data(2) = group
                 data(3) = 0
@@ -298,13 +298,13 @@ Partial Friend Class ZWApplication
         ' built. multiAssoc names the class the reply must come from.
         If MultiChannel = True Then
             ReDim data(2)
-            data(0) = CByte(&H8E)
+            data(0) = CByte(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
             data(1) = CByte(&H2)
             data(2) = group
-            multiAssoc = CByte(&H8E)
+            multiAssoc = CByte(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
         Else
             data = Zensys.ZWave.FrameGenerator.Zw_AssociationGetFrame(group)
-            multiAssoc = CByte(&H85)
+            multiAssoc = CByte(Types.COMMAND_CLASS_ASSOCIATION)
         End If
         s.GroupID = group
         s.Success = False
@@ -348,7 +348,7 @@ Partial Friend Class ZWApplication
             Return s
         End If
 
-        Dim bgvar As New List(Of AssNodeEnd)
+        Dim assocNodes As New List(Of AssNodeEnd)
         s.MaxNodes = retVal(3)
         ' A group that reports a capacity of zero is returned with no node list and Success False.
         If s.MaxNodes = 0 Then
@@ -356,7 +356,7 @@ Partial Friend Class ZWApplication
             s.Success = False
             Return s
         End If
-        Dim bgvar2 As Boolean = False
+        Dim inEndpointPairs As Boolean = False
 
         Dim addSeq As AssNodeEnd
         Dim i As Integer = 5
@@ -365,17 +365,17 @@ Partial Friend Class ZWApplication
             ' forward two below lands on the first byte after it, and from then on the loop reads
             ' node/endpoint pairs.
             If (MultiChannel) AndAlso (retVal(i) = 0) Then
-                bgvar2 = True
+                inEndpointPairs = True
                 i -= 1
             Else
                 addSeq = New AssNodeEnd
 
                 Try
-                    addSeq.Node = CByte(retVal(i))
+                    addSeq.Node = retVal(i)
                 Catch ex As Exception
                     addSeq.Node = CByte(0)
                 End Try
-                If bgvar2 Then
+                If inEndpointPairs Then
                     ' A pair that cannot be read is skipped without ending the parse.
                     Try
                         Dim j As Integer = 0
@@ -383,14 +383,14 @@ Partial Friend Class ZWApplication
                         ' endpoints 1-7, so 0x85 adds endpoints 1 and 3 for the same node.
                         If ((retVal(i + 1) And &H80) = 0) Then
                             addSeq.Endpoint = CByte(retVal(i + 1) And CByte(&H7F))
-                            bgvar.Add(addSeq)
+                            assocNodes.Add(addSeq)
                         Else
                             Do
                                 If (retVal(i + 1) And CShort(Math.Pow(2, j))) <> 0 Then
                                     Dim addEndpoint As New AssNodeEnd
                                     addEndpoint.Node = addSeq.Node
                                     addEndpoint.Endpoint = CByte(j + 1)
-                                    bgvar.Add(addEndpoint)
+                                    assocNodes.Add(addEndpoint)
                                 End If
                                 j += 1
                             Loop While (j <= 6)
@@ -398,15 +398,15 @@ Partial Friend Class ZWApplication
                     Catch ex As Exception
                     End Try
                 Else
-                    bgvar.Add(addSeq)
+                    assocNodes.Add(addSeq)
                 End If
 
             End If
             ' The loop continues only while a byte follows index i, so the endpoint byte of a pair
             ' is always in range.
-            i += Util.IIf(bgvar2, 2, 1)
+            i += Util.IIf(inEndpointPairs, 2, 1)
         Loop Until i >= retVal.Length - 1
-        s.NodeList = bgvar.ToArray
+        s.NodeList = assocNodes.ToArray
         s.Success = True
         Return s
     End Function
@@ -449,13 +449,13 @@ Partial Friend Class ZWApplication
         ' chosen only after that check.
         If MultiChannel = True Then
             ReDim data(2)
-            data(0) = CByte(&H8E)
+            data(0) = CByte(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
             data(1) = CByte(&H2)
             data(2) = group
-            multiAssoc = CByte(&H8E)
+            multiAssoc = CByte(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
         Else
             data = Zensys.ZWave.FrameGenerator.Zw_AssociationGetFrame(group)
-            multiAssoc = CByte(&H85)
+            multiAssoc = CByte(Types.COMMAND_CLASS_ASSOCIATION)
         End If
         s.GroupID = group
         s.Success = False
@@ -492,14 +492,14 @@ Partial Friend Class ZWApplication
             Return s
         End If
 
-        Dim bgvar As New List(Of AssNodeEnd)
+        Dim assocNodes As New List(Of AssNodeEnd)
         s.MaxNodes = retVal(3)
         If s.MaxNodes = 0 Then
             s.NodeList = Nothing
             s.Success = False
             Return s
         End If
-        Dim bgvar2 As Boolean = False
+        Dim inEndpointPairs As Boolean = False
 
         Dim addSeq As AssNodeEnd
         Dim i As Integer = 5
@@ -508,29 +508,29 @@ Partial Friend Class ZWApplication
             ' multi-channel report, entries are node/endpoint pairs, and bit 7 of the endpoint
             ' byte selects an endpoint bit mask.
             If (MultiChannel) AndAlso (retVal(i) = 0) Then
-                bgvar2 = True
+                inEndpointPairs = True
                 i -= 1
             Else
                 addSeq = New AssNodeEnd
 
                 Try
-                    addSeq.Node = CByte(retVal(i))
+                    addSeq.Node = retVal(i)
                 Catch ex As Exception
                     addSeq.Node = CByte(0)
                 End Try
-                If bgvar2 Then
+                If inEndpointPairs Then
                     Try
                         Dim j As Integer = 0
                         If ((retVal(i + 1) And &H80) = 0) Then
                             addSeq.Endpoint = CByte(retVal(i + 1) And CByte(&H7F))
-                            bgvar.Add(addSeq)
+                            assocNodes.Add(addSeq)
                         Else
                             Do
                                 If (retVal(i + 1) And CShort(Math.Pow(2, j))) <> 0 Then
                                     Dim addEndpoint As New AssNodeEnd
                                     addEndpoint.Node = addSeq.Node
                                     addEndpoint.Endpoint = CByte(j + 1)
-                                    bgvar.Add(addEndpoint)
+                                    assocNodes.Add(addEndpoint)
                                 End If
                                 j += 1
                             Loop While (j <= 6)
@@ -538,11 +538,11 @@ Partial Friend Class ZWApplication
                     Catch ex As Exception
                     End Try
                 Else
-                    bgvar.Add(addSeq)
+                    assocNodes.Add(addSeq)
                 End If
 
             End If
-            i += Util.IIf(bgvar2, 2, 1)
+            i += Util.IIf(inEndpointPairs, 2, 1)
         Loop Until i >= retVal.Length - 1
         ' The parsed list replaces the stored group only when an entry for that group already
         ' exists. The device is saved to the database either way, and save errors are ignored.
@@ -552,14 +552,14 @@ Partial Friend Class ZWApplication
                 x = MainDeviceReq.ZWRoot.Associations(group)
                 If x IsNot Nothing Then
                     x.ClearAssNodes()
-                    x.Associations = bgvar
+                    x.Associations = assocNodes
                     MainDeviceReq.ZWRoot.Associations(group) = x
                 End If
                 DoDBConfigItem(Util.DBDoWhat.SaveZWDevice, MainDeviceReq, MainDeviceReq.dvRef)
             Catch ex As Exception
             End Try
         End If
-        s.NodeList = bgvar.ToArray
+        s.NodeList = assocNodes.ToArray
         s.Success = True
         Return s
     End Function
@@ -577,7 +577,7 @@ Partial Friend Class ZWApplication
             ' (255). For example, 30 is sent as 0 and 99 as 255.
             If CInt(Target_Value) > 0 And CInt(Target_Value) < 50 Then Target_Value = CByte(0)
             If CInt(Target_Value) > 49 Then Target_Value = CByte(255)
-            data(2) = CByte(Target_Value)
+            data(2) = Target_Value
             ' Sent to the device's own command class instance rather than to the root.
             If Not (mvarAPI.MASTER_Send_Data(Node.Node_ID, Node.ZWData.CommandClass_Instance, data, False, CommandClasses.Types.COMMAND_CLASS_BARRIER_OPERATOR, Nothing, retData, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)) Then
                 Util.LogWarning("Error setting BARRIER for " & DeviceName(Node) & ", Send failed.")
@@ -605,7 +605,7 @@ Partial Friend Class ZWApplication
             data(1) = &H1 ' COMMAND_SET
             If CInt(Target_Value) > 0 And CInt(Target_Value) < 50 Then Target_Value = CByte(0)
             If CInt(Target_Value) > 49 Then Target_Value = CByte(255)
-            data(2) = CByte(Target_Value)
+            data(2) = Target_Value
             ' The wake-up queue is created on first use.
             If Node.ZWRoot.WakeUp_CQ Is Nothing Then
                 Node.ZWRoot.WakeUp_CQ = New Queue()
@@ -654,14 +654,14 @@ Partial Friend Class ZWApplication
     ''' </summary>
     Friend Function Handle_BARRIER_OPERATOR_REPORT(ByVal State As Byte, ByRef Text As String) As ZW_ConstantsEnums.BARRIER_OPERATOR_STATE
         Try
-            Dim changed As ZW_ConstantsEnums.BARRIER_OPERATOR_STATE = CType(State, ZW_ConstantsEnums.BARRIER_OPERATOR_STATE)
+            Dim barrierState As ZW_ConstantsEnums.BARRIER_OPERATOR_STATE = CType(State, ZW_ConstantsEnums.BARRIER_OPERATOR_STATE)
             ' Bytes the enum does not name return 250 with "ERROR", the same as the exception
             ' path, so the ranged case below only ever sees named values.
-            If Not ([Enum].IsDefined(GetType(ZW_ConstantsEnums.BARRIER_OPERATOR_STATE), changed)) Then
+            If Not ([Enum].IsDefined(GetType(ZW_ConstantsEnums.BARRIER_OPERATOR_STATE), barrierState)) Then
                 Text = "ERROR"
                 Return CType(250, ZW_ConstantsEnums.BARRIER_OPERATOR_STATE)
             End If
-            Select Case changed
+            Select Case barrierState
                 Case ZW_ConstantsEnums.BARRIER_OPERATOR_STATE.Closed
                     Text = "Closed"
                 Case ZW_ConstantsEnums.BARRIER_OPERATOR_STATE.Closing
@@ -677,7 +677,7 @@ Partial Friend Class ZWApplication
                 Case Else
                     Text = "INVALID State"
             End Select
-            Return changed
+            Return barrierState
         Catch ex As Exception
             Util.LogError("Error processing BARRIER REPORT, State=" & State.ToString & " :=" & ex.Message)
             Text = "ERROR"

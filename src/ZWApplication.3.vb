@@ -30,7 +30,7 @@ Partial Friend Class ZWApplication
         Try
 
             'COMMAND_CLASS_BARRIER_OPERATOR on byte 1
-            bteOUT(0) = &H66
+            bteOUT(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)
             'CMD_SIGNAL_SUPPORTED_GET on byte 2
             bteOUT(1) = &H4
 
@@ -52,7 +52,7 @@ Partial Friend Class ZWApplication
             ' At least one bitmask byte must follow the two header bytes.
             If bteReturn.Length < 3 Then Return False
             ' True only confirms the header; the caller reads the bitmask from bteReturn.
-            If (bteReturn(0) = &H66) And (bteReturn(1) = &H5) Then Return True
+            If (bteReturn(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)) And (bteReturn(1) = &H5) Then Return True
             'If the response is something else, then fail
             Return False
 
@@ -81,7 +81,7 @@ Partial Friend Class ZWApplication
         Try
 
             If bteIN.Length > 2 Then
-                If (bteIN(0) = &H66) And (bteIN(1) = &H5) Then
+                If (bteIN(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)) And (bteIN(1) = &H5) Then
                     ' Strip the two header bytes so only the bitmask remains; upper bound Length-3
                     ' gives Length-2 elements. A reply without the 0x66/0x05 header is treated as
                     ' a bare bitmask.
@@ -142,7 +142,7 @@ Partial Friend Class ZWApplication
         Try
 
             'COMMAND_CLASS_BARRIER_OPERATOR on byte 1
-            bteBytes(0) = &H66
+            bteBytes(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)
             'CMD_SIGNAL_SET on byte 2
             bteBytes(1) = &H6
 
@@ -199,7 +199,7 @@ Partial Friend Class ZWApplication
         Try
 
             'COMMAND_CLASS_BARRIER_OPERATOR on byte 1
-            bteBytes(0) = &H66
+            bteBytes(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)
             'CMD_SIGNAL_SET on byte 2
             bteBytes(1) = &H6
 
@@ -258,7 +258,7 @@ Partial Friend Class ZWApplication
             If Subsystem_Type > &H2 Then Return False
 
             'COMMAND_CLASS_BARRIER_OPERATOR on byte 1
-            bteBytes(0) = &H66
+            bteBytes(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)
             'CMD_SIGNAL_GET on byte 2
             bteBytes(1) = &H7
             'Subsystem type on byte 3
@@ -284,7 +284,7 @@ Partial Friend Class ZWApplication
 
             ' The reply must echo the requested subsystem type; a report for another type counts
             ' as failure.
-            If ((bteReturn(0) = &H66) And (bteReturn(1) = &H8) And (bteReturn(2) = Subsystem_Type)) Then
+            If ((bteReturn(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)) And (bteReturn(1) = &H8) And (bteReturn(2) = Subsystem_Type)) Then
                 Return True
             Else
                 'If the response is something else, then fail
@@ -309,7 +309,7 @@ Partial Friend Class ZWApplication
 
             ' Only class 0x66 command 0x08 is accepted; anything else leaves Subsystem_State
             ' untouched.
-            If ((bteIN(0) = &H66) And (bteIN(1) = &H8)) Then
+            If ((bteIN(0) = CByte(Types.COMMAND_CLASS_BARRIER_OPERATOR)) And (bteIN(1) = &H8)) Then
             Else
                 'Not our command
                 Return False
@@ -350,7 +350,7 @@ Partial Friend Class ZWApplication
             If bteReturn Is Nothing Then Return -1
             If bteReturn.Length < 3 Then Return -1
 
-            If (bteReturn(0) = &H20) And (bteReturn(1) = &H3) Then
+            If (bteReturn(0) = CByte(Types.COMMAND_CLASS_BASIC)) And (bteReturn(1) = &H3) Then
                 ' Byte 2 of the 0x20/0x03 report is the level, 0..255.
                 Return Convert.ToInt32(bteReturn(2))
             Else
@@ -421,8 +421,6 @@ Partial Friend Class ZWApplication
             Return -1
         End If
 
-        Dim retVal As Integer
-
         bteFrame = Zensys.ZWave.FrameGenerator.Zw_BatteryGetFrame()
         Try
 
@@ -446,8 +444,7 @@ Partial Friend Class ZWApplication
         If bteReturn Is Nothing Then
             Return -1
         Else
-            retVal = bteReturn(2)
-            Return retVal
+            Return bteReturn(2)
         End If
 
     End Function
@@ -486,7 +483,7 @@ Partial Friend Class ZWApplication
             End Try
 
             'COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE on byte 1
-            bteOUT(0) = &H46
+            bteOUT(0) = CByte(Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE)
             'COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE_SCHEDULE_CHANGED_REPORT on byte 2
             bteOUT(1) = &H5
             'Report
@@ -550,7 +547,7 @@ Partial Friend Class ZWApplication
         Try
 
             'COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE on byte 1
-            bteOUT(0) = &H46
+            bteOUT(0) = CByte(Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE)
             'COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE_SCHEDULE_OVERRIDE_REPORT on byte 2
             bteOUT(1) = &H8
             'BUILD THE CONTENT FOR SCHEDULE_OVERRIDE_REPORT depending on whether we have a device
@@ -699,7 +696,7 @@ Partial Friend Class ZWApplication
         Try
             ' Only the low two bits of the override type reach the frame.
             i = OverrideType And &H3
-            bteOUT = Zensys.ZWave.FrameGenerator.Zw_ScheduleOverrideSetFrame(CType(i, Byte), OverrideState)
+            bteOUT = Zensys.ZWave.FrameGenerator.Zw_ScheduleOverrideSetFrame(i, OverrideState)
         Catch ex As Exception
             bteOUT = Nothing
         End Try

@@ -157,11 +157,11 @@ Partial Friend Class ZWApplication
                     Case DayOfWeek.Sunday
                         ' 224 is 7 << 5, so Sunday is written as day 7 in bits 5-7. Tuesday 09:30
                         ' instead gives (2 << 5) Or 9 = 73.
-                        cmd(2) = CType(cmd(2) Or CType(224, Byte), Byte)
+                        cmd(2) = cmd(2) Or CType(224, Byte)
                     Case Else
                         tb = CType(SetDate.DayOfWeek, Byte)
                         tb = tb << 5
-                        cmd(2) = CType(cmd(2) Or tb, Byte)
+                        cmd(2) = cmd(2) Or tb
                 End Select
             End If
             cmd(3) = CType(SetDate.Minute, Byte)
@@ -194,7 +194,7 @@ Partial Friend Class ZWApplication
     ''' this did not work for all values when tested.</remarks>
     Friend Function CONFIGURATION_CONFIGURATION_GET(ByVal nodeid As Byte, ByVal parameter_number As Byte, ByRef Value As Integer, ByRef SizeGot As Byte, Optional ByVal Channel As Integer = -1) As Boolean
         Dim rtn_cmd As Byte() = Nothing
-        Dim cmd() As Byte = Zensys.ZWave.FrameGenerator.Zw_ConfigurationGetFrame(Convert.ToByte(parameter_number))
+        Dim cmd() As Byte = Zensys.ZWave.FrameGenerator.Zw_ConfigurationGetFrame(parameter_number)
         Try
             mvarAPI.gZWave.ReportQReset()
 
@@ -443,7 +443,7 @@ Partial Friend Class ZWApplication
             Return "Error pre-processing configuration value: " & ex.Message
         End Try
         ' The size byte always equals the number of value bytes actually built.
-        cmd = Zensys.ZWave.FrameGenerator.Zw_ConfigurationSetFrame(Convert.ToByte(parameter_number), Convert.ToByte(bs.Length), bs)
+        cmd = Zensys.ZWave.FrameGenerator.Zw_ConfigurationSetFrame(parameter_number, Convert.ToByte(bs.Length), bs)
 
         'send this frame to the device
         Util.LogDebug("SETTING NON-SCENE DEVICE CONFIGURATION TO " & Util.DeviceName(zd) & " VALUE " & parameter_value.ToString)
@@ -532,11 +532,9 @@ Partial Friend Class ZWApplication
         If ValidSets.Count < 1 Then Return 0
 
         Dim rtn_cmd As Byte() = Nothing
-        Dim rtn_val As Integer = 0
         Try
             ' Sent with noqueue set to True.
-            rtn_val = mvarAPI.gZWave.Send_To_Collection(ValidSets, Frame, True)
-            Return rtn_val
+            Return mvarAPI.gZWave.Send_To_Collection(ValidSets, Frame, True)
         Catch ex As Exception
             Return -1
         End Try

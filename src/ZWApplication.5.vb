@@ -336,29 +336,25 @@ Partial Friend Class ZWApplication
     ''' </summary>
     Friend Function DS_Set_Association_Add_SingleNode(ByVal source_id As Byte, ByVal dest_id As Class_NoObfuscation.AssNodeEnd, ByVal group As Byte, Optional Priority As Boolean = False) As String
 
-        Dim bLogMsg As String
         Dim dv As clsZWaveDevice = Nothing
 
         If InvalidNode(source_id) Then
-            bLogMsg = "ERROR - Invalid source node id " & source_id.ToString
-            Return bLogMsg
+            Return "ERROR - Invalid source node id " & source_id.ToString
         End If
         If InvalidNode(dest_id.Node) Then
-            bLogMsg = "ERROR - Invalid destination node id " & dest_id.ToString
-            Return bLogMsg
+            Return "ERROR - Invalid destination node id " & dest_id.ToString
         End If
 
         Try
             ' The association is set on the root device of the source node. A failed lookup is
             ' reported as no association support.
-            dv = (Me.mvarAPI.gZWave.Find_Root_Device_Using_ZWave_NodeID(CByte(source_id)))
+            dv = (Me.mvarAPI.gZWave.Find_Root_Device_Using_ZWave_NodeID(source_id))
         Catch
             dv = Nothing
         End Try
 
         If dv Is Nothing Then
-            bLogMsg = "ERROR - node " & source_id.ToString & " does not support Associations."
-            Return bLogMsg
+            Return "ERROR - node " & source_id.ToString & " does not support Associations."
         End If
 
         Return ASSOCIATION_ASSOCIATION_SET(dv, dest_id, group, Priority)
@@ -798,8 +794,6 @@ Partial Friend Class ZWApplication
     End Function
     Friend Function ASSOCIATION_ASSOCIATION_GET_All_Associations(ByRef zd As clsZWaveDevice, Priority As Boolean) As Boolean
 
-        Dim bLogMsg As String
-
         If zd Is Nothing Then Return False
         If InvalidNode(zd.Node_ID) Then Return False
 
@@ -814,8 +808,7 @@ Partial Friend Class ZWApplication
 
         If zParent Is Nothing Then Return False
 
-        bLogMsg = "Getting association information for " & Util.DeviceName(zd)
-        Util.LogInfo(bLogMsg, Nothing, "")
+        Util.LogInfo("Getting association information for " & Util.DeviceName(zd), Nothing, "")
 
         ' This device type gets a fixed single association group 1 without being queried.
         If clsZwave.IsDanfossRETBZ(zParent) Then
@@ -853,16 +846,16 @@ Partial Friend Class ZWApplication
         ' A device without the VERSION class returns 0, so 0 also means the version is unknown.
         If Not CD.CheckClass(Types.VERSION) Then Return 0 'Only if this device handles the command class does it support the version class
 
-        Dim AddCaution = False
+        Dim bSendSecure = False
 
-        ' Manufacturer_ID 59 makes the version query run with AddCaution set.
+        ' Manufacturer_ID 59 makes the version query run with bSendSecure set.
         If CD.Manufacturer_ID = 59 Then
             'Kludge
-            AddCaution = True
+            bSendSecure = True
         End If
 
 
-        Return VERSION_VERSION_COMMAND_CLASS_GET(CD.Node_ID, CC2Get, AddCaution)
+        Return VERSION_VERSION_COMMAND_CLASS_GET(CD.Node_ID, CC2Get, bSendSecure)
 
     End Function
 
@@ -870,17 +863,17 @@ Partial Friend Class ZWApplication
 
         If Not zd.ZWRoot.CheckClass(Types.VERSION) Then Return 0 'Only if this device handles the command class does it support the version class
 
-        Dim AddCaution = False
+        Dim bSendSecure = False
 
-        ' Manufacturer_ID 59 makes the version query run with AddCaution set, the same as the
+        ' Manufacturer_ID 59 makes the version query run with bSendSecure set, the same as the
         ' clsDevicesInfo overload.
         If zd.ZWRoot.Manufacturer_ID = 59 Then
             'Kludge
-            AddCaution = True
+            bSendSecure = True
         End If
 
 
-        Return VERSION_VERSION_COMMAND_CLASS_GET(zd.Node_ID, CC2Get, AddCaution)
+        Return VERSION_VERSION_COMMAND_CLASS_GET(zd.Node_ID, CC2Get, bSendSecure)
 
     End Function
 #End Region

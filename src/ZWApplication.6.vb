@@ -87,26 +87,26 @@ Partial Friend Class ZWApplication
 
 		If zd Is Nothing Then Return False
 
-		Dim Res As Boolean = False
+		Dim bGetData As Boolean = False
 		' A supplied Data of three or more bytes is treated as a reply already in hand. In that
 		' case no request is sent, the node ID is not checked, and the function returns True.
-		' Nothing or a shorter array sets Res and triggers a fresh GET.
+		' Nothing or a shorter array sets bGetData and triggers a fresh GET.
 		If Data IsNot Nothing Then
-			If Data.Length < 3 Then Res = True
+			If Data.Length < 3 Then bGetData = True
 		Else
-			Res = True
+			bGetData = True
 		End If
 
-		If Res And zd.ZWData Is Nothing Then Return False
+		If bGetData And zd.ZWData Is Nothing Then Return False
 
 		Dim Node As Integer = zd.Node_ID
 		' The node ID matters only when a request is about to be sent, so it is checked only then.
-		If Res And ZWave_Utils.InvalidNode(Node) Then
+		If bGetData And ZWave_Utils.InvalidNode(Node) Then
 			Util.LogDebug("GetSet_Switch called for " & Util.DeviceName(zd.dvRef) & " but the Node ID could not be found.")
 			Return False
 		End If
 
-		If Res Then
+		If bGetData Then
 			' Binary Switch passes True as the third argument. Every other command class, not only
 			' Multilevel Switch, takes the False path.
 			If zd.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.Switch_Binary Then
@@ -523,11 +523,11 @@ Partial Friend Class ZWApplication
 		' Nodes that do not list the Version class are never queried and get the empty result.
 		If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.Version) = False Then Return zwNodeBucket
 
-		Dim bNOP As Boolean = False
+		Dim bSendSecure As Boolean = False
 		' Manufacturer ID 59 passes True as the second argument of VERSION_VERSION_GET; every
 		' other device passes False.
-		If zd.ZWRoot.Manufacturer_ID = 59 Then bNOP = True
-		zwNodeBucket = VERSION_VERSION_GET(zd.Node_ID, bNOP)
+		If zd.ZWRoot.Manufacturer_ID = 59 Then bSendSecure = True
+		zwNodeBucket = VERSION_VERSION_GET(zd.Node_ID, bSendSecure)
 		' A zero _ZWave field is taken as no usable reply. Only a non-zero value is copied into
 		' the root device and saved.
 		If zwNodeBucket._ZWave <> 0 Then
@@ -611,8 +611,7 @@ Partial Friend Class ZWApplication
 
 				Case Zensys.ZWave.CommandClasses.Types.Barrier_Operator
 					' A fixed two-byte frame built from literals; no device data goes into it.
-					Dim hello() As Byte = {102, 2}
-					Return hello
+					Return New Byte() {102, 2}
 
 
 				Case Zensys.ZWave.CommandClasses.Types.Battery

@@ -127,12 +127,10 @@ Partial Class ZWApplication
         If Not (bteIN(0) = 122 And bteIN(1) = 4) Then
             Return ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.BAD_ERROR
         End If
-        Dim Status As ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS = ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.BAD_ERROR
         ' The status byte is cast straight to the enum, so an undefined status passes through
         ' unchanged. A malformed frame and a device-reported BAD_ERROR look the same to the
         ' caller.
-        Status = CType(bteIN(2), ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS)
-        Return Status
+        Return CType(bteIN(2), ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS)
     End Function
 #End Region
 

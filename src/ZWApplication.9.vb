@@ -304,9 +304,9 @@ Partial Friend Class ZWApplication
 
         Try
 
-            ' carefully is the command byte the reply must carry. It is used both in the reply
+            ' ReplyCmd is the command byte the reply must carry. It is used both in the reply
             ' filter and in the check at the end.
-            Dim carefully As Byte = &H2
+            Dim ReplyCmd As Byte = &H2
 
             ' Create a Command Frame to send..
             fr(0) = CByte(Types.COMMAND_CLASS_NOTIFICATION_V4)
@@ -314,7 +314,7 @@ Partial Friend Class ZWApplication
             fr(2) = CByte(Notify_Type)
 
             ' The reply filter carries the expected command byte followed by Notify_Type.
-            success = Me.mvarAPI.MASTER_Send_Data(CType(node_id, Byte), Instance, fr, True, Types.COMMAND_CLASS_NOTIFICATION_V4, New Byte() {carefully, Notify_Type}, _
+            success = Me.mvarAPI.MASTER_Send_Data(CType(node_id, Byte), Instance, fr, True, Types.COMMAND_CLASS_NOTIFICATION_V4, New Byte() {ReplyCmd, Notify_Type}, _
                                   rcv_frame, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)
 
             If success = False Then
@@ -331,7 +331,7 @@ Partial Friend Class ZWApplication
             End If
             ' The reply is accepted only if both the command class and the command byte match.
             ' Anything else returns the "ERROR" bytes.
-            If rcv_frame(0) = CByte(Types.COMMAND_CLASS_NOTIFICATION_V4) AndAlso rcv_frame(1) = carefully Then Return rcv_frame
+            If rcv_frame(0) = CByte(Types.COMMAND_CLASS_NOTIFICATION_V4) AndAlso rcv_frame(1) = ReplyCmd Then Return rcv_frame
             ' did not get the correct response
             Return bResponse
 
@@ -478,14 +478,14 @@ Partial Friend Class ZWApplication
 
             ' 8 is the command byte expected in the reply to the get sent with fr(1) = 7. It
             ' serves as the filter and as the final check.
-            Dim carefully As Byte = 8
+            Dim ReplyCmd As Byte = 8
 
             ' Create a Command Frame to send..
             fr(0) = CByte(Types.COMMAND_CLASS_NOTIFICATION)
             fr(1) = 7                                      ' Notification Supported Get
 
 
-            success = Me.mvarAPI.MASTER_Send_Data(node_id, Instance, fr, True, Types.COMMAND_CLASS_NOTIFICATION, New Byte() {carefully}, _
+            success = Me.mvarAPI.MASTER_Send_Data(node_id, Instance, fr, True, Types.COMMAND_CLASS_NOTIFICATION, New Byte() {ReplyCmd}, _
                                   rcv_frame, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False)
 
             If success = False Then
@@ -502,7 +502,7 @@ Partial Friend Class ZWApplication
             End If
             ' A mismatched class or command is treated like no reply and returns the "ERROR"
             ' bytes.
-            If rcv_frame(0) = CByte(Types.COMMAND_CLASS_NOTIFICATION) AndAlso rcv_frame(1) = carefully Then Return rcv_frame
+            If rcv_frame(0) = CByte(Types.COMMAND_CLASS_NOTIFICATION) AndAlso rcv_frame(1) = ReplyCmd Then Return rcv_frame
             ' did not get the correct response
             Return bResponse
 
@@ -1006,7 +1006,7 @@ Partial Friend Class ZWApplication
                         If Not hid(i).ZWAPI Is Nothing Then
                             If hid(i).colNodes.Count > 0 Then
                                 ' API takes bytes for nodeList()
-                                hid(i).ZWAPI.MASTER_Send_Multicast(CByte(hid(i).colNodes.Count), CType(hid(i).colNodes.ToArray(), Byte()), frame, ZW_ControllerConst.transmit_options_values.TRANSMIT_OPTION_AUTO_ROUTE, False)
+                                hid(i).ZWAPI.MASTER_Send_Multicast(CByte(hid(i).colNodes.Count), hid(i).colNodes.ToArray(), frame, ZW_ControllerConst.transmit_options_values.TRANSMIT_OPTION_AUTO_ROUTE, False)
                             End If
                         End If
 

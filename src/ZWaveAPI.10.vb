@@ -142,17 +142,17 @@ Partial Friend Class ZWaveAPI
     ''' here.
     ''' </summary>
     Friend Function Friend_FUNC_ID_ZW_AreNodesNeighbours(ByVal Node1 As Byte, ByVal Node2 As Byte) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
-        Response = FUNC_ID_ZW_AreNodesNeighbours(Node1, Node2, True)
+        Resp_Key = FUNC_ID_ZW_AreNodesNeighbours(Node1, Node2, True)
         ' The wait and the lookup happen only when the key carries a defined FUNC value. Any other
         ' key gives e_Error straight away.
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_AreNodesNeighbours", True, False)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_AreNodesNeighbours", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' t_True means the controller reports the two nodes as neighbours. Any failure to
                 ' get a complete reply is e_Error, never f_False.
@@ -197,17 +197,17 @@ Partial Friend Class ZWaveAPI
     End Function
     Friend Function Friend_FUNC_ID_ZW_GetNeighborCount(ByVal Node1 As Byte, ByRef NeighborCount As Byte,
                                             Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
         ' Cleared first so every path other than t_True leaves the count at 0.
         NeighborCount = 0
-        Response = FUNC_ID_ZW_GetNeighborCount(Node1)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_GetNeighborCount", True, False)
+        Resp_Key = FUNC_ID_ZW_GetNeighborCount(Node1)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_GetNeighborCount", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' The reply byte is both a status and a count. The two status codes are tested
                 ' before the range check so they keep their own outcomes whatever their numeric
@@ -258,15 +258,15 @@ Partial Friend Class ZWaveAPI
     End Function
 
     Friend Function Friend_FUNC_ID_ZW_isFailedNode(ByVal Node1 As Byte, Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
-        Response = FUNC_ID_ZW_isFailedNode(Node1)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_isFailedNode", True, False)
+        Resp_Key = FUNC_ID_ZW_isFailedNode(Node1)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_isFailedNode", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' t_True means the controller reports the node as failed, not that the query
                 ' failed. A failed query is e_Error.
@@ -310,15 +310,15 @@ Partial Friend Class ZWaveAPI
     End Function
 
     Friend Function Friend_FUNC_ID_ZW_IsNodeWithinDirectRange(ByVal Node1 As Byte, Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
-        Response = FUNC_ID_ZW_IsNodeWithinDirectRange(Node1)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_IsNodeWithinDirectRange", True, False)
+        Resp_Key = FUNC_ID_ZW_IsNodeWithinDirectRange(Node1)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_IsNodeWithinDirectRange", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' t_True means the controller reports the node as within direct range. A failed
                 ' query is e_Error.
@@ -362,15 +362,15 @@ Partial Friend Class ZWaveAPI
     End Function
 
     Friend Function Friend_FUNC_ID_ZW_GetLastWorkingRoute(ByVal Node1 As Byte, Optional ByVal Priority As Boolean = False) As clsLast_Working_Route
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
-        Response = FUNC_ID_ZW_GetLastWorkingRoute(Node1)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_GetLastWorkingRoute", True, False)
+        Resp_Key = FUNC_ID_ZW_GetLastWorkingRoute(Node1)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_GetLastWorkingRoute", True, False)
             If Not Wait Then
                 Return Nothing
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' Nothing is returned for every failure, for a cleared return flag, and when
                 ' SetData yields no data, so callers cannot tell these cases apart.
@@ -426,15 +426,15 @@ Partial Friend Class ZWaveAPI
     Friend Function Friend_FUNC_ID_ZW_SetLastWorkingRoute(ByVal NodeID As Byte, ByVal Repeater0 As Byte, ByVal Repeater1 As Byte,
                                             ByVal Repeater2 As Byte, ByVal Repeater3 As Byte, ByVal RouteSpeed As ZW_ConstantsEnums.LWR_Route_Speed,
                                             Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
-        Response = FUNC_ID_ZW_SetLastWorkingRoute(NodeID, Repeater0, Repeater1, Repeater2, Repeater3, RouteSpeed, Priority)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_SetLastWorkingRoute", True, False)
+        Resp_Key = FUNC_ID_ZW_SetLastWorkingRoute(NodeID, Repeater0, Repeater1, Repeater2, Repeater3, RouteSpeed, Priority)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_SetLastWorkingRoute", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 If Resp.StatusReturn.SET_LAST_WORKING_ROUTE_Return Then
                     ' A successful reply that names a different node is reported as f_False, not
@@ -490,15 +490,15 @@ Partial Friend Class ZWaveAPI
     End Function
 
     Friend Function Friend_FUNC_ID_ZW_GetSUCNodeID(ByRef NodeID As Byte, Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
-        Response = FUNC_ID_ZW_GetSUCNodeID(Priority)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_GetSUCNodeID", True, False)
+        Resp_Key = FUNC_ID_ZW_GetSUCNodeID(Priority)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_GetSUCNodeID", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' Any node ID in a complete reply is passed back with t_True, 0 included. On the
                 ' error paths NodeID keeps whatever value the caller passed in.
@@ -546,16 +546,16 @@ Partial Friend Class ZWaveAPI
     Friend Function Friend_FUNC_ID_ZW_SetSUCNodeID(ByVal SUCNodeID As Byte,
                                              ByVal MakeSIS As Boolean, ByVal SUCStateEnable As Boolean,
                                              Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.TripleBoolean
-        Dim Response As ZW_ConstantsEnums.ZW_Response_Frame_Keys
+        Dim Resp_Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Wait As Boolean = False
         ' MakeSIS becomes the capabilities byte, 1 or 0.
-        Response = FUNC_ID_ZW_SetSUCNodeID(SUCNodeID, CByte(Util.IIf(MakeSIS, 1, 0)), SUCStateEnable, Priority)
-        If [Enum].IsDefined(GetType(FUNC), Response.FuncID) Then
-            Wait = Me.WaitForFinish(Response, "Friend_FUNC_ID_ZW_SetSUCNodeID", True, False)
+        Resp_Key = FUNC_ID_ZW_SetSUCNodeID(SUCNodeID, CByte(Util.IIf(MakeSIS, 1, 0)), SUCStateEnable, Priority)
+        If [Enum].IsDefined(GetType(FUNC), Resp_Key.FuncID) Then
+            Wait = Me.WaitForFinish(Resp_Key, "Friend_FUNC_ID_ZW_SetSUCNodeID", True, False)
             If Not Wait Then
                 Return ZW_ConstantsEnums.TripleBoolean.e_Error
             End If
-            Dim Resp As Response_Frame_Object = Me.Response.Item(Response)
+            Dim Resp As Response_Frame_Object = Me.Response.Item(Resp_Key)
             If Not Resp Is Nothing AndAlso Resp.Complete Then
                 ' A cleared return flag is e_Error. A reply whose status is anything other than
                 ' SET_SUCCEEDED is f_False.

@@ -248,7 +248,7 @@ Partial Friend Class ZWaveAPI
 
     Private Function FUNC_ID_ZW_ControllerChange() As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Dim Outgoing(4) As Byte
-        Dim RFO_AddNode As Response_Frame_Object = Nothing
+        Dim RFO_ControllerChange As Response_Frame_Object = Nothing
         Dim Response_Keys As New ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Try
             If CONTROLLER_CHANGE_FuncID = 255 Then CONTROLLER_CHANGE_FuncID = 0
@@ -256,24 +256,24 @@ Partial Friend Class ZWaveAPI
 
             Outgoing(0) = Outgoing.Length
             Outgoing(1) = 0
-            Outgoing(2) = &H4D
+            Outgoing(2) = ZW_Commands.CONTROLLER_CHANGE
             Outgoing(3) = ZW_APIConst.CONTROLLER_CHANGE_START
             Outgoing(4) = CONTROLLER_CHANGE_FuncID
 
-            RFO_AddNode = New Response_Frame_Object
-            RFO_AddNode.FuncID = ZW_Commands.CONTROLLER_CHANGE
-            RFO_AddNode.SendID = Outgoing(4)
-            Response_Keys.FuncID = RFO_AddNode.FuncID
+            RFO_ControllerChange = New Response_Frame_Object
+            RFO_ControllerChange.FuncID = ZW_Commands.CONTROLLER_CHANGE
+            RFO_ControllerChange.SendID = Outgoing(4)
+            Response_Keys.FuncID = RFO_ControllerChange.FuncID
             Response_Keys.SendID = Outgoing(4)
-            RFO_AddNode.Outgoing = Outgoing
-            RFO_AddNode.OutgoingLen = Outgoing.Length
+            RFO_ControllerChange.Outgoing = Outgoing
+            RFO_ControllerChange.OutgoingLen = Outgoing.Length
             Response.Reset(Response_Keys)
             ' Controller change is always queued with priority.
-            ZWaveAPIEnqueue(RFO_AddNode, True)
+            ZWaveAPIEnqueue(RFO_ControllerChange, True)
             Return Response_Keys
         Catch ex As Exception
-            If Not RFO_AddNode Is Nothing Then
-                RFO_AddNode.Error_Abort = True
+            If Not RFO_ControllerChange Is Nothing Then
+                RFO_ControllerChange.Error_Abort = True
                 Return Response_Keys
             End If
         End Try

@@ -531,7 +531,7 @@ Partial Friend Class ZWaveAPI
             ZW_Send_ID_location = 5
             If frame.Length > 0 Then
                 For i As Integer = 0 To frame.Length - 1
-                    d(ZW_Send_ID_location) = CByte(frame(i))
+                    d(ZW_Send_ID_location) = frame(i)
                     ZW_Send_ID_location += 1
                 Next
             End If
@@ -610,7 +610,7 @@ Partial Friend Class ZWaveAPI
                 ZW_Send_ID_location = 5
                 If frame.Length > 0 Then
                     For i As Integer = 0 To frame.Length - 1
-                        d(ZW_Send_ID_location) = CByte(frame(i))
+                        d(ZW_Send_ID_location) = frame(i)
                         ZW_Send_ID_location += 1
                     Next
                 End If
@@ -626,7 +626,7 @@ Partial Friend Class ZWaveAPI
                 MyFrame.FuncID = FUNC.FUNC_ID_ZW_SEND_DATA
                 ZWrr.FuncID = MyFrame.FuncID
                 ZWrr.SendID = d(ZW_Send_ID_location + 1)
-                MyFrame.StatusReturn.Status = CType(99, ZW_ControllerConst.SEND_DATA_Status)
+                MyFrame.StatusReturn.Status = ZW_ControllerConst.SEND_DATA_Status.Unset
                 MyFrame.SendID = d(ZW_Send_ID_location + 1)
                 MyFrame.Outgoing = d
                 ' Length byte plus everything up to the send ID, which is frame length + 7. The

@@ -390,15 +390,15 @@ Partial Friend Class ZWaveAPI
 					If ((tFrame2(0) = CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL) And (tFrame2(1) = 6)) Then
 						'This command is the class command.
 						'It will need to be separated and sent to the appropriate lower level class
-						Dim z3 As clsZWaveDevice = Nothing
+						Dim RootDevice As clsZWaveDevice = Nothing
 						Try
-							z3 = gZWave.Find_Root_Device_Using_ZWave_NodeID(NodeID)
+							RootDevice = gZWave.Find_Root_Device_Using_ZWave_NodeID(NodeID)
 						Catch
-							z3 = Nothing
+							RootDevice = Nothing
 						End Try
-						If z3 IsNot Nothing Then
+						If RootDevice IsNot Nothing Then
 							Try
-								If clsZwave.Is2GigCT100(z3) Then Is2GigMChanTen = True
+								If clsZwave.Is2GigCT100(RootDevice) Then Is2GigMChanTen = True
 							Catch
 							End Try
 						End If

@@ -564,7 +564,7 @@ Connect:
         PortInitStatus = ""
         Dim FirstTime As DateTime = Date.Now
         Dim LogFirstError As Boolean = True
-        Dim o As TimeSpan
+        Dim SinceFirstTime As TimeSpan
 
 
 Connect:
@@ -601,8 +601,8 @@ Connect:
                         PortWentAway = False
                         Exit Do
                     End If
-                    o = Date.Now.Subtract(FirstTime)
-                    If LogFirstError Or (o.Minutes Mod 10 = 0 AndAlso o.Seconds = 0) Then
+                    SinceFirstTime = Date.Now.Subtract(FirstTime)
+                    If LogFirstError Or (SinceFirstTime.Minutes Mod 10 = 0 AndAlso SinceFirstTime.Seconds = 0) Then
                         LogFirstError = False
                         LogWarning("The USB HID interface was not found in the system.  Will keep waiting for it...")
                     End If

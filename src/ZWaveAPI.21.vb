@@ -358,14 +358,14 @@ CloseOutError:
                 ' information.
                 DoWait(5000)
             End If
-            Dim IsCopper As Boolean = False
+            Dim SkipCooperExchange As Boolean = False
             If MyNetwork() Is Nothing Then
                 Res.ErrorString = "Replicate Finish error - could not get a reference to the Z-Wave Network"
                 Res.Result = False
                 Exit Sub
             End If
             Dim ResponseKey As ZW_ConstantsEnums.ZW_Response_Frame_Keys
-            ' Node 0 skips the node inspection, so IsCopper stays False.
+            ' Node 0 skips the node inspection, so SkipCooperExchange stays False.
             If TheNode > 0 Then
                 If IsListening(TheNode) Then
                     ' Protocol information is fetched only when the node's command classes are not
@@ -375,12 +375,12 @@ CloseOutError:
                         WaitForFinish(ResponseKey, "Replicate_Finish", True, False)
                     End If
                     If MyNetwork.Classes_Present(TheNode) Then
-                        ' A node whose generic type is not GenericController sets IsCopper, so the
+                        ' A node whose generic type is not GenericController sets SkipCooperExchange, so the
                         ' Cooper application data exchange is skipped. The status becomes
                         ' REPLICATION_APP_INFO_COMPLETE, so the reload path below is taken instead
                         ' of the soft reset path.
                         If LocalRoot(TheNode).GenericType <> Types.GenericController Then
-                            IsCopper = True
+                            SkipCooperExchange = True
                             m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_COMPLETE
                         End If
                         Dim res0() As Byte = Nothing
@@ -391,12 +391,12 @@ CloseOutError:
                                     If res0(0) = 114 Then
                                         ' Indexes 2 and 3 form a big-endian 16-bit value, e.g.
                                         ' bytes 1 and 2 give 2 + 1 * 256 = 258. Any nonzero value
-                                        ' other than 26 sets IsCopper, which skips the Cooper data
+                                        ' other than 26 sets SkipCooperExchange, which skips the Cooper data
                                         ' exchange below and moves the status off
                                         ' REPLICATION_RECEIVE_APP_INFO.
-                                        Dim g3 As Integer = (res0(3) + (res0(2) * 256))
-                                        If Not g3 = 26 And g3 > 0 Then
-                                            IsCopper = True
+                                        Dim MfgID As Integer = (res0(3) + (res0(2) * 256))
+                                        If Not MfgID = 26 And MfgID > 0 Then
+                                            SkipCooperExchange = True
                                             m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_COMPLETE
                                         End If
                                     End If
@@ -413,7 +413,7 @@ CloseOutError:
                 End If
             End If
             '---------------------------------------------------------------------------------------------------------------------------------------
-            If Res.CooperController And Not IsCopper Then
+            If Res.CooperController And Not SkipCooperExchange Then
                 LogDebug(" ")
                 LogDebug("Replicate_Finish_Proc is STARTING Cooper Application Data Exchange")
                 LogDebug(" ")
@@ -466,7 +466,7 @@ CloseOutError:
             LogDebug("Replicate_Finish_Proc is waiting after reloading controller info (2).")
             LogDebug(" ")
             '---------------------------------------------------------------------------------------------------------------------------------------
-            If Res.CooperController And Not IsCopper Then
+            If Res.CooperController And Not SkipCooperExchange Then
                 LogDebug(" ")
                 LogDebug("Cooper Controller Exchange TRUE")
                 LogDebug(" ")

@@ -461,10 +461,9 @@ ExitTrue:
                 End If
                 RetryCount = 0
                 Keys = ResponseKey(Item)
-                Dim tmp = Response.Item(Keys)
                 ' An existing entry under the same FuncID/SendID is waited on before being
                 ' reset, so two commands never share one Response entry at once.
-                If Not tmp Is Nothing Then
+                If Not Response.Item(Keys) Is Nothing Then
                     WaitForPrevious(Item.FuncID, Item.SendID)
                 End If
 

@@ -85,8 +85,7 @@ Partial Friend Class ZWaveAPI
                 colNow.Add(xZ)
 
             Catch ex As Exception
-                Dim strE As String = "Exception! (Part 1): " & ex.Message
-                Util.LogDebugExec(strE)
+                Util.LogDebugExec("Exception! (Part 1): " & ex.Message)
                 Util.LogDebug("Exception in ExecNow_ZWave_Util doing pre-processing on collection: " & ex.Message)
                 Util.LogError("Z-Wave Exception in pre-processing of Z-Wave commands to be executed: " & ex.Message)
             End Try
@@ -183,7 +182,7 @@ Partial Friend Class ZWaveAPI
                                         ' ID 2, the next with 3 and the last with 4. That matches
                                         ' the R, G, B order of the string.
                                         COL_Elements(b).Capability_ID = CType(b + 2, Byte)
-                                        COL_Elements(b).Capability_State = CType(bSSERGB(b), Byte)
+                                        COL_Elements(b).Capability_State = bSSERGB(b)
                                     Next
                                     col_Sdx.Clear()
                                     col_Sdx.Add(xZ)
@@ -194,11 +193,10 @@ Partial Friend Class ZWaveAPI
                             Next
                         End If
 
-                        Dim colNowCount As Integer = colNow.Count
                         ' If not every command was a hex string, the single-component devices
                         ' (SubType below 9) are sent the numeric LEVEL. LEVEL is the batch value,
                         ' not the item's own ControlValue.
-                        If iCheckString <> colNowCount Then
+                        If iCheckString <> colNow.Count Then
                             ReDim COL_Elements(0)
                             Dim colH As New List(Of ZWExecSet)
                             For Each xZ In colNow
@@ -355,17 +353,17 @@ Partial Friend Class ZWaveAPI
                     End Select
 
                 Case Types.BasicWindowCovery1None 'BASIC WINDOW covering Class
-                    Dim c_Sent As Boolean
+                    Dim DirectionOpen As Boolean
                     ' LEVEL 1 starts a change with the flag True and 0 starts one with it False.
                     ' 255 stops the change. Other values send nothing.
                     If LEVEL = 1 Then
-                        c_Sent = True
+                        DirectionOpen = True
                     Else
-                        c_Sent = False
+                        DirectionOpen = False
                     End If
                     Select Case LEVEL
                         Case 0, 1
-                            c = App.BASIC_WINDOW_COVERING_BASIC_WINDOW_COVERING_START_LEVEL_CHANGE(c_Sent, colNow)
+                            c = App.BASIC_WINDOW_COVERING_BASIC_WINDOW_COVERING_START_LEVEL_CHANGE(DirectionOpen, colNow)
                             If gDebugLog Then
                                 If c < 0 Then
                                     Util.LogDebugExec("BASIC WINDOW COVERING command on " & colNow.Count.ToString & " devices failed.")
@@ -580,8 +578,7 @@ Partial Friend Class ZWaveAPI
                     Try
                         ' Convert.ToInt16 rounds and throws outside -32768 to 32767. The Catch
                         ' changes c only.
-                        Dim SBV As Short = Convert.ToInt16(LEVEL)
-                        c = App.THERMOSTAT_SETBACK_THERMOSTAT_SETBACK_SET(SBV, colNow, No_Queue)
+                        c = App.THERMOSTAT_SETBACK_THERMOSTAT_SETBACK_SET(Convert.ToInt16(LEVEL), colNow, No_Queue)
                         If gDebugLog Then
                             If c < 0 Then
                                 Util.LogDebugExec("THERMOSTAT SETBACK command on " & colNow.Count.ToString & " devices failed.")
@@ -599,7 +596,7 @@ Partial Friend Class ZWaveAPI
                             ' The scale is 1 when gGlobalTempScaleF is set and 0 otherwise. Each
                             ' device is sent on its own, and one with an invalid node is skipped
                             ' without a count.
-                            c = If(App.THERMOSTAT_THERMOSTAT_SETPOINT_SET(CDbl(LEVEL), Util.IIf(gGlobalTempScaleF, 1, 0), xZ.zd, No_Queue, True), 1, -1)
+                            c = If(App.THERMOSTAT_THERMOSTAT_SETPOINT_SET(LEVEL, Util.IIf(gGlobalTempScaleF, 1, 0), xZ.zd, No_Queue, True), 1, -1)
                             If gDebugLog Then
                                 If c < 0 Then
                                     Util.LogDebugExec("THERMOSTAT SETPOINT command on " & colNow.Count.ToString & " devices failed.")
@@ -730,7 +727,7 @@ Partial Friend Class ZWaveAPI
                                     Dim COL_Elements(2) As Class_NoObfuscation.COLOR_CONTROL_CAPABILITY_PAIR
                                     For b As Byte = 0 To 2
                                         COL_Elements(b).Capability_ID = CType(b + 2, Byte)
-                                        COL_Elements(b).Capability_State = CType(bSSERGB(b), Byte)
+                                        COL_Elements(b).Capability_State = bSSERGB(b)
                                     Next
                                     If App.COLOR_CONTROL_COLOR_CONTROL_STATE_SET_WakeUp(COL_Elements, xZ.zd) Then
                                         cTotal += 1
@@ -939,8 +936,7 @@ Partial Friend Class ZWaveAPI
                             End If
                         Case Types.ThermostatSetbackV1Low
                             Try
-                                Dim SBV As Short = Convert.ToInt16(LEVEL)
-                                If ZWApplication.THERMOSTAT_SETBACK_THERMOSTAT_SETBACK_SET_Wakeup(SBV, xZ.zd) Then
+                                If ZWApplication.THERMOSTAT_SETBACK_THERMOSTAT_SETBACK_SET_Wakeup(Convert.ToInt16(LEVEL), xZ.zd) Then
                                     cTotal += 1
                                 Else
                                     If gDebugLog Then Util.LogDebugExec("THERMOSTAT SETBACK command on " & Util.DeviceName(xZ.zd) & " failed to be QUEUED for Wake-Up.")
@@ -950,7 +946,7 @@ Partial Friend Class ZWaveAPI
                                 cTotal = -1
                             End Try
                         Case Types.ThermostatSetpointV1Low
-                            If ZWApplication.THERMOSTAT_SETPOINT_THERMOSTAT_SETPOINT_SET_Wakeup(CDbl(LEVEL), CType(IIf(gGlobalTempScaleF, 1, 0), Byte), xZ.zd) Then
+                            If ZWApplication.THERMOSTAT_SETPOINT_THERMOSTAT_SETPOINT_SET_Wakeup(LEVEL, CType(IIf(gGlobalTempScaleF, 1, 0), Byte), xZ.zd) Then
                                 cTotal += 1
                             Else
                                 If gDebugLog Then Util.LogDebugExec("THERMOSTAT SETPOINT command on " & Util.DeviceName(xZ.zd) & " failed to be QUEUED for Wake-Up.")

@@ -51,7 +51,7 @@ Partial Friend Class ZWaveAPI
         Dim key As ZW_Response_Frame_Keys
         Dim RespResult As Boolean
         Dim zq As zwque_entry
-        Dim BadQ As clsZWCI_Data = Nothing
+        Dim CIQ As clsZWCI_Data = Nothing
 
         Do Until HSPI.mvarShutDown
             Try
@@ -143,9 +143,9 @@ Partial Friend Class ZWaveAPI
                         ElseIf zwCooperIndicatorQ.Count > 0 AndAlso Not CreatingDevices Then
                             Try
                                 Util.LogDebug("Handling INDICATORS")
-                                If Not zwCooperIndicatorQ.TryDequeue(BadQ) Then BadQ = Nothing
-                                If BadQ IsNot Nothing Then
-                                    Recheck_Cooper_Indicators(BadQ)
+                                If Not zwCooperIndicatorQ.TryDequeue(CIQ) Then CIQ = Nothing
+                                If CIQ IsNot Nothing Then
+                                    Recheck_Cooper_Indicators(CIQ)
                                 End If
                             Catch ex As Exception
                                 Util.LogDebug("Exception in ExecThreadProc checking indicators: " & ex.Message)
@@ -448,8 +448,8 @@ Partial Friend Class ZWaveAPI
                                             Exit Select
                                         End If
                                         Dim RouteChanged As Boolean = False
-                                        Dim AddReturnRouteNeeded As Boolean = False
-                                        Dim AddReturnRouteFailed As Boolean = False
+                                        Dim RemoteIFUpdated As Boolean = False
+                                        Dim ReturnRouteAdded As Boolean = False
                                         numNodes = gZWave.GetNumberOfNodes
                                         ' With no node count available, 120 nodes are assumed
                                         ' so the wait time is still sized for a large network.
@@ -463,13 +463,13 @@ Partial Friend Class ZWaveAPI
                                         ' True. A type outside these four leaves RouteResult
                                         ' at Nothing, which converts to 0.
                                         If zq.command_type = command_type_values.REQUEST_NEIGHBOR_UPDATE_FULL_PROCESS Then
-                                            RouteResult = RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, AddReturnRouteNeeded, AddReturnRouteFailed, wt, 0)
+                                            RouteResult = RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, RemoteIFUpdated, ReturnRouteAdded, wt, 0)
                                         ElseIf zq.command_type = command_type_values.REQUEST_NEIGHBOR_UPDATE_FULL_PROCESS_Quietly Then
-                                            RouteResult = DS_RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, AddReturnRouteNeeded, AddReturnRouteFailed, wt, 0, True)
+                                            RouteResult = DS_RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, RemoteIFUpdated, ReturnRouteAdded, wt, 0, True)
                                         ElseIf zq.command_type = command_type_values.REQUEST_NEIGHBOR_UPDATE_NoARR_PROCESS Then
-                                            RouteResult = RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, AddReturnRouteNeeded, AddReturnRouteFailed, wt, 1)
+                                            RouteResult = RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, RemoteIFUpdated, ReturnRouteAdded, wt, 1)
                                         ElseIf zq.command_type = command_type_values.REQUEST_NEIGHBOR_UPDATE_NoARR_PROCESS_Quietly Then
-                                            RouteResult = DS_RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, AddReturnRouteNeeded, AddReturnRouteFailed, wt, 1, True)
+                                            RouteResult = DS_RequestNodeNeighborUpdate_ProcessNode(zq.zd, zq.response_string, RouteChanged, RemoteIFUpdated, ReturnRouteAdded, wt, 1, True)
                                         End If
 
                                         zq.returned_level = Convert.ToInt32(RouteResult)
@@ -480,10 +480,10 @@ Partial Friend Class ZWaveAPI
                                         If RouteChanged Then
                                             zq.response_boolean = True
                                         Else
-                                            If AddReturnRouteNeeded And AddReturnRouteFailed Then
+                                            If RemoteIFUpdated And ReturnRouteAdded Then
                                                 zq.response_boolean = True
                                             Else
-                                                If AddReturnRouteFailed = False Then
+                                                If ReturnRouteAdded = False Then
                                                     zq.response_string = "Add Return Route Failed"
                                                     zq.response_boolean = True 'just in case we want to handle this in HUI, one day.
                                                 Else

@@ -144,7 +144,7 @@ Partial Friend Class ZWaveAPI
         Dim currDev As clsZWaveDevice = Nothing
         Dim AssocDevices() As clsZWaveDevice = Nothing
         Dim myDevices As Generic.List(Of clsZWaveDevice) = Nothing
-        Dim DevNotPresent As New SortedList
+        Dim ThermNodesDone As New SortedList
         Dim Key As String = ""
         Dim Index As Integer = 0
 
@@ -158,7 +158,7 @@ Partial Friend Class ZWaveAPI
                 If currDev Is Nothing Then Continue For
                 'check if already present
                 Key = currDev.ZWData.HomeID & "_" & currDev.Node_ID.ToString  'This is a Z-Flash key.  Map the MFG back to ZWLib.
-                If DevNotPresent.ContainsKey(Key) Then Continue For
+                If ThermNodesDone.ContainsKey(Key) Then Continue For
 
                 ' Parent devices are skipped. Only child devices carrying a thermostat command
                 ' class start an object.
@@ -275,7 +275,7 @@ Partial Friend Class ZWaveAPI
                 ' A duplicate key is ignored. The object is already in the thermostat list either
                 ' way.
                 Try
-                    DevNotPresent.Add(Key, ThermObject)
+                    ThermNodesDone.Add(Key, ThermObject)
                 Catch ex As Exception
 
                 End Try

@@ -519,8 +519,7 @@ Partial Class ZWaveAPI
                                 ' The fan mode goes in the high nibble. An undefined fan mode
                                 ' becomes &H80.
                                 If [Enum].IsDefined(GetType(ZW_ConstantsEnums.ZW_Therm_Fan_Modes), z_DevData.ThermScene.ThermFanMode) Then
-                                    Dim temp21 As Byte = CByte(CInt(z_DevData.ThermScene.ThermFanMode) And &HF)
-                                    frame(6) = temp21 << 4
+                                    frame(6) = CByte(CInt(z_DevData.ThermScene.ThermFanMode) And &HF) << 4
                                 Else
                                     frame(6) = &H80
                                 End If
@@ -530,8 +529,7 @@ Partial Class ZWaveAPI
                                 ' &H1F And &HF3 = &H13.
                                 frame(6) = frame(6) Or &HF
                                 If [Enum].IsDefined(GetType(ZW_ConstantsEnums.ZW_Therm_Modes), z_DevData.ThermScene.ThermMode) Then
-                                    Dim temp As Byte = CByte(CInt(z_DevData.ThermScene.ThermMode) Or &HF0)
-                                    frame(6) = frame(6) And temp
+                                    frame(6) = frame(6) And CByte(CInt(z_DevData.ThermScene.ThermMode) Or &HF0)
                                 Else
                                     frame(6) = frame(6) Or &HF
                                 End If

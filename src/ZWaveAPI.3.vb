@@ -259,7 +259,7 @@ SerialInitFailure:
 
         PortInitStatus = ""
 
-        Dim gotex As Boolean = True 'set to true so that we can fall through on the first entry - no sleep needed before scanning for usb port
+        Dim DeviceOK As Boolean = True 'set to true so that we can fall through on the first entry - no sleep needed before scanning for usb port
         Dim products As String = ""
         Dim tlast As Date = Date.Now
         Dim tfirst As Boolean = True
@@ -279,23 +279,23 @@ restart:
             tfirst = True
 
         End If
-        gotex = True
+        DeviceOK = True
         Try
             FT_Status = FT_GetNumberOfDevices(FT_Device_Count)
 
             ' On a first start, any device error ends the thread. Once the device has been
-            ' lost (PortWentAway), errors clear gotex instead and lead to the wait-and-retry
+            ' lost (PortWentAway), errors clear DeviceOK instead and lead to the wait-and-retry
             ' block below.
             If FT_Status <> 0 Then
                 PortInitStatus = "Cannot find USB Interface (1)"
                 If PortWentAway Then
-                    gotex = False
+                    DeviceOK = False
                 Else
                     GoTo USBInitFailure
                 End If
             End If
 
-            If gotex Then
+            If DeviceOK Then
                 products = Space(64)
 
                 For StartupCounter = 0 To FT_Device_Count - 1
@@ -305,13 +305,13 @@ restart:
                     If FT_Status <> 0 Then
                         PortInitStatus = "Cannot find USB Interface (2)"
                         If PortWentAway Then
-                            gotex = False
+                            DeviceOK = False
                         Else
                             Exit Sub
                         End If
                     End If
 
-                    If gotex Then
+                    If DeviceOK Then
                         LogInfo("Searching USB, found device: " & products)
                         ' The description is cut at the first null character, since the
                         ' 64-character buffer is longer than the text.
@@ -330,19 +330,19 @@ restart:
                 Next
             End If
 
-            If gotex Then
+            If DeviceOK Then
                 FT_Status = FT_OpenByIndex(StartupCounter, FT_Handle)
                 If FT_Status <> 0 Then
                     PortInitStatus = "Cannot find USB Interface (3)"
                     If PortWentAway Then
-                        gotex = False
+                        DeviceOK = False
                     Else
                         GoTo USBInitFailure
                     End If
                 End If
             End If
 
-            If gotex Then
+            If DeviceOK Then
                 FT_Status = FT_ResetDevice(FT_Handle)
                 FT_Status = FT_Purge(FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
@@ -363,7 +363,7 @@ restart:
             LogDebug("Exception starting the Z-Wave receive thread for USB: " & ex.Message)
             PortInitStatus = "Cannot start USB Interface due to: " & ex.Message
             If PortWentAway Then
-                gotex = False
+                DeviceOK = False
             Else
                 GoTo USBInitFailure
             End If
@@ -371,7 +371,7 @@ restart:
 
         ' Reached only after the device was lost. The thread keeps retrying every 5 seconds
         ' until the device returns or the interface is disabled or shut down.
-        If PortWentAway And gotex = False Then
+        If PortWentAway And DeviceOK = False Then
             'go wait for the port to come back around
             If ExitReceiveThread Then Exit Sub
             If Disabled Then Exit Sub

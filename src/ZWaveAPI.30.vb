@@ -184,54 +184,54 @@ Partial Friend Class ZWaveAPI
 
                 ' These are 16-bit capability flags. For example, Protection, Version and
                 ' Association on a non-listener give 0x1 Or 0x2 Or 0x10 Or 0x4000 = 0x4013.
-                Dim cnt As Integer = 0
+                Dim CapFlags As Integer = 0
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Protection) Then
-                    cnt = cnt Or &H1&
+                    CapFlags = CapFlags Or &H1&
                 End If
 
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Version) Then
-                    cnt = cnt Or &H2&
+                    CapFlags = CapFlags Or &H2&
                 End If
 
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Manufacturer_Specific) Then
-                    cnt = cnt Or &H4&
+                    CapFlags = CapFlags Or &H4&
                 End If
 
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Switch_All) Then
-                    cnt = cnt Or &H8&
+                    CapFlags = CapFlags Or &H8&
                 End If
 
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Association) Then
-                    cnt = cnt Or &H10&
+                    CapFlags = CapFlags Or &H10&
                 End If
 
                 If dev.ZWRoot.Manufacturer_ID = &H1A Then
-                    cnt = cnt Or &H40&
+                    CapFlags = CapFlags Or &H40&
                 End If
 
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Scene_Activation) Then
-                    cnt = cnt Or &H100&
+                    CapFlags = CapFlags Or &H100&
                 End If
 
                 If dev.ZWRoot.CheckClass(CommandClasses.Types.Node_Naming) Then
-                    cnt = cnt Or &H1000&
+                    CapFlags = CapFlags Or &H1000&
                 End If
 
                 If dev.HSDV.MISC_Check(hs, HomeSeerAPI.Enums.dvMISC.HIDDEN) Then
-                    cnt = cnt Or &H2000&
+                    CapFlags = CapFlags Or &H2000&
                 End If
 
                 If gZWave.IsListener(dev) = True Then
                     'This is a listener, so unmark the node
-                    cnt = cnt And &HBFFF&
+                    CapFlags = CapFlags And &HBFFF&
                 Else
                     ' 16384 is 0x4000, the same bit that &HBFFF clears for listeners.
-                    cnt = cnt Or 16384
+                    CapFlags = CapFlags Or 16384
                 End If
 
                 ' The flags go high byte first, so 0x4013 is sent as b(26)=0x40 and b(27)=0x13.
-                b(26) = cnt >> 8
-                b(27) = cnt And 255
+                b(26) = CapFlags >> 8
+                b(27) = CapFlags And 255
 
                 b(28) = 0        'number classes 1
                 b(29) = 0        'number classes 2

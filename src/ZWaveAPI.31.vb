@@ -430,10 +430,10 @@ Partial Friend Class ZWaveAPI
 							DoWait(100)
 							' This rounds to whole seconds, e.g. 600 ms gives 1, so the progress
 							' line is logged once each time the rounded value changes.
-							Dim i100 As Integer = Convert.ToInt32(blockresetstopwatch.ElapsedMilliseconds / 1000)
-							If lastsec = i100 Then
+							Dim elapsedSec As Integer = Convert.ToInt32(blockresetstopwatch.ElapsedMilliseconds / 1000)
+							If lastsec = elapsedSec Then
 							Else
-								lastsec = i100
+								lastsec = elapsedSec
 								If lastsec > 0 Then
 									Call LogDebug("Cooper Replication - Still waiting for ACK of controller RESET...")
 								End If

@@ -128,10 +128,10 @@ Partial Friend Class ZWaveAPI
             End If
         End If
         ''''ONLY assume our node is the main node for now
-        Dim naw As clsZWaveRoot_3dot0() = Nothing
-        naw = LocalNodeList
-        If naw IsNot Nothing AndAlso naw.Count > 0 Then
-            Util.LogInfo(": Found " + naw.Count.ToString + " Z-Wave nodes in interface node ID " & CTRL_Node.ToString & " (" & gFriendlyName & ")", Nothing, "")
+        Dim LocalNodes As clsZWaveRoot_3dot0() = Nothing
+        LocalNodes = LocalNodeList
+        If LocalNodes IsNot Nothing AndAlso LocalNodes.Count > 0 Then
+            Util.LogInfo(": Found " + LocalNodes.Count.ToString + " Z-Wave nodes in interface node ID " & CTRL_Node.ToString & " (" & gFriendlyName & ")", Nothing, "")
         Else
             Util.LogWarning("No Z-Wave nodes in interface node ID " & CTRL_Node.ToString & " (" & gFriendlyName & ") were found.", Nothing, "")
         End If
@@ -275,7 +275,7 @@ Partial Friend Class ZWaveAPI
                                 If (Not ControllerResetState = ZW_ControllerConst.Controller_Reset_States.RESET_STARTING) Then
                                     If m_ControllerCaps(Zensys.ZWave.Enums.ControllerCapabilities.IS_REAL_PRIMARY) = clsControllerCaps.CapResult.No Then
                                         Util.LogInfo("is not primary so cannot set as SUC/SIS", Nothing, "")
-                                    ElseIf Not naw Is Nothing Then
+                                    ElseIf Not LocalNodes Is Nothing Then
                                         'not SIS, so we can make it one
                                         Util.LogInfo(" attempting to set as SUC/SIS...", Nothing, "")
                                         ' Passes the controller's own node ID, so this controller

@@ -200,7 +200,7 @@ Partial Class ZWaveAPI
                     End If
                 Case enumWakeUp_Queue_Item_Types.SETBACK_SET
                     If App.CLIMATE_CONTROL_SCHEDULE_SCHEDULE_OVERRIDE_SET(zd, ci.setback_override_type, ci.setback_override_state, True) Then
-                        If OKToLog(zd) Then LogInfo(ci.setback_override_type.ToString.Replace("_", " ") & " Setback, State=" & IIf(ci.setback_override_state, CStr((ci.setback_override_state / 10).ToString), "(None)").ToString & " Sent to " & DeviceName(zd))
+                        If OKToLog(zd) Then LogInfo(ci.setback_override_type.ToString.Replace("_", " ") & " Setback, State=" & IIf(ci.setback_override_state, (ci.setback_override_state / 10).ToString, "(None)").ToString & " Sent to " & DeviceName(zd))
                         sCommandCompleted_Result = ""
                         bCommandCompleted = True
                     Else
@@ -376,18 +376,18 @@ Partial Class ZWaveAPI
             GoTo EndPI
         End If
 
-        Dim receivedNodeId As Byte = AppFrame(0) ' first byte of AppFrame contains the ZWRECEIVE_STATUSES
-        Dim destNode As Byte = AppFrame(1) ' 2nd byte is destination, so this is our nodeID
+        Dim receiveStatus As Byte = AppFrame(0) ' first byte of AppFrame contains the ZWRECEIVE_STATUSES
+        Dim sourceNode As Byte = AppFrame(1) ' 2nd byte is destination, so this is our nodeID
         Dim FrameLength = AppFrame(2)
         If AppFrame.Length < 3 + CInt(FrameLength) Then
             If gDebugLog Then LogDebugSecure("ERROR: SecurityAPI/ProcessIncoming received a frame shorter than its stated length.")
             LogWarning("An incoming Z-Wave security frame could not be processed because it was shorter than its stated length.")
             GoTo EndPI
         End If
-        Dim bIgnoredDataFrame() As Byte = Nothing
+        Dim bDataFrame() As Byte = Nothing
         Dim bNoClassInFrame As Boolean = False
 
-        If gDebugLog Then LogDebug("(N" & destNode.ToString & ")----ProcessIncomingSecure: Source Node " & destNode.ToString & " using interface: " & IIf(String.IsNullOrEmpty(gFriendlyName), "Node " & CTRL_Node.ToString, gFriendlyName).ToString)
+        If gDebugLog Then LogDebug("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Source Node " & sourceNode.ToString & " using interface: " & IIf(String.IsNullOrEmpty(gFriendlyName), "Node " & CTRL_Node.ToString, gFriendlyName).ToString)
 
         ' the frame may have a command class and command, or just a frametype (no command)
         ' AppFrame(2) gives the size, which may include the commandClass only in
@@ -396,23 +396,23 @@ Partial Class ZWaveAPI
         Dim commandClass As CommandClasses.Types
         Dim securityCommand As Byte = 0
         If FrameLength > 0 Then
-            ReDim bIgnoredDataFrame(FrameLength - 1)
+            ReDim bDataFrame(FrameLength - 1)
             For i As Integer = 0 To FrameLength - 1
-                bIgnoredDataFrame(i) = AppFrame(3 + i)
+                bDataFrame(i) = AppFrame(3 + i)
             Next
 
             Try
-                commandClass = CType(Convert.ToInt32(bIgnoredDataFrame(0)), CommandClasses.Types)
+                commandClass = CType(Convert.ToInt32(bDataFrame(0)), CommandClasses.Types)
             Catch
                 bNoClassInFrame = True
             End Try
 
-            If bIgnoredDataFrame.Length > 1 Then securityCommand = bIgnoredDataFrame(1)
+            If bDataFrame.Length > 1 Then securityCommand = bDataFrame(1)
 
         End If
 
         Dim FrameType As String = "Unknown frametype"
-        Dim NodeStatus = CType(Convert.ToInt32(receivedNodeId), ZW_ConstantsEnums.ReceiveStatus)
+        Dim NodeStatus = CType(Convert.ToInt32(receiveStatus), ZW_ConstantsEnums.ReceiveStatus)
         If (NodeStatus And ZW_ConstantsEnums.ReceiveStatus.Mask) = 0 Then
             FrameType = "singlecast"
         ElseIf (NodeStatus And ZW_ConstantsEnums.ReceiveStatus.Mask) = ZW_ConstantsEnums.ReceiveStatus.Broad Then
@@ -425,17 +425,17 @@ Partial Class ZWaveAPI
         SecurityCommandName = CType(securityCommand, ZW_ConstantsEnums.ZW_SECURITY).ToString.Replace("_", " ")
 
         If bNoClassInFrame Then
-            If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: Class=UNKNOWN")
+            If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Class=UNKNOWN")
         Else
-            If bIgnoredDataFrame.Length > 1 Then
-                If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: Class=" & commandClass.ToString & ", Cmd=" & SecurityCommandName & ", Data Len=" & bIgnoredDataFrame.Length.ToString)
+            If bDataFrame.Length > 1 Then
+                If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Class=" & commandClass.ToString & ", Cmd=" & SecurityCommandName & ", Data Len=" & bDataFrame.Length.ToString)
             Else
-                If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: Class=" & commandClass.ToString & ", Cmd=(NO DATA)")
+                If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Class=" & commandClass.ToString & ", Cmd=(NO DATA)")
             End If
         End If
 
         If commandClass <> CommandClasses.Types.Security Then
-            If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: EXITING - Command Class is not SECURITY")
+            If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: EXITING - Command Class is not SECURITY")
             GoTo EndPI
         End If
 
@@ -444,87 +444,87 @@ Partial Class ZWaveAPI
 
             Select Case securityCommand
                 Case ZW_CommandClassConsts.SECURITY_SCHEME_GET
-                    ProcessIncomingSecure_SECURITY_SCHEME_GET(bIgnoredDataFrame, destNode)
+                    ProcessIncomingSecure_SECURITY_SCHEME_GET(bDataFrame, sourceNode)
 
                 Case ZW_CommandClassConsts.SECURITY_SCHEME_REPORT
-                    ProcessIncomingSecure_SECURITY_SCHEME_REPORT(bIgnoredDataFrame, destNode)
+                    ProcessIncomingSecure_SECURITY_SCHEME_REPORT(bDataFrame, sourceNode)
 
                 Case ZW_CommandClassConsts.SECURITY_SCHEME_INHERIT
-                    ProcessIncomingSecure_SECURITY_SCHEME_INHERIT(bIgnoredDataFrame, destNode, IsSecure)
+                    ProcessIncomingSecure_SECURITY_SCHEME_INHERIT(bDataFrame, sourceNode, IsSecure)
 
                 Case ZW_CommandClassConsts.SECURITY_NETWORK_KEY_VERIFY
                     If IsSecure Then
                         NetworkKeyVerifyReceived = True
-                        If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")Received Valid Network Key Verify command from Node Id: " & destNode.ToString)
+                        If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")Received Valid Network Key Verify command from Node Id: " & sourceNode.ToString)
                     End If
 
                 Case ZW_CommandClassConsts.SECURITY_NETWORK_KEY_SET
                     If Not m_AddedSecurely Then Exit Sub
-                    ProcessIncomingSecure_SECURITY_NETWORK_KEY_SET(bIgnoredDataFrame, destNode, IsSecure)
+                    ProcessIncomingSecure_SECURITY_NETWORK_KEY_SET(bDataFrame, sourceNode, IsSecure)
 
-                Case &H2
-                    ProcessIncomingSecure_SECURITY_SECURITY_COMMANDS_SUPPORTED_REPORT(bIgnoredDataFrame, destNode, IsSecure)
-                Case &H3
-                    ProcessIncomingSecure_Handle_SECURITY_SECURITY_COMMANDS_SUPPORTED_REPORT(bIgnoredDataFrame, destNode, IsSecure)
+                Case ZW_ConstantsEnums.ZW_SECURITY.SECURITY_COMMANDS_SUPPORTED_GET
+                    ProcessIncomingSecure_SECURITY_SECURITY_COMMANDS_SUPPORTED_REPORT(bDataFrame, sourceNode, IsSecure)
+                Case ZW_ConstantsEnums.ZW_SECURITY.SECURITY_COMMANDS_SUPPORTED_REPORT
+                    ProcessIncomingSecure_Handle_SECURITY_SECURITY_COMMANDS_SUPPORTED_REPORT(bDataFrame, sourceNode, IsSecure)
                 Case ZW_CommandClassConsts.SECURITY_NONCE_REPORT
-                    If bIgnoredDataFrame.Length < 10 Then
-                        If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: Received External Nonce which was TOO SHORT")
+                    If bDataFrame.Length < 10 Then
+                        If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Received External Nonce which was TOO SHORT")
                         GoTo EndPI
                     End If
                     Dim externalNonce() As Byte = New Byte(7) {}
 
-                    Array.Copy(bIgnoredDataFrame, 2, externalNonce, 0, 8)
-                    Nonces.SaveTheirNonce(destNode, externalNonce)
+                    Array.Copy(bDataFrame, 2, externalNonce, 0, 8)
+                    Nonces.SaveTheirNonce(sourceNode, externalNonce)
                 Case ZW_CommandClassConsts.SECURITY_NONCE_GET
 
-                    If Nonces.NodeNonceActivity(destNode) Then
+                    If Nonces.NodeNonceActivity(sourceNode) Then
                         Dim sw As New Stopwatch
                         sw.Start()
                         Do
                             DoWait(250)
-                            If Not Nonces.NodeNonceActivity(destNode) Then Exit Do
+                            If Not Nonces.NodeNonceActivity(sourceNode) Then Exit Do
                         Loop While sw.ElapsedMilliseconds < 10001
 
-                        If Nonces.NodeNonceActivity(destNode) Then
-                            LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: Cannot respond to NONCE_GET for node " & destNode.ToString & " because there is current Nonce activity.")
+                        If Nonces.NodeNonceActivity(sourceNode) Then
+                            LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Cannot respond to NONCE_GET for node " & sourceNode.ToString & " because there is current Nonce activity.")
                             GoTo EndPI
                         End If
                     End If
-                    Dim nonce() As Byte = Nonces.CreateOurNonce(destNode)
-                    ZW_SecuritySendNonceReport(destNode, nonce)
+                    Dim nonce() As Byte = Nonces.CreateOurNonce(sourceNode)
+                    ZW_SecuritySendNonceReport(sourceNode, nonce)
                 Case ZW_CommandClassConsts.SECURITY_MESSAGE_ENCAPSULATION_NONCE_GET
-                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(FrameLength, destNode, securityCommand, receivedNodeId, bIgnoredDataFrame)
+                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(FrameLength, sourceNode, securityCommand, receiveStatus, bDataFrame)
 
-                    If Nonces.NodeNonceActivity(destNode) Then
+                    If Nonces.NodeNonceActivity(sourceNode) Then
                         Dim sw As New Stopwatch
                         sw.Start()
                         Do
                             DoWait(250)
-                            If Not Nonces.NodeNonceActivity(destNode) Then Exit Do
+                            If Not Nonces.NodeNonceActivity(sourceNode) Then Exit Do
                         Loop While sw.ElapsedMilliseconds < 10001
 
-                        If Nonces.NodeNonceActivity(destNode) Then
-                            LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure: Cannot respond to MESSAGE_ENCAPSULATION_NONCE_GET for node " & destNode.ToString & " because there is current Nonce activity.")
+                        If Nonces.NodeNonceActivity(sourceNode) Then
+                            LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure: Cannot respond to MESSAGE_ENCAPSULATION_NONCE_GET for node " & sourceNode.ToString & " because there is current Nonce activity.")
                             GoTo EndPI
                         End If
                     End If
-                    Dim nonce() As Byte = Nonces.CreateOurNonce(destNode)
-                    ZW_SecuritySendNonceReport(destNode, nonce)
+                    Dim nonce() As Byte = Nonces.CreateOurNonce(sourceNode)
+                    ZW_SecuritySendNonceReport(sourceNode, nonce)
                 Case ZW_CommandClassConsts.SECURITY_MESSAGE_ENCAPSULATION
-                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(FrameLength, destNode, securityCommand, receivedNodeId, bIgnoredDataFrame)
+                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(FrameLength, sourceNode, securityCommand, receiveStatus, bDataFrame)
 
 
             End Select
 
 
         Catch ex2 As Exception
-            If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")----ProcessIncomingSecure, EXCEPTION: (" & Erl.ToString & "): " & ex2.Message)
+            If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")----ProcessIncomingSecure, EXCEPTION: (" & Erl.ToString & "): " & ex2.Message)
         End Try
 
 
 EndPI:
 
-        If gDebugLog Then LogDebugSecure("(N" & destNode.ToString & ")ProcessIncomingSecure (Incident " & m_lInstance.ToString & ") FINISHED")
+        If gDebugLog Then LogDebugSecure("(N" & sourceNode.ToString & ")ProcessIncomingSecure (Incident " & m_lInstance.ToString & ") FINISHED")
 
     End Sub
 

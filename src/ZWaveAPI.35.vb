@@ -175,8 +175,7 @@ Partial Friend Class ZWaveAPI
             End If
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Message Encapsulation frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Message Encapsulation frame from node " & source.ToString() & " : = " & ex.Message)
         End Try
     End Sub
 
@@ -240,8 +239,7 @@ Partial Friend Class ZWaveAPI
             If gDebugLog Then Util.LogDebugSecure("(N" & source.ToString() & ")----ProcessIncomingSecure, SECURITY COMMANDS SUPPORTED REPORT: Passing the decrypted payload to the ApplicationCommandHandler")
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Commands Supported Report frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Commands Supported Report frame from node " & source.ToString() & " : = " & ex.Message)
         End Try
 
     End Sub
@@ -291,8 +289,7 @@ Partial Friend Class ZWaveAPI
             ZW_SendDataSecure(source, payload, payload.Length, False)
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Commands Supported GET frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Commands Supported GET frame from node " & source.ToString() & " : = " & ex.Message)
         End Try
     End Sub
 
@@ -320,8 +317,7 @@ Partial Friend Class ZWaveAPI
             End If
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Network Key SET frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Network Key SET frame from node " & source.ToString() & " : = " & ex.Message)
         End Try
 
     End Sub
@@ -362,8 +358,7 @@ Partial Friend Class ZWaveAPI
             End If
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Scheme Inherit frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Scheme Inherit frame from node " & source.ToString() & " : = " & ex.Message)
         End Try
 
     End Sub
@@ -374,8 +369,7 @@ Partial Friend Class ZWaveAPI
         Try
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Scheme Report frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Scheme Report frame from node " & source.ToString() & " : = " & ex.Message)
 
         End Try
     End Sub
@@ -427,8 +421,7 @@ Partial Friend Class ZWaveAPI
             MASTER_Send_Data_Security(source, FrameGenerator.Zw_SecuritySchemeReportFrame(m_securityScheme), False)
 
         Catch ex As Exception
-            Dim msg As String = "Exception processing Security Scheme GET frame from node " & source.ToString() & " : = " & ex.Message
-            If gDebugLog Then Util.LogDebugSecure(msg)
+            If gDebugLog Then Util.LogDebugSecure("Exception processing Security Scheme GET frame from node " & source.ToString() & " : = " & ex.Message)
 
         End Try
     End Sub

@@ -452,8 +452,7 @@ Partial Friend Class ZWaveAPI
             ' Reset before the send, not after, so a nonce reply that arrives during the send is
             ' still seen by the wait below.
             Nonces.WaitForTheirNonce_Reset(NodeID)
-            Dim Result As ZW_ControllerConst.SEND_DATA_Status = MASTER_Send_Data_Security(NodeID, cmd1, False)
-            If Result = ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_OK Then
+            If MASTER_Send_Data_Security(NodeID, cmd1, False) = ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_OK Then
                 If Nonces.WaitForTheirNonce(NodeID) = Classes_Other_Security.NonceWaitState.Got_It Then
                     Return True
                 End If

@@ -157,9 +157,7 @@ Partial Friend Class ZWaveAPI
             ' authKey for ones derived from the exchange key, and those are in place when
             ' ZW_SendDataSecure runs.
             LoadTemporaryKeys(False, nodeId)
-            Dim ret As ZW_ControllerConst.SEND_DATA_Status = ZW_ControllerConst.SEND_DATA_Status.Unset
-            ret = ZW_SendDataSecure(nodeId, networkKeyFrame, Convert.ToByte(networkKeyFrame.Length), False)
-            Return ret
+            Return ZW_SendDataSecure(nodeId, networkKeyFrame, Convert.ToByte(networkKeyFrame.Length), False)
         Catch ex As Exception
             Util.LogError("Exception setting the network key while adding a secure node (" & Util.Erl.ToString & "):" & ex.Message, Nothing, "")
             Util.LogDebug("Exception setting the network key while adding a secure node (" & Util.Erl.ToString & "):" & ex.Message, Nothing, "")
@@ -170,9 +168,7 @@ Partial Friend Class ZWaveAPI
 
     Friend Function NetworkKeySecuritySchemeInherit(nodeid As Byte) As ZW_ControllerConst.SEND_DATA_Status
         Dim networkkeyinherit As Byte() = Zensys.ZWave.FrameGenerator.Zw_SecuritySchemeInheritFrame(0)
-        Dim ret As ZW_ControllerConst.SEND_DATA_Status = ZW_ControllerConst.SEND_DATA_Status.Unset
-        ret = ZW_SendDataSecure(nodeid, networkkeyinherit, Convert.ToByte(networkkeyinherit.Length), False)
-        Return ret
+        Return ZW_SendDataSecure(nodeid, networkkeyinherit, Convert.ToByte(networkkeyinherit.Length), False)
     End Function
 
     Friend Sub NetworkKeyExchangeKeySet(ByVal generate As Boolean, ByVal tempOctalKey As Byte())
@@ -210,9 +206,9 @@ Partial Friend Class ZWaveAPI
             ' byte exceeds &H77.
             For i As Integer = 0 To 15
                 If i < 10 Then
-                    tempbyte = CType(temporaryOctalExchangeKey(y) << 4, Byte)
+                    tempbyte = temporaryOctalExchangeKey(y) << 4
                     y += 1
-                    tempbyte = CType(tempbyte Or temporaryOctalExchangeKey(y), Byte)
+                    tempbyte = tempbyte Or temporaryOctalExchangeKey(y)
                     temporaryExchangeKey(i) = tempbyte
                     y += 1
                 Else
@@ -227,9 +223,9 @@ Partial Friend Class ZWaveAPI
                 Dim y As Integer = 0
                 For a As Integer = 0 To 15
                     If a < 10 Then
-                        tempbyte = CType(tempOctalKey(y) << 4, Byte)
+                        tempbyte = tempOctalKey(y) << 4
                         y += 1
-                        tempbyte = CType(tempbyte Or tempOctalKey(y), Byte)
+                        tempbyte = tempbyte Or tempOctalKey(y)
                         tempV7Key(a) = tempbyte
                         y += 1
                     Else

@@ -92,7 +92,7 @@ Partial Class ZWaveAPI
                     ProcError = True : Exit Sub
             End Select
 
-            Dim término As Boolean
+            Dim Succeeded As Boolean
 
             ' The first Select already returns on its own failures, so this only fires when
             ' ProcError was left True by the caller or an earlier run. Reset it before reusing the
@@ -112,7 +112,7 @@ Partial Class ZWaveAPI
                     ' Terminates the remove protocol even when no response exists.
                     mvarAPI.RemoveProtocolTerminate()
 
-                    término = True
+                    Succeeded = True
 
                 Case eAddRemRep_Op.Remove_Node_from_Network
                     OpRet = mvarAPI.FUNC_ID_ZW_RemoveNodeFromNetwork
@@ -130,9 +130,9 @@ Partial Class ZWaveAPI
 
 
                     If OpResponse.Error_Abort Then
-                        término = False
+                        Succeeded = False
                     Else
-                        término = True
+                        Succeeded = True
                     End If
 
                 Case eAddRemRep_Op.Add_Node_to_Network_ABORT
@@ -161,7 +161,7 @@ Partial Class ZWaveAPI
                     ' Runs on every add abort, whether or not a specific ID was found.
                     mvarAPI.AddProtocolWaitForFinish(1)
 
-                    término = True
+                    Succeeded = True
 
                 Case eAddRemRep_Op.Add_Node_to_Network, eAddRemRep_Op.Add_Node_to_Network_Replicate_Send
                     ' Every Exit Select on the error paths below jumps past AddProtocolTerminate,
@@ -176,12 +176,12 @@ Partial Class ZWaveAPI
                     If OpResponse Is Nothing Then ProcError = True : Exit Select
 
                     If OpResponse.Error_Abort Then
-                        término = False
+                        Succeeded = False
                     Else
-                        término = True
+                        Succeeded = True
                     End If
 
-                    If término AndAlso OpResponse.StatusReturn.ADD_NODE_NETWORK_Status = ZW_ControllerConst.ADD_NODE_NETWORK_Status.ADD_NODE_STATUS_DONE Then
+                    If Succeeded AndAlso OpResponse.StatusReturn.ADD_NODE_NETWORK_Status = ZW_ControllerConst.ADD_NODE_NETWORK_Status.ADD_NODE_STATUS_DONE Then
                         ' Only the first completed add with class data is saved. An existing
                         ' NewRoot is kept.
                         If NewRoot Is Nothing AndAlso Not OpResponse.ADD_NODE_Classes Is Nothing Then SaveNewRoot(OpResponse)
@@ -199,11 +199,11 @@ Partial Class ZWaveAPI
                     OpResponse = mvarAPI.Response(OpRet)
                     If OpResponse Is Nothing Then ProcError = True : Exit Select
                     If OpResponse.Error_Abort Then
-                        término = False
+                        Succeeded = False
                     Else
-                        término = True
+                        Succeeded = True
                     End If
-                    If término Then
+                    If Succeeded Then
                         ' At PROTOCOL_DONE the root is saved whenever the node ID is above 0 and
                         ' classes are present, replacing any existing NewRoot. The
                         ' ADD_NODE_STATUS_DONE branch below saves only when NewRoot is still
@@ -242,7 +242,7 @@ Partial Class ZWaveAPI
 
                     mvarAPI.ControllerChangeProtocolTerminate()
 
-                    término = True
+                    Succeeded = True
 
                 Case eAddRemRep_Op.Set_Learn_Replicate_Receive
 
@@ -255,11 +255,11 @@ Partial Class ZWaveAPI
                     OpResponse = mvarAPI.Response(OpRet)
                     If OpResponse Is Nothing Then ProcError = True : Exit Select
                     If OpResponse.Error_Abort Then
-                        término = False
+                        Succeeded = False
                     Else
-                        término = True
+                        Succeeded = True
                     End If
-                    If término Then
+                    If Succeeded Then
                         If Not OpResponse.Error_Abort AndAlso OpResponse.StatusReturn.LEARN_MODE_Status = ZW_ControllerConst.LEARN_MODE_Status.LEARN_MODE_DONE Then
                             If OpResponse.StatusReturn.SET_LEARN_MODE_NodeID > 0 AndAlso Not OpResponse.ADD_NODE_Classes Is Nothing Then
                                 SaveNewRoot(OpResponse)
@@ -289,7 +289,7 @@ Partial Class ZWaveAPI
                     End If
 
                     mvarAPI.LearnModeProtocolTerminate()
-                    término = True
+                    Succeeded = True
 
 
             End Select

@@ -34,7 +34,7 @@ Partial Friend Class ZWaveAPI
                 If gDebugLog Then LogDebug(": RESPONSE: ZW_GET_NODE_PROTOCOL_INFO, Frame=" & Debug_Frame(Frame))
 
 
-                Dim R As Response_Frame_Object = CType(Response(keyResponse), Response_Frame_Object)
+                Dim R As Response_Frame_Object = Response(keyResponse)
                 If R IsNot Nothing Then
                     If R.FuncID = FUNC.ZW_GET_NODE_PROTOCOL_INFO Then
 
@@ -172,7 +172,7 @@ Partial Friend Class ZWaveAPI
             ElseIf RR = ZW_ControllerConst.RR.Response Then
                 If gDebugLog Then LogDebug(": RESPONSE: ZW_GET_RANDOM, Frame=" & Debug_Frame(Frame))
 
-                Dim R As Response_Frame_Object = CType(Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)), Response_Frame_Object)
+                Dim R As Response_Frame_Object = Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0))
                 If R IsNot Nothing Then
                     If R.FuncID = FUNC.ZW_GET_RANDOM Then
 
@@ -276,7 +276,7 @@ Partial Friend Class ZWaveAPI
 				 If gDebugLog Then LogDebug(": RESPONSE: SERIAL_API_GET_INIT_DATA, Frame=" & Debug_Frame(Frame))
 
 
-				 Dim R As Response_Frame_Object = CType(Response(ResponseKey(FUNC.SERIAL_API_GET_INIT_DATA, 0)), Response_Frame_Object)
+				 Dim R As Response_Frame_Object = Response(ResponseKey(FUNC.SERIAL_API_GET_INIT_DATA, 0))
 				 If R IsNot Nothing Then
 					 If R.FuncID = FUNC.SERIAL_API_GET_INIT_DATA Then
 
@@ -423,7 +423,7 @@ Partial Friend Class ZWaveAPI
 
             If RR = ZW_ControllerConst.RR.Request Then
                 If gDebugLog Then LogDebug(": REQUEST: STORE_NODEINFO, Frame=" & Debug_Frame(Frame))
-                Dim R As Response_Frame_Object = CType(Response(keyResponse), Response_Frame_Object)
+                Dim R As Response_Frame_Object = Response(keyResponse)
                 If R IsNot Nothing AndAlso R.FuncID = FUNC.ZW_STORE_NODEINFO Then
                     R.Frame = Frame
                     R.Received = True
@@ -436,7 +436,7 @@ Partial Friend Class ZWaveAPI
 			 ElseIf RR = ZW_ControllerConst.RR.Response Then
 
 				 If gDebugLog Then LogDebug(": RESPONSE: STORE_NODEINFO, Frame=" & Debug_Frame(Frame))
-				 Dim R As Response_Frame_Object = CType(Response(keyResponse), Response_Frame_Object)
+				 Dim R As Response_Frame_Object = Response(keyResponse)
 				 If R IsNot Nothing AndAlso R.FuncID = FUNC.ZW_STORE_NODEINFO Then
 
 					 R.Frame = Frame

@@ -516,7 +516,7 @@ Partial Friend Class ZWaveAPI
                 ' as the key's node part. The length test makes sure Frame(4) exists for the
                 ' status read below. Any mismatch leaves nodeid at 0 and the frame is dropped, so
                 ' a real value of 0 is never matched either.
-                If Frame.Length > 4 AndAlso Frame(2) = Convert.ToByte(fkey) AndAlso Frame(1) = 0 Then
+                If Frame.Length > 4 AndAlso Frame(2) = fkey AndAlso Frame(1) = 0 Then
                     nodeid = Frame(3)
                 End If
 

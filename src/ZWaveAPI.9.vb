@@ -728,7 +728,7 @@ Partial Friend Class ZWaveAPI
 
             ' MultiChannel always goes first. The loop skips it and No_Operation and adds each
             ' supported class only once.
-            Add_CC_List.Add(Convert.ToByte(CByte(Zensys.ZWave.CommandClasses.Types.MultiChannel)))
+            Add_CC_List.Add(CByte(Zensys.ZWave.CommandClasses.Types.MultiChannel))
 
             For Each cmd As Zensys.ZWave.CommandClasses.Types In [Enum].GetValues(GetType(Zensys.ZWave.CommandClasses.Types))
                 ' Convert.ToByte throws OverflowException for any command-class value above 255,

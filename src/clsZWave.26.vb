@@ -397,7 +397,7 @@ Partial Class clsZwave
 
             Set_Wake_Up_Required = True
             ' Or evaluates both CheckClass calls, not stopping after the first True.
-            Set_Association_Required = zd.ZWRoot.CheckClass(CType(133, CommandClasses.Types)) Or zd.ZWRoot.CheckClass(CType(142, CommandClasses.Types))
+            Set_Association_Required = zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_ASSOCIATION) Or zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
 
             If Set_Association_Required Then
                 If zd.API.App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(zd, 1, NoQueue, False) = False Then

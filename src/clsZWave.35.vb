@@ -676,7 +676,7 @@ SkipMulticast:
     End Function
 
     Private Function Count_Device_Command_Classes(ByRef zd As clsZWaveDevice) As Integer
-        Dim z5 As Integer
+        Dim DeviceClassCount As Integer
         Dim zNet As clsZWNetwork_V3dot0
         Dim NodeID As Byte
 
@@ -692,7 +692,7 @@ SkipMulticast:
         NodeID = zd.Node_ID
         If ZWave_Utils.InvalidNode(NodeID) Then Return 0
 
-        z5 = 0
+        DeviceClassCount = 0
         Dim SkipAlarm As Boolean = False
         ' A manufacturer ID below 1 always sets SkipAlarm. For manufacturer 26, a binary switch, a
         ' multilevel switch or node type 18 also sets it.
@@ -709,7 +709,7 @@ SkipMulticast:
             End If
         End If
 
-        z5 = Count_Device_Command_Classes(zNet, NodeID, SkipAlarm, zd.ZWRoot.Manufacturer_ID)
+        DeviceClassCount = Count_Device_Command_Classes(zNet, NodeID, SkipAlarm, zd.ZWRoot.Manufacturer_ID)
 
         ' Now add the numbers of Multi Instances (MI) or Multi Channels (MC) of the device.
         ' Note that we are typically but not always MI or MC...
@@ -738,15 +738,15 @@ SkipMulticast:
         Dim iUseEPCount As Integer = EndPointCount
         ' This takes the larger of the device class count and the endpoint count, not their sum.
         ' For example, 2 device classes and 4 endpoints give 4.
-        If iUseEPCount > z5 Then z5 = iUseEPCount
+        If iUseEPCount > DeviceClassCount Then DeviceClassCount = iUseEPCount
 
-        Return z5
+        Return DeviceClassCount
 
 
     End Function
 
     Private Function Count_Device_Command_Classes(ByRef CD As clsDevicesInfo) As Integer
-        Dim z5 As Integer
+        Dim DeviceClassCount As Integer
         Dim NodeID As Byte
         Dim zNet As clsZWNetwork_V3dot0
 
@@ -762,7 +762,7 @@ SkipMulticast:
         ' object, not from the root record.
         If Not zNet.Classes_Present(NodeID) And Not zNet.Secure_Classes_Present(NodeID) Then Return 0
 
-        z5 = 0
+        DeviceClassCount = 0
 
         Dim SkipAlarm As Boolean = False
         If CD.Manufacturer_ID < 1 Then SkipAlarm = True
@@ -777,7 +777,7 @@ SkipMulticast:
             End If
         End If
 
-        z5 = Count_Device_Command_Classes(zNet, NodeID, SkipAlarm, CInt(CD.Manufacturer_ID))
+        DeviceClassCount = Count_Device_Command_Classes(zNet, NodeID, SkipAlarm, CInt(CD.Manufacturer_ID))
 
         ' Now add the numbers of Multi Instances (MI) or Multi Channels (MC) of the device.
         ' Note that we are typically but not always MI or MC...
@@ -785,9 +785,9 @@ SkipMulticast:
         Dim iUseEPCount As Integer = CD.ChildClassesCount
         ' As in the other overload, the child class count replaces the class count only when it is
         ' larger. It is never added to it.
-        If iUseEPCount > z5 Then z5 = iUseEPCount
+        If iUseEPCount > DeviceClassCount Then DeviceClassCount = iUseEPCount
 
-        Return z5
+        Return DeviceClassCount
 
     End Function
 

@@ -93,8 +93,8 @@ Partial Friend Class clsZwave
     End If
     Return CommandClasses.Types.COMMAND_CLASS_MARK
   End Function
-  Friend Function Get_Alarm_Sensor_Type_String(ASS As ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES, ByRef cd As clsDevicesInfo) As String
-    Select Case ASS
+  Friend Function Get_Alarm_Sensor_Type_String(AlarmType As ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES, ByRef cd As clsDevicesInfo) As String
+    Select Case AlarmType
       Case ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES.CO_ALARM
         Return "Carbon Monoxide Alarm"
       Case ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES.CO2_ALARM
@@ -123,8 +123,8 @@ Partial Friend Class clsZwave
         Return "Unknown Type"
     End Select
   End Function
-  Friend Function Get_Notification_Type_String(ASS As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE, ByRef cd As clsDevicesInfo) As String
-    Select Case ASS
+  Friend Function Get_Notification_Type_String(NotificationType As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE, ByRef cd As clsDevicesInfo) As String
+    Select Case NotificationType
       Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.First
         Return "(First Supported Notification)"
       Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Access_Control
@@ -677,11 +677,9 @@ Partial Friend Class clsZwave
         ByteBuf(3) = CByte(dv.ZWRoot.Manufacturer_Prod_ID And &HFF)
 
         'we have the high byte, low byte for type and ID
-        Dim ByteString As String = ""
         ' The four bytes, type high and low then ID high and low, are read as ASCII text. Any
         ' byte above 127 comes out as "?".
-        ByteString = System.Text.Encoding.ASCII.GetString(ByteBuf)
-        Return ByteString
+        Return System.Text.Encoding.ASCII.GetString(ByteBuf)
       Catch ex As Exception
         Return Nothing
       End Try

@@ -615,7 +615,7 @@ SNL_END_1:
             If do_error = False Then
                 ' Converts only when the reported scale disagrees with gGlobalTempScaleF.
                 ' ccs_Scale is then set to 1 for Fahrenheit and 0 for Celsius.
-                If CBool(gGlobalTempScaleF = True) And sScaleText.Trim.ToLower = "c" Then
+                If gGlobalTempScaleF = True And sScaleText.Trim.ToLower = "c" Then
 
                     iStatus = Util.Convert_C_to_F(iStatus, sScaleText)
 
@@ -624,7 +624,7 @@ SNL_END_1:
                     dvChild.ZWData.ScaleText = sScaleText
                     dvChild.ZWData.ccs_Scale = 1
 
-                ElseIf CBool(gGlobalTempScaleF = False) And sScaleText.Trim.ToLower = "f" Then
+                ElseIf gGlobalTempScaleF = False And sScaleText.Trim.ToLower = "f" Then
 
                     iStatus = Util.Convert_F_to_C(iStatus, sScaleText)
 
@@ -777,7 +777,7 @@ SNL_END_1:
 
             ' The previous value is captured before the update below, because it decides
             ' do_commit.
-            iLast = CType(dvChild.devValue, Double)
+            iLast = dvChild.devValue
 
             ' Every nonzero value is stored as 255 with "Motion", whatever the manufacturer.
             If Value = 0 Then

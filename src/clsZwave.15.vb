@@ -73,7 +73,7 @@ Partial Class clsZwave
         ' NaN or Infinity text, not an exception.
         tmp = CType(ND_Optimized, Double) / CType(mCount, Double)
         ' Rounded to one decimal and then formatted. A ratio of 0.8333 prints as "83.3%".
-        out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+        out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
         Util.LogInfo("Since startup, ZHealth for " & NetName & " optimized " & ND_Optimized.ToString & " nodes out of " & mCount.ToString & " possible, resulting in " & out & " of the network being optimized fully or partially.",
                      Nothing, "#FFFFFF")
@@ -86,7 +86,7 @@ Partial Class clsZwave
         If ND_FullyOptimized > 0 Then
 
             tmp = CType(ND_FullyOptimized, Double) / CType(mCount, Double)
-            out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+            out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
             Util.LogInfo("Since startup, ZHealth for " & NetName & " fully optimized " & ND_FullyOptimized.ToString & " nodes out of " & mCount.ToString & " possible, resulting in " & out & " of the network being fully optimized.",
                          Nothing, "#FFFFFF")
@@ -97,7 +97,7 @@ Partial Class clsZwave
 
         ' Example: 45 successes out of 50 attempts gives "90.0%".
         tmp = CType(RNNU_Successes, Double) / CType(Req_Optimization, Double)
-        out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+        out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
         Util.LogInfo("Since startup, ZHealth for " & NetName & " performed " & Req_Optimization.ToString & " optimizations of which " & RNNU_Failures.ToString & " failed and " & RNNU_Successes.ToString & " succeeded for a " & out & " success rate.",
                      Nothing, "#FFFFFF")
@@ -105,7 +105,7 @@ Partial Class clsZwave
         If gDebugLog Then Util.LogHealth("Since startup, ZHealth for " & NetName & " performed " & Req_Optimization.ToString & " optimizations of which " & RNNU_Failures.ToString & " failed and " & RNNU_Successes.ToString & " succeeded for a " & out & " success rate.")
 
         tmp = CType(NOP_Successes, Double) / CType(NOP_Transmitted, Double)
-        out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+        out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
         Util.LogInfo("Since startup, ZHealth for " & NetName & " sent " & NOP_Transmitted.ToString & " ""Null Operation"" commands of which " & NOP_Failures.ToString & " failed and " & NOP_Successes.ToString & " succeeded for a " & out & " success rate.",
                      Nothing, "#FFFFFF")
@@ -166,7 +166,7 @@ Partial Class clsZwave
         Next
 
         tmp = (CType(ND_Optimized, Double) / CType(mCount, Double))
-        out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+        out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
         Util.LogInfo("ZHealth for (" & NetName & ") optimized " & ND_Optimized.ToString & " nodes out of " & mCount.ToString & " possible, resulting in " & out & " of the network being optimized fully or partially.",
                      Nothing, "#9933FF")
@@ -176,7 +176,7 @@ Partial Class clsZwave
         If ND_FullyOptimized > 0 Then
 
             tmp = (CType(ND_FullyOptimized, Double) / CType(mCount, Double))
-            out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+            out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
             Util.LogInfo("ZHealth for (" & NetName & ") fully optimized " & ND_FullyOptimized.ToString & " nodes out of " & mCount.ToString & " possible, resulting in " & out & " of the network being fully optimized.",
                          Nothing, "#9933FF")
@@ -186,7 +186,7 @@ Partial Class clsZwave
         End If
 
         tmp = (CType(RNNU_Successes, Double) / CType(Req_Optimization, Double))
-        out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+        out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
         Util.LogInfo("ZHealth for (" & NetName & ") performed " & Req_Optimization.ToString & " optimizations of which " & RNNU_Failures.ToString & " failed and " & RNNU_Successes.ToString & " succeeded for a " & out & " success rate.",
                      Nothing, "#9933FF")
@@ -194,7 +194,7 @@ Partial Class clsZwave
         If gDebugLog Then Util.LogHealth("ZHealth for (" & NetName & ") performed " & Req_Optimization.ToString & " optimizations of which " & RNNU_Failures.ToString & " failed and " & RNNU_Successes.ToString & " succeeded for a " & out & " success rate.")
 
         tmp = (CType(NOP_Successes, Double) / CType(NOP_Transmitted, Double))
-        out = Format(Math.Round(CType((tmp * 100), Double), 1), "#0.0") & "%"
+        out = Format(Math.Round(tmp * 100, 1), "#0.0") & "%"
 
         Util.LogInfo("ZHealth for (" & NetName & ") sent " & NOP_Transmitted.ToString & " ""Null Operation"" commands of which " & NOP_Failures.ToString & " failed and " & NOP_Successes.ToString & " succeeded for a " & out & " success rate.",
                      Nothing, "#9933FF")

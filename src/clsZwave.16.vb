@@ -213,8 +213,8 @@ Partial Friend Class clsZwave
         If colDevicesCreate.Count < 1 Then Exit Sub
 
         Dim tmpArr As String = ""
-        Dim colBezier As New SortedList
-        Dim FoundZip As Boolean = False
+        Dim MICheck As New SortedList
+        Dim DidMulti As Boolean = False
         Dim imgList As Zensys.ZWave.CommandClasses.Types()
         Dim thm_slist As New SortedList
         Dim zd_root As clsZWaveDataV3dot0
@@ -263,13 +263,13 @@ Partial Friend Class clsZwave
                 Try
                     ' Per-node working state is reset so values from the previous node cannot
                     ' carry over.
-                    If colBezier Is Nothing Then
-                        colBezier = New SortedList
+                    If MICheck Is Nothing Then
+                        MICheck = New SortedList
                     Else
-                        colBezier.Clear()
+                        MICheck.Clear()
                     End If
 
-                    FoundZip = False
+                    DidMulti = False
 
                     imgList = Nothing
                     If thm_slist Is Nothing Then
@@ -345,7 +345,7 @@ Partial Friend Class clsZwave
 
                                         End Try
 
-                                        Dim rval2 As Boolean = Devices_06_XDS_NodeClassFeatures_Multi_INSTANCE(ii, imgList, FoundZip, NoQueue, SyncScanType, Res)
+                                        Dim rval2 As Boolean = Devices_06_XDS_NodeClassFeatures_Multi_INSTANCE(ii, imgList, DidMulti, NoQueue, SyncScanType, Res)
                                         If rval2 = False Then
                                             d.StopCreate = True
                                             Try
@@ -394,7 +394,7 @@ Partial Friend Class clsZwave
                                             Catch ex As Exception
 
                                             End Try
-                                            rval2 = Devices_06_XDS_NodeClassFeatures_Multi_CHANNEL(ii, imgList, FoundZip, NoQueue, SyncScanType, Res)
+                                            rval2 = Devices_06_XDS_NodeClassFeatures_Multi_CHANNEL(ii, imgList, DidMulti, NoQueue, SyncScanType, Res)
                                         Else
                                             'MULTI_INSTANCE &H60
                                             Try
@@ -403,7 +403,7 @@ Partial Friend Class clsZwave
                                             Catch ex As Exception
 
                                             End Try
-                                            rval2 = Devices_06_XDS_NodeClassFeatures_Multi_INSTANCE(ii, imgList, FoundZip, NoQueue, SyncScanType, Res)
+                                            rval2 = Devices_06_XDS_NodeClassFeatures_Multi_INSTANCE(ii, imgList, DidMulti, NoQueue, SyncScanType, Res)
                                         End If
 
                                         If rval2 = False Then
@@ -441,7 +441,7 @@ Partial Friend Class clsZwave
                     ' Every Continue For in this loop jumps past the write-back at the end of the
                     ' loop body. That is why each branch that changes d and then continues stores
                     ' it into colDevicesCreate first. This branch creates children only for
-                    ' classes 70 and 128, then skips the wake-up, FoundZip and class-count steps
+                    ' classes 70 and 128, then skips the wake-up, DidMulti and class-count steps
                     ' for the node.
                     If d.ZWRoot.GenericType = 8 Then
                         'Thermostat
@@ -582,10 +582,10 @@ Partial Friend Class clsZwave
                     End If
 
 
-                    ' FoundZip is only changed by the multi-instance and multi-channel calls
+                    ' DidMulti is only changed by the multi-instance and multi-channel calls
                     ' above. When it is set, the class-count creation below is skipped for this
                     ' node.
-                    If FoundZip Then
+                    If DidMulti Then
                         Try
                             colDevicesCreate(ii) = d
                         Catch ex As Exception
@@ -598,7 +598,7 @@ Partial Friend Class clsZwave
                     ' helper, and exactly one goes through the single-class path.
                     If cnt = 0 Then Continue For 'this should never happen 
                     If cnt > 1 Then
-                        Devices_06_XDS_NodeClassFeatures_Util_NonMulti(ii, imgList, colBezier, NoQueue, SyncScanType, Res)
+                        Devices_06_XDS_NodeClassFeatures_Util_NonMulti(ii, imgList, MICheck, NoQueue, SyncScanType, Res)
                     Else 'SINGLE CLASS
                         zwct = Me.Get_Single_Device_Command_Class(d)
                         ' On generic type 1 or 2 with no class list present, class 239 is treated

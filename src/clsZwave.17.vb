@@ -187,7 +187,7 @@ Partial Class clsZwave
         If CD Is Nothing Then Return False
         If Res IsNot Nothing Then If Res.Abort Then Return False
 
-        Dim httpan As ZWaveAPI = Nothing
+        Dim NodeIF As ZWaveAPI = Nothing
         LogDebug("Devices_06_NodeClassFeatures_Multi_CHANNEL")
         Try
 
@@ -216,12 +216,12 @@ Partial Class clsZwave
                 MyNetwork.Multi_Channel_Endpoints(CD.Node_ID) = CD.Multi_Channel_Endpoints
             Else
                 ' Get the number of end-points first
-                httpan = Globals.DM.GetNodeIF(CD.Node_ID, MyNetwork.HomeID)
+                NodeIF = Globals.DM.GetNodeIF(CD.Node_ID, MyNetwork.HomeID)
                 ' The end point report is read by position: byte 0 must be the MULTI_CHANNEL_V2
                 ' class, byte 1 the report command 8, and byte 3 holds the count in its low 7
                 ' bits. For example, 133 And 127 gives 5 end points, so the count is never above
                 ' 127.
-                Dim EndPoint_Result As Byte() = httpan.App.MULTI_CHANNEL_MULTI_CHANNEL_END_POINT_GET(CD.Node_ID)
+                Dim EndPoint_Result As Byte() = NodeIF.App.MULTI_CHANNEL_MULTI_CHANNEL_END_POINT_GET(CD.Node_ID)
                 If EndPoint_Result Is Nothing Then Return False
                 If EndPoint_Result.Length < 4 Then Return False
                 If EndPoint_Result(0) <> CommandClassType.MULTI_CHANNEL_V2 Then Return False
@@ -256,13 +256,13 @@ Partial Class clsZwave
             For EPCount As Byte = 1 To Endpoints
                 ' Get the MULTI_CHANNEL class capabilities for this particular
                 ' end-point
-                httpan = Globals.DM.GetNodeIF(CD.Node_ID, MyNetwork.HomeID)
+                NodeIF = Globals.DM.GetNodeIF(CD.Node_ID, MyNetwork.HomeID)
                 ' Power strip end points 5 and 6 are not queried. They reuse the last report that
                 ' passed the length check, which may belong to an earlier end point.
                 If EPCount > 4 AndAlso IsAEONEnergyPowerStrip(CD) Then
                     CapReport = LastCapReport
                 Else
-                    CapReport = httpan.App.MULTI_CHANNEL_MULTI_CHANNEL_CAPABILITY_GET(CD.Node_ID, EPCount)
+                    CapReport = NodeIF.App.MULTI_CHANNEL_MULTI_CHANNEL_CAPABILITY_GET(CD.Node_ID, EPCount)
                 End If
                 ' End points with a missing or short report get no caps entry and no children.
                 If CapReport Is Nothing Then Continue For
@@ -443,7 +443,7 @@ Partial Class clsZwave
         If Classes.Length < 1 Then Return True
         Dim sEndpointInformation As String = ""
 
-        Dim httpan As ZWaveAPI = Nothing
+        Dim NodeIF As ZWaveAPI = Nothing
 
         ' Begin session
         Try
@@ -471,8 +471,8 @@ Partial Class clsZwave
                 Try
                     ' Find the command class which supports MULTI_INSTANCE
                     ' No more try catch here so errors can be reported
-                    httpan = Globals.DM.GetNodeIF(CD.Node_ID, MyNetwork.HomeID)
-                    Dim MI() As Byte = httpan.App.MULTI_INSTANCE_MULTI_INSTANCE_GET(CD.Node_ID, Classes(Index))
+                    NodeIF = Globals.DM.GetNodeIF(CD.Node_ID, MyNetwork.HomeID)
+                    Dim MI() As Byte = NodeIF.App.MULTI_INSTANCE_MULTI_INSTANCE_GET(CD.Node_ID, Classes(Index))
                     ' A missing, short or unexpected report skips this class entirely, so it gets
                     ' neither instance children nor the non-instance fallback below.
                     If MI Is Nothing OrElse MI.Length < 4 OrElse MI(0) <> 96 OrElse MI(1) <> 5 Then

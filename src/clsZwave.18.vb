@@ -79,11 +79,11 @@ Partial Class clsZwave
 			' Finds the first existing device for meter types 1 to 3 and scale bits 1, 2, 4 ... 64
 			' (2^0 to 2^6). Its stored command class version is used so the node need not be
 			' asked.
-			For IsThisAnENUMValue As Byte = 1 To 3
-				For DevToFind As Byte = 0 To 6
-					Dim MyBitValue As Integer = 2 ^ DevToFind
+			For MeterType As Byte = 1 To 3
+				For ScaleBit As Byte = 0 To 6
+					Dim MyBitValue As Integer = 2 ^ ScaleBit
 					parent_dev = Nothing
-					parent_dev = Find_Associated_Device_by_ccType_Type_Scale(DevicesInfo.Node_ID, ccType, Instance, IsThisAnENUMValue, MyBitValue)
+					parent_dev = Find_Associated_Device_by_ccType_Type_Scale(DevicesInfo.Node_ID, ccType, Instance, MeterType, MyBitValue)
 					If parent_dev IsNot Nothing Then Exit For
 				Next
 				If parent_dev IsNot Nothing Then Exit For
@@ -94,12 +94,12 @@ Partial Class clsZwave
 			' Version 0 means no existing device supplied a version.
 			If parent_DevicesCC_Ver = 0 Then 'not yet created, so get this from the node under query
 				'is the source Secure?
-				Dim dwaveNodeIsSecure As Boolean = False
+				Dim NodeIsSecure As Boolean = False
 				If MyNetwork IsNot Nothing Then
-					If MyNetwork.NodeSupportsClass(DevicesInfo.Node_ID, CType(152, Types)) Then dwaveNodeIsSecure = True 'this is the hex code for the security protocol
+					If MyNetwork.NodeSupportsClass(DevicesInfo.Node_ID, CType(152, Types)) Then NodeIsSecure = True 'this is the hex code for the security protocol
 				End If
 				hsMyInterface = DM.GetNodeIF(DevicesInfo.Node_ID, MyNetwork.HomeID)
-				parent_DevicesCC_Ver = hsMyInterface.App.VERSION_VERSION_COMMAND_CLASS_GET(DevicesInfo.Node_ID, ccType, dwaveNodeIsSecure)
+				parent_DevicesCC_Ver = hsMyInterface.App.VERSION_VERSION_COMMAND_CLASS_GET(DevicesInfo.Node_ID, ccType, NodeIsSecure)
 				' 255 is the failure result of the version query. Nothing for METER is built then.
 				If parent_DevicesCC_Ver = 255 Then Exit Sub
 			End If
@@ -309,12 +309,12 @@ Partial Class clsZwave
 			If NewZWaveV3_Obj.CommandClass_Version = 0 And NewZWaveV3_Obj.GotCCVersion = False Then
 
 				'is the source Secure?
-				Dim dwaveNodeIsSecure As Boolean = False
+				Dim NodeIsSecure As Boolean = False
 				If MyNetwork IsNot Nothing Then
-					If MyNetwork.NodeSupportsClass(DevicesInfo.Node_ID, CType(152, Types)) Then dwaveNodeIsSecure = True 'this is the hex code for the security protocol
+					If MyNetwork.NodeSupportsClass(DevicesInfo.Node_ID, CType(152, Types)) Then NodeIsSecure = True 'this is the hex code for the security protocol
 				End If
 				hsMyInterface = DM.GetNodeIF(DevicesInfo.Node_ID, MyNetwork.HomeID)
-				ccVer = hsMyInterface.App.VERSION_VERSION_COMMAND_CLASS_GET(DevicesInfo.Node_ID, Proc_CCType, dwaveNodeIsSecure)
+				ccVer = hsMyInterface.App.VERSION_VERSION_COMMAND_CLASS_GET(DevicesInfo.Node_ID, Proc_CCType, NodeIsSecure)
 				' On a failed query the entry for this type and scale is removed, so no device is
 				' built for it.
 				If ccVer = 255 Then
@@ -416,18 +416,18 @@ Partial Class clsZwave
 			End If
 
 			' This value, not the stored version, is what every handler below receives.
-			Dim CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE As Byte = NewZWaveV3_Obj.CommandClass_Version
+			Dim ccVer As Byte = NewZWaveV3_Obj.CommandClass_Version
 			If NewZWaveV3_Obj.CommandClass_Version = 0 And NewZWaveV3_Obj.GotCCVersion = False Then
 				' Nodes matched by this check are given version 1 without asking the node.
 				If IsHSM100WithoutCCVersion(DevicesInfo) Then
 					''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 					'THIS HAS BEEN VERIFIED AS OUTDATED AND NOT NEEDED ANYMORE
 					''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-					CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE = 1
+					ccVer = 1
 					NewZWaveV3_Obj.GotCCVersion = True
-					NewZWaveV3_Obj.CommandClass_Version = CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE
+					NewZWaveV3_Obj.CommandClass_Version = ccVer
 					Try
-						hsMyInterface.MyNetwork.CCVersion(DevicesInfo.Node_ID, NewZWaveV3_Obj.CommandClass) = CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE
+						hsMyInterface.MyNetwork.CCVersion(DevicesInfo.Node_ID, NewZWaveV3_Obj.CommandClass) = ccVer
 					Catch exUpdate_CCver As Exception
 					End Try
 					DevicesInfo(ccType, NewZWaveV3_Obj.CommandClass_Instance, NewZWaveV3_Obj.ccs_Type, NewZWaveV3_Obj.ccs_SubType, NewZWaveV3_Obj.ccs_Scale) = NewZWaveV3_Obj
@@ -435,15 +435,15 @@ Partial Class clsZwave
 					hsMyInterface = DM.GetNodeIF(DevicesInfo.Node_ID, MyNetwork.HomeID)
 					' This query always passes False for security, unlike the METER routine, which
 					' checks class 152 first.
-					CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE = hsMyInterface.App.VERSION_VERSION_COMMAND_CLASS_GET(DevicesInfo.Node_ID, ccType, False)
+					ccVer = hsMyInterface.App.VERSION_VERSION_COMMAND_CLASS_GET(DevicesInfo.Node_ID, ccType, False)
 					' On 255 the stored version stays 0 and GotCCVersion stays False, so a later
 					' scan asks again. The local still holds 255, and the handlers receive that
 					' value.
-					If CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE <> 255 Then
+					If ccVer <> 255 Then
 						NewZWaveV3_Obj.GotCCVersion = True
-						NewZWaveV3_Obj.CommandClass_Version = CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE
+						NewZWaveV3_Obj.CommandClass_Version = ccVer
 						Try
-							hsMyInterface.MyNetwork.CCVersion(DevicesInfo.Node_ID, NewZWaveV3_Obj.CommandClass) = CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE
+							hsMyInterface.MyNetwork.CCVersion(DevicesInfo.Node_ID, NewZWaveV3_Obj.CommandClass) = ccVer
 						Catch exUpdateCCversion_0 As Exception
 
 						End Try
@@ -461,7 +461,7 @@ Partial Class clsZwave
 				Case Types.APPLICATION_STATUS
 				Case Types.BARRIER_OPERATOR '
 					'Ver 3 appears complete.  A support object might have been available.  (low by 63, high by 4)
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_BARRIER_OPERATOR(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_BARRIER_OPERATOR(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Types.BASIC_WINDOW_COVERING
 				Case Types.SCREEN_MD
 				Case Types.BATTERY
@@ -477,7 +477,7 @@ Partial Class clsZwave
 					End If
 				Case Types.SWITCH_MULTILEVEL
 					' The handler runs only when DevicesInfo lists SWITCH_MULTILEVEL for the node.
-					If DevicesInfo.CheckClass(Types.SWITCH_MULTILEVEL) Then Devices_06_XDS_NodeClassFeatures_ClassUtil_SWITCH_MULTILEVEL(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					If DevicesInfo.CheckClass(Types.SWITCH_MULTILEVEL) Then Devices_06_XDS_NodeClassFeatures_ClassUtil_SWITCH_MULTILEVEL(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				' The METER handler gets neither NewZWaveV3_Obj nor the version resolved here. It
 				' finds its own version and support data.
 				Case Types.METER
@@ -485,11 +485,11 @@ Partial Class clsZwave
 					Devices_06_XDS_NodeClassFeatures_ClassUtil_METER(CDIndex, ccType, NoQueue, SyncScanType, Res, Instance)
 				Case Types.NOTIFICATION
 					'Ver 4 appears complete
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_NOTIFICATION(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_NOTIFICATION(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Types.THERMOSTAT_MODE, Types.THERMOSTAT_OPERATING_STATE, Types.THERMOSTAT_SETPOINT, Types.THERMOSTAT_FAN_MODE, Types.THERMOSTAT_FAN_STATE, Types.CLIMATE_CONTROL_SCHEDULE, Types.THERMOSTAT_SET_BACK
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_THERMOSTAT(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_THERMOSTAT(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Types.SCENE_CONTROLLER_CONF
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_SCENE_CONTROLLER_CONF(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_SCENE_CONTROLLER_CONF(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Types.SENSOR_BINARY, Types.SENSOR_MULTILEVEL, Types.SENSOR_ALARM
 					'"ProcCCObj.NodeAndClass" is a ZWSupportedCommandClass, most likely, this will be a ZWSupportedSensorBinary (of ZWSupportedCommandClasses) object.  This (the sensor multillevel of sensor binary)
 					'is an object representing one single supported device for the binary or multilevel class.  For binary or multilevel, there is more
@@ -497,15 +497,15 @@ Partial Class clsZwave
 					'per endpoint or per node.  The ZWDataHas.InstanceID is to help identify the EndPoint, but not the sensor.  Binary or Multilevel may have up to 256 sub-classses. 
 					'It is possible that different endpoints will have different sets of sensors.  The only way to tell is to LOOP through all endpoints,
 					'and loop through all sensors for this node.  Then check for each particular endpoint to see if the sensor is supported by any given endpoint
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_SENSOR(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_SENSOR(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Types.CENTRAL_SCENE
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_CENTRAL_SCENE(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_CENTRAL_SCENE(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Zensys.ZWave.CommandClasses.Types.SIMPLE_AV_CONTROL
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_SIMPLE_AV_CONTROL(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_SIMPLE_AV_CONTROL(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Zensys.ZWave.CommandClasses.Types.COLOR_SWITCH
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_COLOR_CONTROL(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_COLOR_CONTROL(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 				Case Zensys.ZWave.CommandClasses.Types.IRRIGATION
-					Devices_06_XDS_NodeClassFeatures_ClassUtil_IRRIGATION(CDIndex, NewZWaveV3_Obj, ccType, CC_VER_MARKED_ZERO_100_PERCENT_PHYSICALLY_EXISTING_IN_NODE_TABLE_OUT_THERE, NoQueue, Instance, SyncScanType, Res)
+					Devices_06_XDS_NodeClassFeatures_ClassUtil_IRRIGATION(CDIndex, NewZWaveV3_Obj, ccType, ccVer, NoQueue, Instance, SyncScanType, Res)
 			End Select
 			' Write-back after dispatch, so changes made by the handlers stay in the list.
 			Try

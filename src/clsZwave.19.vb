@@ -147,7 +147,7 @@ Partial Friend Class clsZwave
                     If Not dvParent.Associations.AssGroupList Is Nothing Then
                         ' On the first button, a group list of exactly one entry is kept; any other
                         ' list, including no list, is cleared before the buttons' groups are added.
-                        If CType(dvParent.Associations.AssGroupList, Byte()).Count = 1 Then
+                        If dvParent.Associations.AssGroupList.Count = 1 Then
 
                         Else
                             dvParent.Associations.ClearAll()

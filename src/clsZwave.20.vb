@@ -42,8 +42,7 @@ Partial Friend Class clsZwave
 		' A pending abort on the controller function stops the scan before any device traffic.
 		If Not Res Is Nothing AndAlso Res.Abort = True Then Exit Sub
 
-		Dim s1 As String = "Devices_06_XDS_NodeClassFeatures_ClassUtil_DOOR_LOCK_LOGGING"
-		Util.LogDebug(s1, Nothing)
+		Util.LogDebug("Devices_06_XDS_NodeClassFeatures_ClassUtil_DOOR_LOCK_LOGGING", Nothing)
 		' now do the work							
 		Dim devIF As ZWaveAPI = Nothing
 		Try
@@ -91,8 +90,7 @@ Partial Friend Class clsZwave
 			End Try
 
 		Catch ex As Exception
-			Dim s As String = "Exception in Class SubDevice Creation for CC-DOOR_LOCK_LOGGING: " & ex.Message
-			Util.LogError(s, Nothing)
+			Util.LogError("Exception in Class SubDevice Creation for CC-DOOR_LOCK_LOGGING: " & ex.Message, Nothing)
 		End Try
 	End Sub
 
@@ -114,8 +112,7 @@ Partial Friend Class clsZwave
 		If CDI Is Nothing Then Exit Sub
 		If Not Res Is Nothing AndAlso Res.Abort = True Then Exit Sub
 
-		Dim s1 As String = "Devices_06_NodeClassFeatures_ClassUtil_COLOR_CONTROL"
-		Util.LogDebug(s1, Nothing)
+		Util.LogDebug("Devices_06_NodeClassFeatures_ClassUtil_COLOR_CONTROL", Nothing)
 		' now do the work							
 		Dim devIF As ZWaveAPI = Nothing
 		CI.CommandClass = ccType
@@ -255,8 +252,7 @@ Partial Friend Class clsZwave
 		If CDI Is Nothing Then Exit Sub
 		If Not Res Is Nothing AndAlso Res.Abort = True Then Exit Sub
 
-		Dim s1 As String = "Devices_06_XDS_NodeClassFeatures_ClassUtil_CENTRAL_SCENE"
-		Util.LogDebug(s1, Nothing)
+		Util.LogDebug("Devices_06_XDS_NodeClassFeatures_ClassUtil_CENTRAL_SCENE", Nothing)
 		' now do the work							
 		Dim devIF As ZWaveAPI = Nothing
 		Try
@@ -314,8 +310,7 @@ Partial Friend Class clsZwave
 
 			End Try
 		Catch ex As Exception
-			Dim s As String = "Exception in Class SubDevice Creation for CC-CENTRAL_SCENE: " & ex.Message
-			Util.LogError(s, Nothing)
+			Util.LogError("Exception in Class SubDevice Creation for CC-CENTRAL_SCENE: " & ex.Message, Nothing)
 		End Try
 	End Sub
 	''' <summary>
@@ -334,8 +329,7 @@ Partial Friend Class clsZwave
 		If CDI Is Nothing Then Exit Sub
 		If Not Res Is Nothing AndAlso Res.Abort = True Then Exit Sub
 
-		Dim s1 As String = "Devices_06_XDS_NodeClassFeatures_ClassUtil_IRRIGATION"
-		Util.LogDebug(s1, Nothing)
+		Util.LogDebug("Devices_06_XDS_NodeClassFeatures_ClassUtil_IRRIGATION", Nothing)
 		' now do the work							
 		Dim devIF As ZWaveAPI = Nothing
 		Try
@@ -372,8 +366,7 @@ Partial Friend Class clsZwave
 			' With no reply, the method returns before anything is stored, so the device record
 			' keeps its earlier data.
 			If Res_IrrInfo Is Nothing Then
-				Dim s As String = "Error getting Irrigation Info, cannot continue."
-				Util.LogDebug(s, Nothing)
+				Util.LogDebug("Error getting Irrigation Info, cannot continue.", Nothing)
 				Exit Sub
 			End If
 			CI.Support_Byte = Res_IrrInfo
@@ -394,8 +387,7 @@ Partial Friend Class clsZwave
 
 			End Try
 		Catch ex As Exception
-			Dim s As String = "Exception in Class SubDevice Creation for CC-IRRIGATION: " & ex.Message
-			Util.LogError(s, Nothing)
+			Util.LogError("Exception in Class SubDevice Creation for CC-IRRIGATION: " & ex.Message, Nothing)
 		End Try
 	End Sub
 
@@ -416,8 +408,7 @@ Partial Friend Class clsZwave
 		If CDI Is Nothing Then Exit Sub
 		If Not Res Is Nothing AndAlso Res.Abort = True Then Exit Sub
 
-		Dim s1 As String = "Devices_06_NodeClassFeatures_ClassUtil_SIMPLE_AV_CONTROL"
-		Util.LogDebug(s1, Nothing)
+		Util.LogDebug("Devices_06_NodeClassFeatures_ClassUtil_SIMPLE_AV_CONTROL", Nothing)
 		' now do the work							
 		Dim devIF As ZWaveAPI = Nothing
 		Try
@@ -445,8 +436,7 @@ Partial Friend Class clsZwave
 
 			End Try
 		Catch ex As Exception
-			Dim s As String = "Exception in Class SubDevice Creation for CC-SIMPLE_AV_CONTROL: " & ex.Message
-			Util.LogError(s, Nothing)
+			Util.LogError("Exception in Class SubDevice Creation for CC-SIMPLE_AV_CONTROL: " & ex.Message, Nothing)
 		End Try
 
 

@@ -120,9 +120,7 @@ Partial Class clsZwave
             ' whatever the node replied.
             If IsFortrezZWaterSensor_WWA02(CDI) Then
                 Dim tmpBTList As New List(Of ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE)
-                Dim NT As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE
-                NT = ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Water
-                tmpBTList.Add(NT)
+                tmpBTList.Add(ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Water)
                 Notification_Types = tmpBTList.ToArray
             Else
                 ' An existing list is kept unless a Full sync was requested. The node's reply is
@@ -212,47 +210,47 @@ Partial Class clsZwave
                                         ' Each enum value must fit in a byte. A larger value
                                         ' throws, and the catch below logs it and skips only this
                                         ' type.
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Home_Security
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_HOME_SECURITY))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Clock
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_CLOCK))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.CO
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_CO_ALARM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.CO2
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_CO2_ALARM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Emergency
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_EMERGENCY_ALARM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Heat
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_HEAT_ALARM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Power_Management
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_POWER_MANAGEMENT))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Smoke
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_SMOKE_ALARM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.System
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_SYSTEM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                                 Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Water
                                     For Each E In [Enum].GetValues(GetType(ZW_ConstantsEnums.NOTIFICATION_EVENT_WATER_ALARM))
-                                        tmpBAL.Add(Convert.ToByte(CType(E, Byte)))
+                                        tmpBAL.Add(CType(E, Byte))
                                     Next
                             End Select
                             Try

@@ -27,8 +27,7 @@ Partial Friend Class clsZwave
         ' known.
         If vByte < 3 AndAlso vByte <> 255 Then Return
         If Res IsNot Nothing AndAlso Res.Abort Then Return
-        Dim Name As String = "Devices_06_NodeClassFeatures_ClassUtil_SWITCH_MULTILEVEL"
-        Util.LogDebug(Name, Nothing, "")
+        Util.LogDebug("Devices_06_NodeClassFeatures_ClassUtil_SWITCH_MULTILEVEL", Nothing, "")
 
         ' Skip the query when a version above 2 and at least two support bytes are already stored,
         ' unless a full sync was requested.
@@ -38,7 +37,7 @@ Partial Friend Class clsZwave
 
         Dim N As ZWaveAPI = Nothing
         Try
-            N = CType(Globals.DM.GetNodeIF(tD.Node_ID, MyNetwork.HomeID), ZWaveAPI)
+            N = Globals.DM.GetNodeIF(tD.Node_ID, MyNetwork.HomeID)
 
             If vByte = 255 Then
                 ' vByte is passed by reference, so the caller also gets the version read here. If

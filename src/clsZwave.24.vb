@@ -50,7 +50,7 @@ Partial Friend Class clsZwave
 
         Dim HasEnergySensor As Boolean = False
         Dim UseCCDevName As Boolean = False
-        Dim T3 As String = ""
+        Dim TypeSuffix As String = ""
 
         Try
             Dim CCL As List(Of clsZWaveDataV3dot0) = CD.ChildClasses
@@ -421,9 +421,9 @@ Partial Friend Class clsZwave
                             ' If ccs_Type has no enum member, naming is skipped and the default
                             ' DevTypeName stays. If the mode name is defined but empty or
                             ' "undefined", the whole child is skipped.
-                            Dim Res1 As ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type = CType(Data.ccs_Type, ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type)
-                            If System.Enum.IsDefined(GetType(ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type), Res1) Then
-                                Dim OMN As String = ZWave_Utils.Thermostat_Setpoint_Mode_Name(Res1)
+                            Dim SetpointType As ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type = CType(Data.ccs_Type, ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type)
+                            If System.Enum.IsDefined(GetType(ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type), SetpointType) Then
+                                Dim OMN As String = ZWave_Utils.Thermostat_Setpoint_Mode_Name(SetpointType)
                                 If OMN Is Nothing Then OMN = ""
                                 If String.IsNullOrEmpty(OMN.Trim) OrElse OMN.ToLower.Contains("undefined") Then
                                     If gDebugLog Then
@@ -482,61 +482,61 @@ Partial Friend Class clsZwave
                         Case CommandClasses.Types.COMMAND_CLASS_SWITCH_BINARY
                             If IsLeakGopher(CD) Then
                                 DevName = "Water Valve"
-                                T3 = ""
+                                TypeSuffix = ""
                             ElseIf CD.ZWRoot.Manufacturer_ID = 335 And _
                         CD.Manufacturer_Prod_ID = 12597 And CD.Manufacturer_Prod_Type = 22345 Then
                                 ' Leaksmart II
                                 DevName = "Irrigation System Enable"
-                                T3 = ""
+                                TypeSuffix = ""
                             End If
 
                         Case CommandClasses.Types.COMMAND_CLASS_SENSOR_BINARY
 
                             ' Enum.ToString gives the member name, or the number as text when
-                            ' ccs_Type has no member. The product-specific cases below clear T3 so
+                            ' ccs_Type has no member. The product-specific cases below clear TypeSuffix so
                             ' their fixed names get no suffix.
-                            T3 = CType(Data.ccs_Type, ZW_ConstantsEnums.SENSOR_BINARY_SENSOR_TYPE).ToString
-                            If T3 = "Reserved" Then T3 = ""
+                            TypeSuffix = CType(Data.ccs_Type, ZW_ConstantsEnums.SENSOR_BINARY_SENSOR_TYPE).ToString
+                            If TypeSuffix = "Reserved" Then TypeSuffix = ""
 
                             Select Case CD.Manufacturer_ID
                                 Case 271        ' "Fibargroup"
                                     If CD.Manufacturer_Prod_Type = &H800 And (CD.Manufacturer_Prod_ID = &H2001 Or CD.Manufacturer_Prod_ID = &H1001) Then
                                         ' Product ID found on Motion sensor Type -123, (ID=1101, ProdType=0800, ProdID=1001, Data Node ID=123, MotionSensor, Application:ZENSys Controller, Association Groups=1, MfgName:FIBARGROUP)
                                         DevName = "Motion Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
                                     End If
                                 Case 134        '"Aeon_Labs"
                                     If CD.Manufacturer_Prod_Type = &H2 And CD.Manufacturer_Prod_ID = &H5 Then
                                         '0002-0005, Sensor, GE 45604 Motion Sensor
                                         ' Product ID found on Motion sensor Type -114, (ID=1101, ProdType=0002, ProdID=0005, Data Node ID=114, MotionSensor, Application:ZENSys Controller, Association Groups=1, MfgName:Aeon_Labs)
                                         DevName = "Motion Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
                                     End If
                                     If CD.Manufacturer_Prod_Type = &H102 And CD.Manufacturer_Prod_ID = &H61 Then
                                         DevName = "Contact Closure Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
                                     End If
 
                                 Case 330    '"Ecolink"
                                     If CD.Manufacturer_Prod_Type = &H1 And CD.Manufacturer_Prod_ID = &H3 Then
                                         'Product ID found on Door Sensor Type - 67, (ID=1101, ProdType=0001, ProdID=0003, Data Node ID=67, Door Window Sensor, Application:ZENSys Controller, Association Groups=0, MfgName:?Ecolink?)
                                         DevName = "Door Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
                                     ElseIf CD.Manufacturer_Prod_Type = &H1 And CD.Manufacturer_Prod_ID = &H1 Then
                                         'Product ID found on Door Sensor Type - 128, (ID=1101, ProdType=0001, ProdID=0001, Data Node ID=128, MotionSensor, Application:ZENSys Controller, Association Groups=0, MfgName:?Ecolink?)
                                         DevName = "Motion Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
                                     End If
                                 Case 335    '"Leviton"
                                     If CD.Manufacturer_Prod_Type = &H2002 And CD.Manufacturer_Prod_ID = &H203 Then
                                         'Product ID found on Motion Sensor Type - 41, (ID=1101, ProdType=2002, ProdID=0203, Data Node ID=41, MotionSensor, Application:ZENSys Controller, Association Groups=1, MfgName:Leviton)
                                         DevName = "Motion Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
 
                                     ElseIf CD.Manufacturer_Prod_Type = &H2001 And CD.Manufacturer_Prod_ID = &H102 Then
                                         'Product ID found on Door Control Sensor Type - 47, (ID=1101, ProdType=2001, ProdID=0102, Data Node ID=47, Door Window Sensor, Application:ZENSys Controller, MfgName:Leviton)
                                         DevName = "Door Sensor"
-                                        T3 = ""
+                                        TypeSuffix = ""
                                     End If
                             End Select
 
@@ -544,12 +544,12 @@ Partial Friend Class clsZwave
 
                     ' App by the user?
                     Dim Appbasedname As String = MyHSPI.SettingsPage.GetDefaultChildNameForUI(CD.Manufacturer_ID, CD.Manufacturer_Prod_ID, CD.Manufacturer_Prod_Type, Data.CommandClass)
-                    ' A name from the settings page replaces all derived naming, including the T3
+                    ' A name from the settings page replaces all derived naming, including the TypeSuffix
                     ' suffix and the instance number.
                     If Not Appbasedname = "" Then
                         ' Yes!  Use app's name.
                         FinalDevName = Appbasedname
-                        T3 = ""
+                        TypeSuffix = ""
                     Else
                         ' Not defined by app for this appliance
                         If DevName Is Nothing Then DevName = ""
@@ -560,11 +560,11 @@ Partial Friend Class clsZwave
                         End If
 
                         ' If a name applies to the CC type
-                        If Not T3 = "" Then
-                            ' T3 is declared outside the loop, so it is cleared after use to keep
+                        If Not TypeSuffix = "" Then
+                            ' TypeSuffix is declared outside the loop, so it is cleared after use to keep
                             ' it from being appended to a later class's name.
-                            FinalDevName &= " " & T3
-                            T3 = ""
+                            FinalDevName &= " " & TypeSuffix
+                            TypeSuffix = ""
                         End If
 
                         ' For example, "Switch Multilevel" with instance 2 becomes "Switch

@@ -463,8 +463,7 @@ Partial Class clsZwave
 
             If PI.Prod_Image_Large Is Nothing Then PI.Prod_Image_Large = ""
 
-            Dim IL As String = PI.Prod_Image_Large
-            If Not String.IsNullOrEmpty(IL) Then
+            If Not String.IsNullOrEmpty(PI.Prod_Image_Large) Then
                 ' Only an empty large image is filled, in the same way as the normal image.
                 If String.IsNullOrEmpty(imglarge.Trim) Then
                     hsdv.ImageLarge(Globals.hs) = Util.FixPath("\images\Devices\Z-Wave\" + PI.Prod_Image_Large.Trim)

@@ -146,7 +146,7 @@ Partial Class clsZwave
                 End If
 
                 'program the command sent by each button group (Basic Set with a level)
-                Dim fBrightness As Byte = 0
+                Dim GroupID As Byte = 0
                 ' One eight-byte command is reused for every button. Bytes 0, 1, 4, 5 and 6 stay
                 ' fixed; bytes 2, 3 and 7 are filled on each pass.
                 Dim myCmd As Byte() = New Byte(7) {}
@@ -157,10 +157,10 @@ Partial Class clsZwave
                 While button_index < 8 '(8 groups for 8 buttons)
                     ' This gives group identifiers 1 to 8 for buttons 1 to 8, so the zero
                     ' check on the next line never applies.
-                    fBrightness = button_index + 1
+                    GroupID = button_index + 1
 
-                    If fBrightness = 0 Then fBrightness = 1
-                    myCmd(2) = fBrightness
+                    If GroupID = 0 Then GroupID = 1
+                    myCmd(2) = GroupID
                     myCmd(3) = zd.API.CTRL_Node
                     myCmd(4) = &H3
                     myCmd(5) = &H20
@@ -221,7 +221,7 @@ Partial Class clsZwave
                 ' 2. Enable direct association set reports (parameter 80 set to 2)
                 ' 3. Set what is reported in each reporting group and how often
 
-                Dim Configuration75Value As Integer = -1
+                Dim ConfigurationValue As Integer = -1
                 Dim DirectReportsEnabled As Boolean = False
                 Dim p3 As Byte
 
@@ -230,19 +230,19 @@ Partial Class clsZwave
                 DeviceAssociatedBefore = zd.API.App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(zd, 1, NoQueue, False)
 
                 If DeviceAssociatedBefore Then						'config value 80 = 0x50 set to 2 for group reports to also go direct to lifeline
-                    ' This reads parameter 80 into Configuration75Value; only a value of 2 counts
+                    ' This reads parameter 80 into ConfigurationValue; only a value of 2 counts
                     ' as direct reports being enabled.
-                    zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 80, Configuration75Value, p3, -1)
-                    If Configuration75Value = 2 Then DirectReportsEnabled = True
-                    Configuration75Value = -1
-                    zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 101, Configuration75Value, p3, -1)
+                    zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 80, ConfigurationValue, p3, -1)
+                    If ConfigurationValue = 2 Then DirectReportsEnabled = True
+                    ConfigurationValue = -1
+                    zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 101, ConfigurationValue, p3, -1)
                 End If
 
                 ' The reconfiguration runs unless the node was already associated, parameter 80
-                ' read back as 2, and parameter 101 read back as at least 1. Configuration75Value
+                ' read back as 2, and parameter 101 read back as at least 1. ConfigurationValue
                 ' is reset to -1 before reading 101, so a failed or skipped read also forces
                 ' reconfiguration.
-                If Not DeviceAssociatedBefore Or Not DirectReportsEnabled Or Configuration75Value < 1 Then
+                If Not DeviceAssociatedBefore Or Not DirectReportsEnabled Or ConfigurationValue < 1 Then
 
                     ' Association is asked again here, so the add is only sent when HomeSeer is
                     ' not already in group 1.
@@ -294,9 +294,9 @@ Partial Class clsZwave
 
                         End If
                     End If
-                    Dim FifteenMinutes As Integer = 1200        'config 111 - group 1 report interval (seconds)
-                    Dim ThirtyMinutes As Integer = 120          'config 112 - group 2 report interval (seconds)
-                    Dim FifteenMinutesGrp3 As Integer = 65460   'config 113 - group 3 report interval (seconds)
+                    Dim Group1ReportSeconds As Integer = 1200        'config 111 - group 1 report interval (seconds)
+                    Dim Group2ReportSeconds As Integer = 120          'config 112 - group 2 report interval (seconds)
+                    Dim Group3ReportSeconds As Integer = 65460   'config 113 - group 3 report interval (seconds)
 
                     ' Interval setup runs only when the group bitmap chain left resp empty. Each
                     ' interval step runs only if the one before it succeeded.
@@ -305,7 +305,7 @@ Partial Class clsZwave
                         LogInfo("Configuring Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 1 data at 10 minute intervals.", Res)
                         resp = ""
 
-                        resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 111, FifteenMinutes, 4)
+                        resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 111, Group1ReportSeconds, 4)
                         If String.IsNullOrEmpty(resp) Then resp = ""
                         If (resp.Trim <> "") Then
                             LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 1 data at 10 minute intervals - Check the log for more details.", Res)
@@ -313,13 +313,13 @@ Partial Class clsZwave
                             LogInfo("Configuring Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 2 data at 5 minute intervals.", Res)
                             resp = ""
 
-                            resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 112, ThirtyMinutes, 4)
+                            resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 112, Group2ReportSeconds, 4)
                             If String.IsNullOrEmpty(resp) Then resp = ""
                             If (resp.Trim <> "") Then
                                 LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 2 data at 5 minute intervals - Check the log for more details.", Res)
                             Else
                                 resp = ""
-                                resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 113, FifteenMinutesGrp3, 4)
+                                resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 113, Group3ReportSeconds, 4)
                             End If
                         End If
                     End If
@@ -369,9 +369,9 @@ Partial Class clsZwave
 
                 ' Parameter 103 gets 1 on G1 meters and 0 otherwise. A failure on it is reported
                 ' only when a nonzero value was sent.
-                Dim Parameter101Length As Integer = 0
+                Dim Parameter103Value As Integer = 0
                 If IsAEONHomeEnergyMeterG1(zd) Then
-                    Parameter101Length = 1
+                    Parameter103Value = 1
                 End If
 
                 LogInfo("Configuring Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Meter and Sensor data in Groups 1-3.", Res)
@@ -386,9 +386,9 @@ Partial Class clsZwave
                     If (resp.Trim <> "") Then
                         LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Meter and Sensor data (102) in Group 2 - Check the log for more details.", Res)
                     Else
-                        resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 103, Parameter101Length, 4)
+                        resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 103, Parameter103Value, 4)
                         If String.IsNullOrEmpty(resp) Then resp = ""
-                        If (resp.Trim <> "") AndAlso Parameter101Length > 0 Then
+                        If (resp.Trim <> "") AndAlso Parameter103Value > 0 Then
                             LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report battery level (103) in Group 3 - Check the log for more details.", Res)
                         End If
                     End If
@@ -404,9 +404,9 @@ Partial Class clsZwave
                         LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to always report values - Check the log for more details.", Res)
                     End If
                 End If
-                Dim FifteenSeconds As Integer = 10          'config 111 - group 1 report interval (seconds)
-                Dim FifteenMinutes As Integer = 120         'config 112 - group 2 report interval (seconds)
-                Dim FifteenMinutesGrp3 As Integer = 120     'config 113 - group 3 report interval (seconds)
+                Dim Group1ReportSeconds As Integer = 10          'config 111 - group 1 report interval (seconds)
+                Dim Group2ReportSeconds As Integer = 120         'config 112 - group 2 report interval (seconds)
+                Dim Group3ReportSeconds As Integer = 120     'config 113 - group 3 report interval (seconds)
 
                 ' On G2 meters resp here reflects only the parameter 3 set, because resp is
                 ' cleared at the start of that step. On G1 meters it reflects the 101/102/103
@@ -415,14 +415,14 @@ Partial Class clsZwave
                     LogInfo("Configuring Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 1 (watts) data at 10 second intervals.", Res)
                     resp = ""
 
-                    resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 111, FifteenSeconds, 4)
+                    resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 111, Group1ReportSeconds, 4)
                     If String.IsNullOrEmpty(resp) Then resp = ""
                     If (resp.Trim <> "") Then
                         LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 1 data at 10 second intervals - Check the log for more details.", Res)
                     Else
                         LogInfo("Configuring Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 2 (kwh) data at 2 minute intervals.", Res)
                         resp = ""
-                        resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 112, FifteenMinutes, 4)
+                        resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 112, Group2ReportSeconds, 4)
                         If String.IsNullOrEmpty(resp) Then resp = ""
                         If (resp.Trim <> "") Then
                             LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 2 data at 2 minute intervals - Check the log for more details.", Res)
@@ -433,7 +433,7 @@ Partial Class clsZwave
                             End If
                             resp = ""
 
-                            resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 113, FifteenMinutesGrp3, 4)
+                            resp = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 113, Group3ReportSeconds, 4)
                             If String.IsNullOrEmpty(resp) Then resp = ""
                             If (resp.Trim <> "") And G1Enabled Then
                                 LogWarning("FAILED to configure Aeon Labs device " & DeviceName(zd) & " (" & zd.Node_ID.ToString() & ") to report Group 3 data - Check the log for more details.", Res)

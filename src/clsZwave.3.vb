@@ -30,7 +30,7 @@ Partial Friend Class clsZwave
         Dim FinalResult As Integer
         Dim SendData_Result As Integer
         Dim Path_Working() As Byte
-        Dim SheetCounter As Integer
+        Dim ItemIndex As Integer
         Dim Was_Success As Boolean
 
         If objCol Is Nothing Then
@@ -53,8 +53,8 @@ Partial Friend Class clsZwave
             ' An entry is kept out of the multicast and regular lists when its device has a
             ' command class instance above 0, or, with no device, when its own Instance is
             ' above 0.
-            For SheetCounter = 0 To objCol.Count - 1
-                sp = objCol(SheetCounter)
+            For ItemIndex = 0 To objCol.Count - 1
+                sp = objCol(ItemIndex)
 
                 'move Plus-2 devices to a new collection, done to avoid ERROR If you change values (via set value) in a for each statement
                 If Not sp.zd Is Nothing Then
@@ -119,8 +119,8 @@ Partial Friend Class clsZwave
             If Not objColRegular Is Nothing AndAlso objColRegular.Count > 0 Then
                 ' Every regular entry is also sent individually, whether or not a multicast
                 ' went out first.
-                For SheetCounter = 0 To objColRegular.Count - 1
-                    sp = objColRegular(SheetCounter)
+                For ItemIndex = 0 To objColRegular.Count - 1
+                    sp = objColRegular(ItemIndex)
                     Node = sp.Node
 
                     Send_To_NodeList_Sub(Frame, success, SendData_Result, sp, Was_Success)
@@ -204,7 +204,7 @@ Partial Friend Class clsZwave
         Dim FinalResult As Integer
         Dim SendData_Result As Integer
         Dim Path_Working() As Byte
-        Dim SheetCounter As Integer
+        Dim ItemIndex As Integer
         Dim Was_Success As Boolean
 
         If objCol Is Nothing Then
@@ -224,8 +224,8 @@ Partial Friend Class clsZwave
 
             'Determine if we want to make update level or do deferred updates
             Do_Update = False
-            For SheetCounter = 0 To objCol.Count - 1
-                sp = objCol(SheetCounter)
+            For ItemIndex = 0 To objCol.Count - 1
+                sp = objCol(ItemIndex)
 
                 'move Plus-2 devices to a new collection, done to avoid ERROR If you change values (via set value) in a for each statement
                 If Not sp.zd Is Nothing Then
@@ -279,8 +279,8 @@ Partial Friend Class clsZwave
 
             Was_Success = False
             If Not objColRegular Is Nothing AndAlso objColRegular.Count > 0 Then
-                For SheetCounter = 0 To objColRegular.Count - 1
-                    sp = objColRegular(SheetCounter)
+                For ItemIndex = 0 To objColRegular.Count - 1
+                    sp = objColRegular(ItemIndex)
                     Node = CByte(sp.Node)
 
                     Send_To_NodeList_Sub(Node, Frame, success, SendData_Result, sp, Was_Success)

@@ -21,8 +21,8 @@ Partial Class clsZwave
             Exit Sub
         End If
 
-        Dim ASS_DONE As Boolean = False
-        Dim HomeSeer_needs_ZW_Data As Boolean = False
+        Dim Set_Association_Required As Boolean = False
+        Dim Set_Wake_Up_Required As Boolean = False
         Dim SwitchAssRes As String = ""
 
         Try
@@ -96,16 +96,16 @@ Partial Class clsZwave
             End If
 
             ' Only these product types with ID 1 get the association check below and the
-            ' wake-up interval step. ASS_DONE and HomeSeer_needs_ZW_Data are set nowhere else
+            ' wake-up interval step. Set_Association_Required and Set_Wake_Up_Required are set nowhere else
             ' in this method.
             If (zd.ZWRoot.Manufacturer_Prod_Type = 257 Or zd.ZWRoot.Manufacturer_Prod_Type = 514 Or
                 zd.ZWRoot.Manufacturer_Prod_Type = 11 Or
                 zd.ZWRoot.Manufacturer_Prod_Type = 6) And zd.ZWRoot.Manufacturer_Prod_ID = 1 Then
-                HomeSeer_needs_ZW_Data = True
-                ASS_DONE = True
+                Set_Wake_Up_Required = True
+                Set_Association_Required = True
             End If
 
-            If ASS_DONE = True Then
+            If Set_Association_Required = True Then
                 ' The set is sent only when the node does not already report HomeSeer in group
                 ' 1, so a repeat run sends no association set.
                 If zd.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(zd, 1, NoQueue, False) = False Then
@@ -131,7 +131,7 @@ Partial Class clsZwave
                 End If
             End If
 
-            If HomeSeer_needs_ZW_Data Then
+            If Set_Wake_Up_Required Then
                 Dim wui As Integer = zd.API(Nothing).App.WAKE_UP_WAKE_UP_INTERVAL_GET(zd.Node_ID, NoQueue)
                 ' A value of -1 means the current interval could not be read.
                 If wui <> -1 Then
@@ -183,71 +183,71 @@ Partial Class clsZwave
             Exit Sub
         End If
 
-        Dim ASS_DONE As Boolean = False
+        Dim Set_Association_Required As Boolean = False
 
         Dim SwitchAssRes As String = ""
 
-        Dim Moving_FNode As clsZWaveDevice = Nothing
+        Dim ParentNode As clsZWaveDevice = Nothing
 
         Try
 
             If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_ASSOCIATION) _
                 Or zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_INSTANCE_ASSOCIATION) Then
-                ASS_DONE = True
+                Set_Association_Required = True
             End If
 
-            If ASS_DONE Then
+            If Set_Association_Required Then
                 ' A node that is not PARENT has its associations handled through its parent,
-                ' so queries and sets go to Moving_FNode.
+                ' so queries and sets go to ParentNode.
                 If zd.PARENT Then
-                    Moving_FNode = zd
+                    ParentNode = zd
                 Else
-                    Moving_FNode = zd.GetParent()
+                    ParentNode = zd.GetParent()
                 End If
 
                 ' The association step is skipped when there is no parent, no association
                 ' data, or no groups reported yet.
-                If Moving_FNode Is Nothing Then
-                    ASS_DONE = False
+                If ParentNode Is Nothing Then
+                    Set_Association_Required = False
                 End If
 
-                If ASS_DONE Then
-                    If Moving_FNode.ZWRoot.Associations Is Nothing Then
-                        ASS_DONE = False
+                If Set_Association_Required Then
+                    If ParentNode.ZWRoot.Associations Is Nothing Then
+                        Set_Association_Required = False
                     Else
-                        If Moving_FNode.ZWRoot.Associations.Num_Ass_Groups_Reported < 1 Then
-                            ASS_DONE = False
+                        If ParentNode.ZWRoot.Associations.Num_Ass_Groups_Reported < 1 Then
+                            Set_Association_Required = False
                         End If
                     End If
                 End If
             End If
 
-            If ASS_DONE Then
+            If Set_Association_Required Then
                 Dim ToCheck As Byte = 1
                 ' Only group 1 is handled, and only if the device reported that group.
-                If Moving_FNode.ZWRoot.Associations.AssGroupList().Contains(ToCheck) Then
-                    If Moving_FNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(Moving_FNode, ToCheck, Priority, False) = False Then
+                If ParentNode.ZWRoot.Associations.AssGroupList().Contains(ToCheck) Then
+                    If ParentNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(ParentNode, ToCheck, Priority, False) = False Then
 
                         Call LogInfo("Enabling instant status for Z-Wave device " & DeviceName(zd) & " (" & CStr(zd.Node_ID) & ") on Group " & ToCheck.ToString, Res, "")
 
-                        SwitchAssRes = Moving_FNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(Moving_FNode, ToCheck, Priority, 0)
+                        SwitchAssRes = ParentNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(ParentNode, ToCheck, Priority, 0)
                         If SwitchAssRes <> "Association set successfully" Then
                             ' A listening node gets no queued retry, only a warning asking for
                             ' a rescan.
-                            If IsListener(Moving_FNode) = True Then
+                            If IsListener(ParentNode) = True Then
                                 Call LogWarning("Instant status for Z-Wave device " & DeviceName(zd) & " (" & CStr(zd.Node_ID) & ") on Group " & ToCheck.ToString & " failed.  Please rescan this device when communications are working better to try again.", Res, "")
                             Else
                                 ' A non-listening node without the Wake-Up class gets neither
                                 ' a retry nor a warning.
-                                If Moving_FNode.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP) = True Then
-                                    If Moving_FNode.ZWRoot.WakeUp_CQ Is Nothing Then Moving_FNode.ZWRoot.WakeUp_CQ = New Queue
+                                If ParentNode.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP) = True Then
+                                    If ParentNode.ZWRoot.WakeUp_CQ Is Nothing Then ParentNode.ZWRoot.WakeUp_CQ = New Queue
                                     Dim lwuqi As New clsWakeUp_Queue_Item
                                     lwuqi.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.ASSOCIATION_SET_HOMESEER
                                     lwuqi.assoc_group = ToCheck
                                     ' Enqueues only when the queue holds no item equal to this
                                     ' one by the item's Equals.
-                                    If Moving_FNode.ZWRoot.WakeUp_CQ.Contains(lwuqi) = False Then
-                                        Moving_FNode.ZWRoot.WakeUp_CQ.Enqueue(lwuqi)
+                                    If ParentNode.ZWRoot.WakeUp_CQ.Contains(lwuqi) = False Then
+                                        ParentNode.ZWRoot.WakeUp_CQ.Enqueue(lwuqi)
                                     End If
                                 End If
                             End If
@@ -299,12 +299,12 @@ Partial Class clsZwave
         End If
 
         Dim SwitchAssRes As String = ""
-        Dim ASS_DONE As Boolean = False
+        Dim Set_Association_Required As Boolean = False
 
         Try
             ' Any thermostat is a candidate for the group 1 association.
             If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.THERMOSTAT Then
-                ASS_DONE = True
+                Set_Association_Required = True
             End If
             ' This pair gets parameter 23 set to 8319 as a 2-byte value, whatever its node
             ' type. The reply is kept but not checked.
@@ -316,10 +316,10 @@ Partial Class clsZwave
             ' Type 1 with ID 1 is kept out of the association step even when it is a
             ' thermostat.
             If zd.ZWRoot.Manufacturer_Prod_Type = 1 And zd.ZWRoot.Manufacturer_Prod_ID = 1 Then
-                ASS_DONE = False
+                Set_Association_Required = False
             End If
 
-            If ASS_DONE Then
+            If Set_Association_Required Then
                 ' The association set is sent only when HomeSeer is not already in group 1.
                 If zd.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(zd, 1, NoQueue, False) = False Then
 
@@ -366,8 +366,8 @@ Partial Class clsZwave
         End If
 
         Dim SwitchAssRes As String = ""
-        Dim ASS_DONE As Boolean = False
-        Dim HomeSeer_needs_ZW_Data As Boolean = False
+        Dim Set_Association_Required As Boolean = False
+        Dim Set_Wake_Up_Required As Boolean = False
 
         Try
             ' Only type 32768 with ID 2 is associated, and a failure is logged without a
@@ -390,11 +390,11 @@ Partial Class clsZwave
         End If
 
         Dim SwitchAssRes As String = ""
-        Dim ASS_DONE As Boolean = False
+        Dim Set_Association_Required As Boolean = False
 
         Try
             If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.THERMOSTAT Then
-                ASS_DONE = True
+                Set_Association_Required = True
             End If
         Catch ex As Exception
             Call LogError("Error, Exception enabling notifications for Trane device (" & DeviceName(zd) & "):=" & ex.Message, Res, "")
@@ -410,9 +410,9 @@ Partial Class clsZwave
         End If
 
         Dim SwitchAssRes As String = ""
-        Dim ASS_DONE As Boolean = False
-        Dim WAa As Boolean = False
-        Dim Moving_FNode As clsZWaveDevice = Nothing
+        Dim Set_Association_Required As Boolean = False
+        Dim Set_Wake_Up_Required As Boolean = False
+        Dim ParentNode As clsZWaveDevice = Nothing
 
         Try
             ' Parameter 10 is set to 63 as a 1-byte value for this product pair only.
@@ -425,62 +425,62 @@ Partial Class clsZwave
 
         Try
             If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_ASSOCIATION) Or zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_INSTANCE_ASSOCIATION) Then
-                ASS_DONE = True
+                Set_Association_Required = True
             End If
             ' The wake-up interval step applies only to non-listening nodes that support the
             ' Wake-Up class.
             If IsListener(zd) = False Then
                 If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP) Then
-                    WAa = True
+                    Set_Wake_Up_Required = True
                 End If
             End If
 
-            If ASS_DONE Then
+            If Set_Association_Required Then
                 ' Associations are queried and set on the PARENT node: either zd itself or its
                 ' parent.
                 If zd.PARENT Then
-                    Moving_FNode = zd
+                    ParentNode = zd
                 Else
-                    Moving_FNode = zd.GetParent()
+                    ParentNode = zd.GetParent()
                 End If
 
                 ' Without a parent, association data, or at least one reported group, no
                 ' association is attempted.
-                If Moving_FNode Is Nothing Then ASS_DONE = False
+                If ParentNode Is Nothing Then Set_Association_Required = False
 
-                If ASS_DONE Then
-                    If Moving_FNode.ZWRoot.Associations Is Nothing Then
-                        ASS_DONE = False
+                If Set_Association_Required Then
+                    If ParentNode.ZWRoot.Associations Is Nothing Then
+                        Set_Association_Required = False
                     Else
-                        If Moving_FNode.ZWRoot.Associations.Num_Ass_Groups_Reported < 1 Then
-                            ASS_DONE = False
+                        If ParentNode.ZWRoot.Associations.Num_Ass_Groups_Reported < 1 Then
+                            Set_Association_Required = False
                         End If
                     End If
                 End If
             End If
 
-            If ASS_DONE Then
+            If Set_Association_Required Then
                 ' Groups 1 through 5 are checked, each one only if the device reported it.
                 For ToCheck As Byte = 1 To 5
-                    If Moving_FNode.ZWRoot.Associations.AssGroupList().Contains(ToCheck) Then
-                        If Moving_FNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(Moving_FNode, ToCheck, Priority, False) = False Then
+                    If ParentNode.ZWRoot.Associations.AssGroupList().Contains(ToCheck) Then
+                        If ParentNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(ParentNode, ToCheck, Priority, False) = False Then
 
                             Call LogInfo("Enabling instant status for Z-Wave device " & DeviceName(zd) & " (" & CStr(zd.Node_ID) & ") on Group " & ToCheck.ToString, Res, "")
 
-                            SwitchAssRes = Moving_FNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(Moving_FNode, ToCheck, Priority, 0)
+                            SwitchAssRes = ParentNode.API(Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(ParentNode, ToCheck, Priority, 0)
                             ' A failed set queues a retry only for a non-listening node with
                             ' the Wake-Up class. For a listener only a warning is logged.
                             If SwitchAssRes <> "Association set successfully" Then
-                                If IsListener(Moving_FNode) = True Then
+                                If IsListener(ParentNode) = True Then
                                     Call LogWarning("Instant status for Z-Wave device " & DeviceName(zd) & " (" & CStr(zd.Node_ID) & ") on Group " & ToCheck.ToString & " failed.  Please rescan this device when communications are working better to try again.", Res, "")
                                 Else
-                                    If Moving_FNode.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP) = True Then
-                                        If Moving_FNode.ZWRoot.WakeUp_CQ Is Nothing Then Moving_FNode.ZWRoot.WakeUp_CQ = New Queue
+                                    If ParentNode.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP) = True Then
+                                        If ParentNode.ZWRoot.WakeUp_CQ Is Nothing Then ParentNode.ZWRoot.WakeUp_CQ = New Queue
                                         Dim lwuqi As New clsWakeUp_Queue_Item
                                         lwuqi.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.ASSOCIATION_SET_HOMESEER
                                         lwuqi.assoc_group = ToCheck
-                                        If Moving_FNode.ZWRoot.WakeUp_CQ.Contains(lwuqi) = False Then
-                                            Moving_FNode.ZWRoot.WakeUp_CQ.Enqueue(lwuqi)
+                                        If ParentNode.ZWRoot.WakeUp_CQ.Contains(lwuqi) = False Then
+                                            ParentNode.ZWRoot.WakeUp_CQ.Enqueue(lwuqi)
                                         End If
                                     End If
                                 End If
@@ -489,7 +489,7 @@ Partial Class clsZwave
                     End If
                 Next
             End If
-            If WAa Then
+            If Set_Wake_Up_Required Then
 
                 Dim Enum_wakeup As ZW_ConstantsEnums.eWakeUp_Interval_Set_Result = ZW_ConstantsEnums.eWakeUp_Interval_Set_Result.Failure
                 Dim wui As Integer = zd.API(Nothing).App.WAKE_UP_WAKE_UP_INTERVAL_GET(zd.Node_ID, Priority)
@@ -503,7 +503,7 @@ Partial Class clsZwave
                         wui = 1200
                     End If
                     Enum_wakeup = zd.API(Nothing).App.WAKE_UP_WAKE_UP_INTERVAL_SET(zd, wui, zd.ZWData.CommandClass_Instance)
-                    ' Both Failure and Queued_Result_Unknown queue a retry. WAa already limits
+                    ' Both Failure and Queued_Result_Unknown queue a retry. Set_Wake_Up_Required already limits
                     ' this step to non-listening nodes.
                     If (Enum_wakeup = ZW_ConstantsEnums.eWakeUp_Interval_Set_Result.Failure) OrElse
                        (Enum_wakeup = ZW_ConstantsEnums.eWakeUp_Interval_Set_Result.Queued_Result_Unknown) Then
@@ -540,8 +540,8 @@ Partial Class clsZwave
         End If
 
         Dim SwitchAssRes As String = ""
-        Dim ASS_DONE As Boolean = False
-        Dim HomeSeer_needs_ZW_Data As Boolean = False
+        Dim Set_Association_Required As Boolean = False
+        Dim Set_Wake_Up_Required As Boolean = False
 
         Try
             ' Only type 1 with ID 1 is associated, and a failure is logged without a queued

@@ -20,8 +20,7 @@ Partial Class clsZwave
 
         Dim CD As clsDevicesInfo = Nothing
         Const SubName As String = "Devices_05_AdditionalDetails"
-        Dim ZWErr As ControllerFunction = Nothing
-        LogDebug(SubName, ZWErr, "")
+        LogDebug(SubName, Nothing, "")
 
         For i = 0 To colDevicesCreate.Count - 1
             Try
@@ -430,8 +429,7 @@ NextDevice:
     Friend Function Devices_05_XDS_AdditionalDetails_Util_Association(CDIndex As Integer, SyncScanType As ZW_ConstantsEnums.SyncType, ByRef Res As ControllerFunction, Optional Priority As Boolean = False) As Boolean
         Dim CD As clsDevicesInfo = Nothing
         Const SubName As String = "Devices_05_AdditionalDetails_Util_Association"
-        Dim ZWErr As ControllerFunction = Nothing
-        LogDebug(SubName, ZWErr, "")
+        LogDebug(SubName, Nothing, "")
         Try
 
 
@@ -537,9 +535,8 @@ NextDevice:
         Dim CD As clsDevicesInfo = Nothing
 
         Dim NI As ZWaveAPI = Nothing
-        Dim ZWErr As ControllerFunction = Nothing
 
-        LogDebug(SubName, ZWErr, "")
+        LogDebug(SubName, Nothing, "")
         Try
             Try
                 CD = colDevicesCreate(CDIndex)

@@ -35,9 +35,8 @@ Partial Friend Class clsZwave
         Dim CDItem As clsDevicesInfo = Nothing
         Dim Zwave As ZWaveAPI = Nothing
         Dim Result As Boolean
-        Dim fn As String = "Devices_05_AdditionalDetails_Util_Version"
 
-        LogDebug(fn)
+        LogDebug("Devices_05_AdditionalDetails_Util_Version")
 
         Try
 
@@ -149,9 +148,8 @@ Partial Friend Class clsZwave
         Dim CDItem As clsDevicesInfo = Nothing
         Dim Zwave As ZWaveAPI = Nothing
         Dim Result As Boolean
-        Dim fn As String = "Devices_05_XDS_AdditionalDetails_Util_ZWavePlus"
 
-        LogDebug(fn)
+        LogDebug("Devices_05_XDS_AdditionalDetails_Util_ZWavePlus")
 
         Try
 
@@ -265,8 +263,7 @@ Partial Friend Class clsZwave
 
             ' Static controllers are skipped even when they list the Security class.
             If CDItem.ZWRoot IsNot Nothing Then
-                Dim gt As Zensys.ZWave.GenericDevices.Types = CDItem.ZWRoot.GenericType
-                If gt = Zensys.ZWave.GenericDevices.Types.STATIC_CONTROLLER Then
+                If CDItem.ZWRoot.GenericType = Zensys.ZWave.GenericDevices.Types.STATIC_CONTROLLER Then
                     Continue For
                 End If
             End If
@@ -335,19 +332,19 @@ Partial Friend Class clsZwave
             End Try
 #End Region
 
-            Dim SecurityClassesPresent As Boolean = False
+            Dim SecurityClassesMissing As Boolean = False
 
             Zwave = DM.GetNodeIF(CDItem.Node_ID, MyNetwork().HomeID)
 
             ' The flag is True when the secure class list is still missing. So the
             ' commands-supported request below runs only for nodes without that list.
             If MyNetwork().Secure_Classes_Present(CDItem.Node_ID) = False Then
-                SecurityClassesPresent = True
+                SecurityClassesMissing = True
             Else
-                SecurityClassesPresent = False
+                SecurityClassesMissing = False
             End If
 
-            If SecurityClassesPresent Then
+            If SecurityClassesMissing Then
                 'If secure classes are not present then re-get the information
                 LogInfo("Getting SECURITY class information for node " & CDItem.Node_ID.ToString, Res)
                 RetBool = Zwave.App.SECURITY_SECURITY_COMMANDS_SUPPORTED_GET(CDItem.Node_ID, -1)
@@ -634,8 +631,8 @@ Partial Friend Class clsZwave
         '############# If security networking is agreeable to then proceed to the next step #############
 
         'Load what classes this controller has
-        Dim found As Boolean
-        found = False
+        Dim ClassInfoMissing As Boolean
+        ClassInfoMissing = False
         'Proceed with security traffic if present and enabled
         Dim sec As Boolean = False
         Try
@@ -658,9 +655,9 @@ Partial Friend Class clsZwave
             If Zwave.MyNetwork.Classes_Supported(CDItem.Node_ID) IsNot Nothing AndAlso Zwave.MyNetwork.Classes_Supported(CDItem.Node_ID).Length > 1 Then
                 'All good
             Else
-                ' Here found means that class information is still missing after the gather
+                ' Here ClassInfoMissing means that class information is still missing after the gather
                 ' attempt.
-                found = True
+                ClassInfoMissing = True
             End If
 
             sec = True
@@ -728,7 +725,7 @@ Partial Friend Class clsZwave
                 '#######################################################
 
             Else
-                If found = True Then
+                If ClassInfoMissing = True Then
                     If IsListener(CDItem.Node_ID) Then
                         LogWarning("Node " & CDItem.Node_ID.ToString & " does not have class information loaded so support of the manufacturer information could not be determined.", Res)
                     End If

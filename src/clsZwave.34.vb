@@ -18,11 +18,8 @@ Partial Class clsZwave
     ''' </summary>
     Friend Function Devices_01_CreateList_ImportNewNode(ByRef Res As ControllerFunction, ByVal TheNode As Byte) As Integer
 
-        Dim P As String
-
         If (Res Is Nothing) Then
-            P = "Devices_CreateList called with a Res = NOTHING"
-            Util.LogDebug(P)
+            Util.LogDebug("Devices_CreateList called with a Res = NOTHING")
         End If
 
         'Make sure the new node is a valid entry.
@@ -187,19 +184,19 @@ Partial Class clsZwave
             'check for Devices with this NodeID.
             If Not Have_Root Then
 
-                Dim Root_Names As clsZWaveDevice() = Nothing
+                Dim NodeDevices As clsZWaveDevice() = Nothing
 
                 Dim LCDS As New List(Of clsZWaveDevice)
 
-                Root_Names = Me.Find_Devices_Using_ZWave_NodeID(NodeIdentification)
+                NodeDevices = Me.Find_Devices_Using_ZWave_NodeID(NodeIdentification)
 
-                If Not (Root_Names Is Nothing) Then
+                If Not (NodeDevices Is Nothing) Then
 
-                    If (Root_Names.Length > 0) Then
+                    If (NodeDevices.Length > 0) Then
 
                         Dim roots As String = ""
 
-                        For Each FEN As clsZWaveDevice In Root_Names
+                        For Each FEN As clsZWaveDevice In NodeDevices
 
                             If (FEN Is Nothing) Then
                                 'do nothing..
@@ -442,7 +439,7 @@ Leave_Create_List:
         Dim CDS As clsDevicesInfo = Nothing
 
         Dim MS As Integer = 0
-        Dim GotoNextDevice As Boolean
+        Dim NeedsClassInfo As Boolean
 
         Dim NeedClasses As Integer = 0
 
@@ -466,16 +463,16 @@ Leave_Create_List:
 
             If (SyncScanType = ZW_ConstantsEnums.SyncType.From_Import OrElse SyncScanType = ZW_ConstantsEnums.SyncType.Full) Then
 
-                GotoNextDevice = False
+                NeedsClassInfo = False
                 ' Class info counts as missing when it is absent, null, or lists fewer than 2
                 ' classes.
-                If Not Me.MyNetwork.Classes_Present(CDS.Node_ID) Then GotoNextDevice = True
+                If Not Me.MyNetwork.Classes_Present(CDS.Node_ID) Then NeedsClassInfo = True
                 If (Me.MyNetwork.Classes_Supported(CDS.Node_ID) Is Nothing) Then
-                    GotoNextDevice = True
+                    NeedsClassInfo = True
                 Else
-                    If (Me.MyNetwork.Classes_Supported(CDS.Node_ID).Count < 2) Then GotoNextDevice = True
+                    If (Me.MyNetwork.Classes_Supported(CDS.Node_ID).Count < 2) Then NeedsClassInfo = True
                 End If
-                If (GotoNextDevice) Then NeedClasses += 1
+                If (NeedsClassInfo) Then NeedClasses += 1
             End If
 
 
@@ -520,21 +517,21 @@ Create_CDS1:
                 If (CDS.Found) AndAlso Me.MyNetwork.Classes_Present(CDS.Node_ID) Then GoTo Create_CDS1a
                 If (CDS.StopCreate) Then GoTo Create_CDS1a
 
-                GotoNextDevice = False
+                NeedsClassInfo = False
 
-                If Not Me.MyNetwork.Classes_Present(CDS.Node_ID) Then GotoNextDevice = True
+                If Not Me.MyNetwork.Classes_Present(CDS.Node_ID) Then NeedsClassInfo = True
                 If (Me.MyNetwork.Classes_Supported(CDS.Node_ID) Is Nothing) Then
-                    GotoNextDevice = True
+                    NeedsClassInfo = True
                 Else
-                    If (Me.MyNetwork.Classes_Supported(CDS.Node_ID).Count < 2) Then GotoNextDevice = True
+                    If (Me.MyNetwork.Classes_Supported(CDS.Node_ID).Count < 2) Then NeedsClassInfo = True
                 End If
                 ' Even when class information is already present, From_Import and Full scans query
                 ' the node again. Only other scan types skip nodes that already have classes.
-                If (Not GotoNextDevice) Then
-                    If (SyncScanType = ZW_ConstantsEnums.SyncType.From_Import) Then GotoNextDevice = True
-                    If (SyncScanType = ZW_ConstantsEnums.SyncType.Full) Then GotoNextDevice = True
+                If (Not NeedsClassInfo) Then
+                    If (SyncScanType = ZW_ConstantsEnums.SyncType.From_Import) Then NeedsClassInfo = True
+                    If (SyncScanType = ZW_ConstantsEnums.SyncType.Full) Then NeedsClassInfo = True
                 End If
-                If (GotoNextDevice) Then
+                If (NeedsClassInfo) Then
 
                     Util.LogInfo("Getting class information for node " & CDS.Node_ID.ToString & "...")
 

@@ -25,10 +25,8 @@ Partial Friend Class clsZwave
 				CALpha4(1) = CByte(CD.Manufacturer_Prod_Type And &HFF)
 				CALpha4(2) = CByte(CD.Manufacturer_Prod_ID \ 256)
 				CALpha4(3) = CByte(CD.Manufacturer_Prod_ID And &HFF)
-				Dim SPD As String = ""
-				SPD = System.Text.ASCIIEncoding.ASCII.GetString(CALpha4)
 
-				Return SPD
+				Return System.Text.ASCIIEncoding.ASCII.GetString(CALpha4)
 			Catch ex As Exception
 				Return Nothing
 			End Try
@@ -51,25 +49,25 @@ Partial Friend Class clsZwave
 				' exactly two parts on " App: " and then on "." returns Nothing.
 				sSearch = CD.Node_Version_Info.ToVersionString
 				sSearch = Replace(sSearch, "Lib: ", "")
-				Dim Liv() As String = Split(sSearch, " App: ")
+				Dim VersionParts() As String = Split(sSearch, " App: ")
 
-				If Liv Is Nothing Then Return Nothing
-				If Not Liv.Length = 2 Then Return Nothing
+				If VersionParts Is Nothing Then Return Nothing
+				If Not VersionParts.Length = 2 Then Return Nothing
 				sSearch = ""
-				sSearch = Liv(1)
-				Liv = Split(sSearch, ".")
-				If Liv Is Nothing Then Return Nothing
-				If Not Liv.Length = 2 Then Return Nothing
+				sSearch = VersionParts(1)
+				VersionParts = Split(sSearch, ".")
+				If VersionParts Is Nothing Then Return Nothing
+				If Not VersionParts.Length = 2 Then Return Nothing
 				Dim B As Byte
 
 				' Only the part before the dot is used. A part that is not numeric or is above 255
 				' throws and returns Nothing.
-				B = CByte(CInt(Liv(0).Trim))
+				B = CByte(CInt(VersionParts(0).Trim))
 
 				' The high nibble goes before the dot and the low nibble after it, e.g. 36 = &H24
 				' gives "2.4".
 				Dim L As Byte = CByte(B And &HF0)
-				L = CByte(L >> 4)
+				L = L >> 4
 				Dim H As Byte = CByte(B And &HF)
 				Return L.ToString & "." & H.ToString
 			Catch ex As Exception

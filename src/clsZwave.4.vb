@@ -512,26 +512,26 @@ Set_New_Level_Real_Zensys_Notification_Finishing:
                     End If
                 End If
 
-                Dim fakeout As Boolean = False
-                ' Aeon Minimote updates pass the fakeout flag to UpdateValueMarkChange.
+                Dim ForceChange As Boolean = False
+                ' Aeon Minimote updates pass the ForceChange flag to UpdateValueMarkChange.
                 If IsAeonMinimote(dvChild) Then
-                    fakeout = True
+                    ForceChange = True
                 End If
 
                 ' 255 and 99 both store 255 as ON. 1 to 98 is stored as is only for dimmable
                 ' devices, and non-dimmers see ON. 254 is kept only for dimmers with class version
                 ' 3 to 254. 100 to 253, and 254 otherwise, mark the device invalid once.
                 If level = 255 Or level = 99 Then '	OK to log set new level
-                    Call UpdateValueMarkChange(dvChild, 255, "ON", , , fakeout)
+                    Call UpdateValueMarkChange(dvChild, 255, "ON", , , ForceChange)
                     Call ResetPoll(dvChild)
                 ElseIf level = 0 Then
-                    Call UpdateValueMarkChange(dvChild, 0, "OFF", , , fakeout)
+                    Call UpdateValueMarkChange(dvChild, 0, "OFF", , , ForceChange)
                     Call ResetPoll(dvChild)
                 ElseIf level > 0 And level < 99 Then
                     If Not dvChild.HSDV Is Nothing AndAlso dvChild.HSDV.Can_Dim(hs) Then
-                        Call UpdateValueMarkChange(dvChild, level, level.ToString, , , fakeout)
+                        Call UpdateValueMarkChange(dvChild, level, level.ToString, , , ForceChange)
                     Else
-                        Call UpdateValueMarkChange(dvChild, 255, "ON", , , fakeout)
+                        Call UpdateValueMarkChange(dvChild, 255, "ON", , , ForceChange)
                     End If
                     Call ResetPoll(dvChild)
                 ElseIf level = 254 Then

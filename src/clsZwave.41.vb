@@ -130,11 +130,11 @@ Partial Class clsZwave
         ' CCVersion is asked. A stored version of 3 to 254 skips that query entirely.
         If zd.ZWData.CommandClass_Version < 3 Or zd.ZWData.CommandClass_Version = 255 Then
             Try
-                Dim I As Byte = zd.API.MyNetwork().CCVersion(zd.Node_ID, CommandClasses.Types.Switch_Multilevel)
-                If I < 3 Then Return False
+                Dim nwVersion As Byte = zd.API.MyNetwork().CCVersion(zd.Node_ID, CommandClasses.Types.Switch_Multilevel)
+                If nwVersion < 3 Then Return False
                 ' Network answers above 250 are rejected like the stored 255, so only 3 to 250
                 ' pass from this path.
-                If I > 250 Then Return False
+                If nwVersion > 250 Then Return False
             Catch ex As Exception
                 ' Any failure while asking the network counts as "not version 3".
                 Return False

@@ -85,7 +85,7 @@ Partial Class clsZwave
         If zd.ZWData.Support_Byte Is Nothing Then
         ElseIf zd.ZWData.Support_Byte.Length > 0 Then
             Dim vVal As Double
-            Dim DisabledEnabledValue As ZW_ConstantsEnums.BARRIER_OPERATOR_SUBSYSTEM_TYPE
+            Dim SubsystemType As ZW_ConstantsEnums.BARRIER_OPERATOR_SUBSYSTEM_TYPE
             Dim ValString As String = ""
             ' Loc is incremented before use, so the first subsystem row is 2, below the Open/Close
             ' buttons on row 1. Each accepted byte gets its own row.
@@ -101,11 +101,11 @@ Partial Class clsZwave
                         ' states (0, 1-99, 252-255). Example: byte 1 gives Disable at 257 and
                         ' Enable at 257.1; byte 2 gives 258 and 258.1.
                         vVal = 256 + vByte
-                        DisabledEnabledValue = vByte
+                        SubsystemType = vByte
                         ' The label comes from the enum member name with underscores turned into
                         ' spaces. If the enum has no member for the byte, ToString gives the
                         ' number instead.
-                        ValString = DisabledEnabledValue.ToString.Replace("_", " ")
+                        ValString = SubsystemType.ToString.Replace("_", " ")
                         Loc += 1
                         'Add Disable Pair
                         VP3 = New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Control)

@@ -609,7 +609,7 @@ SetNewNotification:
         Me.Default_VS_Pairs_AddUpdateUtil(zd.dvRef, VSPair)
 
         Dim VGPair As VSVGPairs.VGPair
-        Dim NetType As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE
+        Dim NotificationType As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE
         Dim EventDesc As String = ""
 
 
@@ -622,18 +622,18 @@ SetNewNotification:
                 ' member defines. An unlisted type therefore passes through here and simply
                 ' matches no Case below. Only text that is not a number, or a value too large for
                 ' a Byte, lands in the Catch and becomes Reserved.
-                NetType = CType([Enum].Parse(GetType(ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE), zd.ZWData.ccs_Type), Byte)
+                NotificationType = CType([Enum].Parse(GetType(ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE), zd.ZWData.ccs_Type), Byte)
             Catch ex As Exception
-                NetType = ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Reserved
+                NotificationType = ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Reserved
             End Try
 
             ' A zero type leaves only the OK and Unknown Event pairs, and no event table is built.
-            If NetType <> 0 Then
+            If NotificationType <> 0 Then
                 ' Every event enum used below must have Byte as its underlying type. The array
                 ' from Enum.GetValues is cast to Byte() at run time, and a wider base type makes
                 ' that cast throw out of this Sub, because it sits outside the Try.
                 Dim EventTypes() As Byte = Nothing
-                Select Case NetType
+                Select Case NotificationType
                     Case ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE.Access_Control
                         ' Only this exact combination of manufacturer, product type and product ID
                         ' skips the access-control event table. It gets fixed Opened and Closed

@@ -15,60 +15,60 @@ Partial Class clsZwave
             Return 'Child Select handler will cover
         End If
 
-        Dim vg As VSVGPairs.VSPair
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Control)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Render_Location.Row = 1
-        vg.Render_Location.Column = 1
-        vg.Render_Location.ColumnSpan = 2
-        vg.Value = CDbl(0)
-        vg.Status = "Start Closing"
-        vg.Render = Enums.CAPIControlType.Values
+        Dim vs As VSVGPairs.VSPair
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Control)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Render_Location.Row = 1
+        vs.Render_Location.Column = 1
+        vs.Render_Location.ColumnSpan = 2
+        vs.Value = CDbl(0)
+        vs.Status = "Start Closing"
+        vs.Render = Enums.CAPIControlType.Values
         ' Closing is tagged as the alternate On use, opening as On and stopping as Off. These tags
         ' are what let each value be picked by its role rather than by its number.
-        vg.ControlUse = ePairControlUse._On_Alternate
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs.ControlUse = ePairControlUse._On_Alternate
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(0)
-        vg.Status = "Closing"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(0)
+        vs.Status = "Closing"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Control)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Render_Location.Row = 2
-        vg.Render_Location.Column = 1
-        vg.Render_Location.ColumnSpan = 2
-        vg.Value = CDbl(1)
-        vg.Status = "Start Opening"
-        vg.ControlUse = ePairControlUse._On
-        vg.Render = Enums.CAPIControlType.Values
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Control)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Render_Location.Row = 2
+        vs.Render_Location.Column = 1
+        vs.Render_Location.ColumnSpan = 2
+        vs.Value = CDbl(1)
+        vs.Status = "Start Opening"
+        vs.ControlUse = ePairControlUse._On
+        vs.Render = Enums.CAPIControlType.Values
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(1)
-        vg.Status = "Opening"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(1)
+        vs.Status = "Opening"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Control)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Render_Location.Row = 3
-        vg.Render_Location.Column = 1
-        vg.Render_Location.ColumnSpan = 2
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Control)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Render_Location.Row = 3
+        vs.Render_Location.Column = 1
+        vs.Render_Location.ColumnSpan = 2
         ' &HFF is 255. The matching status pair below must use the same value.
-        vg.Value = CDbl(&HFF)
-        vg.Status = "Stop Movement"
-        vg.ControlUse = ePairControlUse._Off
-        vg.Render = Enums.CAPIControlType.Values
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs.Value = CDbl(&HFF)
+        vs.Status = "Stop Movement"
+        vs.ControlUse = ePairControlUse._Off
+        vs.Render = Enums.CAPIControlType.Values
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(&HFF)
-        vg.Status = "Stopped"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(&HFF)
+        vs.Status = "Stopped"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
     End Sub
 
@@ -83,48 +83,48 @@ Partial Class clsZwave
         If Not (dv.PARENT Or dv.CHILD) Then
             Return 'Child Select handler will cover
         End If
-        Dim vg As VSVGPairs.VSPair
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Control)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(0)
-        vg.Status = "Reset Application Status"
-        vg.Render = Enums.CAPIControlType.Values
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Dim vs As VSVGPairs.VSPair
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Control)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(0)
+        vs.Status = "Reset Application Status"
+        vs.Render = Enums.CAPIControlType.Values
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(0)
-        vg.Status = "Status Was Reset"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(0)
+        vs.Status = "Status Was Reset"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(100)
-        vg.Status = "Try Again Later"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(100)
+        vs.Status = "Try Again Later"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.Range
-        vg.RangeStart = 200
-        vg.RangeEnd = 456
-        vg.RangeStatusPrefix = "Try Again In "
-        vg.RangeStatusSuffix = " Seconds"
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.Range
+        vs.RangeStart = 200
+        vs.RangeEnd = 456
+        vs.RangeStatusPrefix = "Try Again In "
+        vs.RangeStatusSuffix = " Seconds"
         ' The offset is added to the raw value before it is shown, so the range 200..456 displays
         ' as 0..256 seconds. For example, a value of 260 shows "Try Again In 60 Seconds".
-        vg.ValueOffset = -200
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs.ValueOffset = -200
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(102)
-        vg.Status = "Request Queued, Executed Later"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(102)
+        vs.Status = "Request Queued, Executed Later"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(103)
-        vg.Status = "Application Rejected the Request"
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(103)
+        vs.Status = "Application Rejected the Request"
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
     End Sub
 
@@ -152,15 +152,15 @@ Partial Class clsZwave
         End Try
 
 
-        Dim vg As VSVGPairs.VSPair
+        Dim vs As VSVGPairs.VSPair
         ' Each pair is both a button and the status text for the same value, so pressing a button
         ' and the device reporting that value show the same label.
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Render = Enums.CAPIControlType.Button
-        vg.Value = 0
-        vg.Status = "Off"
-        Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Render = Enums.CAPIControlType.Button
+        vs.Value = 0
+        vs.Status = "Off"
+        Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
         'Add the Command shortcuts
         Dim vgg As VSVGPairs.VGPair
         vgg = New VSVGPairs.VGPair
@@ -171,58 +171,58 @@ Partial Class clsZwave
 
 
         For valve As Integer = 1 To numvalves
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
             ' Each valve value packs the run time in minutes into the high byte and the valve
             ' number into the low byte, so value = minutes * 256 + valve. For example, valve 2 for
             ' 5 min is &H500 + 2 = 1282, and valve 3 for 60 min is &H3C00 + 3 = 15363. A valve
             ' number above 255 would spill into the minutes byte and collide with another button.
-            vg.Value = &H500 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 5 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs.Value = &H500 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 5 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
-            vg.Value = &HA00 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 10 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
+            vs.Value = &HA00 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 10 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
-            vg.Value = &H1400 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 20 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
+            vs.Value = &H1400 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 20 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
-            vg.Value = &H1E00 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 30 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
+            vs.Value = &H1E00 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 30 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
-            vg.Value = &H2800 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 40 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
+            vs.Value = &H2800 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 40 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
-            vg.Value = &H3200 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 50 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
+            vs.Value = &H3200 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 50 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Both)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Render = Enums.CAPIControlType.Button
-            vg.Value = &H3C00 + valve
-            vg.Status = "Valve " & valve.ToString & " On for 60 min"
-            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Both)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Render = Enums.CAPIControlType.Button
+            vs.Value = &H3C00 + valve
+            vs.Status = "Valve " & valve.ToString & " On for 60 min"
+            Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
             'Add the Command shortcuts
             vgg = New VSVGPairs.VGPair
             vgg.PairType = VSVGPairs.VSVGPairType.SingleValue
@@ -279,7 +279,7 @@ Partial Class clsZwave
             If zd.HSDV.Relationship(hs) = Enums.eRelationship.Parent_Root Then Return
         End If
 
-        Dim vg As VSVGPairs.VSPair
+        Dim vs As VSVGPairs.VSPair
         Dim vgg As VSVGPairs.VGPair
 
         Dim MeterType As ZW_ConstantsEnums.METER_REPORT_METER_TYPE = zd.ZWData.ccs_Type
@@ -295,12 +295,12 @@ Partial Class clsZwave
                     Scale = zd.ZWData.Meter_Support_Obj.Scale_Supported(tScale)
                     ' The ToUpper call makes the name match case-insensitive.
                     If Scale.ToString.ToUpper.Contains("ACCUMULATED") Then
-                        vg = New VSVGPairs.VSPair(ePairStatusControl.Control)
-                        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-                        vg.Value = CDbl(0)
-                        vg.Status = "Reset Accumulated Values"
-                        vg.Render = Enums.CAPIControlType.Values
-                        Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+                        vs = New VSVGPairs.VSPair(ePairStatusControl.Control)
+                        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+                        vs.Value = CDbl(0)
+                        vs.Status = "Reset Accumulated Values"
+                        vs.Render = Enums.CAPIControlType.Values
+                        Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
                     End If
                 End If
             End If
@@ -308,18 +308,18 @@ Partial Class clsZwave
 
         ' A single range pair covers every Int32 value, so any reading shows as a number. The
         ' suffix token is used together with HasScale.
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.Range
-        vg.RangeStart = Int32.MinValue
-        vg.RangeEnd = Int32.MaxValue
-        vg.RangeStatusPrefix = ""
-        vg.RangeStatusSuffix = " @S@"
-        vg.IncludeValues = True
-        vg.ValueOffset = 0
-        vg.HasScale = True
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.Range
+        vs.RangeStart = Int32.MinValue
+        vs.RangeEnd = Int32.MaxValue
+        vs.RangeStatusPrefix = ""
+        vs.RangeStatusSuffix = " @S@"
+        vs.IncludeValues = True
+        vs.ValueOffset = 0
+        vs.HasScale = True
         ' Three decimals with zero padding, so a reading of 1.5 shows as 1.500.
-        vg.RangeStatusDecimals = 3
-        vg.ZeroPadding = True
+        vs.RangeStatusDecimals = 3
+        vs.ZeroPadding = True
 
         If MeterType = ZW_ConstantsEnums.METER_REPORT_METER_TYPE.Electric_meter AndAlso zd.ZWData.Meter_Support_Obj IsNot Nothing Then
             ' Unknown scale results leave the device type untouched. The type is read, changed and
@@ -349,7 +349,7 @@ Partial Class clsZwave
         End If
 
 
-        Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vs)
 
         'grahpic
         vgg = New VSVGPairs.VGPair
@@ -385,22 +385,22 @@ Partial Class clsZwave
             Return 'Child Select handler will cover
         End If
 
-        Dim vg As VSVGPairs.VSPair
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.Range
-        vg.RangeStart = Int32.MinValue
-        vg.RangeEnd = Int32.MaxValue
-        vg.RangeStatusPrefix = ""
+        Dim vs As VSVGPairs.VSPair
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.Range
+        vs.RangeStart = Int32.MinValue
+        vs.RangeEnd = Int32.MaxValue
+        vs.RangeStatusPrefix = ""
         ' The leading space is always added, so an empty RangeSuffix still leaves a trailing space
         ' after the number.
-        vg.RangeStatusSuffix = " " & RangeSuffix
-        vg.IncludeValues = True
-        vg.RangeStatusDecimals = 3
-        vg.ZeroPadding = True
-        vg.ValueOffset = 0
-        vg.RangeStatusDivisor = RangeDivisor
+        vs.RangeStatusSuffix = " " & RangeSuffix
+        vs.IncludeValues = True
+        vs.RangeStatusDecimals = 3
+        vs.ZeroPadding = True
+        vs.ValueOffset = 0
+        vs.RangeStatusDivisor = RangeDivisor
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
     End Sub
 
@@ -416,26 +416,26 @@ Partial Class clsZwave
         ' Can_Dim.
         If dv.ZWRoot.Manufacturer_ID = 1 Then
             'Zensys Remote
-            Dim vg As VSVGPairs.VSPair
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Value = CDbl(99)
-            vg.Status = "On"
-            Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+            Dim vs As VSVGPairs.VSPair
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Value = CDbl(99)
+            vs.Status = "On"
+            Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-            vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-            vg.Value = CDbl(0)
-            vg.Status = "Off"
-            Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+            vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+            vs.Value = CDbl(0)
+            vs.Status = "Off"
+            Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-            vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-            vg.PairType = VSVGPairs.VSVGPairType.Range
-            vg.RangeStart = 1
-            vg.RangeEnd = 98
-            vg.RangeStatusPrefix = "Dim "
-            vg.RangeStatusSuffix = "%"
-            Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+            vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+            vs.PairType = VSVGPairs.VSVGPairType.Range
+            vs.RangeStart = 1
+            vs.RangeEnd = 98
+            vs.RangeStatusPrefix = "Dim "
+            vs.RangeStatusSuffix = "%"
+            Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
         Else
             Devices_92_VSVG_Pairs_STANDARD(dv, dv.Can_Dim)
         End If
@@ -455,24 +455,24 @@ Partial Class clsZwave
         hs.DeviceVGP_ClearAll(dv.dvRef, True)
         hs.SetDeviceString(dv.dvRef, "", False)
 
-        Dim vg As VSVGPairs.VSPair
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        Dim vs As VSVGPairs.VSPair
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
 
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
         ' The graphic pairs below use the same values, 255 and 0. Changing one without the other
         ' leaves a status with no icon.
-        vg.Value = CDbl(255)
-        vg.Status = "On"
-        vg.Render = Enums.CAPIControlType.Button
+        vs.Value = CDbl(255)
+        vs.Status = "On"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(0)
-        vg.Status = "Off"
-        vg.Render = Enums.CAPIControlType.Button
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(0)
+        vs.Status = "Off"
+        vs.Render = Enums.CAPIControlType.Button
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
         Dim vgg As VSVGPairs.VGPair
         vgg = New VSVGPairs.VGPair
@@ -503,79 +503,79 @@ Partial Class clsZwave
         hs.DeviceVGP_ClearAll(dv.dvRef, True)
         hs.SetDeviceString(dv.dvRef, "", False)
 
-        Dim vg As VSVGPairs.VSPair
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
+        Dim vs As VSVGPairs.VSPair
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
         ' Button n reports 2n - 1 for a press and 2n for a hold. For example, button 3 gives 5 and
         ' 6. Value 0 is the only state shown as off.
-        vg.Value = CDbl(1)
-        vg.Status = "Button 1 On"
-        vg.Render = Enums.CAPIControlType.Button
+        vs.Value = CDbl(1)
+        vs.Status = "Button 1 On"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(2)
-        vg.Status = "Button 1 Held"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(2)
+        vs.Status = "Button 1 Held"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(3)
-        vg.Status = "Button 2 On"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(3)
+        vs.Status = "Button 2 On"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(4)
-        vg.Status = "Button 2 Held"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(4)
+        vs.Status = "Button 2 Held"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(5)
-        vg.Status = "Button 3 On"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(5)
+        vs.Status = "Button 3 On"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(6)
-        vg.Status = "Button 3 Held"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(6)
+        vs.Status = "Button 3 Held"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(7)
-        vg.Status = "Button 4 On"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(7)
+        vs.Status = "Button 4 On"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(8)
-        vg.Status = "Button 4 Held"
-        vg.Render = Enums.CAPIControlType.Button
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(8)
+        vs.Status = "Button 4 Held"
+        vs.Render = Enums.CAPIControlType.Button
 
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
-        vg = New VSVGPairs.VSPair(ePairStatusControl.Status)
-        vg.PairType = VSVGPairs.VSVGPairType.SingleValue
-        vg.Value = CDbl(0)
-        vg.Status = "Off"
-        vg.Render = Enums.CAPIControlType.Button
-        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vg)
+        vs = New VSVGPairs.VSPair(ePairStatusControl.Status)
+        vs.PairType = VSVGPairs.VSVGPairType.SingleValue
+        vs.Value = CDbl(0)
+        vs.Status = "Off"
+        vs.Render = Enums.CAPIControlType.Button
+        Default_VS_Pairs_AddUpdateUtil(dv.dvRef, vs)
 
         Dim vgg As VSVGPairs.VGPair
         vgg = New VSVGPairs.VGPair

@@ -213,7 +213,7 @@ Partial Friend Class clsZwave
             End Try
             ' Returning Nothing from a Boolean function yields False, and the cache stays Unknown.
             If dev Is Nothing Then Return Nothing
-            intVersion = dev.API.App.VERSION_VERSION_COMMAND_CLASS_GET(CByte(NodeID), CommandClasses.Types.MULTI_CHANNEL, False)
+            intVersion = dev.API.App.VERSION_VERSION_COMMAND_CLASS_GET(NodeID, CommandClasses.Types.MULTI_CHANNEL, False)
             'If > 1 Then yes
             If intVersion > 1 Then
                 value = True
@@ -373,29 +373,29 @@ Partial Friend Class clsZwave
         If Device_or_Scene Is Nothing Then Return False
         Dim zd As clsZWaveDevice = Nothing
         Dim ZWave_Scene As clsZWScene = Nothing
-        Dim Rq As saved_zw_scene_mode = Nothing
+        Dim sceneMode As saved_zw_scene_mode = Nothing
         Try
             If TypeOf Device_or_Scene Is clsZWaveDevice Then
                 zd = Device_or_Scene
-                Rq = saved_zw_scene_mode.Device
+                sceneMode = saved_zw_scene_mode.Device
             ElseIf TypeOf Device_or_Scene Is clsZWScene Then
                 ZWave_Scene = Device_or_Scene
-                Rq = saved_zw_scene_mode.Scene
+                sceneMode = saved_zw_scene_mode.Scene
             End If
         Catch ex As Exception
             'Do nothing
         End Try
         If zd Is Nothing And ZWave_Scene Is Nothing Then Return False
-        If Rq <> saved_zw_scene_mode.Device And Rq <> saved_zw_scene_mode.Scene Then Return False
-        If Rq = saved_zw_scene_mode.Device And zd Is Nothing Then Return False
-        If Rq = saved_zw_scene_mode.Scene And ZWave_Scene Is Nothing Then Return False
+        If sceneMode <> saved_zw_scene_mode.Device And sceneMode <> saved_zw_scene_mode.Scene Then Return False
+        If sceneMode = saved_zw_scene_mode.Device And zd Is Nothing Then Return False
+        If sceneMode = saved_zw_scene_mode.Scene And ZWave_Scene Is Nothing Then Return False
         '
         Dim ctrl As clsZWaveDevice = Nothing
         Dim zwsd As clsZWSceneData = Nothing
         Dim ZWave_SceneNumber As Integer
         Dim ZWave_RampRate As Integer
         '
-        If Rq = saved_zw_scene_mode.Device Then
+        If sceneMode = saved_zw_scene_mode.Device Then
             'if Scene controller is a button device, controller determined by associations...
             'Get the controller device reference, if possible.  Some scene controller rely on associations for controller....
             ctrl = Nothing
@@ -452,7 +452,7 @@ Partial Friend Class clsZwave
         zwsd = Nothing
         '
         If ZWave_Scene.Count < 1 Then
-            If Rq = saved_zw_scene_mode.Device Then
+            If sceneMode = saved_zw_scene_mode.Device Then
                 LogWarning(DeviceName(zd) & " references a Z-Wave scene named " & zd.ZWData.Scene.SceneName & " which contains no scene information.")
             Else
                 LogWarning("Cannot de-program saved scene " & ZWave_Scene.SceneName & ", as there is no scene information in the scene.")
@@ -462,7 +462,7 @@ Partial Friend Class clsZwave
             Return True
         End If
         '
-        If Rq = saved_zw_scene_mode.Device Then
+        If sceneMode = saved_zw_scene_mode.Device Then
             'Get Z-Wave Scene ID
             '
             If IsSceneControllerButton(zd) And ZWave_Scene IsNot Nothing Then
@@ -497,7 +497,7 @@ Partial Friend Class clsZwave
         ' For a device, a missing HomeScene gets a free ID, and gSaveConfigPending marks the
         ' configuration for saving. A scene object takes HomeScene, then AspireScene, and never
         ' gets a new ID.
-        If Rq = saved_zw_scene_mode.Device Then
+        If sceneMode = saved_zw_scene_mode.Device Then
             If ZWave_Scene IsNot Nothing Then
                 If zd.ZWData.Scene.HomeScene < 1 Or zd.ZWData.Scene.HomeScene > 255 Then
                     zd.ZWData.Scene.HomeScene = FindFreeSceneID()
@@ -532,7 +532,7 @@ Partial Friend Class clsZwave
         '
         ZWave_RampRate = ZWave_Scene.RampRate
         '
-        If Rq = saved_zw_scene_mode.Device Then
+        If sceneMode = saved_zw_scene_mode.Device Then
             'Now remove the entry from the scene controller
             LogInfo("Erasing scene in controller " & DeviceName(ctrl) & " for device " & DeviceName(zd) & ", Scene ID " & ZWave_SceneNumber.ToString & ", Button " & zd.ZWData.Scene_Button.ToString)
             '

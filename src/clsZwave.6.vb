@@ -50,7 +50,7 @@ Partial Class clsZwave
             End If
 
             Dim devGroup() As clsZWaveDevice = Nothing
-            Dim hrstTemp() As clsZWaveDevice = Nothing
+            Dim NodeDevices() As clsZWaveDevice = Nothing
 
             Try
                 ' This returns every device on the parent's node. The loop below keeps only child
@@ -65,20 +65,20 @@ Partial Class clsZwave
                     Exit Sub
                 End If
 
-                hrstTemp = devGroup
+                NodeDevices = devGroup
 
-                If hrstTemp Is Nothing Then
+                If NodeDevices Is Nothing Then
                     bup.Append(HTML_StartFont("#FF0000") & "There are no button devices associated with this controller. Please Re-Sync the controller.</font>")
                     Exit Sub
-                ElseIf hrstTemp.Length < 1 Then
+                ElseIf NodeDevices.Length < 1 Then
                     bup.Append(HTML_StartFont("#FF0000") & "There are no button devices associated with this controller. Please Re-Sync the controller.</font>")
                     Exit Sub
                 End If
 
                 Dim bManualScene As Boolean
 
-                For i As Integer = 0 To hrstTemp.Length - 1
-                    dtN = hrstTemp(i)
+                For i As Integer = 0 To NodeDevices.Length - 1
+                    dtN = NodeDevices(i)
 
                     If dtN Is Nothing Then
                         Continue For

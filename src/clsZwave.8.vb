@@ -462,7 +462,7 @@ cleanup:
 
     Dim NeedsStart As Boolean = False
 
-    Dim myUS As String
+    Dim NetworkHomeID As String
     Dim com As ControllerFunction
 
     Dim exx As Exception
@@ -475,17 +475,17 @@ cleanup:
       End If
 
       If NeedsStart Then
-        myUS = ""
+        NetworkHomeID = ""
 
         Try
-          myUS = MyNetwork.HomeID
+          NetworkHomeID = MyNetwork.HomeID
           ' "(ERROR)" is logged when the network has no HomeID.
-          If myUS Is Nothing Then myUS = "(ERROR)"
+          If NetworkHomeID Is Nothing Then NetworkHomeID = "(ERROR)"
         Catch ex As Exception
           exx = ex
         End Try
 
-        LogInfo("Starting Z-Wave Polling for Network " & myUS & "...", com)
+        LogInfo("Starting Z-Wave Polling for Network " & NetworkHomeID & "...", com)
 
         PollThread = New Thread(New ThreadStart(AddressOf PollThreadProc))
         PollThread.Name = "(System)_" & GTS() & "_Z-Wave Polling"

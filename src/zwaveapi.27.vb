@@ -92,7 +92,7 @@ Partial Friend Class ZWaveAPI
         Dim callback As Byte = 0
         Dim rData() As Byte
         Dim name As String
-        Dim name_bool As Boolean
+        Dim nameEnded As Boolean
         Dim devname As String
         Dim i As Integer
 
@@ -302,16 +302,16 @@ Partial Friend Class ZWaveAPI
                         this_dev = New CDeviceInfo
                         this_dev.Device_UI_Index = rData(10)
                         this_dev.Node_ID = rData(11)
-                        name_bool = False
+                        nameEnded = False
                         ' The name is the 16 bytes at 12 to 27. Bytes after the first zero become
                         ' spaces, and control characters before it also become spaces; Trim then
                         ' strips the padding.
                         For l = 0 To 15
-                            If name_bool Then
+                            If nameEnded Then
                                 this_dev.Name(l) = &H20
                             Else
                                 If rData(12 + l) = 0 Then
-                                    name_bool = True
+                                    nameEnded = True
                                 Else
                                     If rData(12 + l) < Asc(" ") Then
                                         this_dev.Name(l) = &H20
@@ -363,14 +363,14 @@ Partial Friend Class ZWaveAPI
                             this_event.Day = rData(14)
                             this_event.Type = rData(15)
                             this_event.Active = rData(16)
-                            name_bool = False
+                            nameEnded = False
                             ' Unlike device and scene names, control characters other than zero
                             ' are copied as they are. The zero and everything after it become
                             ' spaces.
                             For l = 0 To 15
                                 this_event.Name(l) = rData(17 + l)
-                                If this_event.Name(l) = 0 Then name_bool = True
-                                If name_bool Then this_event.Name(l) = &H20
+                                If this_event.Name(l) = 0 Then nameEnded = True
+                                If nameEnded Then this_event.Name(l) = &H20
                             Next l
                             Cooper_Events.Add(this_event)
                             If CooperReplication_ProtocolVer = ZW_ConstantsEnums.CooperReplication_VersionEnum.z_1_1_3_or_More Then
@@ -395,15 +395,15 @@ Partial Friend Class ZWaveAPI
                             this_scene.Scene_UI_Index = rData(10)
                             this_scene.Scene_ID = rData(11)
                             this_scene.Scene_Flags = rData(12)
-                            name_bool = False
+                            nameEnded = False
                             ' In scene names, control characters become spaces, and the first zero
                             ' ends the name with the rest padded by spaces.
                             For l = 0 To 15
-                                If name_bool Then
+                                If nameEnded Then
                                     this_scene.Name(l) = &H20
                                 Else
                                     If rData(13 + l) < &H20 Then
-                                        If rData(13 + l) = 0 Then name_bool = True
+                                        If rData(13 + l) = 0 Then nameEnded = True
                                         this_scene.Name(l) = &H20
                                     Else
                                         this_scene.Name(l) = rData(13 + l)
