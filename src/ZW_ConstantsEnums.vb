@@ -3534,7 +3534,7 @@ Public Module ZW_ConstantsEnums
     End Enum
 
     ''' <summary>
-    ''' Serial API function ids used as Response keys by the controller handlers (ZWaveAPI.6.vb).
+    ''' Serial API function ids used as Response keys by the controller handlers (ZWaveAPI_RR_AddRemoveNode_PowerLevel.vb).
     ''' IDENTIFY_NODE is the older name of GET_NODE_PROTOCOL_INFO.
     ''' </summary>
     <Serializable()> Friend Enum ZW_Functions As Byte

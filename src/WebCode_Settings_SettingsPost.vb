@@ -156,7 +156,7 @@ Partial Public Class WebCode_Settings
                 Dim kb As String() = ConfigString.Split("-"c)
                 ConfigSize = CInt(kb(4))
                 ConfigNum = CInt(kb(5))
-                ' The field is named SETTING<n>-...-<size>-<n> (WebCode_Settings.2.vb), so ConfigSize holds the size and ConfigNum the parameter number.
+                ' The field is named SETTING<n>-...-<size>-<n> (WebCode_Settings_SettingItem.vb), so ConfigSize holds the size and ConfigNum the parameter number.
                 Return_Code = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, CByte(ConfigNum), ConfigValue, CByte(ConfigSize))
                 gLastConfigError = Return_Code
                 ' A non-empty return code is taken as "not applied now". The value is queued for
