@@ -56,8 +56,7 @@ Public Class CiniFile
         INIFileDates.Remove(INIFile)
         INIFiles.Remove(INIFile)
       Else
-        Dim s1 = File.GetLastWriteTime(INIFile)
-        If s1 <> INIFileDates(INIFile) Then
+        If File.GetLastWriteTime(INIFile) <> INIFileDates(INIFile) Then
         Else
           ' The files are the same
           If INIFiles.ContainsKey(INIFile) Then
@@ -181,7 +180,7 @@ SkipIt:
           Try
             ' The write time is recorded after parsing so that a later ReadINI of an unchanged
             ' file hits the cache.
-            Dim ss1 = File.GetLastWriteTime(INIFile)
+            Dim lastWriteTime = File.GetLastWriteTime(INIFile)
             If INIFileDates.ContainsKey(INIFile) Then
               Try
                 INIFileDates.Remove(INIFile)
@@ -189,7 +188,7 @@ SkipIt:
                 INIFileDates = New SortedList
               End Try
             End If
-            INIFileDates.Add(INIFile, ss1)
+            INIFileDates.Add(INIFile, lastWriteTime)
           Catch ex As Exception
           End Try
 
@@ -429,7 +428,7 @@ SkipIt:
         Try
           ' Recording the new write time lets the next ReadINI skip reparsing the file that was
           ' just written.
-          Dim s = File.GetLastWriteTime(INIFile)
+          Dim lastWriteTime = File.GetLastWriteTime(INIFile)
 
           If INIFileDates.ContainsKey(INIFile) Then
             Try
@@ -439,7 +438,7 @@ SkipIt:
             End Try
 
           End If
-          INIFileDates.Add(INIFile, s)
+          INIFileDates.Add(INIFile, lastWriteTime)
         Catch ex As Exception
         End Try
 

@@ -17,7 +17,6 @@ Partial Class ZWApplication
     Friend Function ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(ByRef zd As clsZWaveDevice, group As Byte, _
                                                              Optional ByVal Priority As Boolean = False, Optional ByVal DestEndPoint As Byte = 0) As String
         ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer = ""
-        Dim res As String = ""
         Dim AN As New Class_NoObfuscation.AssNodeEnd
 
         If zd Is Nothing Then Return "Association Failed - invalid source device."
@@ -64,8 +63,7 @@ Partial Class ZWApplication
 
         Catch ex As Threading.ThreadAbortException
         Catch ex As Exception
-            res = "Association failed. " & ex.Message
-            Return res
+            Return "Association failed. " & ex.Message
         End Try
         Return ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer
     End Function
@@ -82,7 +80,7 @@ Partial Class ZWApplication
     ''' <remarks></remarks>
     Friend Function ASSOCIATION_ASSOCIATION_SET_Remove_HomeSeer(zd As clsZWaveDevice, group As Integer, _
                                                                Optional ByVal EndPoint As Byte = 0) As String
-        Dim Node_IDs As Byte
+        Dim ControllerNode As Byte
         If zd Is Nothing Then Return "ERROR"
         If InvalidNode(zd.Node_ID) Then Return "ERROR"
         Dim pd As clsZWaveDevice = Nothing
@@ -93,8 +91,8 @@ Partial Class ZWApplication
         End If
         If pd Is Nothing Then Return "ERROR"
 
-        Node_IDs = pd.API.CTRL_Node
-        If InvalidNode(Node_IDs) Then Return "Association_Remove failed, invalid interface Node ID"
+        ControllerNode = pd.API.CTRL_Node
+        If InvalidNode(ControllerNode) Then Return "Association_Remove failed, invalid interface Node ID"
 
         ' EndPoint 0 falls back to the child's CommandClass_Instance, the same rule as the add.
         If EndPoint < 1 Then
@@ -106,13 +104,13 @@ Partial Class ZWApplication
         ' the node ID only, so any endpoint is dropped.
         If pd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.MULTI_CHANNEL_ASSOCIATION) = True Then
             Dim newass(0) As Class_NoObfuscation.AssNodeEnd
-            newass(0).Node = Node_IDs
+            newass(0).Node = ControllerNode
             newass(0).Endpoint = EndPoint
             MULTI_CHANNEL_ASSOCIATION_ASSOCIATION_REMOVE(pd, group, newass, res)
             Return res
         Else
             Dim newass(0) As Byte
-            newass(0) = Node_IDs
+            newass(0) = ControllerNode
             ASSOCIATION_ASSOCIATION_REMOVE(pd, group, newass, res)
             Return res
         End If
@@ -431,8 +429,8 @@ Partial Class ZWApplication
 
         Try
             zd.ZWRoot.WakeUp_CQ.Enqueue(wq)
-            Dim EventString1 As ZW_NOTIFICATION_TYPE = data_to_send(2)
-            Dim EventString As String = EventString1.ToString.Replace("_", " ")
+            Dim NotifType As ZW_NOTIFICATION_TYPE = data_to_send(2)
+            Dim EventString As String = NotifType.ToString.Replace("_", " ")
             ' A type with no ZW_NOTIFICATION_TYPE member is logged as "(Unknown=n)" rather than by
             ' its bare number.
             If Not [Enum].IsDefined(GetType(ZW_NOTIFICATION_TYPE), data_to_send(2)) Then EventString = "(Unknown=" & data_to_send(2).ToString & ")"

@@ -93,24 +93,24 @@ Friend Class clsControllerSupports
         If CInt(Func) = 0 Then Return False
         Dim Bytex As Int32
         Dim BitX As Int32
-        Dim ByteRemain As Byte
-        ' Function numbers start at 1, so Temp is the zero-based position across the whole array.
-        ' For example, function 10 gives Temp 9, which selects byte 1 with remainder 1.
-        Dim Temp As Int32 = CInt(Func) - 1
+        Dim BitMask As Byte
+        ' Function numbers start at 1, so BitIndex is the zero-based position across the whole array.
+        ' For example, function 10 gives BitIndex 9, which selects byte 1 with remainder 1.
+        Dim BitIndex As Int32 = CInt(Func) - 1
         Try
-            Bytex = vblib.Fix(Temp / 8)
+            Bytex = vblib.Fix(BitIndex / 8)
         Catch ex As Exception
             Bytex = -1
         End Try
         If Bytex < 0 Then Return False
         'The original code says the byte starts at 1, but it appears by testing that it 0 based i.e., the first byte is index 0, offset 0.
         BitX = Bytex * 8
-        BitX = Temp - BitX
-        ByteRemain = CByte(1 << BitX)
+        BitX = BitIndex - BitX
+        BitMask = CByte(1 << BitX)
         ' Functions beyond the supplied bytes report False rather than failing. DataBytes stays
         ' Nothing until BytesInput accepts a non-empty array, so check Loaded before calling.
         If Bytex > DataBytes.Length - 1 Then Return False
-        If (DataBytes(Bytex) And ByteRemain) > 0 Then Return True
+        If (DataBytes(Bytex) And BitMask) > 0 Then Return True
         Return False
 
     End Function
@@ -482,8 +482,7 @@ End Class
             If mvarData Is Nothing Then Return 255
             If mvarData.Length < 7 Then Return 255
             ' Only bits 0 to 2 are kept, so 0x0A gives 2.
-            Dim rval As ZW_ConstantsEnums.LWR_Route_Speed = CType(mvarData(6) And 7, ZW_ConstantsEnums.LWR_Route_Speed)
-            Return rval
+            Return CType(mvarData(6) And 7, ZW_ConstantsEnums.LWR_Route_Speed)
         End Get
     End Property
 

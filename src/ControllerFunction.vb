@@ -996,11 +996,11 @@ Imports System.Threading
 
                     Status.Add(APITarget.gFriendlyName & " is requesting a network update from the SIS...")
 
-                    Dim ReplicationStatus As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = 255
+                    Dim NetworkUpdateStatus As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = 255
 
-                    ReplicationStatus = APITarget.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
+                    NetworkUpdateStatus = APITarget.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
 
-                    Select Case ReplicationStatus
+                    Select Case NetworkUpdateStatus
                         Case ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE
                             Status.Add(APITarget.gFriendlyName & " successfully received a network update.")
                             Result = True
@@ -1060,7 +1060,7 @@ Imports System.Threading
             ' the main's data to each installer interface.
             If APIMain.CTRL_ChipType = CType(5, Zensys.ZWave.Enums.ChipTypes) And APIMain.CTRL_IsSUCorSIS Then
 
-                Dim ReplicationStatus As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = 255
+                Dim NetworkUpdateStatus As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = 255
                 For i As Integer = 0 To IFS.IFace_Count_MinusOne
                     OperationTime = Date.Now
                     API = IFS.IFace_Get_ByIndex(i)
@@ -1096,11 +1096,11 @@ Imports System.Threading
                         Status.Add(Web_UI_Util.AddNBSP(4) & "... Processing: " & API.gFriendlyName & " (" & API.CTRL_Node.ToString & ")")
 
 
-                        ReplicationStatus = 255
+                        NetworkUpdateStatus = 255
 
-                        ReplicationStatus = API.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
+                        NetworkUpdateStatus = API.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
 
-                        Select Case ReplicationStatus
+                        Select Case NetworkUpdateStatus
                             Case ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE
                                 Status.Add(API.gFriendlyName & " successfully received a network update.")
                                 Result = True
@@ -1225,9 +1225,7 @@ Imports System.Threading
                 ' ** do this only for non-controller nodes - most controllers remain AWAKE
                 If Not dev.PARENT Then Continue Do
                 If ZWave_Utils.InvalidNode(dev.Node_ID) Then Continue Do
-                Dim myres As Boolean = False
-                myres = dev.API.App.NO_OPERATION_NO_OPERATION_SET(dev.Node_ID, True)
-                If myres Then
+                If dev.API.App.NO_OPERATION_NO_OPERATION_SET(dev.Node_ID, True) Then
                     Status.Add("Node " & dev.Node_ID.ToString & " (" & DeviceName(dev) & ") Successfully contacted.")
                 Else
                     Status.Add("<font color='red'>Node " & dev.Node_ID.ToString & " (" & DeviceName(dev) & ") did not respond.</font>")
@@ -1302,11 +1300,11 @@ Imports System.Threading
                     LogInfo("Requesting a network update from the SIS for interface " & APITarget.gFriendlyName)
                     Status.Add(APITarget.gFriendlyName & " is requesting an update of its network information from the SIS...")
 
-                    Dim ReplicationStatus As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = 255
+                    Dim NetworkUpdateStatus As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = 255
 
-                    ReplicationStatus = APITarget.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
+                    NetworkUpdateStatus = APITarget.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
 
-                    If ReplicationStatus = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE Then
+                    If NetworkUpdateStatus = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE Then
                         Status.Add(APITarget.gFriendlyName & " received a network update successfully.")
                         APITarget.Last_Network_Update = Now
                     Else
@@ -1339,9 +1337,7 @@ Imports System.Threading
             ' then raised to the 20-second minimum below. With 6 s per node and 15 nodes the
             ' budget is 90 s.
             Dim OpTimeSpan As TimeSpan = ZWave_Utils.Get_Optimize_WaitTime(NN, APITarget.BeamingNodeCount)
-            Dim OpTotalSeconds As Integer
-            OpTotalSeconds = CInt(OpTimeSpan.TotalSeconds * NN)
-            OpTimeSpan = New TimeSpan(0, 0, OpTotalSeconds)
+            OpTimeSpan = New TimeSpan(0, 0, CInt(OpTimeSpan.TotalSeconds * NN))
             If OpTimeSpan.TotalSeconds < 20 Then OpTimeSpan = New TimeSpan(0, 0, 20)
 
             ' The status is set to Starting before the worker thread exists. This makes the

@@ -66,8 +66,8 @@ Friend Class EvACT_ZWAVE
     ''' there is no network, when validation fails or on an exception, and True otherwise.
     ''' </summary>
     Friend Function Handle_Real() As Boolean
-        Dim th As clsZWaveDevice = Nothing
-        Dim dvName As String = ""
+        Dim zd As clsZWaveDevice = Nothing
+        Dim evName As String = ""
         Dim _network As clsZWNetwork_V3dot0 = Nothing
 
         ' An exception while finding the network is treated as no network, so the action returns
@@ -84,21 +84,21 @@ Friend Class EvACT_ZWAVE
                 Return False
             End If
 
-            ' A ZA_ref of zero or less leaves th Nothing. Each action that needs a device checks
+            ' A ZA_ref of zero or less leaves zd Nothing. Each action that needs a device checks
             ' for that itself.
             If ZA_ref > 0 Then
 
                 Try
 
-                    th = Globals.DM.Device_Get(CInt(ZA_ref.ToString))
+                    zd = Globals.DM.Device_Get(ZA_ref)
 
                 Catch ex As Exception
-                    th = Nothing
+                    zd = Nothing
                 End Try
 
             End If
 
-            dvName = Util.EventName(evRef)
+            evName = Util.EventName(evRef)
 
             Select Case ZA_subtype
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_All_Off, ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_All_On
@@ -146,7 +146,7 @@ Friend Class EvACT_ZWAVE
 
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_On, ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_Off
 
-                    If Not (th Is Nothing) Then
+                    If Not (zd Is Nothing) Then
 
                         ' Device Value Action 
                         ' is scene controller
@@ -154,12 +154,12 @@ Friend Class EvACT_ZWAVE
 
                         ' A device that is not a scene controller button gets no scene command,
                         ' and the action returns True.
-                        If clsZwave.IsSceneControllerButton(th) Then
+                        If clsZwave.IsSceneControllerButton(zd) Then
                             LogDebug("Scene On/Off: IsSceneController")
                             ' yup
                             Dim retint As Integer = 0
                             ' what type of scene?
-                            Dim st As ZW_ConstantsEnums.ZWave_Scene_Type = _network.gZWave.GetDeviceZWaveSceneType(th)
+                            Dim st As ZW_ConstantsEnums.ZWave_Scene_Type = _network.gZWave.GetDeviceZWaveSceneType(zd)
                             LogDebug("Scene On/Off: SceneType=" & st.ToString)
                             Dim retbool As Boolean
                             ' get retries
@@ -178,29 +178,29 @@ Friend Class EvACT_ZWAVE
                                     ' or button on scene controller
                                     ' carry out command
                                     LogDebug("Scene On/Off: Execute Controller Scene")
-                                    retbool = _network.gZWave.Execute_ZWave_Controller_Scene(th, (ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_On), ltimeout, retint, False)
+                                    retbool = _network.gZWave.Execute_ZWave_Controller_Scene(zd, (ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_On), ltimeout, retint, False)
                                     ' A warning is logged if either result shows failure, but the
                                     ' device marking below follows retbool alone. A nonzero retint
                                     ' with retbool True still marks the device.
                                     If (retint <> 0) Or (retbool = False) Then
-                                        LogWarning("Executing Controller scene for " & Util.DeviceName(th.dvRef) & " was unsuccessful - return is " & retint.ToString)
+                                        LogWarning("Executing Controller scene for " & Util.DeviceName(zd.dvRef) & " was unsuccessful - return is " & retint.ToString)
                                     End If
                                     ' always do this after executing cmd
                                     If (retbool = True) Then
                                         'update marking on device
                                         If ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Scene_On Then
                                             ' Marking uses 255 for on and 0 for off.
-                                            Util.UpdateValueMarkChange(th, 255, "Scene On", "", "", False)
+                                            Util.UpdateValueMarkChange(zd, 255, "Scene On", "", "", False)
                                         Else
-                                            Util.UpdateValueMarkChange(th, 0, "Scene Off", "", "", False)
+                                            Util.UpdateValueMarkChange(zd, 0, "Scene Off", "", "", False)
                                         End If
                                     Else
-                                        Util.SetDeviceInvalidValue(th.dvRef)
+                                        Util.SetDeviceInvalidValue(zd.dvRef)
                                     End If
 
                                 Case Else
                                     ' unknown scene type
-                                    LogWarning("Could not execute Controller scene for " & Util.DeviceName(th.dvRef) & ": Information is missing in the event data.")
+                                    LogWarning("Could not execute Controller scene for " & Util.DeviceName(zd.dvRef) & ": Information is missing in the event data.")
 
                             End Select
 
@@ -329,21 +329,21 @@ Friend Class EvACT_ZWAVE
                     Dim avcommand(0) As UInt16
                     Dim retval As Boolean
 
-                    If (th Is Nothing) Then
-                        LogDebug("ERROR: Cannot execute Send Simple AV Command event action in event " & dvName & " because the specified device was not found.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Send Simple AV Command because the device specified was not found.")
+                    If (zd Is Nothing) Then
+                        LogDebug("ERROR: Cannot execute Send Simple AV Command event action in event " & evName & " because the specified device was not found.")
+                        LogError("Event Action Error: Event " & evName & " cannot Send Simple AV Command because the device specified was not found.")
                         Return False
                     End If
 
                     If (ZA_int < 1) Then
-                        LogDebug("ERROR: Cannot execute Send Simple AV Command event action in event " & dvName & " because the Command has not been set.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Send Simple AV Command because the Command has not been set.")
+                        LogDebug("ERROR: Cannot execute Send Simple AV Command event action in event " & evName & " because the Command has not been set.")
+                        LogError("Event Action Error: Event " & evName & " cannot Send Simple AV Command because the Command has not been set.")
                         Return False
                     End If
 
                     If (ZA_Level < 0) Then
-                        LogDebug("ERROR: Cannot execute Send Simple AV Command event action in event " & dvName & " because the Command Key was not set.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Send Simple AV Command because the Command Key was not set.")
+                        LogDebug("ERROR: Cannot execute Send Simple AV Command event action in event " & evName & " because the Command Key was not set.")
+                        LogError("Event Action Error: Event " & evName & " cannot Send Simple AV Command because the Command Key was not set.")
                         Return False
                     End If
 
@@ -353,7 +353,7 @@ Friend Class EvACT_ZWAVE
                         avcommand(0) = System.Convert.ToUInt16(ZA_int)
                     Catch ex As Exception
                         LogDebug("Exception converting integer Simple AV Command to Unsigned Short Integer (" & ZA_int.ToString & ") ex=" & ex.Message)
-                        LogError("Event Action Error: Event " & dvName & " failed to send AV Command due to value conversion exception.")
+                        LogError("Event Action Error: Event " & evName & " failed to send AV Command due to value conversion exception.")
                         Return False
                     End Try
 
@@ -361,17 +361,17 @@ Friend Class EvACT_ZWAVE
                     ' overwritten, so only the KEY_UP result decides success. Any other Level is
                     ' cast directly to a key command.
                     If (ZA_Level = 170) Then
-                        retval = th.API.App.SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_SET(th, ZW_ConstantsEnums.SimpleAVKeyCommands.KEY_DOWN, 0, avcommand)
+                        retval = zd.API.App.SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_SET(zd, ZW_ConstantsEnums.SimpleAVKeyCommands.KEY_DOWN, 0, avcommand)
                         Util.DoWait(200)
-                        retval = th.API.App.SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_SET(th, ZW_ConstantsEnums.SimpleAVKeyCommands.KEY_UP, 0, avcommand)
+                        retval = zd.API.App.SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_SET(zd, ZW_ConstantsEnums.SimpleAVKeyCommands.KEY_UP, 0, avcommand)
                     Else
                         ' A Level above 255 makes Convert.ToByte throw. The outer Catch then logs
                         ' the error and returns False.
-                        retval = th.API.App.SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_SET(th, CType(System.Convert.ToByte(ZA_Level), ZW_ConstantsEnums.SimpleAVKeyCommands), 0, avcommand)
+                        retval = zd.API.App.SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_SET(zd, CType(System.Convert.ToByte(ZA_Level), ZW_ConstantsEnums.SimpleAVKeyCommands), 0, avcommand)
                     End If
 
                     If Not (retval) Then
-                        LogError("Event Action Send Simple AV Command failed in Event " & dvName)
+                        LogError("Event Action Send Simple AV Command failed in Event " & evName)
                         Return False
                     End If
 
@@ -381,43 +381,43 @@ Friend Class EvACT_ZWAVE
 
                     Dim chk As String = ""
 
-                    If (th Is Nothing) Then
-                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & dvName & " because the specified device was not found.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set Configuration Parameter because the device specified to set the config value to was not found.")
+                    If (zd Is Nothing) Then
+                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & evName & " because the specified device was not found.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set Configuration Parameter because the device specified to set the config value to was not found.")
                         Return False
                     End If
 
                     If (ZA_Config_Parm < 1) Then
-                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & dvName & " because the configuration parameter has not been set.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set Configuration Parameter because the configuration parameter has not been set.")
+                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & evName & " because the configuration parameter has not been set.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set Configuration Parameter because the configuration parameter has not been set.")
                         Return False
                     End If
 
                     ' Size and value carry separate Set flags because 0 is a legal setting, so the
                     ' fields alone cannot show that nothing was entered.
                     If (ZA_Config_Size_Set = False) Then
-                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & dvName & " because the configuration parameter size was not set.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set Configuration Parameter because the configuration parameter size was not set.")
+                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & evName & " because the configuration parameter size was not set.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set Configuration Parameter because the configuration parameter size was not set.")
                         Return False
                     End If
 
                     If (ZA_Config_Value_Set = False) Then
-                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & dvName & " because the configuration value was not set.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set Configuration Parameter because the configuration value was not set.")
+                        LogDebug("ERROR: Cannot execute Set Configuration Parameter event action in event " & evName & " because the configuration value was not set.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set Configuration Parameter because the configuration value was not set.")
                         Return False
                     End If
 
                     ' CONFIGURATION_SET reports through a string. Nothing returns False without a
                     ' log, a non-blank string is logged as a failure, and only an empty or
                     ' all-space string counts as success.
-                    chk = th.API.App.CONFIGURATION_CONFIGURATION_SET(th, ZA_Config_Parm, ZA_Config_Value, ZA_Config_Size)
+                    chk = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, ZA_Config_Parm, ZA_Config_Value, ZA_Config_Size)
 
                     If (chk Is Nothing) Then
                         Return False
                     End If
 
                     If Not (String.IsNullOrEmpty(chk.Trim)) Then
-                        LogError("Event Action Set Configuration Parameter failed in Event " & dvName)
+                        LogError("Event Action Set Configuration Parameter failed in Event " & evName)
                         Return False
                     End If
 
@@ -425,26 +425,24 @@ Friend Class EvACT_ZWAVE
 
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Set_User_Code
 
-                    If (th Is Nothing) Then
-                        LogDebug("ERROR: Cannot execute Set User Code event action in event " & dvName & " because the specified device was not found.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set User Code because the device specified to set the code to was not found.")
+                    If (zd Is Nothing) Then
+                        LogDebug("ERROR: Cannot execute Set User Code event action in event " & evName & " because the specified device was not found.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set User Code because the device specified to set the code to was not found.")
                         Return False
                     End If
 
                     ' The code location must lie between 1 and the device's User_Codes_Count, both
                     ' inclusive.
-                    If (ZA_int < 1) OrElse (ZA_int > th.ZWData.User_Codes_Count) Then
-                        LogDebug("ERROR: Cannot execute Set User Code event action in event " & dvName & " because the specified user code location is invalid.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set User Code because the specified user code location is invalid.")
+                    If (ZA_int < 1) OrElse (ZA_int > zd.ZWData.User_Codes_Count) Then
+                        LogDebug("ERROR: Cannot execute Set User Code event action in event " & evName & " because the specified user code location is invalid.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set User Code because the specified user code location is invalid.")
                         Return False
                     End If
 
                     Dim usercdStr As String = ""
                     Dim usercd As Byte() = Nothing
                     Try
-                        Dim vat As Byte() = Nothing
-                        vat = ZA_UserCode
-                        usercd = vat
+                        usercd = ZA_UserCode
                         ' Encoding.ASCII.GetString throws when ZA_UserCode is Nothing. The Catch
                         ' leaves an empty string, and the length check below then rejects it.
                         usercdStr = Encoding.ASCII.GetString(usercd)
@@ -457,46 +455,46 @@ Friend Class EvACT_ZWAVE
                     If (usercdStr IsNot Nothing) AndAlso (usercdStr.Length >= 4) AndAlso (usercd IsNot Nothing) AndAlso (usercd.Length >= 4) Then
                         'Fine, ways validated formatting.
                     Else
-                        LogDebug("ERROR: Cannot execute Set User Code event action in event " & dvName & " because the specified user code is invalid.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set User Code because the specified user code is invalid.")
+                        LogDebug("ERROR: Cannot execute Set User Code event action in event " & evName & " because the specified user code is invalid.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set User Code because the specified user code is invalid.")
                         Return False
                     End If
 
-                    Dim charset As Boolean = False
+                    Dim succeeded As Boolean = False
 
                     Try
 
 
                         ' An exception from the set is treated the same as a False result.
-                        charset = th.API.App.USER_CODE_USER_CODE_SET(th.Node_ID, CByte(ZA_int), ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS.Occupied, usercd, th.ZWData.CommandClass_Instance)
+                        succeeded = zd.API.App.USER_CODE_USER_CODE_SET(zd.Node_ID, CByte(ZA_int), ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS.Occupied, usercd, zd.ZWData.CommandClass_Instance)
 
                     Catch ex As Exception
-                        charset = False
+                        succeeded = False
                     End Try
 
-                    If (charset) Then
+                    If (succeeded) Then
                         LogInfo("A new user code was set at location " & ZA_int.ToString & " on device " & Globals.hs.DeviceName(ZA_ref) & ".")
                     Else
-                        LogError("Event " & dvName & " FAILED to set the provided user code at location " & ZA_int.ToString & " on device " & Globals.hs.DeviceName(ZA_ref) & ".")
+                        LogError("Event " & evName & " FAILED to set the provided user code at location " & ZA_int.ToString & " on device " & Globals.hs.DeviceName(ZA_ref) & ".")
 
                     End If
-                    Return charset
+                    Return succeeded
 
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Remove_User_Code
 
-                    If (th Is Nothing) Then
-                        LogDebug("ERROR: Cannot execute Remove User Code event action in event " & dvName & " because the specified device was not found.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Remove User Code because the device specified to remove the code from was not found.")
+                    If (zd Is Nothing) Then
+                        LogDebug("ERROR: Cannot execute Remove User Code event action in event " & evName & " because the specified device was not found.")
+                        LogError("Event Action Error: Event " & evName & " cannot Remove User Code because the device specified to remove the code from was not found.")
                         Return False
                     End If
 
-                    If (ZA_int < 1) OrElse (ZA_int > th.ZWData.User_Codes_Count) Then
-                        LogDebug("ERROR: Cannot execute Remove User Code event action in event " & dvName & " because the specified user code location is invalid.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Remove User Code because the specified user code location is invalid.")
+                    If (ZA_int < 1) OrElse (ZA_int > zd.ZWData.User_Codes_Count) Then
+                        LogDebug("ERROR: Cannot execute Remove User Code event action in event " & evName & " because the specified user code location is invalid.")
+                        LogError("Event Action Error: Event " & evName & " cannot Remove User Code because the specified user code location is invalid.")
                         Return False
                     End If
 
-                    Dim charset As Boolean = False
+                    Dim succeeded As Boolean = False
 
                     ' Removal marks the slot Available_not_set and sends four zero bytes as the
                     ' code.
@@ -510,97 +508,97 @@ Friend Class EvACT_ZWAVE
                     Try
 
 
-                        charset = th.API.App.USER_CODE_USER_CODE_SET(th.Node_ID, CByte(ZA_int), ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS.Available_not_set, usercd, th.ZWData.CommandClass_Instance)
+                        succeeded = zd.API.App.USER_CODE_USER_CODE_SET(zd.Node_ID, CByte(ZA_int), ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS.Available_not_set, usercd, zd.ZWData.CommandClass_Instance)
 
                     Catch ex As Exception
-                        charset = False
+                        succeeded = False
                     End Try
 
-                    If (charset) Then
+                    If (succeeded) Then
                         LogInfo("The user code at location " & ZA_int.ToString & " on device " & Globals.hs.DeviceName(ZA_ref) & " was removed.")
                     Else
-                        LogError("Event " & dvName & " FAILED to remove the user code at location " & ZA_int.ToString & " on device " & Globals.hs.DeviceName(ZA_ref) & ".")
+                        LogError("Event " & evName & " FAILED to remove the user code at location " & ZA_int.ToString & " on device " & Globals.hs.DeviceName(ZA_ref) & ".")
                     End If
 
-                    Return charset
+                    Return succeeded
 
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Reset_Meter
 
-                    If (th Is Nothing) Then
-                        LogDebug("ERROR: Cannot execute Reset Meter event action in event " & dvName & " because the specified device was not found.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Reset Accumulated Meter data because the device specified to reset was not found.")
+                    If (zd Is Nothing) Then
+                        LogDebug("ERROR: Cannot execute Reset Meter event action in event " & evName & " because the specified device was not found.")
+                        LogError("Event Action Error: Event " & evName & " cannot Reset Accumulated Meter data because the device specified to reset was not found.")
                         Return False
                     End If
 
-                    If Not (th.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.METER)) Then
-                        LogDebug("ERROR: Cannot execute Reset Meter event action in event " & dvName & " because the specified device does not support the METER command class.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Reset Accumulated Meter data because the device specified to reset does not support the METER command class.")
+                    If Not (zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.METER)) Then
+                        LogDebug("ERROR: Cannot execute Reset Meter event action in event " & evName & " because the specified device does not support the METER command class.")
+                        LogError("Event Action Error: Event " & evName & " cannot Reset Accumulated Meter data because the device specified to reset does not support the METER command class.")
                         Return False
                     End If
 
                     ' Success and failure are only logged, and logging is skipped for events
                     ' marked no-log. The action returns True either way.
-                    If (th.API.App.METER_METER_RESET(th) = True) Then
+                    If (zd.API.App.METER_METER_RESET(zd) = True) Then
                         If Not (Globals.hs.EventNoLog(evRef)) Then
-                            Util.LogEventAct(th, dvName, "had its accumulated meter data RESET", "#000080", "#008000")
+                            Util.LogEventAct(zd, evName, "had its accumulated meter data RESET", "#000080", "#008000")
                         End If
                     Else
                         If Not (Globals.hs.EventNoLog(evRef)) Then
-                            Util.LogEventAct(th, dvName, "FAILED to have its accumulated meter data RESET", "#000080", "#FF0000")
+                            Util.LogEventAct(zd, evName, "FAILED to have its accumulated meter data RESET", "#000080", "#FF0000")
                         End If
                     End If
 
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_Set_Meter_Rate
 
-                    If (th Is Nothing) Then
-                        LogDebug("ERROR: Cannot execute Set Meter Rate event action in event " & dvName & " because the specified device was not found.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set Meter Rate because the device specified to reset was not found.")
+                    If (zd Is Nothing) Then
+                        LogDebug("ERROR: Cannot execute Set Meter Rate event action in event " & evName & " because the specified device was not found.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set Meter Rate because the device specified to reset was not found.")
                         Return False
                     End If
 
-                    If Not (th.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.METER)) Then
-                        LogDebug("ERROR: Cannot execute Set Meter Rate event action in event " & dvName & " because the specified device does not support the METER command class.")
-                        LogError("Event Action Error: Event " & dvName & " cannot Set Meter Rate because the device specified to reset does not support the METER command class.")
+                    If Not (zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.METER)) Then
+                        LogDebug("ERROR: Cannot execute Set Meter Rate event action in event " & evName & " because the specified device does not support the METER command class.")
+                        LogError("Event Action Error: Event " & evName & " cannot Set Meter Rate because the device specified to reset does not support the METER command class.")
                         Return False
                     End If
 
-                    If (th.ZWData Is Nothing) Then Return False
+                    If (zd.ZWData Is Nothing) Then Return False
 
                     ' The rate is only stored on the device's ZWData; no command goes to the node
                     ' here.
-                    th.ZWData.Meter_Energy_Rate = ZA_Meter_Rate
+                    zd.ZWData.Meter_Energy_Rate = ZA_Meter_Rate
 
                     If Not (Globals.hs.EventNoLog(evRef)) Then
-                        Util.LogEventAct(th, dvName, "had its Meter Rate set to " & ZA_Meter_Rate.ToString, "#000080", "#008000")
+                        Util.LogEventAct(zd, evName, "had its Meter Rate set to " & ZA_Meter_Rate.ToString, "#000080", "#008000")
                     End If
 
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_PollNode
 
-                    If th Is Nothing Then
-                        LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled was not found.")
+                    If zd Is Nothing Then
+                        LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled was not found.")
                         Return False
                     End If
 
-                    If th.ZWData Is Nothing Then
-                        LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled has in invalid Z-Wave data object.")
+                    If zd.ZWData Is Nothing Then
+                        LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled has in invalid Z-Wave data object.")
                         Return False
                     End If
 
-                    If th.API Is Nothing Then
-                        LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled does not have a valid/working interface for it.")
+                    If zd.API Is Nothing Then
+                        LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled does not have a valid/working interface for it.")
                         Return False
                     End If
 
-                    If ZWave_Utils.InvalidNode(CInt(th.Node_ID)) Then
-                        LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled does not have a valid Node ID associated with it.")
+                    If ZWave_Utils.InvalidNode(CInt(zd.Node_ID)) Then
+                        LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled does not have a valid Node ID associated with it.")
                         Return False
                     End If
 
                     ' A sleeping node can only be polled through its wake-up queue, so it must
                     ' support WAKE_UP.
-                    If Not (ZWave_Utils.IsListener(th)) Then
-                        If Not (th.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.WAKE_UP)) Then
-                            LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled is a sleeping node and does NOT support the Wake-Up command class.")
+                    If Not (ZWave_Utils.IsListener(zd)) Then
+                        If Not (zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.WAKE_UP)) Then
+                            LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled is a sleeping node and does NOT support the Wake-Up command class.")
                             Return False
                         End If
                     End If
@@ -609,35 +607,35 @@ Friend Class EvACT_ZWAVE
                     ' only if at least one associated device has both ZWData and HSDV. A child
                     ' passes with no further checks, and a device that is neither parent nor child
                     ' is rejected.
-                    If th.PARENT = True Then
+                    If zd.PARENT = True Then
 
-                        If (_network.gZWave.IsListener(th) = False) Then
+                        If (_network.gZWave.IsListener(zd) = False) Then
 
                             'we only allow polling of sleeping nodes if they have CHILDREN associated with them
                             Dim devs() As clsZWaveDevice
 
                             Try
-                                devs = ZWave_Utils.Find_Associated_Devices_Device(th.Node_ID, th)
+                                devs = ZWave_Utils.Find_Associated_Devices_Device(zd.Node_ID, zd)
                             Catch ex As Exception
                                 devs = Nothing
                             End Try
 
-                            Dim ndpu As Boolean = False
+                            Dim noAssociatedDevices As Boolean = False
 
                             If (devs Is Nothing) Then
-                                ndpu = True
+                                noAssociatedDevices = True
                             Else
                                 If (devs.Length < 1) Then
-                                    ndpu = True
+                                    noAssociatedDevices = True
                                 End If
                             End If
 
                             Dim pollAnyChildren As Boolean = False
 
-                            If (ndpu = True) Then
+                            If (noAssociatedDevices = True) Then
                                 ' we found no associations at all to min, max, or root nodes - so we don't poll anything
-                                LogDebug("ERROR: Cannot execute POLL NODE event action in event " & dvName & " because the specified device is not a listening (always awake) Z-Wave node.")
-                                LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled is not a listening (always awake) Z-Wave node.")
+                                LogDebug("ERROR: Cannot execute POLL NODE event action in event " & evName & " because the specified device is not a listening (always awake) Z-Wave node.")
+                                LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled is not a listening (always awake) Z-Wave node.")
                                 Return False
                             Else
                                 For Each dv As clsZWaveDevice In devs
@@ -647,16 +645,16 @@ Friend Class EvACT_ZWAVE
                                     End If
                                 Next
                                 If Not (pollAnyChildren) Then
-                                    LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because none of the specified device's children can be polled at this time.")
+                                    LogError("Event Action Error: Event " & evName & " cannot POLL NODE because none of the specified device's children can be polled at this time.")
                                     Return False
                                 End If
                             End If
                         End If
-                    ElseIf (th.CHILD = True) Then
+                    ElseIf (zd.CHILD = True) Then
                     Else
                         ' the device is neither a parent nor a child - so we don't poll anything
-                        LogDebug("ERROR: Cannot execute POLL NODE event action in event " & dvName & " because the specified device is not a Z-Wave parent or child device.")
-                        LogError("Event Action Error: Event " & dvName & " cannot POLL NODE because the device specified to be polled is not a Z-Wave parent or child device.")
+                        LogDebug("ERROR: Cannot execute POLL NODE event action in event " & evName & " because the specified device is not a Z-Wave parent or child device.")
+                        LogError("Event Action Error: Event " & evName & " cannot POLL NODE because the device specified to be polled is not a Z-Wave parent or child device.")
                         Return False
                     End If
 
@@ -664,22 +662,22 @@ Friend Class EvACT_ZWAVE
                     ' A listening parent gets GetAllLevels and a child gets GetAllLevels_Process,
                     ' both waiting for the result. The "being polled" line is logged only for a
                     ' positive evRef.
-                    If (ZWave_Utils.IsListener(th) = True) Then
+                    If (ZWave_Utils.IsListener(zd) = True) Then
 
-                        If (th.PARENT) Then
+                        If (zd.PARENT) Then
                             If (evRef > 0) Then
                                 If Not (Globals.hs.EventNoLog(evRef)) Then
-                                    Util.LogEventAct(th, dvName, " is being polled.", "#000080", "#008000")
+                                    Util.LogEventAct(zd, evName, " is being polled.", "#000080", "#008000")
                                 End If
                             End If
-                            th.API.App.GetAllLevels(th, ZW_ConstantsEnums.eWaitOrNot.Wait, False, False)
-                        ElseIf (th.CHILD) Then
+                            zd.API.App.GetAllLevels(zd, ZW_ConstantsEnums.eWaitOrNot.Wait, False, False)
+                        ElseIf (zd.CHILD) Then
                             If (evRef > 0) Then
                                 If Not (Globals.hs.EventNoLog(evRef)) Then
-                                    Util.LogEventAct(th, dvName, " is being polled.", "#000080", "#008000")
+                                    Util.LogEventAct(zd, evName, " is being polled.", "#000080", "#008000")
                                 End If
                             End If
-                            th.API.App.GetAllLevels_Process(th, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
+                            zd.API.App.GetAllLevels_Process(zd, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
                         End If
 
                     Else
@@ -687,11 +685,11 @@ Friend Class EvACT_ZWAVE
                         ' is put on the root node's wake-up queue, and the queue is created first
                         ' if it does not exist yet.
                         Dim Queue_MT As Boolean = False
-                        If th.ZWRoot.WakeUp_CQ Is Nothing Then
-                            th.ZWRoot.WakeUp_CQ = New Queue
+                        If zd.ZWRoot.WakeUp_CQ Is Nothing Then
+                            zd.ZWRoot.WakeUp_CQ = New Queue
                             Queue_MT = True
                         Else
-                            If (th.ZWRoot.WakeUp_CQ.Count < 1) Then
+                            If (zd.ZWRoot.WakeUp_CQ.Count < 1) Then
                                 Queue_MT = True
                             End If
                         End If
@@ -705,14 +703,14 @@ Friend Class EvACT_ZWAVE
                         ' wake-up.
                         If Not (Queue_MT) Then
                             alreadyQueued = False
-                            If (th.ZWRoot.WakeUp_CQ.Count > 0) Then
+                            If (zd.ZWRoot.WakeUp_CQ.Count > 0) Then
                                 ' The wake-up queue is copied into an array sized to its Count so
                                 ' it can be scanned without walking the live queue.
-                                Dim thetQueue(th.ZWRoot.WakeUp_CQ.Count - 1) As clsWakeUp_Queue_Item
-                                th.ZWRoot.WakeUp_CQ.CopyTo(thetQueue, 0)
-                                If (thetQueue IsNot Nothing) Then
-                                    If (thetQueue.Length > 0) Then
-                                        For Each q2 As clsWakeUp_Queue_Item In thetQueue
+                                Dim queuedItems(zd.ZWRoot.WakeUp_CQ.Count - 1) As clsWakeUp_Queue_Item
+                                zd.ZWRoot.WakeUp_CQ.CopyTo(queuedItems, 0)
+                                If (queuedItems IsNot Nothing) Then
+                                    If (queuedItems.Length > 0) Then
+                                        For Each q2 As clsWakeUp_Queue_Item In queuedItems
                                             If (q2 Is Nothing) Then Continue For
                                             If (q2.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.POLL_NODE) Then
                                                 alreadyQueued = True
@@ -727,15 +725,15 @@ Friend Class EvACT_ZWAVE
                         If (Queue_MT Or (alreadyQueued = False)) Then
                             wakeupItem = New clsWakeUp_Queue_Item
                             wakeupItem.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.POLL_NODE
-                            wakeupItem.poll_ref = th.dvRef
-                            th.ZWRoot.WakeUp_CQ.Enqueue(wakeupItem)
+                            wakeupItem.poll_ref = zd.dvRef
+                            zd.ZWRoot.WakeUp_CQ.Enqueue(wakeupItem)
                         End If
 
                         If Not (Globals.hs.EventNoLog(evRef)) Then
-                            If (th.PARENT) Then
-                                Util.LogEventAct(th, dvName, " and any child devices are being queued to be polled the next time it wakes up.", "#000080", "#008000")
+                            If (zd.PARENT) Then
+                                Util.LogEventAct(zd, evName, " and any child devices are being queued to be polled the next time it wakes up.", "#000080", "#008000")
                             Else
-                                Util.LogEventAct(th, dvName, " is being queued to be polled the next time it wakes up.", "#000080", "#008000")
+                                Util.LogEventAct(zd, evName, " is being queued to be polled the next time it wakes up.", "#000080", "#008000")
                             End If
                         End If
                     End If
@@ -789,13 +787,13 @@ Friend Class EvACT_ZWAVE
                 Case ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On, ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_Off
 
                     ' A missing device only logs a warning, and the action still returns True.
-                    If (th Is Nothing) Then
+                    If (zd Is Nothing) Then
                         LogWarning("Could not find the device referenced for Cooper AspireRF Controller LED operation - event action was not carried out.")
                     Else
 
                         ' A negative ZA_int is rejected only for scene controllers. For any other
                         ' device it falls through to the numbered-LED branch.
-                        If (ZA_int < 0 AndAlso clsZwave.IsSceneController(th)) Then
+                        If (ZA_int < 0 AndAlso clsZwave.IsSceneController(zd)) Then
                             Return False
                         End If
 
@@ -803,21 +801,21 @@ Friend Class EvACT_ZWAVE
                         ' numbered LED.
                         If (ZA_int = 0) Then
 
-                            If (_network.NodeSupportsClass(th, Zensys.ZWave.CommandClasses.Types.Indicator) = True) Then
+                            If (_network.NodeSupportsClass(zd, Zensys.ZWave.CommandClasses.Types.Indicator) = True) Then
 
                                 'Get the current state so that we can use it to determine how to set and mark the device.
-                                If (clsZwave.IsSceneControllerButton(th) = True) Then
+                                If (clsZwave.IsSceneControllerButton(zd) = True) Then
                                     ' The current indicator byte is read from the root node and
                                     ' only this button's bit is changed, so the other buttons'
                                     ' LEDs keep their state. For example, Scene_Button 3 gives
                                     ' mask 2^2 = 4; state &H01 turned on becomes &H05, and &H05
                                     ' turned off becomes &H01.
-                                    Dim currentState As Integer = th.API.App.INDICATOR_INDICATOR_GET_queued(th.ZWRoot.NodeID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
+                                    Dim currentState As Integer = zd.API.App.INDICATOR_INDICATOR_GET_queued(zd.ZWRoot.NodeID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
 
                                     ' A negative read means the state is unknown. The device is
                                     ' marked invalid and no set is sent.
                                     If (currentState < 0) Then
-                                        Util.SetDeviceInvalidValue(th.dvRef)
+                                        Util.SetDeviceInvalidValue(zd.dvRef)
                                     Else
                                         Dim CurrentStateByte As Byte = Convert.ToByte(currentState)
                                         Dim buttonIndicators As UInt16
@@ -826,7 +824,7 @@ Friend Class EvACT_ZWAVE
                                             ' rounds to 0, so nothing changes. A button above 16
                                             ' overflows UInt16, and the Catch also leaves the mask
                                             ' at 0.
-                                            buttonIndicators = Convert.ToUInt16(Math.Pow(2, CInt(th.ZWData.Scene_Button - 1)))
+                                            buttonIndicators = Convert.ToUInt16(Math.Pow(2, zd.ZWData.Scene_Button - 1))
                                         Catch ex As Exception
                                             buttonIndicators = 0
                                         End Try
@@ -844,26 +842,26 @@ Friend Class EvACT_ZWAVE
                                             CurrentStateByte = Convert.ToByte(CurrentStateByte And Not buttonIndicators)
                                         End If
 
-                                        Dim Result As Boolean = th.API.App.INDICATOR_INDICATOR_SET_Queued(th.ZWRoot.NodeID, CurrentStateByte, False)
+                                        Dim Result As Boolean = zd.API.App.INDICATOR_INDICATOR_SET_Queued(zd.ZWRoot.NodeID, CurrentStateByte, False)
 
                                         If Result Then
                                             If ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On Then
-                                                Util.UpdateValueMarkChange(th, 255, "Indicator On", "", "", False)
+                                                Util.UpdateValueMarkChange(zd, 255, "Indicator On", "", "", False)
                                             Else
-                                                Util.UpdateValueMarkChange(th, 0, "Indicator Off", "", "", False)
+                                                Util.UpdateValueMarkChange(zd, 0, "Indicator Off", "", "", False)
                                             End If
                                         Else
-                                            Util.SetDeviceInvalidValue(th.dvRef)
+                                            Util.SetDeviceInvalidValue(zd.dvRef)
                                         End If
 
                                     End If
 
-                                ElseIf (clsZwave.IsCooperSceneController(th)) Then
+                                ElseIf (clsZwave.IsCooperSceneController(zd)) Then
 
-                                    Dim currentState As Integer = th.API.App.INDICATOR_INDICATOR_GET_queued(th.Node_ID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
+                                    Dim currentState As Integer = zd.API.App.INDICATOR_INDICATOR_GET_queued(zd.Node_ID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
 
                                     If (currentState < 0) Then
-                                        Util.LogEventAct(th, Util.EventName(evRef), "Could not complete an Indicator Action because the current state of the indicator could not be determined.", "#000080", "#D58000")
+                                        Util.LogEventAct(zd, Util.EventName(evRef), "Could not complete an Indicator Action because the current state of the indicator could not be determined.", "#000080", "#D58000")
                                     Else
                                         Dim CurrentStateByte As Byte = Convert.ToByte(currentState)
                                         If ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On Then
@@ -876,11 +874,11 @@ Friend Class EvACT_ZWAVE
                                             CurrentStateByte = Convert.ToByte(CurrentStateByte And &HE0)
                                         End If
 
-                                        Dim Result As Boolean = th.API.App.INDICATOR_INDICATOR_SET_Queued(th.Node_ID, CurrentStateByte, False)
+                                        Dim Result As Boolean = zd.API.App.INDICATOR_INDICATOR_SET_Queued(zd.Node_ID, CurrentStateByte, False)
 
                                         Dim devs() As clsZWaveDevice = Nothing
                                         Try
-                                            devs = ZWave_Utils.Find_Associated_Devices_Device(th.Node_ID, th)
+                                            devs = ZWave_Utils.Find_Associated_Devices_Device(zd.Node_ID, zd)
                                         Catch ex As Exception
                                             devs = Nothing
                                         End Try
@@ -921,22 +919,22 @@ Friend Class EvACT_ZWAVE
                                         setValue = 0
                                     End If
 
-                                    Dim Result As Boolean = th.API.App.INDICATOR_INDICATOR_SET_Queued(th.Node_ID, setValue, False)
+                                    Dim Result As Boolean = zd.API.App.INDICATOR_INDICATOR_SET_Queued(zd.Node_ID, setValue, False)
 
                                     If Result Then
                                         If setValue = 0 Then
-                                            Util.UpdateValueMarkChange(th, 0, "Indicator Off", "", "", False)
+                                            Util.UpdateValueMarkChange(zd, 0, "Indicator Off", "", "", False)
                                         Else
                                             ' A dimmable device shows the level as a percentage.
                                             ' Others are marked 255, On.
-                                            If (th.HSDV() IsNot Nothing) AndAlso (th.HSDV.Can_Dim(Nothing)) Then
-                                                Util.UpdateValueMarkChange(th, setValue, "Indicator " & setValue.ToString & "%", "", "", False)
+                                            If (zd.HSDV() IsNot Nothing) AndAlso (zd.HSDV.Can_Dim(Nothing)) Then
+                                                Util.UpdateValueMarkChange(zd, setValue, "Indicator " & setValue.ToString & "%", "", "", False)
                                             Else
-                                                Util.UpdateValueMarkChange(th, 255, "Indicator On", "", "", False)
+                                                Util.UpdateValueMarkChange(zd, 255, "Indicator On", "", "", False)
                                             End If
                                         End If
                                     Else
-                                        Util.SetDeviceInvalidValue(th.dvRef)
+                                        Util.SetDeviceInvalidValue(zd.dvRef)
                                     End If
 
                                 End If
@@ -944,10 +942,10 @@ Friend Class EvACT_ZWAVE
                         Else
                             'LED numbered as specified
 
-                            If (_network.NodeSupportsClass(th, Zensys.ZWave.CommandClasses.Types.Indicator) = True) Then
+                            If (_network.NodeSupportsClass(zd, Zensys.ZWave.CommandClasses.Types.Indicator) = True) Then
 
-                                If (clsZwave.IsSceneControllerButton(th) = True) Then
-                                    Dim currentState As Integer = th.API.App.INDICATOR_INDICATOR_GET_queued(th.ZWRoot.NodeID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
+                                If (clsZwave.IsSceneControllerButton(zd) = True) Then
+                                    Dim currentState As Integer = zd.API.App.INDICATOR_INDICATOR_GET_queued(zd.ZWRoot.NodeID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
 
                                     If (currentState >= 0) Then
                                         Dim CurrentStateByte As Byte = Convert.ToByte(currentState)
@@ -956,7 +954,7 @@ Friend Class EvACT_ZWAVE
                                             ' The mask goes through Convert.ToByte here, so a
                                             ' Scene_Button above 8 overflows and leaves the mask
                                             ' at 0.
-                                            buttonIndicators = Convert.ToByte(Math.Pow(2, CInt(th.ZWData.Scene_Button - 1)))
+                                            buttonIndicators = Convert.ToByte(Math.Pow(2, zd.ZWData.Scene_Button - 1))
                                         Catch ex As Exception
                                             buttonIndicators = 0
                                         End Try
@@ -967,14 +965,14 @@ Friend Class EvACT_ZWAVE
                                             CurrentStateByte = Convert.ToByte(CurrentStateByte And Not buttonIndicators)
                                         End If
 
-                                        Dim Result As Boolean = th.API.App.INDICATOR_INDICATOR_SET_Queued(th.Node_ID, CurrentStateByte, False)
+                                        Dim Result As Boolean = zd.API.App.INDICATOR_INDICATOR_SET_Queued(zd.Node_ID, CurrentStateByte, False)
                                     End If
-                                ElseIf (clsZwave.IsCooperSceneController(th)) Then
+                                ElseIf (clsZwave.IsCooperSceneController(zd)) Then
 
-                                    Dim currentState As Integer = th.API.App.INDICATOR_INDICATOR_GET_queued(th.Node_ID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
+                                    Dim currentState As Integer = zd.API.App.INDICATOR_INDICATOR_GET_queued(zd.Node_ID, ZW_ConstantsEnums.eWaitOrNot.Wait, False)
 
                                     If (currentState < 0) Then
-                                        Util.LogEventAct(th, Util.EventName(evRef), "Could not complete an Indicator Action because the current state of the indicator could not be determined.", "#000080", "#D58000")
+                                        Util.LogEventAct(zd, Util.EventName(evRef), "Could not complete an Indicator Action because the current state of the indicator could not be determined.", "#000080", "#D58000")
                                     Else
                                         Dim CurrentStateByte As Byte = Convert.ToByte(currentState)
                                         Dim buttonIndicators As UInt16
@@ -984,7 +982,7 @@ Friend Class EvACT_ZWAVE
                                             ' gives mask 1 to 128; for example, ZA_int 4 gives 8.
                                             ' ZA_int 9 or more overflows Convert.ToByte and the
                                             ' mask falls back to 0.
-                                            buttonIndicators = Convert.ToByte(Math.Pow(2, CInt(ZA_int - 1)))
+                                            buttonIndicators = Convert.ToByte(Math.Pow(2, ZA_int - 1))
                                         Catch ex As Exception
                                             buttonIndicators = 0
                                         End Try
@@ -995,11 +993,11 @@ Friend Class EvACT_ZWAVE
                                             CurrentStateByte = Convert.ToByte(CurrentStateByte And Not buttonIndicators)
                                         End If
 
-                                        Dim Result As Boolean = th.API.App.INDICATOR_INDICATOR_SET_Queued(th.Node_ID, CurrentStateByte, False)
+                                        Dim Result As Boolean = zd.API.App.INDICATOR_INDICATOR_SET_Queued(zd.Node_ID, CurrentStateByte, False)
 
                                         Dim devs() As clsZWaveDevice = Nothing
                                         Try
-                                            devs = ZWave_Utils.Find_Associated_Devices_Device(th.Node_ID, th)
+                                            devs = ZWave_Utils.Find_Associated_Devices_Device(zd.Node_ID, zd)
                                         Catch ex As Exception
                                             devs = Nothing
                                         End Try
@@ -1020,7 +1018,7 @@ Friend Class EvACT_ZWAVE
                                         setValue = 0
                                     End If
 
-                                    Dim Result As Boolean = th.API.App.INDICATOR_INDICATOR_SET_Queued(th.Node_ID, setValue, False)
+                                    Dim Result As Boolean = zd.API.App.INDICATOR_INDICATOR_SET_Queued(zd.Node_ID, setValue, False)
 
                                 End If
                             End If
@@ -1043,10 +1041,10 @@ Friend Class EvACT_ZWAVE
         Catch ex As Exception
             ' The device name is included in the log only when the device was resolved before the
             ' exception.
-            If (th IsNot Nothing) Then
-                LogError("Exception in Z-Wave Event Action for event " & dvName & ", action=" & ZA_subtype.ToString & " for device " & Util.DeviceName(th) & " (" & Util.Erl().ToString & "): " & ex.Message)
+            If (zd IsNot Nothing) Then
+                LogError("Exception in Z-Wave Event Action for event " & evName & ", action=" & ZA_subtype.ToString & " for device " & Util.DeviceName(zd) & " (" & Util.Erl().ToString & "): " & ex.Message)
             Else
-                LogError("Exception in Z-Wave Event Action for event " & dvName & ", action=" & ZA_subtype.ToString & " (" & Util.Erl().ToString & "): " & ex.Message)
+                LogError("Exception in Z-Wave Event Action for event " & evName & ", action=" & ZA_subtype.ToString & " (" & Util.Erl().ToString & "): " & ex.Message)
             End If
             Return False
         End Try

@@ -1273,7 +1273,7 @@ Public Class FrmMain
         Dim rootdev As clsZWaveDevice = ISetActive.API.gZWave.Find_Root_Device_Using_ZWave_NodeID(SelectedNodeID)
         ' The per-device bar counts bytes. Its maximum is the image length and its value is
         ' Firmware_Byte_Count.
-        ProgressDevice.Maximum = CInt(rootdev.FIRMWARE_UPDATE.Count)
+        ProgressDevice.Maximum = rootdev.FIRMWARE_UPDATE.Count
 
         If rootdev.Firmware_Abort Then
           LblStatus.Text = "Aborted"
@@ -1443,13 +1443,9 @@ Public Class FrmMain
 
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
 
-      Dim returnVal As Integer = -1
-
-      returnVal = [String].Compare( _
+      Return [String].Compare( _
       CType(x, ListViewItem).SubItems(col).Text, _
       CType(y, ListViewItem).SubItems(col).Text)
-
-      Return returnVal
 
     End Function 'Compare
 

@@ -330,7 +330,7 @@ Partial Public Class HSPI
         Dim errmsg As String = ""
         'JSON remove failed node process
 
-        Dim int As Interface_INI_Data = Nothing
+        Dim ifaceSettings As Interface_INI_Data = Nothing
 
         Try
 
@@ -346,13 +346,13 @@ Partial Public Class HSPI
                 Try
                     ' Interface keys are matched trimmed and upper-cased. An unknown key yields
                     ' Nothing, so no run starts and the message stays empty.
-                    int = CType(gInterfaceSettings(selected_interface_unique.Trim.ToUpper), Interface_INI_Data)
+                    ifaceSettings = CType(gInterfaceSettings(selected_interface_unique.Trim.ToUpper), Interface_INI_Data)
                 Catch
-                    int = Nothing
+                    ifaceSettings = Nothing
                 End Try
 
-                If int IsNot Nothing Then
-                    RemoveFailedNodeObjectFromJSON = New RFNSObject(int.API.MyNetwork())
+                If ifaceSettings IsNot Nothing Then
+                    RemoveFailedNodeObjectFromJSON = New RFNSObject(ifaceSettings.API.MyNetwork())
                     ' A non-numeric nodeid throws a format error, and a number outside 0–255, such
                     ' as "300", throws an overflow error. Both end up in errmsg.
                     RemoveFailedNodeObjectFromJSON.RemoveFailedNode(CType(Convert.ToInt32(nodeid), Byte))
@@ -411,12 +411,8 @@ Partial Public Class HSPI
             dataInst.controller_nodeid = tmpinterface.API.CTRL_Node
             dataInst.is_primary = tmpinterface.API.CTRL_IsSUCorSISorPrimary
 
-            Dim json As String = ""
-
             ' The result looks like {"num_nodes":12,"controller_nodeid":1,"is_primary":true}.
-            json = (New System.Web.Script.Serialization.JavaScriptSerializer).Serialize(dataInst)
-
-            Return json
+            Return (New System.Web.Script.Serialization.JavaScriptSerializer).Serialize(dataInst)
         Else
             Return "{ ""Response"":""Error, interface not found"" }"
         End If
@@ -447,7 +443,7 @@ Partial Public Class HSPI
         Dim i As Interface_INI_Data = GetMainInterface()
         ' Scripts receive 8 when no enabled main interface exists; otherwise the neighbour-update
         ' result is returned as its integer value.
-        If i Is Nothing Then Return 8
+        If i Is Nothing Then Return CInt(ZUpdate.ZW_ConstantsEnums.RNNU_ARR_Returns.Invalid_Environment)
 
         RNNU_Result = i.API.Optimize_Node(CType(nodeid, Byte), True, False, False, False)
 

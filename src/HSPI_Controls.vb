@@ -67,8 +67,8 @@ Partial Public Class HSPI
             End Try
         End If
 
-        Dim sb As String = "<b>" & Web_UI_Util.HTML_StartFont("#008000") & vbCrLf
-        Dim sb2 As String = "</font></b>" & vbCrLf
+        Dim boldGreenStart As String = "<b>" & Web_UI_Util.HTML_StartFont("#008000") & vbCrLf
+        Dim boldGreenEnd As String = "</font></b>" & vbCrLf
 
         ' At least six report bytes are needed for manufacturer, ID and type. Without them only
         ' the "could NOT be retrieved" row is shown.
@@ -116,7 +116,7 @@ Partial Public Class HSPI
 
             ' The name shown comes from the root's Manufacturer_ID, not from the mfg value decoded
             ' from the report above.
-            sTmp.Append("Manufacturer = " & sb & ZWave_Company.ZW_Company.NameShort(zd.ZWRoot.Manufacturer_ID) & sb2)
+            sTmp.Append("Manufacturer = " & boldGreenStart & ZWave_Company.ZW_Company.NameShort(zd.ZWRoot.Manufacturer_ID) & boldGreenEnd)
             sTmp.Append("      ")
             sTmp.Append("Version: " & zd.ZWRoot.Node_Version_Info._AppString.ToString)
 
@@ -332,16 +332,16 @@ Partial Public Class HSPI
                                 Dim tmpfile As String = System.IO.File.ReadAllText(f)
 
                                 Dim dt As String = CryptoAPI.DecryptData(tmpfile, s1 & s2 & s3 & s4 & s5 & s6 & s7 & s8 & s9, "", "")
-                                Dim hqw As SortedList(Of Short, List(Of Byte)) = Zensys.Utils.Util.ReadIntelHexData(dt, 255)
-                                zd.FIRMWARE_UPDATE = Zensys.Utils.Util.GetBytes(hqw, 255)
+                                Dim hexData As SortedList(Of Short, List(Of Byte)) = Zensys.Utils.Util.ReadIntelHexData(dt, 255)
+                                zd.FIRMWARE_UPDATE = Zensys.Utils.Util.GetBytes(hexData, 255)
 
                             ElseIf f.ToLower.EndsWith(".gbl") Then
                                 zd.FIRMWARE_UPDATE = System.IO.File.ReadAllBytes(f)
 
                             Else
 
-                                Dim sw As SortedList(Of Short, List(Of Byte)) = Zensys.Utils.Util.ReadIntelHexFile(FixPath(f.Trim), 255)
-                                zd.FIRMWARE_UPDATE = Zensys.Utils.Util.GetBytes(sw, 255)
+                                Dim hexData As SortedList(Of Short, List(Of Byte)) = Zensys.Utils.Util.ReadIntelHexFile(FixPath(f.Trim), 255)
+                                zd.FIRMWARE_UPDATE = Zensys.Utils.Util.GetBytes(hexData, 255)
                             End If
 
                             ' The CRC-16 covers the whole image. If reading or parsing throws, the

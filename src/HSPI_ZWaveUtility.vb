@@ -252,11 +252,11 @@ Partial Public Class HSPI
                 Try
                     Dim AssocDev As clsZWaveDevice = Nothing
 
-                    Dim AltList() As Integer
+                    Dim AssocRefs() As Integer
 
-                    AltList = zd.HSDV.AssociatedDevices(hs)
+                    AssocRefs = zd.HSDV.AssociatedDevices(hs)
 
-                    For Each d As Integer In AltList
+                    For Each d As Integer In AssocRefs
                         AssocDev = Nothing
                         ' Entries that the device manager cannot resolve, or that have no Z-Wave
                         ' data, produce no row.
@@ -301,12 +301,12 @@ Partial Public Class HSPI
                     oneItem.Description = "Meter Type"
                     ' The meter type enum name is shown the same way, so Electric_meter reads
                     ' "Electric meter".
-                    oneItem.Info = (CType(zd.ZWData.Meter_Support_Obj.Meter_Type, METER_REPORT_METER_TYPE)).ToString.Replace("_", " ")
+                    oneItem.Info = zd.ZWData.Meter_Support_Obj.Meter_Type.ToString.Replace("_", " ")
                     IL.Add(oneItem)
 
                     oneItem = New InfoList
                     oneItem.Description = "Meter Reset Supported"
-                    oneItem.Info = StrConv(CType(zd.ZWData.Meter_Support_Obj.Reset_Supported, ZW_METER_RESET_SUPPORTED).ToString, vbProperCase)
+                    oneItem.Info = StrConv(zd.ZWData.Meter_Support_Obj.Reset_Supported.ToString, vbProperCase)
                     IL.Add(oneItem)
 
                     Dim sSupported As String = ""
@@ -617,14 +617,14 @@ Next_Part3:
                         If zd.ZWRoot.WakeUp_CQ.Count > 0 Then
                             oneItem = New InfoList
                             oneItem.Description = "Wake-Up Queue Size and First Item"
-                            Dim Temp As clsWakeUp_Queue_Item = Nothing
-                            Temp = CType(zd.ZWRoot.WakeUp_CQ.Peek(), clsWakeUp_Queue_Item)
+                            Dim FirstItem As clsWakeUp_Queue_Item = Nothing
+                            FirstItem = CType(zd.ZWRoot.WakeUp_CQ.Peek(), clsWakeUp_Queue_Item)
                             ' If the first queue entry is not a wake-up queue item, only the item
                             ' count is shown.
-                            If Temp Is Nothing Then
+                            If FirstItem Is Nothing Then
                                 oneItem.Info = zd.ZWRoot.WakeUp_CQ.Count.ToString & " Items in the Queue"
                             Else
-                                oneItem.Info = zd.ZWRoot.WakeUp_CQ.Count.ToString & " Items in Queue, First is " & Util.Wakeup_Command_Name(Temp)
+                                oneItem.Info = zd.ZWRoot.WakeUp_CQ.Count.ToString & " Items in Queue, First is " & Util.Wakeup_Command_Name(FirstItem)
                             End If
                             IL.Add(oneItem)
                         End If

@@ -67,9 +67,9 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
         Dim parts As NameValueCollection
         Dim key As String = ""
         Dim value As String = ""
-        Dim isLVL As Boolean = False
+        Dim refIdFound As Boolean = False
         Dim isBattery As Boolean = False
-        Dim obDev As Boolean = False
+        Dim hasAssocDelete As Boolean = False
         parts = HttpUtility.ParseQueryString(data)
         Dim DoNewPollchange As Boolean = False
         Dim DoRemovePollChange As Boolean = False
@@ -109,8 +109,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
 
                     End If
                 Catch ex As Exception
-                    Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Battery Device OK): " & ex.Message
-                    Util.LogError(estring)
+                    Util.LogError("Exception in Z-Wave ConfigDevicePost(Battery Device OK): " & ex.Message)
                     ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Battery Device OK): " & ex.Message
                 End Try
             Next
@@ -141,8 +140,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
 
 
         Catch ex As Exception
-            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Cancel check and Function): " & ex.Message
-            Util.LogError(estring)
+            Util.LogError("Exception in Z-Wave ConfigDevicePost(Cancel check and Function): " & ex.Message)
             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost (Cancel check and Function): " & ex.Message
             ReturnTo(CDReturnTo.Nowhere)
             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -192,7 +190,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                         End If
                     End If
                 ElseIf (key.Trim.ToLower = "id") Then ' and it's a reference already
-                    If (value.StartsWith("Ref_")) AndAlso Not isLVL Then
+                    If (value.StartsWith("Ref_")) AndAlso Not refIdFound Then
                         ' yes-- find the dev ref
                         Dim parts2() As String
 
@@ -205,7 +203,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                             idRef = 0
                         End Try
                         If (idRef > 0) Then
-                            isLVL = True
+                            refIdFound = True
                             If (idRef <> [ref]) Then
                                 ConfigDeviceMessage = "Received data from Config Device for device with reference " & idRef.ToString & " but HomeSeer indicated this is for " & [ref].ToString & ". Cannot continue."
                                 ReturnTo(CDReturnTo.Options)
@@ -406,8 +404,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
             Next
 
         Catch ex As Exception
-            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Pairs and Flags): " & ex.Message
-            Util.LogError(estring)
+            Util.LogError("Exception in Z-Wave ConfigDevicePost(Pairs and Flags): " & ex.Message)
             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Pairs and Flags): " & ex.Message
             ReturnTo(CDReturnTo.Nowhere)
             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -436,7 +433,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                     If (value Is Nothing) Then value = ""
 
                     If (key.StartsWith("del_")) Then
-                        obDev = True
+                        hasAssocDelete = True
                     End If
 
                     If (key.StartsWith("Opt_NodeID_")) Then
@@ -514,8 +511,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                 End If
                             End If
                         Catch ex As Exception
-                            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(NodeID Change): " & ex.Message
-                            Util.LogError(estring)
+                            Util.LogError("Exception in Z-Wave ConfigDevicePost(NodeID Change): " & ex.Message)
                             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(NodeID Change): " & ex.Message
                             ReturnTo(CDReturnTo.Nowhere)
                             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -557,8 +553,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                 End If
                             End If
                         Catch ex As Exception
-                            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Network): " & ex.Message
-                            Util.LogError(estring)
+                            Util.LogError("Exception in Z-Wave ConfigDevicePost(Network): " & ex.Message)
                             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Network): " & ex.Message
                             ReturnTo(CDReturnTo.Nowhere)
                             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -598,8 +593,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                 End Try
                             End If
                         Catch ex As Exception
-                            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Poll Rate): " & ex.Message
-                            Util.LogError(estring)
+                            Util.LogError("Exception in Z-Wave ConfigDevicePost(Poll Rate): " & ex.Message)
                             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Poll Rate): " & ex.Message
                             ReturnTo(CDReturnTo.Nowhere)
                             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -658,8 +652,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                             End If
 
                         Catch ex As Exception
-                            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Interface to Use): " & ex.Message
-                            Util.LogError(estring)
+                            Util.LogError("Exception in Z-Wave ConfigDevicePost(Interface to Use): " & ex.Message)
                             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Interface to Use): " & ex.Message
                             ReturnTo(CDReturnTo.Nowhere)
                             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -710,8 +703,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                         End If
                     End If
                 Catch ex As Exception
-                    Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Add Poll Change): " & ex.Message
-                    Util.LogError(estring)
+                    Util.LogError("Exception in Z-Wave ConfigDevicePost(Add Poll Change): " & ex.Message)
                     ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Add Poll Change): " & ex.Message
                     ReturnTo(CDReturnTo.Nowhere)
                     Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -734,8 +726,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                                 Dim xPC As Class_NoObfuscation.PollChange
                                 Try
                                     Dim objRet = sl.GetByIndex(RemovePollRateIndex)
-                                    Dim p As Class_NoObfuscation.PollChange = If(objRet Is Nothing, Nothing, CType(objRet, Class_NoObfuscation.PollChange))
-                                    xPC = p
+                                    xPC = If(objRet Is Nothing, Nothing, CType(objRet, Class_NoObfuscation.PollChange))
                                 Catch ex As Exception
                                     xPC.ChangeAt = Date.MinValue
                                     xPC.ChangeTo = -1
@@ -748,8 +739,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                         End If
                     End If
                 Catch ex As Exception
-                    Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Remove Poll Change): " & ex.Message
-                    Util.LogError(estring)
+                    Util.LogError("Exception in Z-Wave ConfigDevicePost(Remove Poll Change): " & ex.Message)
                     ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Remove Poll Change): " & ex.Message
                     ReturnTo(CDReturnTo.Nowhere)
                     Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -787,8 +777,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                     End If
                 End If
             Catch ex As Exception
-                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Do Audit): " & ex.Message
-                Util.LogError(estring)
+                Util.LogError("Exception in Z-Wave ConfigDevicePost(Do Audit): " & ex.Message)
                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Do Audit): " & ex.Message
                 ReturnTo(CDReturnTo.Nowhere)
                 Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -826,8 +815,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                     Return Enums.ConfigDevicePostReturn.CallbackTimer
                 End If
             Catch ex As Exception
-                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Associations Slider): " & ex.Message
-                Util.LogError(estring)
+                Util.LogError("Exception in Z-Wave ConfigDevicePost(Associations Slider): " & ex.Message)
                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Associations Slider): " & ex.Message
                 ReturnTo(CDReturnTo.Nowhere)
                 Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -865,8 +853,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                     Return Enums.ConfigDevicePostReturn.CallbackTimer
                 End If
             Catch ex As Exception
-                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Settings Slider): " & ex.Message
-                Util.LogError(estring)
+                Util.LogError("Exception in Z-Wave ConfigDevicePost(Settings Slider): " & ex.Message)
                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Settings Slider): " & ex.Message
                 ReturnTo(CDReturnTo.Nowhere)
                 Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -874,7 +861,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
 
             If (parts IsNot Nothing) Then
                 Try
-                    If (parts("add_association") = "Submit") Or obDev Or hasAssocSubmit Then
+                    If (parts("add_association") = "Submit") Or hasAssocDelete Or hasAssocSubmit Then
                         Try
                             zwDevice = DM.Device_Get([ref])
                         Catch
@@ -900,8 +887,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                         Return Enums.ConfigDevicePostReturn.CallbackTimer
                     End If
                 Catch ex As Exception
-                    Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Add Association): " & ex.Message
-                    Util.LogError(estring)
+                    Util.LogError("Exception in Z-Wave ConfigDevicePost(Add Association): " & ex.Message)
                     ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Add Association): " & ex.Message
                     ReturnTo(CDReturnTo.Nowhere)
                     Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -932,8 +918,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                         Return Enums.ConfigDevicePostReturn.CallbackTimer
                     End If
                 Catch ex As Exception
-                    Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Config Done Goto Options): " & ex.Message
-                    Util.LogError(estring)
+                    Util.LogError("Exception in Z-Wave ConfigDevicePost(Config Done Goto Options): " & ex.Message)
                     ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Config Done Goto Options): " & ex.Message
                     ReturnTo(CDReturnTo.Nowhere)
                     Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -941,8 +926,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
             End If
 
         Catch ex As Exception
-            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(General Error before Do Function): " & ex.Message
-            Util.LogError(estring)
+            Util.LogError("Exception in Z-Wave ConfigDevicePost(General Error before Do Function): " & ex.Message)
             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(General Error before Do Function): " & ex.Message
             ReturnTo(CDReturnTo.Nowhere)
             Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -1042,8 +1026,7 @@ do_function:
                                 End If
 
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Rescan): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(Rescan): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Rescan): " & ex.Message
                             End Try
 
@@ -1080,8 +1063,7 @@ do_function:
                                     End If
                                 End If
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Remove Node): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(Remove Node): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Remove Node): " & ex.Message
                             End Try
 
@@ -1122,8 +1104,7 @@ do_function:
                                     End If
                                 End If
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Remove Node): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(Remove Node): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Remove Node): " & ex.Message
                             End Try
 
@@ -1136,8 +1117,7 @@ do_function:
                                 End If
                                 FunctionMessageNodeID = zdFunction.Node_ID
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Light Optimize): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(Light Optimize): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Light Optimize): " & ex.Message
                             End Try
 
@@ -1151,8 +1131,7 @@ do_function:
                                     FunctionMessage = "Failed to update the default interface for node " & zdFunction.Node_ID.ToString & " (" & Util.DeviceName(zdFunction) & ")."
                                 End If
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Find Best Interface): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(Find Best Interface): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Find Best Interface): " & ex.Message
                             End Try
 
@@ -1191,8 +1170,7 @@ do_function:
                                 End Select
                                 FunctionMessageNodeID = zdFunction.Node_ID
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(Optimize): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(Optimize): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Optimize): " & ex.Message
                             End Try
 
@@ -1207,8 +1185,7 @@ do_function:
                                     FunctionMessageNodeID = zdFunction.Node_ID
                                 End If
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(POST to Settings Page): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(POST to Settings Page): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(POST to Settings Page): " & ex.Message
                                 ReturnTo(CDReturnTo.Nowhere)
                                 Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -1218,17 +1195,14 @@ do_function:
                             'This simulates a post to the associations page.
                             Try
                                 If (NodeAssociationsDisplayed) Then
-                                    Dim strMessage As String = ""
                                     If NodeSettingsPostData Is Nothing Then NodeSettingsPostData = ""
                                     If NodeSettingsPostData <> "" Then
-                                        strMessage = AssPage.Manage_ZWave_Ass_Post(zwNetwork, NodeSettingsPostData)
-                                        FunctionMessage = strMessage
+                                        FunctionMessage = AssPage.Manage_ZWave_Ass_Post(zwNetwork, NodeSettingsPostData)
                                     End If
                                     FunctionMessageNodeID = zdFunction.Node_ID
                                 End If
                             Catch ex As Exception
-                                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(POST to Associations Page): " & ex.Message
-                                Util.LogError(estring)
+                                Util.LogError("Exception in Z-Wave ConfigDevicePost(POST to Associations Page): " & ex.Message)
                                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(POST to Associations Page): " & ex.Message
                                 ReturnTo(CDReturnTo.Nowhere)
                                 Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -1246,8 +1220,7 @@ do_function:
                         SpinnerSpinning = False
                         Return Enums.ConfigDevicePostReturn.CallbackOnce
                     Catch ex As Exception
-                        Dim estring As String = "Exception in Z-Wave ConfigDevicePost(CallbackOnce): " & ex.Message
-                        Util.LogError(estring)
+                        Util.LogError("Exception in Z-Wave ConfigDevicePost(CallbackOnce): " & ex.Message)
                         ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(CallbackOnce): " & ex.Message
                         ReturnTo(CDReturnTo.Nowhere)
                         Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -1356,8 +1329,7 @@ do_function:
                     End If
                 End If
             Catch ex As Exception
-                Dim estring As String = "Exception in Z-Wave ConfigDevicePost(GotFunction, Setting CallbackTimer): " & ex.Message
-                Util.LogError(estring)
+                Util.LogError("Exception in Z-Wave ConfigDevicePost(GotFunction, Setting CallbackTimer): " & ex.Message)
                 ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(GotFunction, Setting CallbackTimer): " & ex.Message
                 ReturnTo(CDReturnTo.Nowhere)
                 Return Enums.ConfigDevicePostReturn.CallbackOnce
@@ -1378,8 +1350,7 @@ do_function:
                 End If
             Next
         Catch ex As Exception
-            Dim estring As String = "Exception in Z-Wave ConfigDevicePost(End Catch-All): " & ex.Message
-            Util.LogError(estring)
+            Util.LogError("Exception in Z-Wave ConfigDevicePost(End Catch-All): " & ex.Message)
             ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(End Catch-All): " & ex.Message
             ReturnTo(CDReturnTo.Nowhere)
             Return Enums.ConfigDevicePostReturn.CallbackOnce

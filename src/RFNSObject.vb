@@ -147,7 +147,7 @@ Class RFNSObject
 
         Dim i As Integer
         Dim XCounter As Integer = 0
-        Dim ySleeprAdd As Integer
+        Dim sleepCount As Integer
         Try
             'Find all interfaces on this network.
             For i = 0 To iStuff.IFace_Count_MinusOne
@@ -324,14 +324,14 @@ Class RFNSObject
                             Try
                                 'update things...
                                 zIf.MyNetwork.NodeReplaceResetData(mvarNodeID)
-                                Dim ReplaceStarted As Boolean = zIf.MyNetwork.Classes_Present(mvarNodeID)
+                                Dim classesPresent As Boolean = zIf.MyNetwork.Classes_Present(mvarNodeID)
                                 zIf.App.DS_Get_Protocol_NodeInfo(mvarNodeID)
 
-                                ySleeprAdd = 0
+                                sleepCount = 0
                                 Do
                                     System.Threading.Thread.Sleep(100)
-                                    ySleeprAdd += 1
-                                Loop While zIf.MyNetwork.Classes_Present(mvarNodeID) = False And ySleeprAdd < 50
+                                    sleepCount += 1
+                                Loop While zIf.MyNetwork.Classes_Present(mvarNodeID) = False And sleepCount < 50
 
                                 ' A fixed 3 s pause before the class check.
                                 System.Threading.Thread.Sleep(3000)
@@ -458,7 +458,7 @@ NextLoop:
                     Try
                         Dim ndev1 As clsZWaveDevice = Nothing
                         Dim ndev2 As clsZWaveDevice = Nothing
-                        Dim i2 As Integer = 0
+                        Dim removedCount As Integer = 0
                         Try
                             ' A child device found by node ID is swapped for its parent so the
                             ' whole device tree is deleted.
@@ -476,26 +476,26 @@ NextLoop:
                                     If devs IsNot Nothing Then
                                         If devs.Count > 0 Then
                                             ' Associated devices are deleted before the root, and
-                                            ' i2 counts each one for the message below.
+                                            ' removedCount counts each one for the message below.
                                             For Each hsdev1 As clsZWaveDevice In devs
                                                 If hsdev1 Is Nothing Then Continue For
                                                 'delete the device...
                                                 DM.Device_Delete(hsdev1)
-                                                i2 += 1
+                                                removedCount += 1
                                             Next
                                         End If
                                     End If
 
                                     Try
-                                        DoDBConfigItem(2, ndev1.API(Nothing).MyNetwork, 0)
+                                        DoDBConfigItem(Util.DBDoWhat.SaveZWNetwork, ndev1.API(Nothing).MyNetwork, 0)
                                     Catch ex As Exception
                                     End Try
                                     DM.Device_Delete(ndev1) 'remove the root
-                                    i2 += 1
+                                    removedCount += 1
                                 End If
 
-                                If i2 > 0 Then
-                                    Status = i2.ToString & " HomeSeer devices were removed that were associated with node " & mvarNodeID.ToString & "."
+                                If removedCount > 0 Then
+                                    Status = removedCount.ToString & " HomeSeer devices were removed that were associated with node " & mvarNodeID.ToString & "."
                                     UpdateJSONStatus(Status)
                                 End If
                             End If

@@ -27,8 +27,8 @@ Partial Module Util
     ''' shorter than 10 ms is raised to 10 ms.
     ''' </summary>
     Friend Sub DoWait(ByVal WaitPeriodMS As Double)
-        Dim FatWait As WaitTaskClass
-        Dim CurrentThread As Thread
+        Dim waitTask As WaitTaskClass
+        Dim waitThread As Thread
 
         If WaitPeriodMS < 1 Then
             Exit Sub
@@ -47,11 +47,11 @@ Partial Module Util
 
         ' Longer waits run on a separate thread, but the Join below still blocks the caller until
         ' that thread ends.
-        FatWait = New WaitTaskClass
-        CurrentThread = New Thread(AddressOf FatWait.Sandwiches)
-        FatWait.PeriodMS = WaitPeriodMS
-        CurrentThread.Start()
-        CurrentThread.Join()
+        waitTask = New WaitTaskClass
+        waitThread = New Thread(AddressOf waitTask.WaitPeriod)
+        waitTask.PeriodMS = WaitPeriodMS
+        waitThread.Start()
+        waitThread.Join()
         Exit Sub
 
     End Sub
@@ -280,9 +280,9 @@ Partial Module Util
                     End If
                 End If
             Loop
-        Catch exXx As Exception
+        Catch ex As Exception
             ' Any other error ends the whole scan, so the remaining devices are not checked.
-            LogError("Orphan handling exception: " & exXx.Message, Nothing, "")
+            LogError("Orphan handling exception: " & ex.Message, Nothing, "")
         End Try
     End Sub
 

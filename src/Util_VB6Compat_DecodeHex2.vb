@@ -96,7 +96,7 @@ Partial Module Util
         Friend PeriodMS As Double
         Friend Finished As Boolean
 
-        Public Sub Sandwiches()
+        Public Sub WaitPeriod()
             Using wh As New Threading.ManualResetEvent(False)
                 ' A zero or negative period skips the wait, so Finished is set at once.
                 If PeriodMS > 0 Then wh.WaitOne(CInt(PeriodMS))

@@ -799,15 +799,15 @@ Proceed:
             Catch grnaext As Classes_Other_Security.ApplicationLayerNotSupportedException
                 Throw New Classes_Other_Security.SecurityAPIException("Hardware Random Number Generator not supported", grnaext)
             End Try
-            Dim mvarVariable As String = ""
+            Dim KeySetting As String = ""
 
             ' A missing, blank or literal "NOTHING" Key setting all mean no stored key, and each
             ' causes a new key to be generated and saved.
-            mvarVariable = Util.GetINISetting("Z-Wave", "Key", "NOTHING")
-            If mvarVariable Is Nothing Then mvarVariable = "NOTHING"
-            If String.IsNullOrEmpty(mvarVariable.Trim) Then mvarVariable = "NOTHING"
+            KeySetting = Util.GetINISetting("Z-Wave", "Key", "NOTHING")
+            If KeySetting Is Nothing Then KeySetting = "NOTHING"
+            If String.IsNullOrEmpty(KeySetting.Trim) Then KeySetting = "NOTHING"
 
-            If mvarVariable.Trim.ToUpper = "NOTHING" Then
+            If KeySetting.Trim.ToUpper = "NOTHING" Then
 
                 Dim nextBlock As [Byte]() = New [Byte](7) {}
                 Dim nextBlock2 As [Byte]() = New [Byte](7) {}
@@ -824,7 +824,7 @@ Proceed:
                     End If
                 Next
 
-                mvarVariable = ""
+                KeySetting = ""
 
                 If networkKey Is Nothing Then Throw New Exception("A new network key failed to be generated.")
                 If Not networkKey.Length = 16 Then Throw New Exception("A new network key was not generated at the proper length.")
@@ -833,7 +833,7 @@ Proceed:
                 ' from the same bytes.
                 SaveKey()
             Else
-                Dim tmp As Byte() = ExtractSavedNetworkKey(mvarVariable)
+                Dim tmp As Byte() = ExtractSavedNetworkKey(KeySetting)
                 If tmp Is Nothing Then Throw New Exception("LoadKey returned a NOTHING expression.")
                 ' A stored key is accepted only if it decodes to exactly 16 bytes. Anything else
                 ' aborts setup and leaves the previous networkKey in place.

@@ -93,12 +93,12 @@ Partial Friend Class ZWApplication
         If AssNodes Is Nothing Then Return False
         If AssNodes.Length < 1 Then Return False
 
-        Dim Myna As New Class_NoObfuscation.AssNodeEnd
-        Myna.Node = HomesSeerControllerNodeID
+        Dim ControllerEntry As New Class_NoObfuscation.AssNodeEnd
+        ControllerEntry.Node = HomesSeerControllerNodeID
 
         ' Contains relies on AssNodeEnd equality. The loop that follows matches on Node alone, so
         ' an entry for the controller's node still counts even if its other fields differ.
-        If AssNodes.Contains(Myna) = True Then Return True
+        If AssNodes.Contains(ControllerEntry) = True Then Return True
 
         For Each ass As Class_NoObfuscation.AssNodeEnd In AssNodes
             If ass.Node = HomesSeerControllerNodeID Then
@@ -109,7 +109,7 @@ Partial Friend Class ZWApplication
         If Associations_Need_Updating(LocalParent, group) Then
             If SkipNonListeners = True And LocalParent.API.gZWave.IsListener(LocalParent) = False Then
                 Try
-                    If LocalParent.ZWRoot.Associations(group).Associations.Contains(Myna) = True Then Return True
+                    If LocalParent.ZWRoot.Associations(group).Associations.Contains(ControllerEntry) = True Then Return True
                     For Each ain As Class_NoObfuscation.AssNodeEnd In LocalParent.ZWRoot.Associations(group).Associations
                         If ain.Node = HomesSeerControllerNodeID Then
                             Return True
@@ -122,29 +122,29 @@ Partial Friend Class ZWApplication
             End If
 
             ' The request form depends on whether the parent supports Multi_Channel_Association.
-            ' Any failure reported in Liz.Success ends the check with False.
-            Dim Liz As ZW_ConstantsEnums.Get_Associations_Return = ASSOCIATION_ASSOCIATIONS_GET(LocalParent, group, Util.IIf(LocalParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.Multi_Channel_Association), True, False))
-            If Liz.Success = False Then Return False
+            ' Any failure reported in AssocResult.Success ends the check with False.
+            Dim AssocResult As ZW_ConstantsEnums.Get_Associations_Return = ASSOCIATION_ASSOCIATIONS_GET(LocalParent, group, Util.IIf(LocalParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.Multi_Channel_Association), True, False))
+            If AssocResult.Success = False Then Return False
 
         Else
-            Dim Liz As New ZW_ConstantsEnums.Get_Associations_Return
-            ' This Liz is used only to reject an empty cached group. The real check happens below.
-            Liz.NodeList = LocalParent.ZWRoot.Associations(group).Associations.ToArray
-            If Liz.NodeList Is Nothing Then Return False
-            If Liz.NodeList.Length < 1 Then Return False
+            Dim AssocResult As New ZW_ConstantsEnums.Get_Associations_Return
+            ' This AssocResult is used only to reject an empty cached group. The real check happens below.
+            AssocResult.NodeList = LocalParent.ZWRoot.Associations(group).Associations.ToArray
+            If AssocResult.NodeList Is Nothing Then Return False
+            If AssocResult.NodeList.Length < 1 Then Return False
         End If
 
 
         If LocalParent.ZWRoot.Associations Is Nothing Then Return False
 
         ' The group is read again from LocalParent.ZWRoot.Associations after the request, instead
-        ' of from the reply in Liz.
+        ' of from the reply in AssocResult.
         AssNodes = LocalParent.ZWRoot.Associations.AssGroup_GetAssociations(group)
 
         If AssNodes Is Nothing Then Return False
         If AssNodes.Length < 1 Then Return False
 
-        If AssNodes.Contains(Myna) = True Then Return True
+        If AssNodes.Contains(ControllerEntry) = True Then Return True
 
         For Each ass As Class_NoObfuscation.AssNodeEnd In AssNodes
             If ass.Node = HomesSeerControllerNodeID Then
@@ -248,8 +248,7 @@ Partial Friend Class ZWApplication
         ' A 5-byte reply may be the "ERROR" marker rather than a frame, so it is compared as
         ' upper-case text before byte 0 is examined.
         If mRetBytes.Length = 5 Then
-            Dim g As String = System.Text.Encoding.Default.GetString(mRetBytes).ToUpper
-            If g = "ERROR" Then Return False
+            If System.Text.Encoding.Default.GetString(mRetBytes).ToUpper = "ERROR" Then Return False
         End If
 
         ' A reply is accepted only when its first byte is 114. Any other reply is logged as a
@@ -540,13 +539,13 @@ Partial Friend Class ZWApplication
         ' built locally.
         If schlage = ZW_ConstantsEnums.Schlage_Lock_Enum.Version1 Then
 
-            Dim DO_BASIC As Integer = BASIC_BASIC_GET(mNode, eWait, ZW_ConstantsEnums.ZWSecureTrans.Secure)
+            Dim BasicLevel As Integer = BASIC_BASIC_GET(mNode, eWait, ZW_ConstantsEnums.ZWSecureTrans.Secure)
 
             ' With DoNotWait, -1 is returned even though the request has already gone out. The
             ' result arrives through some other path.
             If eWait = ZW_ConstantsEnums.eWaitOrNot.DoNotWait Then Return -1
 
-            If DO_BASIC < 0 Then
+            If BasicLevel < 0 Then
                 LogDebug("GetSet_Door_Lock failed with BASIC_GET... Nothing left to do but give up.", Nothing, "")
                 ' The text "ERROR" is the failure marker.
                 ' MANUFACTURER_SPECIFIC_MANUFACTURER_SPECIFIC_GET_Boolean checks 5-byte replies
@@ -554,7 +553,7 @@ Partial Friend Class ZWApplication
                 mRetBytes = System.Text.Encoding.Default.GetBytes("ERROR")
             Else
                 Dim OKToSet_Level As ZW_ConstantsEnums.DOOR_LOCK_OPERATION_SET_DOOR_LOCK_MODE
-                If DO_BASIC = 0 Then
+                If BasicLevel = 0 Then
                     OKToSet_Level = ZW_ConstantsEnums.DOOR_LOCK_OPERATION_SET_DOOR_LOCK_MODE.Door_Unsecured
                 Else
                     OKToSet_Level = ZW_ConstantsEnums.DOOR_LOCK_OPERATION_SET_DOOR_LOCK_MODE.Door_Secured
@@ -616,27 +615,27 @@ Partial Friend Class ZWApplication
         If zd Is Nothing Then Return False
         If zd.ZWData Is Nothing Then Return False
 
-        Dim boo As Boolean = False
+        Dim NeedRequest As Boolean = False
 
         ' A caller-supplied reply of at least 3 bytes is taken as the answer, and no request is
         ' sent. Anything shorter, or Nothing, causes a fresh LOCK_LOCK_GET.
         If Data IsNot Nothing Then
-            If Data.Length < 3 Then boo = True
+            If Data.Length < 3 Then NeedRequest = True
         Else
-            boo = True
+            NeedRequest = True
         End If
 
         Dim mNode As Integer = zd.Node_ID
 
         ' The node ID is checked only when a request will actually be sent. A supplied reply is
         ' accepted even for an invalid node.
-        If boo = True And ZWave_Utils.InvalidNode(mNode) Then
+        If NeedRequest = True And ZWave_Utils.InvalidNode(mNode) Then
             LogDebug("GetSet_Lock called for " & DeviceName(zd.dvRef) & " but the Node ID could not be found.", Nothing, "")
             Return False
         End If
 
 
-        If boo Then
+        If NeedRequest Then
             Data = Me.LOCK_LOCK_GET(mNode, eWait, zd.ZWData.CommandClass_Instance, Priority)
         End If
 
@@ -805,25 +804,25 @@ Partial Friend Class ZWApplication
         ' Values outside ZW_SENSOR_ALARM_TYPES are rejected before any frame is built or sent.
         If Not System.Enum.IsDefined(GetType(ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES), Sensor) Then Return False
 
-        Dim boo As Boolean = False
+        Dim NeedRequest As Boolean = False
 
         ' The same rule applies here: a supplied Data of at least 7 bytes is used without a
         ' request.
         If Data IsNot Nothing Then
-            If Data.Length < 7 Then boo = True
+            If Data.Length < 7 Then NeedRequest = True
         Else
-            boo = True
+            NeedRequest = True
         End If
 
         Dim mNode As Integer = zd.Node_ID
 
-        If boo = True And ZWave_Utils.InvalidNode(mNode) Then
+        If NeedRequest = True And ZWave_Utils.InvalidNode(mNode) Then
             LogDebug("GetSet_SensorAlarm called for " & DeviceName(zd.dvRef) & " but the Node ID could not be found.", Nothing, "")
             Return False
         End If
 
 
-        If boo Then
+        If NeedRequest Then
             Data = Me.SENSOR_ALARM_SENSOR_ALARM_GET(mNode, Sensor, zd.ZWData.CommandClass_Instance, Priority)
         End If
 
@@ -864,24 +863,24 @@ Partial Friend Class ZWApplication
         If zd.ZWData Is Nothing Then Return False
 
 
-        Dim boo As Boolean = False
+        Dim NeedRequest As Boolean = False
 
         ' A supplied Data of at least 3 bytes is used without a request.
         If Data IsNot Nothing Then
-            If Data.Length < 3 Then boo = True
+            If Data.Length < 3 Then NeedRequest = True
         Else
-            boo = True
+            NeedRequest = True
         End If
 
         Dim mNode As Integer = zd.Node_ID
 
-        If boo = True And ZWave_Utils.InvalidNode(mNode) Then
+        If NeedRequest = True And ZWave_Utils.InvalidNode(mNode) Then
             LogDebug("GetSet_SensorBinary called for " & DeviceName(zd.dvRef) & " but the Node ID could not be found.", Nothing, "")
             Return False
         End If
 
 
-        If boo Then
+        If NeedRequest Then
 
             ' Version 2 and later send the stored ccs_Type with the request. Version 1 has no
             ' sensor type field.

@@ -10,7 +10,7 @@ Class ZWSensor_PrecisionScaleSize
     ''' </summary>
     Public ReadOnly Property SetpointConfigByte As Byte
         Get
-            Dim Precision_ As Byte = CByte(Precision << 5)
+            Dim Precision_ As Byte = Precision << 5
             Dim Scale_ As Byte = CByte((Scale And &H3) << 3)
             Dim Size_ As Byte = CByte(Size And 7)
 

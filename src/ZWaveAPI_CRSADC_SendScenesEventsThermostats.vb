@@ -73,7 +73,7 @@ Partial Class ZWaveAPI
                     Cooper_Remote_GetThermObjects_Capabilities(root_device.Node_ID, modes, fanmodes, setpoints)
                     If gDebugLog Then
                         ' This records the capability arrays as they come back, before Flip, so
-                        ' the log shows both forms next to the line at 92.
+                        ' the log shows both forms next to the capabilities line after it.
                         Util.LogDebug("M, FM, and SP before Flip, Node = " & root_device.Node_ID.ToString & " : " & Debug_Frame(modes) & ", " & Debug_Frame(fanmodes) & ", " & Debug_Frame(setpoints))
                     End If
 

@@ -474,9 +474,9 @@ Partial Friend Class ZWaveAPI
 
                                         zq.returned_level = Convert.ToInt32(RouteResult)
                                         ' response_boolean is False only when the route did
-                                        ' not change, the return route failed, and no return
-                                        ' route was needed. Result is copied from it after the
-                                        ' Try.
+                                        ' not change, the return route was added, and the
+                                        ' remote interface was not updated. Result is copied
+                                        ' from it after the Try.
                                         If RouteChanged Then
                                             zq.response_boolean = True
                                         Else

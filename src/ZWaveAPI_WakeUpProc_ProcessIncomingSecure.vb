@@ -377,7 +377,7 @@ Partial Class ZWaveAPI
         End If
 
         Dim receiveStatus As Byte = AppFrame(0) ' first byte of AppFrame contains the ZWRECEIVE_STATUSES
-        Dim sourceNode As Byte = AppFrame(1) ' 2nd byte is destination, so this is our nodeID
+        Dim sourceNode As Byte = AppFrame(1) ' 2nd byte is the node that sent the frame
         Dim FrameLength = AppFrame(2)
         If AppFrame.Length < 3 + CInt(FrameLength) Then
             If gDebugLog Then LogDebugSecure("ERROR: SecurityAPI/ProcessIncoming received a frame shorter than its stated length.")

@@ -920,7 +920,7 @@ Module ZWave_Utils
 
         Try
             Dim num As Integer
-            Dim txt1 As ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES
+            Dim AlarmType As ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES
 
             For i As Integer = 3 To bteIN.Length - 1
                 For c As Integer = 0 To 7
@@ -928,11 +928,11 @@ Module ZWave_Utils
                         ' Bit c of bitmask byte i is alarm type (i-3)*8+c. Example: byte 4 bit 2
                         ' is type 10.
                         num = ((i - 3) * 8) + c
-                        txt1 = Nothing
+                        AlarmType = Nothing
                         ' A number that fails to parse is mapped to RETURN_FIRST_ALARM_SUPPORTED,
                         ' which the next line drops.
-                        Try : txt1 = System.Enum.Parse(GetType(ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES), CStr(num)) : Catch : txt1 = ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES.RETURN_FIRST_ALARM_SUPPORTED : End Try
-                        If txt1 <> ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES.RETURN_FIRST_ALARM_SUPPORTED Then alitmp.Add(txt1)
+                        Try : AlarmType = System.Enum.Parse(GetType(ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES), CStr(num)) : Catch : AlarmType = ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES.RETURN_FIRST_ALARM_SUPPORTED : End Try
+                        If AlarmType <> ZW_ConstantsEnums.ZW_SENSOR_ALARM_TYPES.RETURN_FIRST_ALARM_SUPPORTED Then alitmp.Add(AlarmType)
                     End If
                 Next
             Next
@@ -1316,8 +1316,7 @@ Module ZWave_Utils
         Dim s As String = sIn.ToLower.Replace("lib:", "")
         s = s.ToLower.Replace("app:", "/").Trim
         Dim ss() As String = s.Split("/"c)
-        Dim L As Single = Convert.ToSingle(ss(0).Trim)
-        Return L
+        Return Convert.ToSingle(ss(0).Trim)
     End Function
 
     ''' <summary>
@@ -1334,8 +1333,7 @@ Module ZWave_Utils
         Dim s As String = sIn.ToLower.Replace("lib:", "")
         s = s.ToLower.Replace("app:", "/").Trim
         Dim ss() As String = s.Split("/"c)
-        Dim A As Single = Convert.ToSingle(ss(1).Trim)
-        Return A
+        Return Convert.ToSingle(ss(1).Trim)
     End Function
 
     ''' <summary>
@@ -1619,9 +1617,7 @@ Module ZWave_Utils
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Function Translate_ZW_Lib(ByVal LibIn As String) As String
-        Dim vi As ZW_ConstantsEnums.ZWVersionInfo
-        vi = Translate_ZW_Lib_Num(LibIn)
-        Return Translate_ZW_Lib(vi)
+        Return Translate_ZW_Lib(Translate_ZW_Lib_Num(LibIn))
     End Function
 
     ''' <summary>
@@ -1631,9 +1627,7 @@ Module ZWave_Utils
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Function Translate_ZW_Lib(ByVal LibIn As Single) As String
-        Dim vi As ZW_ConstantsEnums.ZWVersionInfo
-        vi = Translate_ZW_Lib_Num(LibIn)
-        Return Translate_ZW_Lib(vi)
+        Return Translate_ZW_Lib(Translate_ZW_Lib_Num(LibIn))
     End Function
 
     ''' <summary>
@@ -1709,8 +1703,8 @@ Module ZWave_Utils
 
         ' TextFieldParser reads from a stream, so the text is wrapped as UTF-8 bytes, the parser's
         ' default encoding.
-        Dim arr As System.IO.MemoryStream = New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(txt))
-        Dim parser As Microsoft.VisualBasic.FileIO.TextFieldParser = New Microsoft.VisualBasic.FileIO.TextFieldParser(arr)
+        Dim textStream As System.IO.MemoryStream = New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(txt))
+        Dim parser As Microsoft.VisualBasic.FileIO.TextFieldParser = New Microsoft.VisualBasic.FileIO.TextFieldParser(textStream)
         parser.TextFieldType = FileIO.FieldType.Delimited
         parser.Delimiters = New String() {","}
         ' Quoted fields may contain commas.

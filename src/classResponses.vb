@@ -42,7 +42,7 @@ Imports System.Collections.Concurrent ' the new, thread-safe collection class.
             If mvarStatusBytes IsNot Nothing AndAlso mvarStatusBytes.Length > 0 Then
                 Return mvarStatusBytes(0)
             Else
-                Return CInt(0)
+                Return 0
             End If
         End Get
     End Property
@@ -51,7 +51,7 @@ Imports System.Collections.Concurrent ' the new, thread-safe collection class.
             If mvarStatusBytes IsNot Nothing AndAlso mvarStatusBytes.Length > 1 Then
                 Return mvarStatusBytes(1)
             Else
-                Return CInt(0)
+                Return 0
             End If
         End Get
     End Property
@@ -60,7 +60,7 @@ Imports System.Collections.Concurrent ' the new, thread-safe collection class.
             If mvarStatusBytes IsNot Nothing AndAlso mvarStatusBytes.Length > 2 Then
                 Return mvarStatusBytes(2)
             Else
-                Return CInt(0)
+                Return 0
             End If
         End Get
     End Property

@@ -445,10 +445,10 @@ Friend Class clsZWDataManager
     Friend Function Network_Get_One() As clsZWNetwork_V3dot0
         If gZWNetworks Is Nothing Then Return Nothing
         If gZWNetworks.Count < 1 Then Return Nothing
-        Dim colValCol() As clsZWNetwork_V3dot0 = Nothing
-        colValCol = gZWNetworks.Values.ToArray
-        If colValCol Is Nothing Then Return Nothing
-        Return colValCol(0)
+        Dim AllNets() As clsZWNetwork_V3dot0 = Nothing
+        AllNets = gZWNetworks.Values.ToArray
+        If AllNets Is Nothing Then Return Nothing
+        Return AllNets(0)
     End Function
 
     Friend Function Network_Can_Create_Inclusion(ByVal HID As String) As Boolean
@@ -1207,16 +1207,16 @@ nextnetwork:
             ' Fewer than ten lines is treated as a damaged file, and nothing is loaded.
             If tmpLines2 Is Nothing Or tmpLines2.Count < 10 Then Util.LogError("(B) The Z-Wave Device Product Information file appears incorrect or corrupted.") : Return False
             Dim EOFound As Boolean = False
-            Dim ResDate As String = ""
-            Dim B1 As MemoryStream = Nothing
+            Dim HexText As String = ""
+            Dim CsvStream As MemoryStream = Nothing
             Dim parser As Microsoft.VisualBasic.FileIO.TextFieldParser = Nothing
             Do While True
                 Try
                     ' TextFieldParser needs a stream, so the string is wrapped as UTF-8 bytes.
                     ' Quoted fields are honoured, so a comma inside quotes stays part of the
                     ' field.
-                    B1 = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(sCSV))
-                    parser = New Microsoft.VisualBasic.FileIO.TextFieldParser(B1)
+                    CsvStream = New MemoryStream(System.Text.Encoding.UTF8.GetBytes(sCSV))
+                    parser = New Microsoft.VisualBasic.FileIO.TextFieldParser(CsvStream)
                     parser.SetDelimiters(",")
                     parser.HasFieldsEnclosedInQuotes = True
 
@@ -1244,21 +1244,21 @@ nextnetwork:
                             ' 134. A value above FFFF or a non-hex string throws. For the
                             ' manufacturer that skips the row; for product type and ID it leaves
                             ' zero.
-                            ResDate = tmpCSV(3).ToLower.Replace("0x", "").Trim
+                            HexText = tmpCSV(3).ToLower.Replace("0x", "").Trim
                             ' A blank manufacturer cell drops the row. The same holds at the two
                             ' matching checks below for blank type and ID cells, because Continue
                             ' Do inside the Try still moves to the next row.
-                            If String.IsNullOrEmpty(ResDate.Trim) Then Continue Do
-                            CSV2.MFG = Convert.ToUInt16(ResDate, 16)
+                            If String.IsNullOrEmpty(HexText.Trim) Then Continue Do
+                            CSV2.MFG = Convert.ToUInt16(HexText, 16)
                         Catch ex As Exception
                             'we want to skip over the rest of the processing here because something is wrong or corrupted.
                             Util.LogError("MFG=" & ex.Message)
                             Continue Do
                         End Try
                         Try
-                            ResDate = tmpCSV(5).ToLower.Replace("0x", "").Trim
-                            If String.IsNullOrEmpty(ResDate.Trim) Then Continue Do
-                            CSV2.Prod_Type = Convert.ToUInt16(ResDate, 16)
+                            HexText = tmpCSV(5).ToLower.Replace("0x", "").Trim
+                            If String.IsNullOrEmpty(HexText.Trim) Then Continue Do
+                            CSV2.Prod_Type = Convert.ToUInt16(HexText, 16)
                         Catch ex As Exception
                             CSV2.Prod_Type = 0
                         End Try
@@ -1269,9 +1269,9 @@ nextnetwork:
                             ' manufacturer ID, 4 product ID, 5 product type, 6 to 9 Z-Wave
                             ' version, library, device and role type, 10 frequency region, 13 name
                             ' and 14 description.
-                            ResDate = tmpCSV(4).ToLower.Replace("0x", "").Trim
-                            If String.IsNullOrEmpty(ResDate.Trim) Then Continue Do
-                            CSV2.Prod_ID = Convert.ToUInt16(ResDate, 16)
+                            HexText = tmpCSV(4).ToLower.Replace("0x", "").Trim
+                            If String.IsNullOrEmpty(HexText.Trim) Then Continue Do
+                            CSV2.Prod_ID = Convert.ToUInt16(HexText, 16)
                         Catch ex As Exception
                             CSV2.Prod_ID = 0
                         End Try

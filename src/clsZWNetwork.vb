@@ -531,26 +531,26 @@ Friend Class clsZWNetwork
     Private mvarHomeIDSet As Boolean = False
     Private mvarHomeID As String = ""
     Private Sub SetHomeID()
-        Dim bleh As String = ""
-        Dim buh As String = ""
+        Dim byteHex As String = ""
+        Dim homeIdHex As String = ""
         If mvarHomeIDRaw Is Nothing Then mvarHomeID = "" : Exit Sub
         If Not mvarHomeIDRaw.Length = 4 Then mvarHomeID = "" : Exit Sub
 
         ' Each byte becomes two upper-case hex digits, e.g. bytes 01 A2 0B FF give "01A20BFF".
-        bleh = vblib.Hex(mvarHomeIDRaw(0))
-        bleh = bleh.PadLeft(2, "0"c)
-        buh = bleh
-        bleh = vblib.Hex(mvarHomeIDRaw(1))
-        bleh = bleh.PadLeft(2, "0"c)
-        buh &= bleh
-        bleh = vblib.Hex(mvarHomeIDRaw(2))
-        bleh = bleh.PadLeft(2, "0"c)
-        buh &= bleh
-        bleh = vblib.Hex(mvarHomeIDRaw(3))
-        bleh = bleh.PadLeft(2, "0"c)
-        buh &= bleh
+        byteHex = vblib.Hex(mvarHomeIDRaw(0))
+        byteHex = byteHex.PadLeft(2, "0"c)
+        homeIdHex = byteHex
+        byteHex = vblib.Hex(mvarHomeIDRaw(1))
+        byteHex = byteHex.PadLeft(2, "0"c)
+        homeIdHex &= byteHex
+        byteHex = vblib.Hex(mvarHomeIDRaw(2))
+        byteHex = byteHex.PadLeft(2, "0"c)
+        homeIdHex &= byteHex
+        byteHex = vblib.Hex(mvarHomeIDRaw(3))
+        byteHex = byteHex.PadLeft(2, "0"c)
+        homeIdHex &= byteHex
 
-        mvarHomeID = buh.ToUpper
+        mvarHomeID = homeIdHex.ToUpper
     End Sub
 
     Friend ReadOnly Property HomeID() As String
@@ -737,7 +737,7 @@ Friend Class clsZWNetwork
         ' The old list is dropped first. If no interface group or no interface exists, the list
         ' stays Nothing with a count of 0, so the next GetNodeList or NodeCount call tries again.
         mvarNodeList = Nothing
-        Dim zw As New List(Of clsZWaveRoot)
+        Dim roots As New List(Of clsZWaveRoot)
         Dim ztmp As clsZWDataManager.clsZWStuff = Nothing
         Try
             ztmp = GetStuff
@@ -758,14 +758,14 @@ Friend Class clsZWNetwork
                 zwt = ztmp.IFace_Get_ByIndex(i)
                 If zwt Is Nothing Then Continue For
                 If Not zwt.InitFull Then Continue For
-                Dim bTmpTmp As Byte
-                For bTmpTmp = 1 To 232
+                Dim nodeNum As Byte
+                For nodeNum = 1 To 232
                     ' Interfaces are walked in index order and the first one that reports a node
                     ' wins. Later interfaces cannot add a second copy of that node id.
-                    If zFound.Contains(bTmpTmp) = False Then
-                        If zwt.LocalRoot(bTmpTmp) IsNot Nothing AndAlso zwt.LocalRoot(bTmpTmp).Exists = True Then
-                            Dim t2 As clsZWaveRoot_3dot0 = zwt.LocalRoot(bTmpTmp)
-                            Dim r As New clsZWaveRoot(bTmpTmp, t2.HomeIDRaw)
+                    If zFound.Contains(nodeNum) = False Then
+                        If zwt.LocalRoot(nodeNum) IsNot Nothing AndAlso zwt.LocalRoot(nodeNum).Exists = True Then
+                            Dim t2 As clsZWaveRoot_3dot0 = zwt.LocalRoot(nodeNum)
+                            Dim r As New clsZWaveRoot(nodeNum, t2.HomeIDRaw)
                             r.BasicType = t2.BasicType
                             r.Capability = t2.Capability
                             r.Exists = t2.Exists
@@ -773,16 +773,16 @@ Friend Class clsZWNetwork
                             r.Reserved = t2.Reserved
                             r.Security = t2.Security
                             r.SpecificType = t2.SpecificType
-                            zw.Add(r)
-                            zFound.Add(bTmpTmp)
+                            roots.Add(r)
+                            zFound.Add(nodeNum)
                         End If
                     End If
-                Next bTmpTmp
+                Next nodeNum
             Next
 
-            mvarNodeList = zw.ToArray
+            mvarNodeList = roots.ToArray
             ' At most 232 nodes are collected, so the count fits in a Byte.
-            mvarNodeCount = CByte(zw.Count)
+            mvarNodeCount = CByte(roots.Count)
 
             inUpdateNodeList = False
             NodeListDirty = False

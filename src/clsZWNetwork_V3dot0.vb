@@ -253,12 +253,12 @@ Friend Class clsZWNetwork_V3dot0
             ' from outside.
             If mvarCCVer(NodeID) Is Nothing Then Return 0
             If mvarCCVer(NodeID).Count < 1 Then Return 0
-            Dim CCbyteE As Int16 = System.Convert.ToInt16(CC)
+            Dim ccNum As Int16 = System.Convert.ToInt16(CC)
             ' Class value 0 is never stored, so asking for it always returns 0, the same as
             ' "version unknown".
-            If CCbyteE = 0 Then Return 0
+            If ccNum = 0 Then Return 0
             For Each ccv As Class_NoObfuscation.strCCVer In mvarCCVer(NodeID)
-                If System.Convert.ToInt16(ccv.CC) = CCbyteE Then
+                If System.Convert.ToInt16(ccv.CC) = ccNum Then
                     Return ccv.CCVer
                 End If
             Next
@@ -269,15 +269,15 @@ Friend Class clsZWNetwork_V3dot0
             ' Values outside the Types enum are ignored, so casts from raw bytes cannot add
             ' unknown classes.
             If System.Enum.IsDefined(GetType(Types), CC) = False Then Exit Property
-            Dim CCbyteE As Int16 = System.Convert.ToInt16(CC)
-            If CCbyteE = 0 Then Exit Property
+            Dim ccNum As Int16 = System.Convert.ToInt16(CC)
+            If ccNum = 0 Then Exit Property
             If mvarCCVer(NodeID) Is Nothing Then mvarCCVer(NodeID) = New List(Of Class_NoObfuscation.strCCVer)
             Dim newCCV As Class_NoObfuscation.strCCVer
             If mvarCCVer(NodeID).Count > 0 Then
                 ' The list is changed inside the For Each, so Exit For must follow the Remove.
                 ' Continuing the loop would use an invalidated enumerator.
                 For Each ccv As Class_NoObfuscation.strCCVer In mvarCCVer(NodeID)
-                    If System.Convert.ToInt16(ccv.CC) = CCbyteE Then
+                    If System.Convert.ToInt16(ccv.CC) = ccNum Then
                         mvarCCVer(NodeID).Remove(ccv)
                         Exit For
                     End If
@@ -287,7 +287,7 @@ Friend Class clsZWNetwork_V3dot0
             ' This setter does not save the network or set Modified.
             newCCV = New Class_NoObfuscation.strCCVer
             newCCV.Node = NodeID
-            newCCV.CC = CByte(CCbyteE)
+            newCCV.CC = CByte(ccNum)
             newCCV.CCVer = Value
             mvarCCVer(NodeID).Add(newCCV)
         End Set
@@ -765,11 +765,11 @@ Friend Class clsZWNetwork_V3dot0
         If colout_cache Is Nothing Or devices_dirty = True Or colout_count <> DM.Device_Count() Then
             devices_dirty = False
             Dim zd As clsZWaveDevice = Nothing
-            Dim DState() As clsZWaveDevice = Nothing
-            DState = DM.Device_Get_All
-            If DState Is Nothing Then GoTo doMyDevices
-            If DState.Count < 1 Then GoTo doMyDevices
-            For Each zd In DState
+            Dim allDevices() As clsZWaveDevice = Nothing
+            allDevices = DM.Device_Get_All
+            If allDevices Is Nothing Then GoTo doMyDevices
+            If allDevices.Count < 1 Then GoTo doMyDevices
+            For Each zd In allDevices
                 If zd Is Nothing Then Continue For
                 If zd.HomeID Is Nothing Then Continue For
                 ' Devices belong to this network when their HomeID text matches exactly. Devices
@@ -801,11 +801,11 @@ doMyDevices:
         If DM Is Nothing Then Return tList
         If DM.Device_Count < 1 Then Return tList
         Dim zd As clsZWaveDevice = Nothing
-        Dim DState() As clsZWaveDevice = Nothing
-        DState = DM.Device_Get_All
-        If DState Is Nothing Then GoTo doMyDevicesP
-        If DState.Count < 1 Then GoTo doMyDevicesP
-        For Each zd In DState
+        Dim allDevices() As clsZWaveDevice = Nothing
+        allDevices = DM.Device_Get_All
+        If allDevices Is Nothing Then GoTo doMyDevicesP
+        If allDevices.Count < 1 Then GoTo doMyDevicesP
+        For Each zd In allDevices
             If zd Is Nothing Then Continue For
             If zd.HomeID Is Nothing Then Continue For
             If zd.PARENT = False Then Continue For
@@ -823,11 +823,11 @@ doMyDevicesP:
         If DM Is Nothing Then Return tList
         If DM.Device_Count < 1 Then Return tList
         Dim zd As clsZWaveDevice = Nothing
-        Dim DState() As clsZWaveDevice = Nothing
-        DState = DM.Device_Get_All
-        If DState Is Nothing Then GoTo doMyDevicesSN
-        If DState.Count < 1 Then GoTo doMyDevicesSN
-        For Each zd In DState
+        Dim allDevices() As clsZWaveDevice = Nothing
+        allDevices = DM.Device_Get_All
+        If allDevices Is Nothing Then GoTo doMyDevicesSN
+        If allDevices.Count < 1 Then GoTo doMyDevicesSN
+        For Each zd In allDevices
             If zd Is Nothing Then Continue For
             If zd.HomeID Is Nothing Then Continue For
             If zd.HomeID = Me.HomeID Then
@@ -865,12 +865,12 @@ doMyDevicesSN:
         If DM Is Nothing Then Return tList
         If DM.Device_Count < 1 Then Return tList
         Dim zd As clsZWaveDevice = Nothing
-        Dim DState() As clsZWaveDevice = Nothing
-        DState = DM.Device_Get_All
-        If DState Is Nothing Then GoTo doMyDevicesSNode
-        If DState.Count < 1 Then GoTo doMyDevicesSNode
+        Dim allDevices() As clsZWaveDevice = Nothing
+        allDevices = DM.Device_Get_All
+        If allDevices Is Nothing Then GoTo doMyDevicesSNode
+        If allDevices.Count < 1 Then GoTo doMyDevicesSNode
         Dim tName As String = ""
-        For Each zd In DState
+        For Each zd In allDevices
             If zd Is Nothing Then Continue For
             If zd.HomeID Is Nothing Then Continue For
             If zd.HomeID = Me.HomeID Then

@@ -481,13 +481,13 @@ Friend Class clsZWaveData
 	''' Returns Nothing instead of throwing when the network can't be found.
 	''' </summary>
 	Private Function GetNet() As clsZWNetwork_V3dot0
-		Dim tMe As clsZWNetwork_V3dot0 = Nothing
+		Dim tNet As clsZWNetwork_V3dot0 = Nothing
 		Try
-			tMe = DM.Network_Get(HomeIDRaw)
+			tNet = DM.Network_Get(HomeIDRaw)
 		Catch
-			tMe = Nothing
+			tNet = Nothing
 		End Try
-		Return tMe
+		Return tNet
 	End Function
 
 	Public Climate_Control_Setback As Byte

@@ -859,8 +859,7 @@ Imports Classes = Scheduler.Classes
         Get
             Dim tass As Class_NoObfuscation.clsAssInformationV2.clsAssDetailMulti = Nothing
             If Associations.Num_Ass_Groups_Reported < 1 Then Return False
-            Dim tASsLi() As Byte = Associations.AssGroupList
-            For Each tGroup As Byte In tASsLi
+            For Each tGroup As Byte In Associations.AssGroupList
                 Try
                     tass = Associations(tGroup)
                 Catch ex As Exception

@@ -256,8 +256,7 @@ Imports Class_NoObfuscation
     ''' </summary>
     Public Property CommandClass() As Zensys.ZWave.CommandClasses.Types
         Get
-            Dim tempByte As Byte = CType(mvarCommandClass, Byte)
-            Return CType(tempByte, Zensys.ZWave.CommandClasses.Types)
+            Return CType(CType(mvarCommandClass, Byte), Zensys.ZWave.CommandClasses.Types)
         End Get
         Set(ByVal value As Zensys.ZWave.CommandClasses.Types)
             ' Only a real change of class clears the version, so a version learned for one class

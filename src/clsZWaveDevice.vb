@@ -741,8 +741,7 @@ Imports Scheduler
     ''' handed back to the caller.
     ''' </summary>
     Public Function API(Optional ByRef Net As clsZWNetwork_V3dot0 = Nothing) As ZWaveAPI
-        Dim NodeID_Temp As Byte = mvarNode
-        If InvalidNode(NodeID_Temp) Then Return Nothing
+        If InvalidNode(mvarNode) Then Return Nothing
 
         If Not ValidHomeID(mvarHomeRaw) Then Return Nothing
         If Net Is Nothing Then

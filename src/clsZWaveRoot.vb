@@ -44,9 +44,9 @@ Friend Class clsZWaveRoot
         If HomeRaw Is Nothing Then Return False
         If HomeRaw.Length <> 4 Then Return False
 
-        For Former As Integer = 0 To 3
-            HomeIDRaw(Former) = HomeRaw(Former)
-        Next Former
+        For Index As Integer = 0 To 3
+            HomeIDRaw(Index) = HomeRaw(Index)
+        Next Index
         Return True
     End Function
 

@@ -60,9 +60,9 @@ Friend Class clsZWaveRoot_3dot0
 
         ' Bytes are copied one by one, so later changes to the caller's array do not reach this
         ' node.
-        For Former As Integer = 0 To 3
-            HomeIDRaw(Former) = HomeRaw(Former)
-        Next Former
+        For i As Integer = 0 To 3
+            HomeIDRaw(i) = HomeRaw(i)
+        Next i
         Return True
     End Function
 
@@ -321,8 +321,7 @@ Friend Class clsZWaveRoot_3dot0
 
     Public ReadOnly Property Node_Type As Zensys.ZWave.GenericDevices.Types
         Get
-            ' GenericType already has this type, so the CType changes nothing.
-            Return CType(GenericType, Zensys.ZWave.GenericDevices.Types)
+            Return GenericType
         End Get
     End Property
     Friend Node_Name_Retrieved As String = ""
@@ -516,52 +515,52 @@ Friend Class clsZWaveRoot_3dot0
         ' the flag may stay set.
         Try
 
-            Dim SecurityCCs() As Zensys.ZWave.CommandClasses.Types = Nothing
+            Dim classList() As Zensys.ZWave.CommandClasses.Types = Nothing
             Dim ClearedList As List(Of Byte) = Nothing
-            SecurityCCs = MyNetwork.Classes_Controlled(Me.NodeID)
-            If SecurityCCs IsNot Nothing Then
+            classList = MyNetwork.Classes_Controlled(Me.NodeID)
+            If classList IsNot Nothing Then
 
                 ClearedList = New List(Of Byte)
-                For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
-                        ClearedList.Add(SecurityCCs(idx))
+                For idx As Integer = 0 To classList.Length - 1
+                    If classList(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
+                        ClearedList.Add(classList(idx))
                     End If
                 Next idx
                 ' The rebuilt array replaces the stored one rather than editing it.
                 MyNetwork.Classes_Controlled(Me.NodeID) = CType(ClearedList.ToArray, Zensys.ZWave.CommandClasses.Types())
             End If
-            SecurityCCs = MyNetwork.Classes_Controlled_Secure(Me.NodeID)
-            If SecurityCCs IsNot Nothing Then
+            classList = MyNetwork.Classes_Controlled_Secure(Me.NodeID)
+            If classList IsNot Nothing Then
 
                 ClearedList = New List(Of Byte)
-                For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
-                        ClearedList.Add(SecurityCCs(idx))
+                For idx As Integer = 0 To classList.Length - 1
+                    If classList(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
+                        ClearedList.Add(classList(idx))
                     End If
                 Next idx
                 MyNetwork.Classes_Controlled_Secure(Me.NodeID) = CType(ClearedList.ToArray, Zensys.ZWave.CommandClasses.Types())
 
             End If
 
-            SecurityCCs = MyNetwork.Classes_Supported(Me.NodeID)
-            If SecurityCCs IsNot Nothing Then
+            classList = MyNetwork.Classes_Supported(Me.NodeID)
+            If classList IsNot Nothing Then
 
                 ClearedList = New List(Of Byte)
-                For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
-                        ClearedList.Add(SecurityCCs(idx))
+                For idx As Integer = 0 To classList.Length - 1
+                    If classList(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
+                        ClearedList.Add(classList(idx))
                     End If
                 Next idx
                 MyNetwork.Classes_Supported(Me.NodeID) = CType(ClearedList.ToArray, Zensys.ZWave.CommandClasses.Types())
 
             End If
-            SecurityCCs = MyNetwork.Classes_Supported_Secure(Me.NodeID)
-            If SecurityCCs IsNot Nothing Then
+            classList = MyNetwork.Classes_Supported_Secure(Me.NodeID)
+            If classList IsNot Nothing Then
 
                 ClearedList = New List(Of Byte)
-                For idx As Integer = 0 To SecurityCCs.Length - 1
-                    If SecurityCCs(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
-                        ClearedList.Add(SecurityCCs(idx))
+                For idx As Integer = 0 To classList.Length - 1
+                    If classList(idx) <> Zensys.ZWave.CommandClasses.Types.Security Then
+                        ClearedList.Add(classList(idx))
                     End If
                 Next idx
                 MyNetwork.Classes_Supported_Secure(Me.NodeID) = CType(ClearedList.ToArray, Zensys.ZWave.CommandClasses.Types())

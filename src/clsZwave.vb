@@ -247,7 +247,7 @@ Partial Friend Class clsZwave
             If Frame2 Is Nothing Then Return Frame1
         End If
 
-        Dim Full_Len As Integer = CInt(Frame1.Length) + CInt(Frame2.Length)
+        Dim Full_Len As Integer = Frame1.Length + Frame2.Length
         ' The result holds Frame1's bytes followed by Frame2's bytes.
         Dim full(Full_Len - 1) As Byte
         Array.Copy(Frame1, full, Frame1.Length)
@@ -373,8 +373,7 @@ Partial Friend Class clsZwave
                 stuff = Nothing
             End Try
             If stuff IsNot Nothing Then
-                Dim cnt As Integer = stuff.IFace_Count_MinusOne
-                For i As Integer = 0 To cnt
+                For i As Integer = 0 To stuff.IFace_Count_MinusOne
                     Dim zw As ZWaveAPI = stuff.IFace_Get_ByIndex(i)
                     If zw IsNot Nothing AndAlso zw.InitFull Then
                         If ControllerNodes.ContainsKey("K" & zw.CTRL_Node.ToString) Then Continue For
@@ -459,8 +458,7 @@ Partial Friend Class clsZwave
             ' Controller keys use "K" plus the unpadded node number. The device checks below must
             ' build the key the same way, or controllers will not be recognized.
             If stuff IsNot Nothing Then
-                Dim cnt As Integer = stuff.IFace_Count_MinusOne
-                For i As Integer = 0 To cnt
+                For i As Integer = 0 To stuff.IFace_Count_MinusOne
                     z = stuff.IFace_Get_ByIndex(i)
                     If z IsNot Nothing AndAlso z.InitFull Then
                         If ControllerNodes.ContainsKey("K" & z.CTRL_Node.ToString) Then Continue For

@@ -703,7 +703,7 @@ SkipMulticast:
                 SkipAlarm = True
             ElseIf zd.ZWRoot.CheckClass(Types.Multilevel_Switch) = True Then
                 SkipAlarm = True
-            ElseIf zd.ZWRoot.Node_Type = CType(18, Zensys.ZWave.GenericDevices.Types) Then
+            ElseIf zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.SWITCH_REMOTE Then
                 SkipAlarm = True
 
             End If
@@ -772,7 +772,7 @@ SkipMulticast:
                 SkipAlarm = True
             ElseIf CD.CheckClass(Types.Multilevel_Switch) = True Then
                 SkipAlarm = True
-            ElseIf CD.ZWRoot.GenericType = CType(18, Zensys.ZWave.GenericDevices.Types) Then
+            ElseIf CD.ZWRoot.GenericType = Zensys.ZWave.GenericDevices.Types.SWITCH_REMOTE Then
                 SkipAlarm = True
             End If
         End If

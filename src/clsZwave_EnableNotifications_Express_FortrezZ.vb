@@ -483,7 +483,7 @@ Partial Class clsZwave
         Try
 
             ' The node type is compared against raw generic type 8.
-            If zd.ZWRoot.Node_Type = CType(8, Zensys.ZWave.GenericDevices.Types) Then
+            If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.THERMOSTAT Then
                 Set_Association_Required = True
             End If
 
@@ -560,7 +560,7 @@ Partial Class clsZwave
 
         Try
 
-            If zd.ZWRoot.Node_Type = CType(8, Zensys.ZWave.GenericDevices.Types) Then
+            If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.THERMOSTAT Then
                 Set_Association_Required = True
             End If
 

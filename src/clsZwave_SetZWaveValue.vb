@@ -143,18 +143,18 @@ Partial Friend Class clsZwave
                 withoutDime.Add(devR)
             End If
         Next
-        Dim WDreturn As Integer = 0
-        Dim WthoutDreturn As Integer = 0
-        Dim UNREALreturn As Integer = 0
-        ' WDreturn holds the result for withoutDime and WthoutDreturn the result for withDime.
+        Dim withoutDimeReturn As Integer = 0
+        Dim withDimeReturn As Integer = 0
+        Dim groupReturn As Integer = 0
+        ' withoutDimeReturn holds the result for withoutDime and withDimeReturn the result for withDime.
         If (withoutDime.Count > 0) Then
             rFrame = New Byte(2) {38, 1, SVr}
-            WDreturn = Send_To_Collection(withoutDime, rFrame, Priority)
+            withoutDimeReturn = Send_To_Collection(withoutDime, rFrame, Priority)
         End If
         ' When all withDime nodes share one duration, a single four-byte frame covers them all.
         If ((withDime.Count > 0) AndAlso (ListOfDurations.Count = 1)) Then
             rFrame = New Byte(3) {38, 1, SVr, ListOfDurations(0)}
-            WthoutDreturn = Send_To_Collection(withDime, rFrame, Priority)
+            withDimeReturn = Send_To_Collection(withDime, rFrame, Priority)
         ElseIf (withDime.Count > 0) Then
             ' Otherwise one frame is sent per distinct duration. E.g. nodes at durations 5, 5 and
             ' 10 give two sends: first the two nodes at 5 together, then the node at 10.
@@ -179,21 +179,21 @@ Partial Friend Class clsZwave
                 dimtime = ListOfDurations(i)
                 If (templist(i) Is Nothing) OrElse (templist(i).Count <= 0) Then Continue For
                 rFrame = New Byte(3) {38, 1, SVr, dimtime}
-                UNREALreturn = Send_To_Collection(templist(i), rFrame, Priority)
+                groupReturn = Send_To_Collection(templist(i), rFrame, Priority)
                 ' A negative send result replaces the running total; non-negative results are
                 ' added to it while no failure has been recorded.
-                If (UNREALreturn < 0) Then
-                    WthoutDreturn = UNREALreturn
-                ElseIf (WthoutDreturn >= 0) Then
-                    WthoutDreturn = WthoutDreturn + UNREALreturn
+                If (groupReturn < 0) Then
+                    withDimeReturn = groupReturn
+                ElseIf (withDimeReturn >= 0) Then
+                    withDimeReturn = withDimeReturn + groupReturn
                 End If
             Next
         End If
         ' A negative result from the withoutDime send takes precedence, then a negative from the
         ' duration sends; otherwise the two counts are summed.
-        If (WDreturn < 0) Then Return WDreturn
-        If (WthoutDreturn < 0) Then Return WthoutDreturn
-        Return WDreturn + WthoutDreturn
+        If (withoutDimeReturn < 0) Then Return withoutDimeReturn
+        If (withDimeReturn < 0) Then Return withDimeReturn
+        Return withoutDimeReturn + withDimeReturn
     End Function
 
     ''' <summary>
@@ -250,16 +250,16 @@ Partial Friend Class clsZwave
                 withoutDime.Add(devR)
             End If
         Next
-        Dim WDreturn As Integer = 0
-        Dim WthoutDreturn As Integer = 0
-        Dim UNREALreturn As Integer = 0
+        Dim withoutDimeReturn As Integer = 0
+        Dim withDimeReturn As Integer = 0
+        Dim groupReturn As Integer = 0
         If (withoutDime.Count > 0) Then
             rFrame = New Byte(2) {38, 1, SVr}
-            WDreturn = Send_To_Collection(withoutDime, rFrame, Priority)
+            withoutDimeReturn = Send_To_Collection(withoutDime, rFrame, Priority)
         End If
         If ((withDime.Count > 0) AndAlso (ListOfDurations.Count = 1)) Then
             rFrame = New Byte(3) {38, 1, SVr, ListOfDurations(0)}
-            WthoutDreturn = Send_To_Collection(withDime, rFrame, Priority)
+            withDimeReturn = Send_To_Collection(withDime, rFrame, Priority)
         ElseIf (withDime.Count > 0) Then
             Dim templist As List(Of ZW_ConstantsEnums.ScenePair)()
             Dim dimtime As Byte
@@ -280,17 +280,17 @@ Partial Friend Class clsZwave
                 dimtime = ListOfDurations(i)
                 If (templist(i) Is Nothing) OrElse (templist(i).Count <= 0) Then Continue For
                 rFrame = New Byte(3) {38, 1, SVr, dimtime}
-                UNREALreturn = Send_To_Collection(templist(i), rFrame, Priority)
-                If (UNREALreturn < 0) Then
-                    WthoutDreturn = UNREALreturn
-                ElseIf (WthoutDreturn >= 0) Then
-                    WthoutDreturn = WthoutDreturn + UNREALreturn
+                groupReturn = Send_To_Collection(templist(i), rFrame, Priority)
+                If (groupReturn < 0) Then
+                    withDimeReturn = groupReturn
+                ElseIf (withDimeReturn >= 0) Then
+                    withDimeReturn = withDimeReturn + groupReturn
                 End If
             Next
         End If
-        If (WDreturn < 0) Then Return WDreturn
-        If (WthoutDreturn < 0) Then Return WthoutDreturn
-        Return WDreturn + WthoutDreturn
+        If (withoutDimeReturn < 0) Then Return withoutDimeReturn
+        If (withDimeReturn < 0) Then Return withDimeReturn
+        Return withoutDimeReturn + withDimeReturn
     End Function
 
 #End Region

@@ -421,7 +421,7 @@ Partial Class clsZwave
 
     End Function
 
-    Private Shared Function OneOfThem(ByVal bte As Byte) As Boolean
+    Private Shared Function IsMultiChannelEncap(ByVal bte As Byte) As Boolean
         If bte = 6 Or bte = 13 Then
             Return True
         End If
@@ -596,7 +596,7 @@ Partial Class clsZwave
 
                                 'If the first byte of the multichannel match is 6 or 13,
                                 'the third byte is not compared
-                                If OneOfThem(MoreMatch(0)) Then YesToCmdSpecial = True
+                                If IsMultiChannelEncap(MoreMatch(0)) Then YesToCmdSpecial = True
                             End If
                         End If
 
@@ -611,7 +611,7 @@ Partial Class clsZwave
                             ElseIf i + 1 > rd.ReportBuffer.Length - 1 Then
                                 'Bytes beyond the report buffer are not compared
                             ElseIf MoreMatch(i) <> rd.ReportBuffer(i + 1) Then
-                                If i = 0 And OneOfThem(MoreMatch(i)) And OneOfThem(rd.ReportBuffer(i + 1)) Then
+                                If i = 0 And IsMultiChannelEncap(MoreMatch(i)) And IsMultiChannelEncap(rd.ReportBuffer(i + 1)) Then
                                     'Allow the first index to match if it is 6 or 13 in both arrays
                                     'stay true
                                 Else
@@ -685,7 +685,7 @@ Partial Class clsZwave
 
                                     'If the first byte of the multichannel match is 6 or 13,
                                     'the third byte is not compared
-                                    If OneOfThem(MoreMatch(0)) Then YesToCmdSpecial = True
+                                    If IsMultiChannelEncap(MoreMatch(0)) Then YesToCmdSpecial = True
                                 End If
                             End If
 
@@ -700,7 +700,7 @@ Partial Class clsZwave
                                     'Bytes beyond the report buffer are not compared
 
                                 ElseIf MoreMatch(i) <> rd.ReportBuffer(i + 1) Then
-                                    If i = 0 And OneOfThem(MoreMatch(i)) And OneOfThem(rd.ReportBuffer(i + 1)) Then
+                                    If i = 0 And IsMultiChannelEncap(MoreMatch(i)) And IsMultiChannelEncap(rd.ReportBuffer(i + 1)) Then
                                         'Allow the first index to match if it is 6 or 13 in both arrays
                                         'stay true
                                     Else
