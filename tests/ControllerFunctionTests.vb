@@ -29,7 +29,7 @@ Public Class ControllerFunctionTests
         Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Dim dir As String = Path.GetDirectoryName(GetType(ZUpdate.FrmMain).Assembly.Location)
-        stateFile = Path.Combine(Path.GetTempPath, "znet-h5-" & port & ".state")
+        stateFile = Path.Combine(Path.GetTempPath, "znet-controller-" & port & ".state")
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(dir, "..\..\..\..\stubs\ZNet\bin\Debug\net48\ZNet.exe".Replace("\"c, Path.DirectorySeparatorChar)) & """ --port " & port & " --state """ & stateFile & """ " & String.Join(" ", args))
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
@@ -40,7 +40,7 @@ Public Class ControllerFunctionTests
 
         Directory.CreateDirectory(Path.Combine(dir, "Config"))
         File.WriteAllText(Path.Combine(dir, "Config", "Z-Wave.ini"),
-            "[Interfaces]" & vbCrLf & "IFace_0_Model=35" & vbCrLf & "IFace_0_Unique=H5TEST" & vbCrLf & "IFace_0_IsMain=True" & vbCrLf &
+            "[Interfaces]" & vbCrLf & "IFace_0_Model=35" & vbCrLf & "IFace_0_Unique=ZNETTEST" & vbCrLf & "IFace_0_IsMain=True" & vbCrLf &
             "IFace_0_EthernetIP=127.0.0.1" & vbCrLf & "IFace_0_EthernetPort=" & port & vbCrLf)
 
         frm = StartTests.LoadMainForm()

@@ -160,8 +160,7 @@ Public Class EnableTests
             Assert.Equal("Disable", Ctl(Of Button)(frm, "ButEnableInterface").Text)
             Assert.True(Ctl(Of GroupBox)(frm, "GroupBoxStep2AddDeviceToBeUpdated").Enabled)
             ' node, manufacturer short name, product id, product type, application version
-            Dim r As List(Of String) = Rows(frm)
-            Assert.Equal({"2|AEON Labs|98|3|1.2", "3|Fibaro|4096|1536|3.25"}, r)
+            Assert.Equal({"2|AEON Labs|98|3|1.2", "3|Fibaro|4096|1536|3.25"}, Rows(frm))
         Finally
             Finish(frm, z)
         End Try

@@ -20,7 +20,6 @@ Public Class StartTests
     ''' timer can tick; both are stopped right after Load.
     ''' </summary>
     Friend Shared Function LoadMainForm() As Form
-        Dim asm As Assembly = GetType(ZUpdate.FrmMain).Assembly
         Dim frm As New ZUpdate.FrmMain
         GetType(ZUpdate.FrmMain).GetMethod("FrmMain_Load", Flags).Invoke(frm, New Object() {frm, EventArgs.Empty})
         CType(Member(frm, "TmrStart"), Timer).Enabled = False

@@ -8,7 +8,7 @@ Imports System.Threading
 Imports ZUpdate.Tests.StartTests
 
 ''' <summary>
-''' Issue 3, the start-up: the saved interface restored into FrmMain, the warning dialog's flag,
+''' The start-up: the saved interface restored into FrmMain, the warning dialog's flag,
 ''' the licence refusal from the licence-server stand-in, and the settings file.
 ''' </summary>
 Public Class StartupTests
@@ -146,8 +146,8 @@ Public Class StartupTests
             ' a fresh machine is on trial: that is what opens FrmLicense
             Dim regType As Type = Asm.GetType("ZUpdate.clsRegister")
             Dim status As PropertyInfo = regType.GetProperty("GetRegistrationStatus", Flags)
-            Dim noArgs As Object() = New Object() {"ZFlash", False, False, False}   ' as TmrStart_Tick asks: the defaults
-            Assert.Equal(1, CInt(status.GetValue(Nothing, noArgs)))  ' REG_TRIAL
+            Dim defaultArgs As Object() = New Object() {"ZFlash", False, False, False}   ' as TmrStart_Tick asks: the defaults
+            Assert.Equal(1, CInt(status.GetValue(Nothing, defaultArgs)))  ' REG_TRIAL
 
             lic = CType(Activator.CreateInstance(Asm.GetType("ZUpdate.FrmLicense")), Form)
             lic.Show()
@@ -163,7 +163,7 @@ Public Class StartupTests
             Assert.Equal("12345 : Invalid License ID/Password combination. Contact technical support if you need assistance.", msg)
             Assert.Contains("POST /reg/checklicense.asp", out.ToString)
             Assert.Contains("LicenseID=12345&CustomerPW=secret", out.ToString)
-            Assert.NotEqual(2, CInt(status.GetValue(Nothing, noArgs)))  ' not REG_REGISTERED
+            Assert.NotEqual(2, CInt(status.GetValue(Nothing, defaultArgs)))  ' not REG_REGISTERED
             Assert.True(lic.Visible)  ' the dialog stays open for another try or Cancel
         Finally
             If tmr IsNot Nothing Then tmr.Dispose()
