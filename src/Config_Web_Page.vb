@@ -59,8 +59,7 @@ Public Class ConfigWebPage
 
         If postParams("txtsendtimeout") IsNot Nothing Then
             'Save Send Timeout to INI
-            Dim val As String = postParams("txtsendtimeout")
-            gSendTimeout = Convert.ToInt32(val) * 1000
+            gSendTimeout = Convert.ToInt32(postParams("txtsendtimeout")) * 1000
 
             If gSendTimeout = 0 Then gSendTimeout = 1000
 
@@ -141,8 +140,8 @@ Public Class ConfigWebPage
             Return MyBase.postBackProc(page, data, user, userRights)
         End If
 
-        Dim tempBoolean As Boolean
-        tempBoolean = gDeviceDebug
+        Dim LastDeviceDebug As Boolean
+        LastDeviceDebug = gDeviceDebug
         If postParams("chkDebugDevice").Trim.ToLower = "on" Then
             gDeviceDebug = True
 
@@ -154,8 +153,8 @@ Public Class ConfigWebPage
             gDeviceDebug = False
         End If
 
-        Dim tempBoolean2 As Boolean
-        tempBoolean2 = gDebugLog
+        Dim LastDebugLog As Boolean
+        LastDebugLog = gDebugLog
 
         If postParams("chkDebug").Trim.ToLower = "on" Then
             gDebugLog = True
@@ -185,8 +184,8 @@ Public Class ConfigWebPage
             KeepAtStartup = False
         End Try
 
-        Dim tempBoolean3 As Boolean
-        tempBoolean3 = gEnablePolling
+        Dim LastEnablePolling As Boolean
+        LastEnablePolling = gEnablePolling
 
         If postParams("chkPoll").Trim.ToLower = "on" Then
             gEnablePolling = True
@@ -199,12 +198,12 @@ Public Class ConfigWebPage
             gEnablePolling = False
         End If
 
-        If gEnablePolling <> tempBoolean3 Then
+        If gEnablePolling <> LastEnablePolling Then
             Me.pageCommands.Add("REFRESH", "TRUE")
             SaveINISetting("Settings", "gEnablePolling", gEnablePolling.ToString, "")
         End If
 
-        If gDebugLog <> tempBoolean2 Or KeepAtStartup <> LastKeepAtStartup Then
+        If gDebugLog <> LastDebugLog Or KeepAtStartup <> LastKeepAtStartup Then
             Me.pageCommands.Add("REFRESH", "TRUE")
             If KeepAtStartup = True Then
                 SaveINISetting("Settings", "Debug", gDebugLog.ToString, "")
@@ -212,7 +211,7 @@ Public Class ConfigWebPage
         End If
 
 
-        If gDeviceDebug <> tempBoolean Then
+        If gDeviceDebug <> LastDeviceDebug Then
             Me.pageCommands.Add("REFRESH", "TRUE")
             SaveINISetting("Settings", "gDeviceDebug", gDeviceDebug.ToString, "")
         End If
@@ -266,14 +265,14 @@ Public Class ConfigWebPage
 
             stb.Append(HTML_StartTable(1, -1, -1, "", "", HTML_TableAlign.LEFT, -1, 980))
 
-            For Each aNew As clsZWNetwork_V3dot0 In netArray
+            For Each zNet As clsZWNetwork_V3dot0 In netArray
 
-                If aNew Is Nothing Then Continue For
+                If zNet Is Nothing Then Continue For
 
                 FirstPassNet = False
 
 
-                IFStuff = DM.IFStuff_Get(aNew.HomeIDRaw)
+                IFStuff = DM.IFStuff_Get(zNet.HomeIDRaw)
 
                 If IFStuff Is Nothing Then Continue For 'It could be the network has been created, but the Z-Wave hasn't started, and isn't listed in DM.ZWaveAPIs
                 If IFStuff.IFace_Count < 1 Then Continue For
@@ -298,19 +297,19 @@ Public Class ConfigWebPage
                     'For First IFace, show the Network Name, ID.
                     If FirstPassNet = False Then
                         stb.Append(HTML_StartCell("", 1, HTML_Align.CENTER, False, 0, "", HTML_VertAlign.TOP, rowSpan))
-                        stb.Append(DM.GetFriendly(aNew.HomeID) & "<br>" & vbCrLf)
-                        stb.Append(aNew.HomeID)
+                        stb.Append(DM.GetFriendly(zNet.HomeID) & "<br>" & vbCrLf)
+                        stb.Append(zNet.HomeID)
                         stb.Append("</td>" & vbCrLf)
                     End If
                     'Z-Health
                     If FirstPassNet = False Then
                         stb.Append(HTML_StartCell("", 1, HTML_Align.CENTER, False, 0, "", HTML_VertAlign.TOP, rowSpan))
                         stb.Append(NavyWrap("Z-Health") & "<br>" & vbCrLf)
-                        If aNew.gZWave Is Nothing Then
+                        If zNet.gZWave Is Nothing Then
                             stb.Append("(Not Initiated)")
                         Else
-                            If aNew.gZHealth = True Then
-                                If aNew.gZWave.ZHealthRunning Then
+                            If zNet.gZHealth = True Then
+                                If zNet.gZWave.ZHealthRunning Then
                                     stb.Append("Running")
                                 Else
                                     stb.Append("Inactive")
@@ -477,8 +476,7 @@ Public Class ConfigWebPage
             reset()
 
 
-            Dim headstring As String = Globals.hs.GetPageHeader(pageName, "Z-Wave Plug-In Configuration", "", "", False, False, False, False, False)
-            AddHeader(headstring)
+            AddHeader(Globals.hs.GetPageHeader(pageName, "Z-Wave Plug-In Configuration", "", "", False, False, False, False, False))
 
             If ((userRights And 1) Or (userRights And 8)) <> 0 Then
 
@@ -499,7 +497,7 @@ Public Class ConfigWebPage
                 stb.Append(clsPageBuilder.FormStart("ConfigID", "ConfigName", "post", "") & vbCrLf)
                 stb.Append("<br>" & vbCrLf)
 
-                Dim BS As Boolean
+                Dim IniDebug As Boolean
 
                 Dim butReset As New clsJQuery.jqButton("butreset", "Factory Reset", Me.PageName, False)
                 butReset.toolTip = "Clicking this button will erase all of your Z-Wave interfaces, delete the Z-Wave database file and delete the Z-Wave INI file."
@@ -545,9 +543,9 @@ Public Class ConfigWebPage
                 stb.Append("<br>" & vbCrLf)
 
                 Try
-                    BS = Convert.ToBoolean(GetINISetting("Settings", "Debug", "False"))
+                    IniDebug = Convert.ToBoolean(GetINISetting("Settings", "Debug", "False"))
                 Catch ex As Exception
-                    BS = False
+                    IniDebug = False
                 End Try
 
 			    Dim chkboxK = New clsJQuery.jqCheckBox("chkKeepAtStartup", "", pageName, True, True)
@@ -557,17 +555,17 @@ Public Class ConfigWebPage
 			    If KeepAtStartup = True Then
 				    stb.Append("The above setting will be used at Startup.")
 				    stb.Append("<br>" & vbCrLf & "<br>" & vbCrLf)
-				    stb.Append("Uncheck this box to change the above setting without saving it in the INI file for the next startup.  Currently the INI file is set to <b>" & IIf(BS, "Enabled", "Disabled").ToString & "</b>: ")
+				    stb.Append("Uncheck this box to change the above setting without saving it in the INI file for the next startup.  Currently the INI file is set to <b>" & IIf(IniDebug, "Enabled", "Disabled").ToString & "</b>: ")
 				    stb.Append(chkboxK.Build)
 			    Else
-				    If gDebugLog = True And BS = True Then
-				    ElseIf gDebugLog = True And BS = False Then
+				    If gDebugLog = True And IniDebug = True Then
+				    ElseIf gDebugLog = True And IniDebug = False Then
 					    stb.Append("Debug logging will NOT be on by default at startup - check this box to Save the above setting in the INI file.")
 					    stb.Append(chkboxK.Build)
-				    ElseIf gDebugLog = False And BS = True Then
+				    ElseIf gDebugLog = False And IniDebug = True Then
 					    stb.Append("Debug logging will still be ON by default at startup - check this box to Save the above setting in the INI file.")
 					    stb.Append(chkboxK.Build)
-				    ElseIf gDebugLog = False And BS = False Then
+				    ElseIf gDebugLog = False And IniDebug = False Then
 				    End If
 			    End If
 

@@ -198,7 +198,7 @@ Public Class ScenesWebPage
         Dim ZTmpNode As NodeStuff
         Dim ZTmpNodeSL As SortedList
 
-        Dim dvyok As Boolean = False
+        Dim matchFound As Boolean = False
 
         Dim Button1 As jqButton = Nothing
 
@@ -414,7 +414,7 @@ Public Class ScenesWebPage
                                 If ThisZWNetwork Is Nothing = False Then
                                     If ZNW.HomeID = ThisZWNetwork.HomeID Then
                                         dsel = True
-                                        dvyok = True
+                                        matchFound = True
                                     Else
                                         dsel = False
                                     End If
@@ -481,10 +481,10 @@ Public Class ScenesWebPage
                     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
                     ' Now the Drop down for an existing scene
                     stb.Append(Web_UI_Util.HTML_StartRow)
-                    ' The network loop above also set dvyok, so it is cleared here. From this
+                    ' The network loop above also set matchFound, so it is cleared here. From this
                     ' point it means only that the stored scene was found among the listed scenes,
                     ' and it controls whether the Rename and Delete controls appear.
-                    dvyok = False
+                    matchFound = False
                     If ThisZWNetwork Is Nothing = False Then
 
                         If ThisZWNetwork.Scene_Count > 0 Then
@@ -498,14 +498,14 @@ Public Class ScenesWebPage
                                 ThisSOD = ThisZWNetwork.Scene_Get_ByIndex(iy)
                                 If ThisSOD Is Nothing Then Continue For
                                 ' Manual scenes are left out of the list. If the stored scene is a
-                                ' manual one, nothing matches it, dvyok stays False, and Rename
+                                ' manual one, nothing matches it, matchFound stays False, and Rename
                                 ' and Delete are not shown.
                                 If ThisSOD.IsManual = True Then Continue For
 
                                 If thisscene Is Nothing = False Then
                                     If ThisSOD.SceneName = thisscene.SceneName Then
                                         dsel = True
-                                        dvyok = True
+                                        matchFound = True
                                     End If
                                 End If
 
@@ -523,7 +523,7 @@ Public Class ScenesWebPage
                             .Append(DSL.Build())
                             .Append("</td>")
                         End If
-                        If dvyok = True Then
+                        If matchFound = True Then
                             Dim RnTB As New jqTextBox("scene_name_rename", "text", "", pageName, 20, True)
                             RnTB.editable = False
                             .Append(Web_UI_Util.HTML_StartCell("tablecell", 2))
@@ -532,7 +532,7 @@ Public Class ScenesWebPage
                             .Append("</td>")
 
                             .Append(Web_UI_Util.HTML_StartCell("tablecell", 1))
-                            ' thisscene cannot be Nothing here: dvyok is reset just before the
+                            ' thisscene cannot be Nothing here: matchFound is reset just before the
                             ' scene list is built, and it is set True only when a listed scene's
                             ' name matches thisscene, so the delete button always carries a real
                             ' scene name.
@@ -708,7 +708,7 @@ Public Class ScenesWebPage
 
                             '   Aspire Remote Scene
                             .Append(Web_UI_Util.HTML_StartCell("tablecell", 1, , True) & vbCrLf)
-                            Dim Oky As New jqCheckBox("aspire_incontroller", "Aspire Remote Scene", pageName, True, True)
+                            Dim AspireCKB As New jqCheckBox("aspire_incontroller", "Aspire Remote Scene", pageName, True, True)
 
                             If thisscene Is Nothing Then
                                 .Append(Web_UI_Util.AddNBSP(1))
@@ -716,9 +716,9 @@ Public Class ScenesWebPage
                                 If got_incontroller = True Then
                                     .Append(Web_UI_Util.AddHidden("got_incontroller", "True"))
                                     If thisscene.InController = True Then
-                                        Oky.checked = True
+                                        AspireCKB.checked = True
                                     End If
-                                    .Append(Oky.Build)
+                                    .Append(AspireCKB.Build)
 
                                 Else
                                     .Append(Web_UI_Util.AddNBSP(1))
@@ -800,8 +800,7 @@ Public Class ScenesWebPage
                                                 ' One member without the scene activation class is
                                                 ' enough to turn on the warning row shown after the
                                                 ' member list.
-                                                Dim btmp As Boolean = ThisDevice.ZWRoot.CheckClass(CommandClasses.Types.SCENE_ACTIVATION)
-                                                If btmp = False Then NonSceneDevice = True
+                                                If ThisDevice.ZWRoot.CheckClass(CommandClasses.Types.SCENE_ACTIVATION) = False Then NonSceneDevice = True
 
                                             End If
                                         Else
@@ -914,8 +913,8 @@ Public Class ScenesWebPage
 
                                                 Dim TBX As jqTextBox = Nothing
 
-                                                Dim taddl As String = "N/A"
-                                                Dim taddld As String = ""
+                                                Dim setpointText As String = "N/A"
+                                                Dim rangeText As String = ""
 
                                                 If ThisDevice.ZWData.CommandClass = CommandClasses.Types.THERMOSTAT_SETPOINT Then
                                                     svapairs = Nothing
@@ -937,21 +936,21 @@ Public Class ScenesWebPage
                                                                 Dim svp2 As VSVGPairs.VSPair = hs.DeviceVSP_Get(ThisDevice.dvRef, SVP.Range.RangeEnd, ePairStatusControl.Control)
 
                                                                 If (Not svp1 Is Nothing) AndAlso (Not svp2 Is Nothing) Then
-                                                                    taddld = "(" & svp1.GetRangePairString((SVP.Range.RangeStart), ThisDevice.HSDV.ScaleText(hs), ThisDevice.HSDV.AdditionalDisplayData(hs))
-                                                                    taddld &= "..."
-                                                                    taddld &= svp1.GetRangePairString((SVP.Range.RangeEnd), ThisDevice.HSDV.ScaleText(hs), ThisDevice.HSDV.AdditionalDisplayData(hs)) & ")"
+                                                                    rangeText = "(" & svp1.GetRangePairString((SVP.Range.RangeStart), ThisDevice.HSDV.ScaleText(hs), ThisDevice.HSDV.AdditionalDisplayData(hs))
+                                                                    rangeText &= "..."
+                                                                    rangeText &= svp1.GetRangePairString((SVP.Range.RangeEnd), ThisDevice.HSDV.ScaleText(hs), ThisDevice.HSDV.AdditionalDisplayData(hs)) & ")"
 
                                                                     ' A stored setpoint is shown only when it is between
                                                                     ' 1 and 199. Anything else, including the initial 0,
                                                                     ' leaves the box blank.
                                                                     If ThermScene.ThermSetpoint > 0 And ThermScene.ThermSetpoint < 200 Then
-                                                                        taddl = ThermScene.ThermSetpoint.ToString
+                                                                        setpointText = ThermScene.ThermSetpoint.ToString
                                                                     Else
-                                                                        taddl = ""
+                                                                        setpointText = ""
                                                                     End If
 
-                                                                    TBX = New jqTextBox("Setpoint_" & ThisDevice.dvRef.ToString, "text", taddl, pageName, 4)
-                                                                    .Append("Set Mode Setpoint to " & taddld & ":" & TBX.Build)
+                                                                    TBX = New jqTextBox("Setpoint_" & ThisDevice.dvRef.ToString, "text", setpointText, pageName, 4)
+                                                                    .Append("Set Mode Setpoint to " & rangeText & ":" & TBX.Build)
                                                                     Exit For
                                                                 End If
 

@@ -65,7 +65,7 @@ Public Class WebCode_Associations
         ' Sentinel value: it stays below 1 unless a group count is obtained. That triggers the
         ' no-response message and hides the group dropdown.
         Dim AssGroup As Integer = -3
-        Dim AllGroup As Byte
+        Dim CurrentGroup As Byte
         Dim FoundDev As Boolean = False
         Dim MyGroupQueue As New Queue
         Dim ane As Class_NoObfuscation.AssNodeEnd = Nothing
@@ -331,7 +331,7 @@ Public Class WebCode_Associations
                         End If
 
                         While AGQueue.Count > 0
-                            AllGroup = CByte(AGQueue.Dequeue)
+                            CurrentGroup = CByte(AGQueue.Dequeue)
                             ' A group is read only if the node is always listening or answers a
                             ' no-operation ping. Otherwise the group counts as failed and its
                             ' last-known data is shown.
@@ -339,26 +339,26 @@ Public Class WebCode_Associations
                                 Try
                                     success = False
 
-                                    If Associations_Need_Updating(OneDevice, AllGroup) Then
-                                        asr = zw.App.ASSOCIATION_ASSOCIATIONS_GET(OneDevice, AllGroup, .ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION_V2))
+                                    If Associations_Need_Updating(OneDevice, CurrentGroup) Then
+                                        asr = zw.App.ASSOCIATION_ASSOCIATIONS_GET(OneDevice, CurrentGroup, .ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION_V2))
                                     Else
                                         ' When the stored group is current, its saved data stands
                                         ' in for a device reply, so both paths go through the same
                                         ' success handling below.
                                         asr.Success = True
-                                        asr.GroupID = AllGroup
-                                        asr.MaxNodes = OneDevice.ZWRoot.Associations(AllGroup).MaxThisGroup
-                                        asr.NodeList = OneDevice.ZWRoot.Associations(AllGroup).Associations.ToArray()
+                                        asr.GroupID = CurrentGroup
+                                        asr.MaxNodes = OneDevice.ZWRoot.Associations(CurrentGroup).MaxThisGroup
+                                        asr.NodeList = OneDevice.ZWRoot.Associations(CurrentGroup).Associations.ToArray()
                                     End If
 
                                     success = asr.Success
 
                                     If asr.Success AndAlso asr.NodeList IsNot Nothing AndAlso asr.NodeList.Length > 0 Then
                                         'clear out existing nodes
-                                        .ZWRoot.Associations(AllGroup).ClearAssNodes()
+                                        .ZWRoot.Associations(CurrentGroup).ClearAssNodes()
                                         For k3 = 0 To asr.NodeList.Length - 1
                                             ane = CType(asr.NodeList(k3), Class_NoObfuscation.AssNodeEnd) 'make the object from the array
-                                            .ZWRoot.Associations(AllGroup).AddAssNode(ane) 'add a node in the list
+                                            .ZWRoot.Associations(CurrentGroup).AddAssNode(ane) 'add a node in the list
                                         Next
                                         DoDBConfigItem(DBDoWhat.SaveZWDevice, OneDevice, OneDevice.dvRef)
                                     End If
@@ -371,15 +371,15 @@ Public Class WebCode_Associations
                             If success = True Then
                                 ' Groups with MaxThisGroup of 0 are never offered in the group
                                 ' dropdown.
-                                If OneDevice.ZWRoot.Associations.Item(AllGroup).MaxThisGroup > 0 Then
-                                    MyGroupQueue.Enqueue(AllGroup)
+                                If OneDevice.ZWRoot.Associations.Item(CurrentGroup).MaxThisGroup > 0 Then
+                                    MyGroupQueue.Enqueue(CurrentGroup)
                                 End If
 
                             Else
                                 ' Failed groups are still offered in the dropdown so the user can
                                 ' see and edit the last-known information.
-                                If OneDevice.ZWRoot.Associations.Item(AllGroup).MaxThisGroup > 0 Then
-                                    MyGroupQueue.Enqueue(AllGroup) 'Add group to queue so display will show info
+                                If OneDevice.ZWRoot.Associations.Item(CurrentGroup).MaxThisGroup > 0 Then
+                                    MyGroupQueue.Enqueue(CurrentGroup) 'Add group to queue so display will show info
                                 End If
                                 ' The wake-up hint is shown only for nodes that are not always
                                 ' listening.
@@ -490,10 +490,10 @@ Public Class WebCode_Associations
                         Dim ane2 As Class_NoObfuscation.AssNodeEnd
                         Dim mca As Class_NoObfuscation.clsAssInformationV3.clsAssDetailMultiV2 = Nothing
                         For Each grp In OneDevice.ZWRoot.Associations.AssGroupList
-                            AllGroup = grp
+                            CurrentGroup = grp
                             FoundDev = False
 
-                            mca = OneDevice.ZWRoot.Associations(AllGroup)
+                            mca = OneDevice.ZWRoot.Associations(CurrentGroup)
                             If mca Is Nothing Then Continue For
                             If mca.Associations Is Nothing Then Continue For
                             If mca.Associations.Count < 1 Then Continue For
@@ -515,7 +515,7 @@ Public Class WebCode_Associations
                                         ass.Endpoint = ane2.Endpoint
                                     End If
                                     ass.Name &= ")"
-                                    ass.Group = AllGroup
+                                    ass.Group = CurrentGroup
                                     ass.Ref = -1
                                     ass.Node = ane2.Node
 
@@ -526,7 +526,7 @@ Public Class WebCode_Associations
                                         ' relies on this order to open one block per group. A
                                         ' duplicate key throws and is dropped, so an entry
                                         ' reported twice is shown once.
-                                        slConfigured.Add(ass.Group.ToString.PadLeft(3, "0"c) & ":" & ass.Name & ":" & ass.Endpoint.ToString.PadLeft(3, "0"c) & ":" & OneDevice.dvRef.ToString & ":" & AllGroup.ToString, ass)
+                                        slConfigured.Add(ass.Group.ToString.PadLeft(3, "0"c) & ":" & ass.Name & ":" & ass.Endpoint.ToString.PadLeft(3, "0"c) & ":" & OneDevice.dvRef.ToString & ":" & CurrentGroup.ToString, ass)
                                     Catch ex As Exception
                                     End Try
 
@@ -570,11 +570,11 @@ Public Class WebCode_Associations
                                         assName &= ")"
                                         ass.Name = assName
                                         ass.Ref = sd.dvRef
-                                        ass.Group = AllGroup
+                                        ass.Group = CurrentGroup
                                         ass.Node = sd.Node_ID
 
                                         Try
-                                            slConfigured.Add(ass.Group.ToString.PadLeft(3, "0"c) & ":" & ass.Name & ":" & ass.Endpoint.ToString.PadLeft(3, "0"c) & ":" & OneDevice.dvRef.ToString & ":" & AllGroup.ToString, ass)
+                                            slConfigured.Add(ass.Group.ToString.PadLeft(3, "0"c) & ":" & ass.Name & ":" & ass.Endpoint.ToString.PadLeft(3, "0"c) & ":" & OneDevice.dvRef.ToString & ":" & CurrentGroup.ToString, ass)
                                         Catch ex As Exception
                                         End Try
                                     End If
@@ -592,10 +592,10 @@ Public Class WebCode_Associations
                                         ass.Name &= ", Endpoint=" & ane2.Endpoint.ToString
                                         ass.Endpoint = ane2.Endpoint
                                     End If
-                                    ass.Group = AllGroup
+                                    ass.Group = CurrentGroup
                                     ass.Node = ane2.Node
                                     Try
-                                        slConfigured.Add(ass.Group.ToString.PadLeft(3, "0"c) & ":" & ass.Name & ":" & ass.Endpoint.ToString.PadLeft(3, "0"c) & ":" & AllGroup.ToString, ass)
+                                        slConfigured.Add(ass.Group.ToString.PadLeft(3, "0"c) & ":" & ass.Name & ":" & ass.Endpoint.ToString.PadLeft(3, "0"c) & ":" & CurrentGroup.ToString, ass)
                                     Catch ex As Exception
                                     End Try
                                 End If
@@ -780,10 +780,10 @@ Public Class WebCode_Associations
 
                 If MyGroupQueue IsNot Nothing AndAlso MyGroupQueue.Count > 0 Then
                     While MyGroupQueue.Count > 0
-                        AllGroup = CByte(MyGroupQueue.Dequeue)
+                        CurrentGroup = CByte(MyGroupQueue.Dequeue)
                         ' Group 0 is skipped. The first remaining group is preselected.
-                        If AllGroup < 1 Then Continue While
-                        GroupDrop.AddItem("Group " & AllGroup.ToString, AllGroup.ToString, first2g)
+                        If CurrentGroup < 1 Then Continue While
+                        GroupDrop.AddItem("Group " & CurrentGroup.ToString, CurrentGroup.ToString, first2g)
                         first2g = False
                     End While
                 Else
@@ -934,7 +934,7 @@ Finish_Page:
 
         Dim results As String = ""
         Dim srcDev As clsZWaveDevice = Nothing
-        Dim dstDev As clsZWaveDevice = Nothing
+        Dim SourceDev As clsZWaveDevice = Nothing
         Dim ThisSourceStr As String = ""
         Dim ThisDestStr As String = ""
         Dim thisDestEndPt As Byte
@@ -949,8 +949,8 @@ Finish_Page:
         Dim UpdateTime As String = ""
         Dim ReturnText As String = ""
         Dim i As Integer
-        Dim AssGroup As Integer = 0
-        Dim AssGroupstr As String = ""
+        Dim SourceRef As Integer = 0
+        Dim SetResult As String = ""
         Dim GetAll As Boolean = False
         Dim DestDev As clsZWaveDevice = Nothing
 
@@ -1011,37 +1011,37 @@ Finish_Page:
 
             If GetAll Then
 
-                ' AssGroup holds the source device ref here, taken from the hidden zwave_source
+                ' SourceRef holds the source device ref here, taken from the hidden zwave_source
                 ' field. A missing or non-numeric value throws and is returned as exception text.
-                AssGroup = Convert.ToInt32(ThisSourceStr.Trim)
+                SourceRef = Convert.ToInt32(ThisSourceStr.Trim)
 
-                dstDev = Nothing
+                SourceDev = Nothing
                 Try
 
-                    dstDev = DM.Device_Get(AssGroup)
+                    SourceDev = DM.Device_Get(SourceRef)
                 Catch ex As Exception
-                    dstDev = Nothing
+                    SourceDev = Nothing
                 End Try
 
-                If dstDev Is Nothing Then
+                If SourceDev Is Nothing Then
                     Return ""
                 End If
-                If dstDev.PARENT = False Then Return ""
+                If SourceDev.PARENT = False Then Return ""
 
                 ' Stored associations and the count are cleared before re-reading. If the read
                 ' fails, zero groups are left, and the page shows the Retrieve prompt rather than
                 ' stale data.
-                dstDev.ZWRoot.Associations.ClearAll()
-                dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported = 0
-                dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported = dstDev.API(Net:=Nothing).App.XDS_Get_Assoc_Groups_Count(dstDev, False)
-                If dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported > 0 Then
-                    If dstDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(dstDev, False) Then
-                        LogInfo("Retrieved association information for device " & DeviceName(dstDev) & " successfully.  It supports " & dstDev.ZWRoot.Associations.Num_Ass_Groups_Reported.ToString & " association groups.", Nothing, "")
+                SourceDev.ZWRoot.Associations.ClearAll()
+                SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported = 0
+                SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported = SourceDev.API(Net:=Nothing).App.XDS_Get_Assoc_Groups_Count(SourceDev, False)
+                If SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported > 0 Then
+                    If SourceDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(SourceDev, False) Then
+                        LogInfo("Retrieved association information for device " & DeviceName(SourceDev) & " successfully.  It supports " & SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported.ToString & " association groups.", Nothing, "")
                     Else
-                        LogWarning("Failed to get the Association information for " & DeviceName(dstDev), Nothing, "")
+                        LogWarning("Failed to get the Association information for " & DeviceName(SourceDev), Nothing, "")
                     End If
                 Else
-                    LogWarning("Failed to get Association Group Count information for device " & DeviceName(dstDev), Nothing, "")
+                    LogWarning("Failed to get Association Group Count information for device " & DeviceName(SourceDev), Nothing, "")
                     Return "Failed to get Association Group Count information for device"
 
                 End If
@@ -1104,11 +1104,11 @@ Finish_Page:
                                     Return "Error, could not find source device parent device to remove association."
                                 End If
 
-                                Dim sb2 As String = ""
+                                Dim RemoveResult As String = ""
 
                                 If node = 0 Then 'remove, from homeseer (0)
                                     DelResult = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Remove_HomeSeer(srcDev, grp, endpt)
-                                    sb2 = "Remove " & DeviceName(srcDev) & "<br>" & vbCrLf & " HomeSeer " & IIf(endpt > 0, "endpoint " & endpt.ToString, "") & " association " & "<br>" & vbCrLf & " from group " & grp.ToString & "<br>" & vbCrLf & "Result: " & DelResult
+                                    RemoveResult = "Remove " & DeviceName(srcDev) & "<br>" & vbCrLf & " HomeSeer " & IIf(endpt > 0, "endpoint " & endpt.ToString, "") & " association " & "<br>" & vbCrLf & " from group " & grp.ToString & "<br>" & vbCrLf & "Result: " & DelResult
                                 Else
                                     'here we need to check if both the said devices support multi-channel associations
 
@@ -1122,10 +1122,10 @@ Finish_Page:
                                         If endpt = 0 Then
                                             Dim nodes(0) As Byte
                                             nodes(0) = node
-                                            If RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, sb2) Then
+                                            If RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, RemoveResult) Then
                                             End If
                                         Else
-                                            If RootDev.API(Net:=Nothing).App.MULTI_CHANNEL_ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, ANE, sb2) Then
+                                            If RootDev.API(Net:=Nothing).App.MULTI_CHANNEL_ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, ANE, RemoveResult) Then
                                             End If
                                         End If
                                     Else
@@ -1133,7 +1133,7 @@ Finish_Page:
                                         ' and only the node is removed.
                                         Dim nodes(0) As Byte
                                         nodes(0) = node
-                                        If RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, sb2) Then
+                                        If RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_REMOVE(srcDev, grp, nodes, RemoveResult) Then
                                         End If
                                     End If
                                 End If
@@ -1147,7 +1147,7 @@ Finish_Page:
                                 Catch ex As Exception
                                 End Try
 
-                                Return sb2
+                                Return RemoveResult
                             End If
                         Else
                             Return "Must select a source device"
@@ -1156,9 +1156,9 @@ Finish_Page:
                 End If
             End If
 
-            Dim DestNodeStr As String = ""
+            Dim ResultMsg As String = ""
             Dim DestNode As Byte
-            Dim DestEndPt As Integer
+            Dim DestDevRef As Integer
 
             Dim BadDevices As Boolean = False
 
@@ -1167,25 +1167,25 @@ Finish_Page:
 
             If Convert.ToInt32(ThisSourceStr) = 0 Then BadDevices = True
 
-            ' DestEndPt holds the destination device ref, or -1 for HomeSeer, matching the "-1"
+            ' DestDevRef holds the destination device ref, or -1 for HomeSeer, matching the "-1"
             ' dropdown value. A non-numeric value throws, and the outer catch returns the
             ' exception text.
             If ThisDestStr.Trim = "-1" Then
-                DestEndPt = -1
+                DestDevRef = -1
             ElseIf ThisDestStr.StartsWith("-1") Then
-                DestEndPt = -1
+                DestDevRef = -1
             Else
-                DestEndPt = Convert.ToInt32(ThisDestStr)
+                DestDevRef = Convert.ToInt32(ThisDestStr)
             End If
 
-            If DestEndPt = 0 Then
+            If DestDevRef = 0 Then
                 BadDevices = True
             End If
 
             If BadDevices = False Then
                 ' This is set whenever the inputs are valid, even without Add, so the next render
                 ' preselects this destination.
-                destRef = DestEndPt
+                destRef = DestDevRef
             End If
 
             If BadDevices = False And AddPressed = True Then
@@ -1207,15 +1207,15 @@ Finish_Page:
                     Return "Could not find parent for source device at reference ID " & ThisSourceStr
                 End If
 
-                If DestEndPt = -1 Then
+                If DestDevRef = -1 Then
                     ' HomeSeer is addressed as node 0, which routes to the Add_HomeSeer call
                     ' below.
                     DestNode = 0 'HomeSeer has a node ID of zero
                 Else
                     Try
-                        DestDev = DM.Device_Get(DestEndPt)
+                        DestDev = DM.Device_Get(DestDevRef)
                     Catch ex As Exception
-                        Return "Could not find the destination device at reference ID " & DestEndPt.ToString & IIf(thisDestEndPt > 0, ", Endpoint " & thisDestEndPt.ToString, "")
+                        Return "Could not find the destination device at reference ID " & DestDevRef.ToString & IIf(thisDestEndPt > 0, ", Endpoint " & thisDestEndPt.ToString, "")
                     End Try
                     DestNode = DestDev.Node_ID
 
@@ -1229,7 +1229,7 @@ Finish_Page:
                 ' rejected here.
                 If thisGroup < 1 Then Return "Error - To add an association, a group number is required. Make sure your device supports association groups."
 
-                DestNodeStr = ""
+                ResultMsg = ""
 
                 If DestNode > 0 Then
                     Dim destANE As Class_NoObfuscation.AssNodeEnd = Nothing
@@ -1240,9 +1240,9 @@ Finish_Page:
                     If thisDestEndPt > 0 Then
                         destANE.Endpoint = thisDestEndPt
                     End If
-                    AssGroupstr = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET(srcDev, destANE, thisGroup, False)
+                    SetResult = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET(srcDev, destANE, thisGroup, False)
 
-                    DestNodeStr = "Associate " & DeviceName(srcDev) & "<br>" & vbCrLf & " with " & DeviceName(DestDev) & IIf(thisDestEndPt > 0, " at Endpoint " & thisDestEndPt.ToString, "") & "<br>" & vbCrLf & " at group " & thisGroup.ToString & "<br>" & vbCrLf & "Result: " & AssGroupstr
+                    ResultMsg = "Associate " & DeviceName(srcDev) & "<br>" & vbCrLf & " with " & DeviceName(DestDev) & IIf(thisDestEndPt > 0, " at Endpoint " & thisDestEndPt.ToString, "") & "<br>" & vbCrLf & " at group " & thisGroup.ToString & "<br>" & vbCrLf & "Result: " & SetResult
                     Try
                         If RootDev.API(Net:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(Net:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
                             RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
@@ -1252,7 +1252,7 @@ Finish_Page:
                     ' A result starting with "ERROR" is queued on the root device's wake-up queue
                     ' with the same destination and group, so the set is retried when the device
                     ' wakes. The HomeSeer path below does not queue.
-                    If AssGroupstr.StartsWith("ERROR") Then
+                    If SetResult.StartsWith("ERROR") Then
                         If RootDev.ZWRoot.WakeUp_CQ Is Nothing Then RootDev.ZWRoot.WakeUp_CQ = New Queue
                         Dim wq As New clsWakeUp_Queue_Item
                         wq.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.ASSOCIATION_SET
@@ -1260,20 +1260,20 @@ Finish_Page:
                         wq.assoc_source = srcDev.Node_ID
                         wq.assoc_group = thisGroup
                         RootDev.ZWRoot.WakeUp_CQ.Enqueue(wq)
-                        DestNodeStr &= " (Command has been queued and will be set when device wakes up)"
+                        ResultMsg &= " (Command has been queued and will be set when device wakes up)"
                     End If
 
-                    Return DestNodeStr
+                    Return ResultMsg
                 ElseIf DestNode = 0 Then
-                    AssGroupstr = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(srcDev, thisGroup, False, thisDestEndPt)
-                    DestNodeStr = "Associate " & DeviceName(srcDev) & "<br>" & vbCrLf & " with HomeSeer " & IIf(thisDestEndPt > 0, "at Endpoint " & thisDestEndPt.ToString, "") & "<br>" & vbCrLf & " at group " & thisGroup.ToString & "<br>" & vbCrLf & "Result: " & AssGroupstr
+                    SetResult = RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_SET_Add_HomeSeer(srcDev, thisGroup, False, thisDestEndPt)
+                    ResultMsg = "Associate " & DeviceName(srcDev) & "<br>" & vbCrLf & " with HomeSeer " & IIf(thisDestEndPt > 0, "at Endpoint " & thisDestEndPt.ToString, "") & "<br>" & vbCrLf & " at group " & thisGroup.ToString & "<br>" & vbCrLf & "Result: " & SetResult
                     Try
                         If RootDev.API(Net:=Nothing).gZWave.IsListener(RootDev) And RootDev.API(Net:=Nothing).gZWave.IsFLiRS(RootDev) = False Then
                             RootDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(RootDev, False)
                         End If
                     Catch ex As Exception
                     End Try
-                    Return DestNodeStr
+                    Return ResultMsg
                 End If
 
 

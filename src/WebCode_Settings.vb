@@ -391,8 +391,6 @@ Partial Public Class WebCode_Settings
     ''' Nothing ID gives "" and no button is built.
     ''' </summary>
     Private Function FormButton(ByRef ID As String, ByRef label As String, PageName As String, Optional SubmitForm As Boolean = True) As String
-        Dim RetStr As String
-
         If ID Is Nothing Then Return ""
 
         If label Is Nothing Then
@@ -401,9 +399,7 @@ Partial Public Class WebCode_Settings
 
         Dim jbut As New clsJQuery.jqButton(ID, label, PageName, SubmitForm)
 
-        RetStr = jbut.Build
-
-        Return RetStr
+        Return jbut.Build
 
     End Function
 

@@ -325,8 +325,7 @@ Partial Public Class ZWhoWebPage
                 Next
             End If
         Catch ex As Exception
-            Dim Action As String = "Error building Z-Wave Who Am I Network(s) Details Page:=" & ex.Message
-            Util.LogError(Action, Nothing, "")
+            Util.LogError("Error building Z-Wave Who Am I Network(s) Details Page:=" & ex.Message, Nothing, "")
         End Try
     End Sub
 
@@ -542,8 +541,7 @@ Partial Public Class ZWhoWebPage
             stb.Append("</td>" & vbCrLf)
             stb.Append("</tr>" & vbCrLf)
         Catch ex As Exception
-            Dim Action As String = "Error building Z-Wave Who Am I Network Header Page:=" & ex.Message
-            Util.LogError(Action, Nothing, "")
+            Util.LogError("Error building Z-Wave Who Am I Network Header Page:=" & ex.Message, Nothing, "")
         End Try
     End Sub
 
