@@ -87,11 +87,10 @@ Public Module Class_NoObfuscation
         If mvarPollChanges.Count < 1 Then Return PollRate
         ' Start at midnight 
         PCLastFound.ChangeAt = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0)
-        Dim dChangesAt = PCLastFound.ChangeAt
+        ' bFound stays False until a change that has passed today is found; until then the
+        ' midnight placeholder's PollRate applies.
         Dim bFound As Boolean = False
 
-        ' The midnight placeholder carries PollRate, so an untouched placeholder means no change
-        ' has passed yet.
         PCLastFound.ChangeTo = PollRate
         Dim Lst = PollChanges_GetListSorted(mvarPollChanges)
         If Lst Is Nothing Then Return PollRate

@@ -649,8 +649,8 @@ Partial Public Class ControllersWebPage
                     ' A newly added interface is never main. Promotion is a separate step.
                     devAddrInput.IsMain = False
                     AddRetries = 0
-                    ' Add throws on a duplicate key, and the catch sets bAddFailed to True, so
-                    ' True here means the add failed. Up to 5 GUIDs are tried before giving up.
+                    ' Add throws on a duplicate key, and the catch sets bAddFailed. Up to 5 GUIDs
+                    ' are tried before giving up.
                     Do
                         bAddFailed = False
                         ' The same SyncRoot lock guards every change to the interface collection

@@ -782,7 +782,6 @@ Public Class ScenesWebPage
                                         ThisDevice = Nothing
                                         If Thisdata.dvRef > 0 Then
 
-                                            ThisDevice = Nothing
                                             Try
                                                 ThisDevice = DM.Device_Get(Thisdata.dvRef)
 

@@ -934,7 +934,6 @@ Finish_Page:
 
         Dim results As String = ""
         Dim srcDev As clsZWaveDevice = Nothing
-        Dim SourceDev As clsZWaveDevice = Nothing
         Dim ThisSourceStr As String = ""
         Dim ThisDestStr As String = ""
         Dim thisDestEndPt As Byte
@@ -1015,33 +1014,33 @@ Finish_Page:
                 ' field. A missing or non-numeric value throws and is returned as exception text.
                 SourceRef = Convert.ToInt32(ThisSourceStr.Trim)
 
-                SourceDev = Nothing
+                srcDev = Nothing
                 Try
 
-                    SourceDev = DM.Device_Get(SourceRef)
+                    srcDev = DM.Device_Get(SourceRef)
                 Catch ex As Exception
-                    SourceDev = Nothing
+                    srcDev = Nothing
                 End Try
 
-                If SourceDev Is Nothing Then
+                If srcDev Is Nothing Then
                     Return ""
                 End If
-                If SourceDev.PARENT = False Then Return ""
+                If srcDev.PARENT = False Then Return ""
 
                 ' Stored associations and the count are cleared before re-reading. If the read
                 ' fails, zero groups are left, and the page shows the Retrieve prompt rather than
                 ' stale data.
-                SourceDev.ZWRoot.Associations.ClearAll()
-                SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported = 0
-                SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported = SourceDev.API(Net:=Nothing).App.XDS_Get_Assoc_Groups_Count(SourceDev, False)
-                If SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported > 0 Then
-                    If SourceDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(SourceDev, False) Then
-                        LogInfo("Retrieved association information for device " & DeviceName(SourceDev) & " successfully.  It supports " & SourceDev.ZWRoot.Associations.Num_Ass_Groups_Reported.ToString & " association groups.", Nothing, "")
+                srcDev.ZWRoot.Associations.ClearAll()
+                srcDev.ZWRoot.Associations.Num_Ass_Groups_Reported = 0
+                srcDev.ZWRoot.Associations.Num_Ass_Groups_Reported = srcDev.API(Net:=Nothing).App.XDS_Get_Assoc_Groups_Count(srcDev, False)
+                If srcDev.ZWRoot.Associations.Num_Ass_Groups_Reported > 0 Then
+                    If srcDev.API(Net:=Nothing).App.ASSOCIATION_ASSOCIATION_GET_All_Associations(srcDev, False) Then
+                        LogInfo("Retrieved association information for device " & DeviceName(srcDev) & " successfully.  It supports " & srcDev.ZWRoot.Associations.Num_Ass_Groups_Reported.ToString & " association groups.", Nothing, "")
                     Else
-                        LogWarning("Failed to get the Association information for " & DeviceName(SourceDev), Nothing, "")
+                        LogWarning("Failed to get the Association information for " & DeviceName(srcDev), Nothing, "")
                     End If
                 Else
-                    LogWarning("Failed to get Association Group Count information for device " & DeviceName(SourceDev), Nothing, "")
+                    LogWarning("Failed to get Association Group Count information for device " & DeviceName(srcDev), Nothing, "")
                     Return "Failed to get Association Group Count information for device"
 
                 End If

@@ -60,13 +60,7 @@ Partial Public Class WebCode_Settings
                 ' is listed as a 90-second span.
                 For hr As Integer = 0 To 255 Step 1
                     ts = New TimeSpan(0, 0, hr)
-                    ' If the device reports 0, the 10-second entry is not flagged selected. The 0
-                    ' entry is flagged, through the Else branch.
-                    If (hr = 10 AndAlso current_parm_val = 0) Then
-                        dropD.AddItem(Util.FormatTimeSpan(ts, True, True, False), hr.ToString(), False)
-                    Else
-                        dropD.AddItem(Util.FormatTimeSpan(ts, True, True, False), hr.ToString(), CBool(Util.IIf(current_parm_val = hr, True, False)))
-                    End If
+                    dropD.AddItem(Util.FormatTimeSpan(ts, True, True, False), hr.ToString(), CBool(Util.IIf(current_parm_val = hr, True, False)))
                 Next
                 st.Append(RM.GS("off_delay") & dropD.Build())
             End If

@@ -116,8 +116,6 @@ Partial Public Class WebCode_Settings
 
             st.Append(HTML_StartCell("tablecell", 1))
 
-            Dim DefaultSceneNumSavedScene As Integer = 0
-
             If IsScene Then
                 If sc Is Nothing Then
                     st.Append(RM.GS("Scene_num1"))

@@ -26,7 +26,6 @@ Partial Public Class WebCode_Settings
         Dim z As Integer
         Dim scenearray() As Integer
         Dim focus_set As Boolean = False
-        Dim show_255_note As Boolean = (current_parm_val = 100)
 
         Dim x_default_delay As Integer
         Dim mydevs_name As String
@@ -270,9 +269,8 @@ Partial Public Class WebCode_Settings
 
                             stb.Append(vdl1.Build)
 
-                            ' The footnote follows the value the caller passed, kept before any
-                            ' binary row changes current_parm_val.
-                            If show_255_note Then
+                            ' The footnote follows the value the caller passed.
+                            If current_parm_val = 100 Then
                                 stb.Append("&nbsp;*&nbsp;255&nbsp;is&nbsp;a&nbsp;special value for dimmers not supported by all devices.")
                             End If
                             stb.Append("</td>")
@@ -300,12 +298,6 @@ Partial Public Class WebCode_Settings
 
                             ' Only 255 counts as on for a switch. Every other stored level,
                             ' including 99, shows as Off.
-                            If (myscene_data.Level = 255) Then 'on
-                                current_parm_val = 0
-                            Else
-                                current_parm_val = 1
-                            End If
-
                             vdl1 = New jqDropList("scene_control_" & myscene_data.NodeID.ToString, PageName, False)
 
                             vdl1.AddItem("On", "255", Util.IIf(myscene_data.Level = 255, True, False))

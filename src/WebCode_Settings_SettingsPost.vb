@@ -2580,8 +2580,6 @@ Partial Public Class WebCode_Settings
 
                 If key = "action" And value = "updatetime" Then Continue For
 
-                If key = "id" AndAlso value.Trim.ToLower <> "test_scene" Then Continue For
-
                 If key.Trim.ToLower = "id" And value.Trim.ToLower = "test_scene" Then
                     Try
                         ' Runs only when the controller scene number is positive.

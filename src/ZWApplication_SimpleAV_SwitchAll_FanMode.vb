@@ -62,7 +62,6 @@ Partial Friend Class ZWApplication
                 LogDebug("SIMPLE_AV_CONTROL_SIMPLE_AV_CONTROL_GET ERROR: Supported Report " & i.ToString & " does not match the Supported Report received.")
                 Return False
             End If
-            If i = 1 Then BitOffset = 0
             For j = 3 To (ThisReport.Length - 1)
                 Dim AVCommandBit As UInt16
                 For BitNumber As UInt16 = 0 To 7

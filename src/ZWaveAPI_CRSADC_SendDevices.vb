@@ -307,7 +307,6 @@ Partial Friend Class ZWaveAPI
             LogWarning("Error sending application data to remote control(CRSADC_Send_Devices=" & Erl() & "): " & ex.Message)
             Me.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_APP_INFO_ERROR
             Reset_Replication_Flags()
-            Res.Result = False
             ExitFlag = True
         End Try
 

@@ -2,8 +2,9 @@ Partial Class ZWaveAPI
 
     ''' <summary>
     ''' Sends one thermostat frame for each entry that has a root device and a matching entry in
-    ''' device_refs. ExitFlag is set only when a send or its acknowledgement fails. A missing Res or
-    ''' APITarget returns before anything is sent and leaves ExitFlag unchanged.
+    ''' device_refs. ExitFlag is set only when a send or its acknowledgement fails, or on an
+    ''' exception. A missing Res or APITarget returns before anything is sent and leaves ExitFlag
+    ''' unchanged.
     ''' </summary>
     Private Sub CRSADC_Send_Thermostats(ByRef ExitFlag As Boolean, ByRef RemoteNodeID As Integer, ByRef device_refs() As Integer, ByRef Res As ControllerFunction)
         If Res Is Nothing Then

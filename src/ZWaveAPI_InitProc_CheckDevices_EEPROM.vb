@@ -163,7 +163,7 @@ Partial Friend Class ZWaveAPI
         ' Use Routing Acks if present
         '
         NormalTX = ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK
-        If CTRL_ZDKVersion > 2.95 Then NormalTX = ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK
+        If CTRL_ZDKVersion > 2.95F Then NormalTX = ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK
         '
         If ZWave_Utils.ValidNode(Me.mvarCTRL_Node) Then
             If Not CurNetwork Is Nothing Then
@@ -394,7 +394,7 @@ Partial Friend Class ZWaveAPI
         Dim CNT As Integer = 1
         Dim funcRet As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         ' The loop ends after 512 successful reads, which is 512 * 32 = 16384 bytes, or earlier on
-        ' shutdown. A failed read retries the same offset after 100 ms, up to 512 failures in all.
+        ' shutdown. A failed read retries the same offset after 100 ms; the 513th failure ends it.
         ' The last address read is offset + 16352, which must fit in a UShort, so offset must not
         ' exceed 49183.
         Dim Fails As Integer = 0

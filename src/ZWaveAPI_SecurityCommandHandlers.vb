@@ -254,21 +254,20 @@ Partial Friend Class ZWaveAPI
             Dim supported() As Byte = Nothing
             Dim Controlled() As Byte = Nothing
             Dim Mark As Byte
-            Dim cSupported = SupportedCommandClasses(supported, Controlled, Mark)
+            SupportedCommandClasses(supported, Controlled, Mark)
 
             Dim payload() As Byte = Nothing
             Dim payloadList As New List(Of Byte)
 
             payloadList.Add(CommandClasses.Types.Security)
             payloadList.Add(ZW_ConstantsEnums.ZW_SECURITY.SECURITY_COMMANDS_SUPPORTED_REPORT)
-            payloadList.Add(cSupported)
+            ' Reports to follow: none, the whole list goes in this one report.
+            payloadList.Add(0)
 
-            cSupported = 0
             If supported IsNot Nothing AndAlso supported.Length > 0 Then
                 For Each cc As Byte In supported
                     If cc > 0 Then
                         payloadList.Add(cc)
-                        cSupported += 1
                     End If
                 Next
             End If
@@ -277,13 +276,11 @@ Partial Friend Class ZWaveAPI
                 For Each cc As Byte In Controlled
                     If cc > 0 Then
                         payloadList.Add(cc)
-                        cSupported += 1
                     End If
                 Next
             End If
 
             payload = payloadList.ToArray
-            payload(2) = 0
 
             If gDebugLog Then Util.LogDebugSecure("Received SECURITY_COMMANDS_SUPPORTED_GET - sending list in response.")
             ZW_SendDataSecure(source, payload, payload.Length, False)

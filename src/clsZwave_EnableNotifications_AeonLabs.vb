@@ -155,11 +155,9 @@ Partial Class clsZwave
                 Dim button_index As Byte = 0
 
                 While button_index < 8 '(8 groups for 8 buttons)
-                    ' This gives group identifiers 1 to 8 for buttons 1 to 8, so the zero
-                    ' check on the next line never applies.
+                    ' This gives group identifiers 1 to 8 for buttons 1 to 8.
                     GroupID = button_index + 1
 
-                    If GroupID = 0 Then GroupID = 1
                     myCmd(2) = GroupID
                     myCmd(3) = zd.API.CTRL_Node
                     myCmd(4) = &H3

@@ -482,7 +482,6 @@ Partial Class clsZwave
 
         Try
 
-            ' The node type is compared against raw generic type 8.
             If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.THERMOSTAT Then
                 Set_Association_Required = True
             End If

@@ -442,11 +442,6 @@ Partial Friend Class clsZwave
             ZWave_Scene = Nothing
             ZWave_Scene = zd.ZWData.Scene
             '
-            If ZWave_Scene Is Nothing Then
-                LogWarning(DeviceName(zd) & " references a Z-Wave scene named " & zd.ZWData.Scene.SceneName & " which cannot be found in the system.")
-                Return False
-            End If
-            '
         End If
         '
         zwsd = Nothing

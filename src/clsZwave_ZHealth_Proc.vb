@@ -25,8 +25,9 @@ Partial Friend Class clsZwave
             ' The window's date is the calendar day of the most recent start time at or before the
             ' current minute. Example: started at 22:00 and checked at 08:00 the next morning with
             ' a start time of 02:00, zStart is 02:00 on that next morning.
-            Dim DayOffset As Integer = DateTime.Now.Date.Subtract(gProgStartTime.Date).Days
-            If zStart.TimeOfDay > New TimeSpan(DateTime.Now.Hour, DateTime.Now.Minute, 0) Then DayOffset -= 1
+            Dim Curr As New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, 0)
+            Dim DayOffset As Integer = Curr.Date.Subtract(gProgStartTime.Date).Days
+            If zStart.TimeOfDay > Curr.TimeOfDay Then DayOffset -= 1
             zStart = zStart.AddDays(DayOffset)
             zStop = zStop.AddDays(DayOffset)
 
@@ -34,7 +35,6 @@ Partial Friend Class clsZwave
             ' Example: start 23:00, stop 05:00 puts the stop on the following day.
             If zStop.TimeOfDay < zStart.TimeOfDay Then zStop = zStop.Add(New TimeSpan(1, 0, 0, 0))
 
-            Dim Curr As New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, DateTime.Now.Hour, DateTime.Now.Minute, 0)
             ChangeMade = False
 
             ' Curr is cut to the minute and zStart/zStop have zero seconds, so these equality
@@ -164,9 +164,9 @@ Partial Friend Class clsZwave
                 Try
                     If ZHealthRunning = False Then
                         If ShouldBeRunning = True Then
-                            ' HaveReported is set by the early finish at 192 and cleared at 219
-                            ' or once the window has ended, so a run that finished early is not
-                            ' started again within the same window.
+                            ' HaveReported is set when all nodes are optimized early and cleared
+                            ' when a run stops or once the window has ended, so a run that
+                            ' finished early is not started again within the same window.
                             If HaveReported = False Then
                                 Loops = 0
                                 For X As Integer = 0 To 255
@@ -330,7 +330,7 @@ Partial Friend Class clsZwave
                     Dim EliminateNode As Boolean = False
                     Try
                         ' Peek rather than Dequeue so the node stays at the head of the queue while
-                        ' devices are being created. NextLoop lies past the sleep at 463, so
+                        ' devices are being created. NextLoop lies past the pause between passes, so
                         ' every GoTo NextLoop starts the next pass at once with no pause.
                         CurrentNode = DirectCast(NodesToDo.Peek, clsZWaveDevice)
                         'check for errors in Stage 1
