@@ -425,6 +425,7 @@ Partial Public Class HSPI
     Public Function GetRoutingInfo(ByVal nodeid As Integer, RemoveNonRepeatingNodes As Boolean, selected_interface_unique As String) As Byte()
         Dim RNNU_Result as ZUpdate.ZW_ConstantsEnums.RNNU_ARR_Returns = ZUpdate.ZW_ConstantsEnums.RNNU_ARR_Returns.Unknown
         Dim i As Interface_INI_Data = GetMainInterface()
+        If i Is Nothing Then Return Nothing
 
         ' nodeid is narrowed to Byte, so values outside 0–255 throw an overflow error here.
         Dim Route As byte() = i.API.GetRoutingInfo(CType(nodeid, Byte), RemoveNonRepeatingNodes, True, False)
@@ -454,6 +455,7 @@ Partial Public Class HSPI
     '#Returns the dimmable level of the node
     Public Function RequestNodeLevel(ByVal nodeid As Integer, selected_interface_unique As String) As Object
         Dim i As Interface_INI_Data = GetMainInterface()
+        If i Is Nothing Then Return New IPlugInAPI.PollResultInfo With {.Result = IPlugInAPI.enumPollResult.Command_Not_Available}
         Dim Devs As clsZWaveDevice() = i.API.gZWave.Find_Devices_Using_ZWave_NodeID(CType(nodeid, Byte))
         Dim MultilevelSwitchFound As Boolean
         Dim mDevice As clsZWaveDevice = Nothing

@@ -167,7 +167,7 @@ Partial Public Class HSPI : Implements HomeSeerAPI.IPlugInAPI
                     End Try
                 ElseIf (key.Trim.ToLower = "firmwarefile") Then
                     Dim uploadTempFile As String = parts.Item("uploader_temp_file")
-                    If File.Exists(uploadTempFile) Then
+                    If File.Exists(uploadTempFile) AndAlso Path.GetFullPath(uploadTempFile).StartsWith(Path.GetTempPath, StringComparison.OrdinalIgnoreCase) Then
                         Dim uploadOriginalFile As String = parts.Item("uploader_original_file")
                         If (uploadOriginalFile <> "") Then
                             'set the firmware file

@@ -582,10 +582,11 @@ Partial Friend Class ZWApplication
         Dim wReportNumber As UInt16
 
         Dim FragmentSize As Integer = ZWRoot.Firmware_Max_Frag_Size
-        Dim doCRC As Boolean = True
+        Dim doCRC As Boolean = False
         ' The frame is FragmentSize + 6 bytes: class, command 6, report number high and low, the
         ' firmware data, then two checksum bytes. With a fragment size of 40 that is 46 bytes,
-        ' indices 0 to 45.
+        ' indices 0 to 45. Version 1 of the class has no checksum, so for such a node the frame
+        ' is cut after the data before it is sent.
         Dim OutFrame() As Byte = New Byte(FragmentSize + 5) {}
         Dim bResponse() As Byte = Nothing
 
@@ -762,6 +763,8 @@ Partial Friend Class ZWApplication
                     OutFrame(OutFrame.Length - 2) = CrcB
                     CrcB = CByte(FragCrc16 And &HFF)
                     OutFrame(OutFrame.Length - 1) = CrcB
+                Else
+                    ReDim Preserve OutFrame(FragSize + 3)
                 End If
 
                 ' A failed send stops the remaining records of this request. The device has to ask

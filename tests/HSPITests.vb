@@ -111,6 +111,9 @@ Public Class HSPITests
         Dim p As IPlugInAPI = Plugin()
         Assert.Equal("{ ""Response"":""Error, interface not found"" }", p.PluginFunction("GetControllerInfo", New Object() {"IFace_0"}))
         Assert.Null(p.PluginFunction("NoSuchFunction", Nothing))
+        ' no main interface either: no routing info, and a node level cannot be asked for
+        Assert.Null(CType(p, ZUpdate.HSPI).GetRoutingInfo(2, True, "IFace_0"))
+        Assert.Equal(IPlugInAPI.enumPollResult.Command_Not_Available, CType(p.PluginFunction("RequestNodeLevel", New Object() {2, "IFace_0"}), IPlugInAPI.PollResultInfo).Result)
     End Sub
 
     <Fact>
