@@ -118,10 +118,9 @@ Public Class CiniFile
 
             If ss.StartsWith("[") And ss.EndsWith("]") Then
               ' The name is the text between "[" and the first "]", trimmed, so "[ Main ]" becomes
-              ' "Main". A repeated header throws on Add and ends the whole read through the outer
-              ' handler.
+              ' "Main". The keys under a repeated header join the section's earlier ones.
               strSection = ss.Substring(1, ss.IndexOf("]") - 1).Trim
-              AllSections.Add(strSection.ToLower, strSection)
+              If Not AllSections.Contains(strSection.ToLower) Then AllSections.Add(strSection.ToLower, strSection)
             Else
               ' Lines starting with ";", "'" or "#" are dropped, so they do not survive the next
               ' save.
@@ -321,9 +320,9 @@ SkipIt:
     SaveSettings()
   End Sub
   Public Sub AddSetting(ByVal sectionName As String, ByVal settingName As String)
-    ' In Visual Basic, Nothing compares equal to "", so this call removes an existing key and
-    ' never adds one.
-    WriteFile(sectionName, settingName, Nothing)
+    ' A missing key is added with a blank value (WriteFile drops an empty one); a key with a value
+    ' keeps it.
+    If GetFile(sectionName, settingName) = "" Then WriteFile(sectionName, settingName, " ")
   End Sub
   Public Sub DeleteSetting(ByVal sectionName As String, ByVal settingName As String)
     Dim SectionKeyPair As OrderedDictionary

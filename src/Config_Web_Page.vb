@@ -142,42 +142,42 @@ Public Class ConfigWebPage
 
         Dim LastDeviceDebug As Boolean
         LastDeviceDebug = gDeviceDebug
-        If postParams("chkDebugDevice").Trim.ToLower = "on" Then
+        If If(postParams("chkDebugDevice"), "").Trim.ToLower = "on" Then
             gDeviceDebug = True
 
-        ElseIf postParams("chkDebugDevice").Trim.ToLower = "checked" Then
+        ElseIf If(postParams("chkDebugDevice"), "").Trim.ToLower = "checked" Then
             gDeviceDebug = True
-        ElseIf postParams("chkDebugDevice").Trim.ToLower = "off" Then
+        ElseIf If(postParams("chkDebugDevice"), "").Trim.ToLower = "off" Then
             gDeviceDebug = False
-        ElseIf postParams("chkDebugDevice").Trim.ToLower = "unchecked" Then
+        ElseIf If(postParams("chkDebugDevice"), "").Trim.ToLower = "unchecked" Then
             gDeviceDebug = False
         End If
 
         Dim LastDebugLog As Boolean
         LastDebugLog = gDebugLog
 
-        If postParams("chkDebug").Trim.ToLower = "on" Then
+        If If(postParams("chkDebug"), "").Trim.ToLower = "on" Then
             gDebugLog = True
 
-        ElseIf postParams("chkDebug").Trim.ToLower = "checked" Then
+        ElseIf If(postParams("chkDebug"), "").Trim.ToLower = "checked" Then
             gDebugLog = True
-        ElseIf postParams("chkDebug").Trim.ToLower = "off" Then
+        ElseIf If(postParams("chkDebug"), "").Trim.ToLower = "off" Then
             gDebugLog = False
-        ElseIf postParams("chkDebug").Trim.ToLower = "unchecked" Then
+        ElseIf If(postParams("chkDebug"), "").Trim.ToLower = "unchecked" Then
             gDebugLog = False
         End If
 
         Dim LastKeepAtStartup As Boolean = KeepAtStartup
 
         Try
-            If postParams("chkKeepAtStartup").Trim.ToLower = "on" Then
+            If If(postParams("chkKeepAtStartup"), "").Trim.ToLower = "on" Then
                 KeepAtStartup = True
 
-            ElseIf postParams("chkKeepAtStartup").Trim.ToLower = "checked" Then
+            ElseIf If(postParams("chkKeepAtStartup"), "").Trim.ToLower = "checked" Then
                 KeepAtStartup = True
-            ElseIf postParams("chkKeepAtStartup").Trim.ToLower = "off" Then
+            ElseIf If(postParams("chkKeepAtStartup"), "").Trim.ToLower = "off" Then
                 KeepAtStartup = False
-            ElseIf postParams("chkKeepAtStartup").Trim.ToLower = "unchecked" Then
+            ElseIf If(postParams("chkKeepAtStartup"), "").Trim.ToLower = "unchecked" Then
                 KeepAtStartup = False
             End If
         Catch ex As Exception
@@ -187,14 +187,14 @@ Public Class ConfigWebPage
         Dim LastEnablePolling As Boolean
         LastEnablePolling = gEnablePolling
 
-        If postParams("chkPoll").Trim.ToLower = "on" Then
+        If If(postParams("chkPoll"), "").Trim.ToLower = "on" Then
             gEnablePolling = True
 
-        ElseIf postParams("chkPoll").Trim.ToLower = "checked" Then
+        ElseIf If(postParams("chkPoll"), "").Trim.ToLower = "checked" Then
             gEnablePolling = True
-        ElseIf postParams("chkPoll").Trim.ToLower = "off" Then
+        ElseIf If(postParams("chkPoll"), "").Trim.ToLower = "off" Then
             gEnablePolling = False
-        ElseIf postParams("chkPoll").Trim.ToLower = "unchecked" Then
+        ElseIf If(postParams("chkPoll"), "").Trim.ToLower = "unchecked" Then
             gEnablePolling = False
         End If
 

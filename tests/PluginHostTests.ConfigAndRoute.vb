@@ -40,6 +40,18 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub Config_TimeoutPostedAlone_SavedWithoutError()
+        Start()
+        Try
+            ' the time-out box's value without the check boxes' fields
+            Assert.DoesNotContain("Exception", Post("ZWaveConfig", "id=txtsendtimeout&txtsendtimeout=12"))
+            Assert.Contains("name=""txtsendtimeout"" value=""12""", Page("ZWaveConfig"))
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Config_FactoryResetConfirmedInItsDialog_ResetsZNetAndThePluginComesBack()
         Start()
         Try

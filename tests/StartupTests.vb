@@ -195,4 +195,24 @@ Public Class StartupTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Settings_SectionTwiceInTheFile_KeysKeptAndAddSettingAdds()
+        ClearIni()
+        Directory.CreateDirectory(Path.GetDirectoryName(IniPath))
+        Try
+            ' the same section twice, as appending a section to the file gives
+            File.WriteAllText(IniPath, "[Z-Wave]" & vbCrLf & "Response_Wait=7" & vbCrLf & "[Z-Wave]" & vbCrLf & "Response_Wait_Secure=9" & vbCrLf)
+            Dim ini As New ZUpdate.CiniFile With {.INIFile = IniPath}
+            Assert.Equal("9", ini.GetFile("Z-Wave", "Response_Wait_Secure"))
+            ini.AddSetting("Z-Wave", "Response_Wait")
+            ini.AddSetting("Z-Wave", "Retries")
+            Dim lines As String() = File.ReadAllLines(IniPath)
+            Assert.Contains("Response_Wait=7", lines)
+            Assert.Contains("Response_Wait_Secure=9", lines)
+            Assert.Contains(lines, Function(l) l.StartsWith("Retries="))
+        Finally
+            ClearIni()
+        End Try
+    End Sub
+
 End Class
