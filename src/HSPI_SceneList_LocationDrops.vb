@@ -378,13 +378,25 @@ skip:
         Dim coll As New SortedList
         Dim sTmp As String = ""
         Dim sMD As New StringBuilder
-        Dim colMD As SortedList = Nothing
-        Dim colMD2 As SortedList = Nothing
+        Dim colMD As New SortedList
+        Dim colMD2 As New SortedList
 
         Try
             ' Labels come from the host settings, falling back to "Room" and "Floor".
             sLab = Globals.hs.GetINISetting("Display", "gLocLabel", "Room", "").Trim
             sLab2 = Globals.hs.GetINISetting("Display", "gLocLabel2", "Floor", "").Trim
+
+            ' The locations of the Z-Wave devices, each once.
+            Dim zds() As clsZWaveDevice = DM.Device_Get_All()
+            If zds IsNot Nothing Then
+                For Each zd As clsZWaveDevice In zds
+                    If zd Is Nothing Then Continue For
+                    sTmp = zd.Location
+                    colMD(sTmp) = sTmp
+                    sTmp = If(zd.Location2, "")
+                    colMD2(sTmp) = sTmp
+                Next
+            End If
 
             'get unique locations first
             For ix = 0 To colMD.Count - 1

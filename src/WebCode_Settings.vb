@@ -72,6 +72,26 @@ Partial Public Class WebCode_Settings
             dev.product_id = &H85
             dev.product_type = &H3
             dev.default_device_name_for_ui = "Dome Water Sensor"
+            item = New ZwaveSettingItem("Time sensor will beep and light LED when water is detected (1-255 minutes)", control_type_value.droplist, "Minutes", 1, 1)
+            item.droplist_range_type = droplist_range_options.range
+            item.range_start = 1
+            item.range_end = 255
+            dev.ZwaveSettingItems.Add(item)
+            item = New ZwaveSettingItem("Time sensor remains quiet between each reminder alarm (1-255 minutes)", control_type_value.droplist, "Minutes", 2, 1)
+            item.droplist_range_type = droplist_range_options.range
+            item.range_start = 1
+            item.range_end = 255
+            dev.ZwaveSettingItems.Add(item)
+            item = New ZwaveSettingItem("Time sensor beeps before it is muted (10-255 seconds)", control_type_value.droplist, "Seconds", 3, 1)
+            item.droplist_range_type = droplist_range_options.range
+            item.range_start = 10
+            item.range_end = 255
+            dev.ZwaveSettingItems.Add(item)
+            item = New ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 4, 1)
+            item.droplist_range_type = droplist_range_options.range
+            item.range_start = 5
+            item.range_end = 255
+            dev.ZwaveSettingItems.Add(item)
             item = New ZwaveSettingItem("Enable/Disable audible alarm", control_type_value.droplist, "Mode", 5, 1)
             item.droplist_range_type = droplist_range_options.options
             item.options.Add(New KeyValuePair(Of Integer, String)(0, "Disabled"))
@@ -101,26 +121,6 @@ Partial Public Class WebCode_Settings
             item = New ZwaveSettingItem("Value sent with BASIC SET to group 2 after off delay (0=0ff, 1-99=level, 255=ON)", control_type_value.droplist, "Level", 2, 1)
             item.droplist_range_type = droplist_range_options.range
             item.range_start = 0
-            item.range_end = 255
-            dev.ZwaveSettingItems.Add(item)
-            item = New ZwaveSettingItem("Time sensor will beep and light LED when water is detected (1-255 minutes)", control_type_value.droplist, "Minutes", 1, 1)
-            item.droplist_range_type = droplist_range_options.range
-            item.range_start = 1
-            item.range_end = 255
-            dev.ZwaveSettingItems.Add(item)
-            item = New ZwaveSettingItem("Time sensor remains quiet between each reminder alarm (1-255 minutes)", control_type_value.droplist, "Minutes", 2, 1)
-            item.droplist_range_type = droplist_range_options.range
-            item.range_start = 1
-            item.range_end = 255
-            dev.ZwaveSettingItems.Add(item)
-            item = New ZwaveSettingItem("Time sensor beeps before it is muted (10-255 seconds)", control_type_value.droplist, "Seconds", 3, 1)
-            item.droplist_range_type = droplist_range_options.range
-            item.range_start = 10
-            item.range_end = 255
-            dev.ZwaveSettingItems.Add(item)
-            item = New ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 3, 1)
-            item.droplist_range_type = droplist_range_options.range
-            item.range_start = 5
             item.range_end = 255
             dev.ZwaveSettingItems.Add(item)
             dev.default_child_names.Add(New KeyValuePair(Of Integer, String)(48, "Door Sensor"))

@@ -45,6 +45,26 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub NodeSettings_DomeWaterSensorsAlarmSettings_OnItsPageAndSetAtTheirOwnParameters()
+        Start(nodes:={"2,021F,0003,0085,1.0,0001,1", "3,0258,0003,0082,1.0,0001,1"})
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            ' the water sensor's beep length (parameter 4, 1 byte) on its page, set at the node
+            Dim ref As Integer = DeviceRefOfNode(2)
+            Dim beep As String = "SETTING4-543-133-3-1-4"
+            Assert.Contains("id=""SET_" & beep & """", NodePage(ref, "id=node_settings_slider&node_settings_slider=tab_open"))
+            NodePage(ref, String.Format("ZWCONFIG=TRUE&{0}=7&id=SET_{0}&SET_{0}=Submit", beep))
+            Assert.Contains("13 02 05 70 04 04 01 07", Z.Log)
+            ' the door sensor's page has its own two parameters only
+            Dim door As String = NodePage(DeviceRefOfNode(3), "id=node_settings_slider&node_settings_slider=tab_open")
+            Assert.Contains("BASIC SET Off Delay", door)
+            Assert.DoesNotContain("water is detected", door)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NodeAssociations_RetrieveListsTheGroups_Node1AddedAndRemovedAtTheNode()
         Start()
         Try

@@ -60,4 +60,18 @@ Partial Public Class PluginHostTests
         End Try
     End Sub
 
+    ''' <summary>An event's Z-Wave action: once "Turn On" (16) is chosen, the action's editor shows its room list.</summary>
+    <Fact>
+    Public Sub Actions_TurnOnChosen_TheEditorShowsTheRoomList()
+        Start()
+        Try
+            ImportAndScan(EnableFromControllersPage())
+            Dim info As New HomeSeerAPI.IPlugInAPI.strTrigActInfo
+            info.DataIn = P.ActionProcessPostUI(New Specialized.NameValueCollection From {{"ZWAType_1", "16"}}, info).DataOut
+            Assert.Contains("Room:<select id=""Location1_1""", P.ActionBuildUI("_1", info))
+        Finally
+            Finish()
+        End Try
+    End Sub
+
 End Class
