@@ -331,6 +331,8 @@ restart:
             End If
 
             If DeviceOK Then
+                ' The handle of an earlier pass is closed before the device is opened again.
+                If FT_Handle <> -1 Then FT_Close(FT_Handle) : FT_Handle = -1
                 FT_Status = FT_OpenByIndex(StartupCounter, FT_Handle)
                 If FT_Status <> 0 Then
                     PortInitStatus = "Cannot find USB Interface (3)"

@@ -68,6 +68,12 @@ Partial Friend Class ZWaveAPI
             params.ReceiverNodeId = Me.CTRL_Node
             params.PayloadLength = datalen - 19
 
+            ' The authentication code must match the frame, else it is not decrypted or processed.
+            If Not VerifyAuthTag(Data, params) Then
+                If gDebugLog Then Util.LogDebugSecure(" : Secure message received from node " & source.ToString() & " but its authentication code does not match - cannot trust the data. (Not Processed)")
+                Exit Sub
+            End If
+
             ' p = n + o; n = p - o;   n = original array, o = sub array, p = result
             Dim CommandData(Data.Length - (2 + 1 + 8 + 1 + 8)) As Byte
             For i = 10 To (10 + CommandData.Length - 1)

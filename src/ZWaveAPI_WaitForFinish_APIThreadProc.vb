@@ -415,6 +415,7 @@ ExitTrue:
     ''' </summary>
     Private Sub ZWaveAPIThreadProc()
 
+NextCommand:
         Try
             Dim Item As Response_Frame_Object
             Dim AttemptCount As Integer
@@ -664,7 +665,8 @@ ExitTrue:
         Catch tex As ThreadAbortException
             If gDebugLog Then Util.LogDebug(": ZWaveAPI Thread is aborted/aborting", Nothing, "")
         Catch ex As Exception
-
+            ' An unexpected error ends only the command in hand; the thread goes on with the next.
+            GoTo NextCommand
         End Try
 
     End Sub

@@ -65,6 +65,23 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub FullScan_SecureFrameChangedOnItsWay_Refused()
+        StartWithSecureNodeToAdd()
+        Try
+            Dim log As String = Nothing, u As String = AddSecureNode(log)
+            ' node 3's next encapsulated frame, its Manufacturer Specific Report, arrives with its last encrypted byte
+            ' changed: refused, while the Version Report after it is taken
+            Z.Proc.StandardInput.WriteLine("garble 3")
+            log = HostLog(Sub() RunAction(u, 7))
+            Assert.Contains("node 3: encapsulated frame garbled", Z.Log)
+            Assert.DoesNotContain("ID: 4097=1001H", log)
+            Assert.Contains("Node 3 is Z-Wave version: Lib: 4.61 App: 3.25", log)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ImportAndScan_SecureNodeOfAnotherKey_RefusesFramesWithWrongAuthenticationCode()
         ' node 2 was included securely with a network key the program does not hold
         Start(nodes:={"2,0086,0003,0062,1.2,0001,1,secure"})

@@ -10,7 +10,8 @@ Friend Module FailedNodes
 
     ''' <summary>
     ''' Reads the lines "fail N" of the stand-in's input, when it is redirected (a pipe or file; a stand-in started in the
-    ''' background of a terminal would be stopped by reading it): node N fails from then on.
+    ''' background of a terminal would be stopped by reading it): node N fails from then on. "garble N": node N's next
+    ''' encapsulated frame arrives with a byte changed on its way.
     ''' </summary>
     Friend Sub ReadCommands()
         If Not Console.IsInputRedirected Then Return
@@ -25,6 +26,8 @@ Friend Module FailedNodes
                                                         Failed.Add(id)
                                                         Log("node " & id & " failed: it no longer answers")
                                                     End Sub)
+                                    ElseIf w.Length = 2 AndAlso w(0) = "garble" AndAlso Integer.TryParse(w(1), id) Then
+                                        Schedule(0, Sub() Nodes(id).Garble = True)
                                     Else
                                         Log("unknown command: " & l)
                                     End If

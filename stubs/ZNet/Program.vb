@@ -50,7 +50,7 @@ Friend Module Program
             Console.Error.WriteLine("usage: ZNet.exe [--port N] [--nodes FILE] [--node SPEC]... [--home HEX] [--add-node SPEC] [--remove-node N]" &
                                     " [--join-home HEX] [--join-node SPEC]... [--fail-next] [--image-dir DIR] [--state FILE] [--nif-delay MS] [--fragment-timeout MS]" &
                                     "   SPEC = id,mfg,type,prodid,major.minor,fwid,fw[,controller][,secure][,switch|,dimmer] (hex mfg/type/prodid/fwid, fw 1/0; fwid may be reported/accepted)" &
-                                    "   input lines (redirected): fail N = node N no longer answers")
+                                    "   input lines (redirected): fail N = node N no longer answers, garble N = a byte of node N's next encapsulated frame changed")
             Return 2
         End Try
         Dim worker As New Thread(AddressOf WorkLoop) With {.IsBackground = True}

@@ -19,6 +19,8 @@ Partial Friend Class SimNode
     Private waitingForNonce As New Queue(Of Byte())
     ''' <summary>True while the node handles a command that came encapsulated: its replies go encapsulated.</summary>
     Private replySecure As Boolean
+    ''' <summary>The input line "garble N": the next encapsulated frame's last encrypted byte is changed on its way.</summary>
+    Public Garble As Boolean
 
     ''' <summary>The spec's word "secure": an S0 node.</summary>
     Public ReadOnly Property Secure As Boolean
@@ -76,6 +78,10 @@ Partial Friend Class SimNode
         Dim enc = Ofb(iv, New Byte() {0}.Concat(cmd).ToArray)
         Dim f As New List(Of Byte) From {&H98, &H81}
         f.AddRange(mine) : f.AddRange(enc) : f.Add(theirNonce(0)) : f.AddRange(Mac(iv, &H81, Id, Program.OwnId, enc))
+        If Garble Then
+            Garble = False : f(f.Count - 10) = f(f.Count - 10) Xor CByte(1)
+            Program.Log(String.Format("node {0}: encapsulated frame garbled", Id))
+        End If
         Program.SendFromNode(Id, f.ToArray)
     End Sub
 
