@@ -319,7 +319,8 @@ Public Class FrmMain
       Case "HomeSeer Z-NET Ethernet" ' Z-NET
 
         If ISetActive IsNot Nothing Then
-          If ISetActive.IPAddress <> selected_ip Then
+          ' The saved entry is reused only if it is an Ethernet one with the typed address.
+          If ISetActive.IFace.ZModel <> ZwaveInterfaceModel.d_ETHERNET OrElse ISetActive.IPAddress <> selected_ip Then
             NeedToAdd = True
           Else
             ISettings = ISetActive
@@ -750,7 +751,8 @@ Public Class FrmMain
 
       End If
 
-      ItemsToProgram.Clear()
+      ' A new list, so a batch or version refresh still running keeps the nodes it started with.
+      ItemsToProgram = New ArrayList
 
       ' check to see that all items checked are the same mfg/model/id
       If LstDevices.CheckedItems.Count > 0 Then

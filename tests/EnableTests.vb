@@ -203,6 +203,29 @@ Public Class EnableTests
     End Sub
 
     <Fact>
+    Public Sub Enable_SavedUsbEntryHoldsTheTypedAddress_ZnetEntryBuilt()
+        ' a USB entry keeps an Ethernet address too (192.168.0.72 unless one was set)
+        Dim ini As String = Path.Combine(ExeDir, "Config", "Z-Wave.ini")
+        WriteIni(FreePort())
+        File.WriteAllText(ini, File.ReadAllText(ini).Replace("IFace_0_Model=35", "IFace_0_Model=32"))
+        File.SetLastWriteTime(ini, DateTime.Now.AddSeconds(1))
+        Dim frm As Form = StartTests.LoadMainForm()
+        Try
+            frm.CreateControl()
+            Assert.Equal("USB Z-Wave Interface", Ctl(Of ComboBox)(frm, "CmbInterfaces").SelectedItem)
+            Ctl(Of ComboBox)(frm, "CmbInterfaces").SelectedItem = "HomeSeer Z-NET Ethernet"
+            Ctl(Of TextBox)(frm, "TxtIP").Text = "127.0.0.1"
+            Assert.True(ClickEnable(frm, 60), "Enable did not finish")
+            ' a Z-NET entry for the typed address is saved, not the USB entry reused
+            Dim saved As String = File.ReadAllText(ini)
+            Assert.Contains("IFace_0_Model=35", saved)
+            Assert.Contains("IFace_0_EthernetIP=127.0.0.1", saved)
+        Finally
+            Finish(frm, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub List_OnlyNodesWithFirmwareClassAndManufacturerId()
         ' node 3 lacks class 7A, node 4 reports manufacturer id 0
         Dim z As StandIn = StartStandIn("2,0086,0003,0062,1.2,0001,1", "3,0086,0003,0062,1.2,0001,0", "4,0000,0003,0062,1.2,0001,1")

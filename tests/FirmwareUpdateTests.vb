@@ -253,6 +253,29 @@ Public Class FirmwareUpdateTests
     End Sub
 
     <Fact>
+    Public Sub StartUpdate_NodeUncheckedWhileBatchRuns_BatchGoesOnWithItsNodes()
+        Dim z As StandIn = StartStandIn("", "2," & Kind, "3," & Kind)
+        Dim r As Run = Nothing
+        Try
+            Dim img As Byte() = Image(3000, 7)
+            Directory.CreateDirectory(UpdDir)
+            File.WriteAllText(Path.Combine(UpdDir, "fw.hex"), IntelHex(img))
+            r = Enable(z)
+            Check(r, 2, 3)
+            PickFile(r, "fw.hex")
+            Assert.True(StartUpdate(r))
+            Assert.True(WaitFor(Function() LogText(r).Contains("Starting firmware update for node 2"), 30), LogText(r))
+            Answering(r, Sub() Row(r, 3).Checked = False)
+
+            Assert.True(WaitDone(r, 200), "the update did not finish: " & LogText(r))
+            Assert.Equal(img, z.Image(2))
+            Assert.Equal(img, z.Image(3))
+        Finally
+            Finish(r, z)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ItemChecked_RefusesNodeWithoutFirmwareClassAndMixedKinds()
         ' node 3 is another product; node 4 lacks class 7A (not listed: its row stands in for a stale list)
         Dim z As StandIn = StartStandIn("", "2," & Kind, "3,010F,0600,1000,3.25,0002,1", "4,0086,0003,0062,1.2,0001,0")
