@@ -454,7 +454,7 @@ Partial Public Class ControllersWebPage
                         sMarkForMain = True
                     ElseIf parts_Value.StartsWith("INIT_") Then
                         'unique = interfaces unique code
-                        sUnique = Mid(parts_Value, 5).Trim
+                        sUnique = Mid(parts_Value, 6).Trim
                         sMarkForMain = True
                     ElseIf parts_Value.StartsWith("OFFLINE_") Then
                         'unique = interfaces unique code
@@ -462,7 +462,7 @@ Partial Public Class ControllersWebPage
                         sMarkForMain = True
                     ElseIf parts_Value.StartsWith("INITU_") Then
                         'unique = interfaces unique code
-                        sUnique = Mid(parts_Value, 6).Trim
+                        sUnique = Mid(parts_Value, 7).Trim
                         sMarkForMain = True
                     ElseIf parts_Value.StartsWith("OFFLINEU_") Then
                         'unique = interfaces unique code
@@ -592,7 +592,7 @@ Partial Public Class ControllersWebPage
                 ElseIf parts_Key.StartsWith("IPPort_") Then
                     ' When the post itself is a model change, the posted port is ignored so the
                     ' model's preset port is not overwritten by the old field value.
-                    If Not data.Contains("id=IFModel") Then sIPPort = Convert.ToInt32(parts_Value.Trim)
+                    If Not data.Contains("id=IFModel") Then Integer.TryParse(parts_Value.Trim, sIPPort)
                 End If
             Next
         End If
@@ -1015,7 +1015,9 @@ Partial Public Class ControllersWebPage
                             Else
                                 If theZIface.Unique.Trim.ToUpper = myUnique.Trim.ToUpper Then
                                     ' A candidate already at index 0 stays where it is. Elsewhere
-                                    ' it is taken out and added again. The second IFace_Add
+                                    ' it is taken out and added again by the rule used at start-up:
+                                    ' a fully initialized controller that is neither an installer
+                                    ' nor a ZW050x chip is not added back. The second IFace_Add
                                     ' argument is True only for a ZW050x chip that is SUC, SIS or
                                     ' primary.
                                     If i = 0 Then
@@ -1023,17 +1025,17 @@ Partial Public Class ControllersWebPage
                                         'Need to move this
                                         TheIface.IFace_Remove_ByIndex(i)
                                         If theZIface Is Nothing OrElse theZIface.InitFull = False Then
-                                            TheIface.IFace_Add(devAddrInput.API, False)
+                                            TheIface.IFace_Add(theZIface, False)
                                         Else
                                             'We really need to test to see if it is an installer or SUC
                                             If theZIface.CTRL_IsInstaller Then
-                                                TheIface.IFace_Add(devAddrInput.API, False)
+                                                TheIface.IFace_Add(theZIface, False)
                                             Else
-                                                If devAddrInput.API.CTRL_ChipType = Zensys.ZWave.Enums.ChipTypes.ZW050x Then
-                                                    If devAddrInput.API.CTRL_IsSUCorSISorPrimary Then
-                                                        TheIface.IFace_Add(devAddrInput.API, True)
+                                                If theZIface.CTRL_ChipType = Zensys.ZWave.Enums.ChipTypes.ZW050x Then
+                                                    If theZIface.CTRL_IsSUCorSISorPrimary Then
+                                                        TheIface.IFace_Add(theZIface, True)
                                                     Else
-                                                        TheIface.IFace_Add(devAddrInput.API, False)
+                                                        TheIface.IFace_Add(theZIface, False)
                                                     End If
                                                 End If
                                             End If

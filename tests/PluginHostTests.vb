@@ -105,6 +105,38 @@ Partial Public Class PluginHostTests
     End Sub
 
     <Fact>
+    Public Sub Controllers_InitializeButtonsPostedAlone_EnableTheInterface()
+        Start()
+        Try
+            Dim u As String = Regex.Match(Page("ZWaveControllers"), "id=""INIT_(\w+)""").Groups(1).Value
+            ' the Initialize button of the open tab and of the closed one, each without the form's fields
+            For Each b As String In {"INIT_", "INITU_"}
+                Assert.Contains("""REFRESH"":""TRUE""", Post("ZWaveControllers", String.Format("id={1}{0}&{1}{0}=Submit", u, b)))
+            Next
+            Page("ZWaveControllers")
+            Post("ZWaveControllers", "action=updatetime")
+            Assert.Contains("connection from", Z.Log)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Controllers_PortBoxEmptied_KeepsThePortAndSavesTheName()
+        Start()
+        Try
+            Dim u As String = Regex.Match(Page("ZWaveControllers"), "id=""INIT_(\w+)""").Groups(1).Value
+            ' the port box emptied, then a name typed: the name box posts its form
+            Assert.DoesNotContain("Exception", Post("ZWaveControllers", String.Format("IFModel_{0}=35&IPAddress_{0}=127.0.0.1&IPPort_{0}=&id=NewName_{0}&NewName_{0}=Kitchen", u)))
+            Dim saved As String = File.ReadAllText(Ini)
+            Assert.Contains("IFace_0_Name=Kitchen", saved)
+            Assert.Contains("IFace_0_EthernetPort=" & Z.Port, saved)
+        Finally
+            Finish()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Who_SavedNetwork_ListedWithItsNodesOnceEnabledAndScanned()
         Start(savedNetwork:=True)
         Try
