@@ -76,16 +76,16 @@ Public Class EnableTests
     End Sub
 
     ''' <summary>
-    ''' Z-Wave.ini with one Z-NET entry at 127.0.0.1 and the given port (a new entry from FrmMain
-    ''' always gets port 2001, which another run may be using).
+    ''' Z-Wave.ini with one entry of the model (Z-NET unless given) at 127.0.0.1 and the given port (a
+    ''' new entry from FrmMain always gets port 2001, which another run may be using).
     ''' </summary>
-    Friend Shared Sub WriteIni(port As Integer)
+    Friend Shared Sub WriteIni(port As Integer, Optional model As Integer = 35)
         Dim dir As String = Path.Combine(ExeDir, "Config")
         Directory.CreateDirectory(dir)
         Dim f As String = Path.Combine(dir, "Z-Wave.ini")
         If File.Exists(f & ".bak") Then File.Delete(f & ".bak")
         File.WriteAllText(f, "[Interfaces]" & vbCrLf &
-                          "IFace_0_Model=35" & vbCrLf &
+                          "IFace_0_Model=" & model & vbCrLf &
                           "IFace_0_Unique=" & Guid.NewGuid.ToString("N").Substring(0, 12).ToUpper & vbCrLf &
                           "IFace_0_IsMain=True" & vbCrLf &
                           "IFace_0_EthernetIP=127.0.0.1" & vbCrLf &
@@ -206,9 +206,7 @@ Public Class EnableTests
     Public Sub Enable_SavedUsbEntryHoldsTheTypedAddress_ZnetEntryBuilt()
         ' a USB entry keeps an Ethernet address too (192.168.0.72 unless one was set)
         Dim ini As String = Path.Combine(ExeDir, "Config", "Z-Wave.ini")
-        WriteIni(FreePort())
-        File.WriteAllText(ini, File.ReadAllText(ini).Replace("IFace_0_Model=35", "IFace_0_Model=32"))
-        File.SetLastWriteTime(ini, DateTime.Now.AddSeconds(1))
+        WriteIni(FreePort(), 32)
         Dim frm As Form = StartTests.LoadMainForm()
         Try
             frm.CreateControl()
